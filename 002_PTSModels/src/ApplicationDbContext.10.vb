@@ -59,7 +59,7 @@ Partial Public Class ApplicationDbContext
                         For Each wd In ud.Dispensary.Wards
                             ' Adds each ward only once. For example, if the user has ward 2 and
                             ' dispensary D serves wards 1 and 2, only ward 1 is added.
-                            If theUser.UserWards.Where(Function(uw) uw.Ward.ID = wd.WardID).Count = 0 Then
+                            If theUser.UserWards.Where(Function(uw) uw.Ward.WardID = wd.WardID).Count = 0 Then
                                 ' IsDefault is False, so derived wards never change which ward is
                                 ' the user's default.
                                 theUser.UserWards.Add(New UserWard With {.Ward = wd.Ward, .WardID = wd.WardID, .IsDefault = False, .PTSUser = theUser, .PTSUserId = theUser.Id})

@@ -78,7 +78,7 @@ Partial Public Class ApplicationDbContext
             ''remove the users dispensaries
             If Not IsNothing(ud) Then
                 results = (From dl In results
-                           Where Not ud.Exists(Function(x) x.DispensaryId = dl.Id)).OrderBy(Function(y) y.Description).ToList
+                           Where Not ud.Exists(Function(x) x.DispensaryId = dl.DispensaryID)).OrderBy(Function(y) y.Description).ToList
             End If
             Return results
 
@@ -104,7 +104,7 @@ Partial Public Class ApplicationDbContext
             ''removed users wards
             If Not IsNothing(uw) Then
                 results = (From wl In results
-                           Where Not uw.Exists(Function(x) x.WardId = wl.Id)).OrderBy(Function(y) y.Description).ToList
+                           Where Not uw.Exists(Function(x) x.WardId = wl.WardID)).OrderBy(Function(y) y.Description).ToList
             End If
             Return results
         Catch ex As Exception

@@ -21,7 +21,7 @@ Partial Public Class ApplicationDbContext
             Else
                 ' Matching goes through HomepageTabStyleComparer, not default equality, and runs
                 ' in memory on the loaded lists.
-                userAllowedTabs = projectedTabs.Where(Function(x) userViewList.Contains(d:=x, comparer:=New HomepageTabStyleComparer)).OrderBy(Function(y) y.Description).ToList
+                userAllowedTabs = projectedTabs.Where(Function(x) Not userViewList.Contains(d:=x, comparer:=New HomepageTabStyleComparer)).OrderBy(Function(y) y.Description).ToList
 
             End If
 

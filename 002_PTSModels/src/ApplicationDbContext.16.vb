@@ -55,7 +55,7 @@ Partial Public Class ApplicationDbContext
                            ).Count
 
                 ' Closed dispensaries keep their count but carry a *CLOSED* suffix on the label.
-                completedCounts.Add(New KeyValuePair(Of String, Integer)(currentDispensary.Description & IIf(currentDispensary.Open = False, "*CLOSED*", ""), counter))
+                completedCounts.Add(New KeyValuePair(Of String, Integer)(currentDispensary.Description & IIf(currentDispensary.IsOpen = False, "*CLOSED*", ""), counter))
 
             Next
 

@@ -29,7 +29,7 @@ Partial Public Class ApplicationDbContext
                 ' FirstOrDefault, so it stays hidden.
                 If GetUserClaimValue(userDetails, "DISPENSARYSTAFF") = "True" Then
                     'Yes, only show selected dispensaries if the user is staff
-                    showDispensary = userDetails.UserDispensaries.Where(Function(i) i.UserId = UserID And i.DispensaryId = _d.DispensaryID).Select(Function(d) d.displayOnHomepage).FirstOrDefault
+                    showDispensary = userDetails.UserDispensaries.Where(Function(i) i.PTSUserId = UserID And i.DispensaryId = _d.DispensaryID).Select(Function(d) d.displayOnHomepage).FirstOrDefault
                 Else
                     'if the user is not staff then show every dispensary
                     showDispensary = True
@@ -47,7 +47,7 @@ Partial Public Class ApplicationDbContext
                             ' Types with no matching prescriptions get no chart, which also keeps
                             ' the division below from dividing by zero.
                             If _pres.Count > 0 Then
-                                _aw.AvgWaitMins = _pres.Select(Function(p) DateDiff(DateInterval.Minute, p.Started, p.Completed)).Average
+                                _aw.AvgWaitMins = _pres.Select(Function(p) DateDiff(DateInterval.Minute, p.Started.Value, p.Completed.Value)).Average
                                 _aw.AvgWaitPrescriptions = _pres.Count
                                 ' Reset for each prescription type so counts never carry over
                                 ' between charts.
@@ -55,7 +55,7 @@ Partial Public Class ApplicationDbContext
                                 For Each _p In _pres
                                     Dim withinTime As Long = 0
 
-                                    withinTime = DateDiff(DateInterval.Minute, _p.Started, _p.Completed)
+                                    withinTime = DateDiff(DateInterval.Minute, _p.Started.Value, _p.Completed.Value)
 
 
                                     ' Strictly less than, so a wait exactly equal to the target

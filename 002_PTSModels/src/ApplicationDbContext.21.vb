@@ -5,9 +5,6 @@ Partial Public Class ApplicationDbContext
     Inherits IdentityDbContext(Of PTSUser)
 
 #Region "Data Properties"
-    Public Property Patients() As DbSet(Of Patient)
-    Public Property PrescriptionNotes() As DbSet(Of PrescriptionNote)
-    Public Property Drugs As DbSet(Of Drug)
 
 #End Region
 

@@ -21,11 +21,11 @@ Partial Public Class ApplicationDbContext
 
         'Start with events
         Dim _Events = (From e In prescription.Events Select e). _
-                                          Select(Function(a) New With {.HeaderText = a.ShortRunDescription,
-                                                .DetailText = a.LongRunDescription,
-                                                .Started = a.DateCreated,
-                                                .Ended = a.DateCompleted,
-                                                .TimelineEventType = TimelineEvent.TimelineEventTypes.Event_Renamed,
+                                          Select(Function(a) New With {.HeaderText = a.Activity.Description,
+                                                .DetailText = a.PTSUser.Name,
+                                                .Started = a.Started,
+                                                .Ended = a.Ended,
+                                                .TimelineEventType = TimelineEvent.TimelineEventTypes.Activity,
                                                 .RelatedObjectId = a.EventID}).ToList
         ' Events keep their own DateCompleted as Ended, so the suspension pass below never changes
         ' them.
@@ -59,10 +59,10 @@ Partial Public Class ApplicationDbContext
                                                              .RelatedObjectId = no.PrescriptionNoteID,
                                                              .Started = no.DateRecorded,
                                                              .TimelineEventType = If(no.Note.NoteType = Note.NoteTypes.Action, TimelineEvent.TimelineEventTypes.Activity,
-                                                             If(no.Note.NoteType = Note.NoteTypes.ErrorOnly Or no.Note.NoteType = Note.NoteTypes.ErrorWithCancellation Or no.Note.NoteType = Note.NoteTypes.ErrorWithSuspension, TimelineEvent.TimelineEventTypes.Error_,
+                                                             If(no.Note.NoteType = Note.NoteTypes.ErrorOnly Or no.Note.NoteType = Note.NoteTypes.ErrorWithCancellation Or no.Note.NoteType = Note.NoteTypes.ErrorWithSuspension, TimelineEvent.TimelineEventTypes.NoteError,
                                                              If(no.Note.NoteType = Note.NoteTypes.Suspension, TimelineEvent.TimelineEventTypes.NoteSuspend,
-                                                             If(no.Note.NoteType = Note.NoteTypes.System, TimelineEvent.TimelineEventTypes.FormattedText,
-                                                             TimelineEvent.TimelineEventTypes.GeneralNote))))}).ToList
+                                                             If(no.Note.NoteType = Note.NoteTypes.System, TimelineEvent.TimelineEventTypes.System,
+                                                             TimelineEvent.TimelineEventTypes.Note))))}).ToList
 
             ' DetailText is rebuilt here from the formatted note text plus its message labels, so
             ' the raw text projected above is not what is shown.
@@ -91,10 +91,10 @@ Partial Public Class ApplicationDbContext
                                                              .RelatedObjectId = no.PrescriptionNoteID,
                                                              .Started = no.DateRecorded,
                                                              .TimelineEventType = If(no.Note.NoteType = Note.NoteTypes.Action, TimelineEvent.TimelineEventTypes.Activity,
-                                                             If(no.Note.NoteType = Note.NoteTypes.ErrorOnly Or no.Note.NoteType = Note.NoteTypes.ErrorWithCancellation Or no.Note.NoteType = Note.NoteTypes.ErrorWithSuspension, TimelineEvent.TimelineEventTypes.Error_,
+                                                             If(no.Note.NoteType = Note.NoteTypes.ErrorOnly Or no.Note.NoteType = Note.NoteTypes.ErrorWithCancellation Or no.Note.NoteType = Note.NoteTypes.ErrorWithSuspension, TimelineEvent.TimelineEventTypes.NoteError,
                                                              If(no.Note.NoteType = Note.NoteTypes.Suspension, TimelineEvent.TimelineEventTypes.NoteSuspend,
-                                                             If(no.Note.NoteType = Note.NoteTypes.System, TimelineEvent.TimelineEventTypes.FormattedText,
-                                                             TimelineEvent.TimelineEventTypes.GeneralNote))))}).ToList
+                                                             If(no.Note.NoteType = Note.NoteTypes.System, TimelineEvent.TimelineEventTypes.System,
+                                                             TimelineEvent.TimelineEventTypes.Note))))}).ToList
 
             _TimelineEvents.AddRange((From a In PrescriptionNotes Select New TimelineEvent With {.DetailText = GetFormattedPrescriptionNoteText(a.RelatedObjectId) & GetPrescriptionMessageLabels(a.RelatedObjectId),
                                                                                             .Ended = a.Ended,

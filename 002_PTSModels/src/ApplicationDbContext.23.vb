@@ -8,7 +8,6 @@ Partial Public Class ApplicationDbContext
     ''' Entity set for prescription notes. The label builder below reads the six message status
     ''' columns from it.
     ''' </summary>
-    Public Property PrescriptionNotes As DbSet(Of PrescriptionNote)
 
     ''' <summary>
     ''' Returns an HTML fragment with one Bootstrap label for each recipient and channel that has a
@@ -31,7 +30,7 @@ Partial Public Class ApplicationDbContext
 
             ' NoMessage means no message was ever queued for this recipient and channel, so no
             ' badge is shown. That is different from Pending, which shows a warning label.
-            If note.PatientEMailMessageStatus <> PrescriptionNote.NoteMessageStatus.NoMessage Then
+            If note.PatientEMailMessageStatus <> PrescriptionNote.NoteMessageStatus.NotApplicable Then
                 ' A status with no matching Case adds nothing here. Only the six failure kinds,
                 ' Sent and Pending produce a label.
                 Select Case note.PatientEMailMessageStatus
@@ -72,7 +71,7 @@ Partial Public Class ApplicationDbContext
             ' The text-channel block mirrors the e-mail block but uses the ...Text templates for
             ' sent, pending and failed. A change to one block's markup or case list has to be
             ' repeated in all six blocks to keep the badges consistent.
-            If note.PatientTextMessageStatus <> PrescriptionNote.NoteMessageStatus.NoMessage Then
+            If note.PatientTextMessageStatus <> PrescriptionNote.NoteMessageStatus.NotApplicable Then
                 Select Case note.PatientTextMessageStatus
                     Case PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError
                         ' The tooltip reason resources are shared by both channels. Only the label
@@ -99,7 +98,7 @@ Partial Public Class ApplicationDbContext
 
             ' Ward blocks substitute DisplayResources.Ward into the same templates the patient
             ' blocks use. Only the recipient name differs.
-            If note.WardEMailMessageStatus <> PrescriptionNote.NoteMessageStatus.NoMessage Then
+            If note.WardEMailMessageStatus <> PrescriptionNote.NoteMessageStatus.NotApplicable Then
                 Select Case note.WardEMailMessageStatus
                     Case PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError
                         result = result + "<br/><span Class='label label-danger' data-toggle='tooltip' data-placement='bottom' title='" + My.Resources.DisplayResources.NoteMessageStatusAPISettingsError + "'>" + Replace(My.Resources.DisplayResources.NoteMessageSendFailedEMail, "~", My.Resources.DisplayResources.Ward) + "</span>"
@@ -123,7 +122,7 @@ Partial Public Class ApplicationDbContext
 
             ' Ward text status is read on its own, so a ward can show a sent e-mail badge next to
             ' a failed text badge.
-            If note.WardTextMessageStatus <> PrescriptionNote.NoteMessageStatus.NoMessage Then
+            If note.WardTextMessageStatus <> PrescriptionNote.NoteMessageStatus.NotApplicable Then
                 Select Case note.WardTextMessageStatus
                     Case PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError
                         result = result + "<br/><span class='label label-danger' data-toggle='tooltip' data-placement='bottom' title='" + My.Resources.DisplayResources.NoteMessageStatusAPISettingsError + "'>" + Replace(My.Resources.DisplayResources.NoteMessageSendFailedText, "~", My.Resources.DisplayResources.Ward) + "</span>"
@@ -146,7 +145,7 @@ Partial Public Class ApplicationDbContext
 
             ' Dispensary blocks follow the same pattern with DisplayResources.Dispensary as the
             ' recipient name.
-            If note.DispensaryEMailMessageStatus <> PrescriptionNote.NoteMessageStatus.NoMessage Then
+            If note.DispensaryEMailMessageStatus <> PrescriptionNote.NoteMessageStatus.NotApplicable Then
                 Select Case note.DispensaryEMailMessageStatus
                     Case PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError
                         result = result + "<br/><span Class='label label-danger' data-toggle='tooltip' data-placement='bottom' title='" + My.Resources.DisplayResources.NoteMessageStatusAPISettingsError + "'>" + Replace(My.Resources.DisplayResources.NoteMessageSendFailedEMail, "~", My.Resources.DisplayResources.Dispensary) + "</span>"
@@ -170,7 +169,7 @@ Partial Public Class ApplicationDbContext
 
             ' This is the last block, so the dispensary text badge, when present, is always the
             ' final label in the fragment.
-            If note.DispensaryTextMessageStatus <> PrescriptionNote.NoteMessageStatus.NoMessage Then
+            If note.DispensaryTextMessageStatus <> PrescriptionNote.NoteMessageStatus.NotApplicable Then
                 Select Case note.DispensaryTextMessageStatus
                     Case PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError
                         result = result + "<br/><span class='label label-danger' data-toggle='tooltip' data-placement='bottom' title='" + My.Resources.DisplayResources.NoteMessageStatusAPISettingsError + "'>" + Replace(My.Resources.DisplayResources.NoteMessageSendFailedText, "~", My.Resources.DisplayResources.Dispensary) + "</span>"

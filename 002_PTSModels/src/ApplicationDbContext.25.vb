@@ -5,17 +5,7 @@ Imports Microsoft.AspNet.Identity.EntityFramework
 Partial Public Class ApplicationDbContext
     Inherits IdentityDbContext(Of PTSUser)
 
-    Public Property Activities As DbSet(Of Activity)
-    Public Property JobRoles As DbSet(Of JobRole)
 
-    Public Property Dispensaries As DbSet(Of Dispensary)
-    Public Property UserDispensaries As DbSet(Of UserDispensary)
-    Public Property PrescriptionTypes As DbSet(Of PrescriptionType)
-    Public Property PrescriptionTypeScanningSequences As DbSet(Of PrescriptionTypeScanningSequence)
-    Public Property PrescriptionTypeNotes As DbSet(Of PrescriptionTypeNote)
-    Public Property PrescriptionTypeRolePermissions As DbSet(Of PrescriptionTypeRolePermission)
-    Public Property Notes As DbSet(Of Note)
-    Public Property DispensaryPrinters As DbSet(Of DispensaryPrinter)
 
     Public Property EPrescribeOrderTypeMappings As DbSet(Of EPrescribeOrderTypeMapping)
 

@@ -44,7 +44,7 @@ Partial Public Class ApplicationDbContext
         Dim avgWaitLastHour = (From p In Prescriptions
                                Where p.PrescriptionTypeId = prescriptionTypeId And p.DispensaryId = dispensaryId And
                                p.Started.Value > DbFunctions.TruncateTime(Date.Now) And p.Completed.Value > DbFunctions.AddMinutes(Date.Now, -60) And
-                               (p.Status = Prescription.Statuses.Completed Or p.Status = Prescription.Statuses.Cancelled Or p.Status = Prescription.Statuses.Removed Or p.Status = Prescription.Statuses.Collected Or p.Status = Prescription.Statuses.Renrario)
+                               (p.Status = Prescription.PrescriptionStatus.Complete Or p.Status = Prescription.PrescriptionStatus.Cancelled Or p.Status = Prescription.PrescriptionStatus.Delivered Or p.Status = Prescription.PrescriptionStatus.Collected Or p.Status = Prescription.PrescriptionStatus.WaitingForCollection)
                                Select p).ToList
         If Not IsNothing(avgWaitLastHour) Then
             If avgWaitLastHour.Count > 0 Then

@@ -26,7 +26,7 @@ Partial Public Class ApplicationDbContext
         Try
             ' The sort key is a statement lambda, which cannot become an expression tree, so the
             ' sort runs in memory after every regimen and its items load.
-            Dim Result = Regimens.Select(Function(r) r).Include(Function(a) a.RegimenItems).Include(Function(b) b.RegimenItems.Select(Function(c) c.Drug)).Include(Function(d) d.RegimenItems.Select(Function(e) e.PrescriptionType)).OrderBy(Function(a)
+            Dim Result = Regimens.Select(Function(r) r).Include(Function(a) a.RegimenItems).Include(Function(b) b.RegimenItems.Select(Function(c) c.Drug)).Include(Function(d) d.RegimenItems.Select(Function(e) e.PrescriptionType)).AsEnumerable.OrderBy(Function(a)
                                                                                                                                                                                                                                                           Return a.Description
                                                                                                                                                                                                                                                       End Function).ToList
             Return Result

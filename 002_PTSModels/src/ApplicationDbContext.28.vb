@@ -23,7 +23,7 @@ Partial Public Class ApplicationDbContext
                 ' name.
                 usersNotAllocated = templates.Select(Function(a) New KeyValuePair(Of String, String)(a.Id, a.Name)).Distinct.OrderBy(Function(o) o.Value).ToList
             Else
-                usersNotAllocated = templates.Where(AddressOf tabUsers.Any).Select(Function(a) New KeyValuePair(Of String, String)(a.Id, a.Name)).Distinct.OrderBy(Function(o) o.Value).ToList
+                usersNotAllocated = templates.Where(Function(t) Not tabUsers.Contains(t)).Select(Function(a) New KeyValuePair(Of String, String)(a.Id, a.Name)).Distinct.OrderBy(Function(o) o.Value).ToList
             End If
             Return usersNotAllocated
         Catch ex As Exception
@@ -187,7 +187,7 @@ Partial Public Class ApplicationDbContext
             If filters.Count > 0 Then
                 ' A tab may hold several Status filters; Contains keeps each status only once
                 ' across all of them.
-                For Each filter In filters
+                For Each filter As String In filters
                     Dim statuses As String() = Split(filter, ",")
                     For Each status In statuses
                         ' VB converts the string through its numeric value, so each entry must be

@@ -626,13 +626,5 @@ Partial Public Class ApplicationDbContext
         End If
     End Function
 
-    ''' <summary>
-    ''' In HTML mode stored filter values and looked-up descriptions are encoded, because the
-    ''' result is put into markup. Text mode returns them unchanged.
-    ''' </summary>
-    Private Shared Function FormatFilterText(value As String, textOnly As Boolean) As String
-        If textOnly Then Return value
-        Return HttpUtility.HtmlEncode(value)
-    End Function
 
 End Class

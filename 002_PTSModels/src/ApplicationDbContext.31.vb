@@ -68,7 +68,7 @@ Partial Public Class ApplicationDbContext
         Dim whichnoteText = whichnote.ToString
         ' The match is on the enum member name stored as the note's Text, so renaming a
         ' SystemNotes member breaks this lookup. Returns Nothing if no note matches.
-        Return Notes.FirstOrDefault(Function(n) n.NoteType = Note.NoteTypes.SystemAdministration And n.Text = whichnoteText)
+        Return Notes.FirstOrDefault(Function(n) n.NoteType = Note.NoteTypes.System And n.Text = whichnoteText)
     End Function
     ''' <summary>
     ''' JobRoleID 0 skips the role and permission filter. The minimum status filter applies only to
@@ -118,8 +118,4 @@ Partial Public Class ApplicationDbContext
     Public Function GetNotesForPrescriptionType(prescriptiontypeId As Integer) As List(Of PrescriptionTypeNote)
         Return PrescriptionTypeNotes.Where(Function(n) n.PrescriptionTypeID = prescriptiontypeId).Include(Function(a) a.Note).ToList
     End Function
-    Public Property UserViews() As System.Data.Entity.DbSet(Of UserView)
-    Public Property PrescriptionTypeNotes() As System.Data.Entity.DbSet(Of PrescriptionTypeNote)
-    Public Property PrescriptionTypeRolePermissions() As DbSet(Of PrescriptionTypeRolePermission)
-    Public Property JobRoles() As DbSet(Of JobRole)
 End Class

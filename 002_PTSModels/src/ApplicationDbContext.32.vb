@@ -40,7 +40,6 @@ Partial Public Class ApplicationDbContext
 #End Region
 
 #Region "Ward"
-    Public Property Wards As DbSet(Of Ward)
     Public Property WardDispensaries As DbSet(Of WardDispensary)
     Public Property WardDrugs As DbSet(Of WardDrug)
 

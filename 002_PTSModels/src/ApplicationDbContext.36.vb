@@ -25,8 +25,6 @@ Partial Public Class ApplicationDbContext
         End Try
     End Function
 
-    Public Property Printers As DbSet(Of Printer)
-    Public Property DispensaryPrinters As DbSet(Of DispensaryPrinter)
 
     ''' <summary>
     ''' Any ID of 0 or below, including the -1 default, counts as not given.

@@ -59,7 +59,6 @@ Partial Public Class ApplicationDbContext
 
     End Function
 
-    Public Property EPrescribeOrderTypeMappings As DbSet(Of EPrescribeOrderTypeMapping)
 
     Public Property TimelineEvents As DbSet(Of TimelineEvent)
 

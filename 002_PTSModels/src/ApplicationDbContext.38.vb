@@ -7,7 +7,6 @@ Imports System.DirectoryServices.AccountManagement
 Partial Public Class ApplicationDbContext
     Inherits IdentityDbContext(Of PTSUser)
 
-    Public Property ResponsiblePharmacists As DbSet(Of ResponsiblePharmacist)
     Public Function AddResponsiblePharmacist(resPharm As ResponsiblePharmacist) As PTSAPIResponse
 
         Dim returnVal As New PTSAPIResponse With {.Prescription = Nothing}

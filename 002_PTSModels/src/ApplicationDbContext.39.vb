@@ -5,9 +5,7 @@ Imports Microsoft.AspNet.Identity.EntityFramework
 Partial Public Class ApplicationDbContext
     Inherits IdentityDbContext(Of PTSUser)
 
-    Public Property WardStockItems As DbSet(Of WardStockItem)
 
-    Public Property Drugs As DbSet(Of Drug)
     Public Property GTINs As DbSet(Of GTIN)
     
     Public Function GetDrug(DrugId As String) As Drug
@@ -35,10 +33,10 @@ Partial Public Class ApplicationDbContext
                 wslist = (From d In WardStockItems Where d.WardID = WardId).AsNoTracking.Select(Of Drug)(Function(d) d.Drug).ToList
             End If
             If wslist Is Nothing Then
-                Return (From d In dwslist Select New KeyValuePair(Of String, String)(d.DisplayName, d.DisplayName)).Distinct.ToList
+                Return (From d In dwslist Select New KeyValuePair(Of String, String)(d.Description, d.Description)).Distinct.ToList
             Else
                 ' Key and value are both DisplayName, so Distinct merges drugs sharing one name.
-                Return (From d In dwslist Where Not wslist.Contains(d) Select New KeyValuePair(Of String, String)(d.DisplayName, d.DisplayName)).Distinct.ToList
+                Return (From d In dwslist Where Not wslist.Contains(d) Select New KeyValuePair(Of String, String)(d.Description, d.Description)).Distinct.ToList
             End If
         Catch ex As Exception
 

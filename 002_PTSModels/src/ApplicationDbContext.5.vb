@@ -125,11 +125,8 @@ Partial Public Class ApplicationDbContext
         Return (From d In Bags Where d.TypeDescription <> "" Select d.TypeDescription).Distinct().ToList()
     End Function
 
-    Public Property Bags As DbSet(Of Bag)
 
-    Public Property PrescriptionTypes As DbSet(Of PrescriptionType)
 
-    Public Property PrescriptionTypeRolePermissions As DbSet(Of PrescriptionTypeRolePermission)
 
     Public Property Wards As DbSet(Of Ward)
 

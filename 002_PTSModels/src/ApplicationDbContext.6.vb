@@ -30,9 +30,9 @@ Partial Public Class ApplicationDbContext
             .Include(Function(dr) dr.Drugs) _
             .Include(Function(e) e.Drugs.Select(Function(drd) drd.Drug)) _
             .Include(Function(c) c.Wards) _
-            .Include(Of Dispensary, IEnumerable(Of Ward))(Function(wd) wd.Wards.Select(Function(a) a.Ward)) _
+            .Include(Function(wd) wd.Wards.Select(Function(a) a.Ward)) _
             .Include(Function(d) d.UserDispensaries) _
-            .Include(Of Dispensary, IEnumerable(Of PTSUser))(Function(g) g.UserDispensaries.Select(Function(w) w.PTSUser)) _
+            .Include(Function(g) g.UserDispensaries.Select(Function(w) w.PTSUser)) _
             .Include(Function(h) h.BankHolidays) _
             .Include(Function(i) i.DispensaryClosingActivity) _
             .FirstOrDefault

@@ -8,11 +8,8 @@ Partial Public Class ApplicationDbContext
 #Region "Data Sets"
 
 
-    Public Property Dispensaries() As DbSet(Of Dispensary)
 
-    Public Property PrescriptionTypes() As DbSet(Of PrescriptionType)
 
-    Public Property Wards() As DbSet(Of Ward)
 
     Public Property Printers() As DbSet(Of Printer)
 

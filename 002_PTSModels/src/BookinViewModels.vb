@@ -7,7 +7,7 @@ Imports Newtonsoft.Json
 ''' Model for booking a prescription in. A new instance defaults to booking in and starting at
 ''' once, with a normal barcode and no regimen selected.
 ''' </summary>
-Public Class BookingInViewModel
+Partial Public Class BookingInViewModel
     Public Enum StartTypes
         <Display(Name:="Bookin", ResourceType:=GetType(My.Resources.DisplayResources))>
         Bookin

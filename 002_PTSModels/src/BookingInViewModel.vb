@@ -1,9 +1,4 @@
-Public Class BookingInViewModel
-    ''' <summary>
-    ''' Each new instance gets a fresh Guid, so two view models never share an ID unless one is
-    ''' assigned.
-    ''' </summary>
-    Public Property BookingInViewModelID As Guid = Guid.NewGuid
+Partial Public Class BookingInViewModel
     Public Property RequestedDrugID As Integer?
     Public Property DosingQuantity As Integer?
     Public Property PrescriptionItemID As Integer?
@@ -19,16 +14,8 @@ Public Class BookingInViewModel
     <RequiredIf("PrescriptionTypeID", 1, ErrorMessage:="Required")>
     Public Property PrescriptionSubTypeID As Integer?
     Public Property numberOfItems As Integer?
-    Public Property requiresPassword As Boolean
-    ''' <summary>
-    ''' The PasswordRequired check reads requiresPassword from this same object, so set that flag
-    ''' before validation runs.
-    ''' </summary>
-    <PasswordRequired(ErrorMessage:="Required")>
-    Public Property password As String
     Public Property requiresPrescriptionSubType As Boolean
     Public Property valuePrescriptionSubTypeID As Integer?
-    Public Property PrescriptionTypeID As Integer?
     Public Property pageSpecifier As String
     Public Property Prescriber As Boolean
 End Class

@@ -79,7 +79,7 @@ Partial Public Class ApplicationDbContext
             ' both dispensary and ward staff is filtered by dispensary only.
             If userWithViews.Claims.Where(Function(c) c.ClaimType = "DISPENSARYSTAFF").Select(Function(c) c.ClaimValue).FirstOrDefault = "True" Then
                 Dim DispensaryIDs As List(Of Integer) = userWithViews.UserDispensaries.Select(Function(d) d.Dispensary.DispensaryID).ToList
-                FilteredPrescriptions = FilteredPrescriptions.Where(Function(p) DispensaryIDs.Contains(p.CurentDispensary.DispensaryID)).ToList
+                FilteredPrescriptions = FilteredPrescriptions.Where(Function(p) DispensaryIDs.Contains(p.Dispensary.DispensaryID)).ToList
             Else
 
                 Dim WardIDs As List(Of Integer) = userWithViews.UserWards.Select(Function(d) d.Ward.WardID).ToList

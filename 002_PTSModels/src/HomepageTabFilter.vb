@@ -45,7 +45,7 @@ Public Class FilterValueIsValidAttribute
                 End If
                 Try
                     Dim valarray As String() = value.split(",")
-                    For Each val In valarray
+                    For Each val As String In valarray
                         ' Empty items are rejected, e.g. "a,,b" or the trailing comma in "a,".
                         If IsNothing(val) OrElse val = "" Then
                             Return New ValidationResult("Cannot be blank")

@@ -357,6 +357,7 @@ Public Class Note
     Delivery = 8
     <Display(ResourceType:=GetType(My.Resources.DisplayResources), Name:="NoteTypeSystem")>
     System = 6
+    Action = 9
   End Enum
 
   ''' <summary>

@@ -42,7 +42,7 @@ Public Module PTSHelpers
         ' The target is added as plain minutes once a start is found. It is not paused at closing
         ' time, so the result can fall outside opening hours.
         Select Case presType.EPrescribeStartType
-            Case PrescriptionType.EPrescribeStartTypes.OpeningHours, PrescriptionType.EPrescribeStartTypes.WorkingHours
+            Case PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen, PrescriptionType.EPrescribeStartTypes.Never
                 ' At least one weekday must have different opening and closing times. Otherwise no
                 ' branch returns and the loop never ends.
                 While True
@@ -67,7 +67,7 @@ Public Module PTSHelpers
                                 Else
                                     ' Before opening, the clock starts at that day's opening time
                                     ' rather than at the request time.
-                                    Return DateAdd(DateInterval.Minute, targetMins, requestedDate.ToShortDateString & " " & disp.MondayOpeningTime.ToString())
+                                    Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.MondayOpeningTime.ToString()))
                                 End If
                             End If
                         Case 2
@@ -79,7 +79,7 @@ Public Module PTSHelpers
                                 ElseIf requestedDate.TimeOfDay > disp.TuesdayClosingTime Then
                                     requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.TuesdayOpeningTime.ToString()
                                 Else
-                                    Return DateAdd(DateInterval.Minute, targetMins, requestedDate.ToShortDateString & " " & disp.TuesdayOpeningTime.ToString())
+                                    Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.TuesdayOpeningTime.ToString()))
                                 End If
                             End If
                         Case 3
@@ -91,7 +91,7 @@ Public Module PTSHelpers
                                 ElseIf requestedDate.TimeOfDay > disp.WednesdayClosingTime Then
                                     requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.WednesdayOpeningTime.ToString()
                                 Else
-                                    Return DateAdd(DateInterval.Minute, targetMins, requestedDate.ToShortDateString & " " & disp.WednesdayOpeningTime.ToString())
+                                    Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.WednesdayOpeningTime.ToString()))
                                 End If
                             End If
                         Case 4
@@ -103,7 +103,7 @@ Public Module PTSHelpers
                                 ElseIf requestedDate.TimeOfDay > disp.ThursdayClosingTime Then
                                     requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.ThursdayOpeningTime.ToString()
                                 Else
-                                    Return DateAdd(DateInterval.Minute, targetMins, requestedDate.ToShortDateString & " " & disp.ThursdayOpeningTime.ToString())
+                                    Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.ThursdayOpeningTime.ToString()))
                                 End If
 
                             End If
@@ -116,7 +116,7 @@ Public Module PTSHelpers
                                 ElseIf requestedDate.TimeOfDay > disp.FridayClosingTime Then
                                     requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.FridayOpeningTime.ToString()
                                 Else
-                                    Return DateAdd(DateInterval.Minute, targetMins, requestedDate.ToShortDateString & " " & disp.FridayOpeningTime.ToString())
+                                    Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.FridayOpeningTime.ToString()))
                                 End If
 
                             End If
@@ -129,7 +129,7 @@ Public Module PTSHelpers
                                 ElseIf requestedDate.TimeOfDay > disp.SaturdayClosingTime Then
                                     requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.SaturdayOpeningTime.ToString()
                                 Else
-                                    Return DateAdd(DateInterval.Minute, targetMins, requestedDate.ToShortDateString & " " & disp.SaturdayOpeningTime.ToString())
+                                    Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.SaturdayOpeningTime.ToString()))
                                 End If
                             End If
                         Case 7
@@ -141,7 +141,7 @@ Public Module PTSHelpers
                                 ElseIf requestedDate.TimeOfDay > disp.SundayClosingTime Then
                                     requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.SundayOpeningTime.ToString()
                                 Else
-                                    Return DateAdd(DateInterval.Minute, targetMins, requestedDate.ToShortDateString & " " & disp.SundayOpeningTime.ToString())
+                                    Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.SundayOpeningTime.ToString()))
                                 End If
                             End If
                     End Select

@@ -82,6 +82,7 @@ Public Class PrescriptionTypeNote
         RenrarioCancelled
         <Display(Name:="Nothing to Dispense")>
         NothingToDispense
+        Assessed
     End Enum
 
 
@@ -91,6 +92,12 @@ Public Class PrescriptionTypeNote
     ''' </summary>
     <JsonConverter(GetType(Newtonsoft.Json.Converters.StringEnumConverter))>
     Property SendTrigger As SendTriggers
+    <ComponentModel.DataAnnotations.Schema.NotMapped>
+    Public ReadOnly Property RecordCollected As Boolean
+        Get
+            Return SendTrigger = SendTriggers.Collection
+        End Get
+    End Property
     ' Navigation Properties
     Public Overridable Property PrescriptionType As PrescriptionType
     Public Overridable Property Note As Note

@@ -196,6 +196,11 @@ Public Class PatientViewModel
         Other
     End Enum
 
+    Public Enum Types
+        LocalID
+        NationalID
+    End Enum
+
     Public Enum Titles
         Unknown
         Ms

@@ -180,7 +180,7 @@ Public Class Prescription
        If Not IsNothing(Me.PrescriptionType) Then
          ' In this method AmberNumber is a percentage. With AmberNumber 80, a value above 80 is
          ' amber and 100 or more is red.
-         If Me.PrescriptionType.AmberMethod = PrescriptionType.AmberMethodologies.PercentageOfTimeElapsed Then
+         If Me.PrescriptionType.AmberMethod = PrescriptionType.AmberMethodologies.PercentageOftarget Then
            If PercentageOfTarget >= 100 Then
              Return "red"
            ElseIf PercentageOfTarget > Me.PrescriptionType.AmberNumber Then
@@ -214,7 +214,7 @@ Public Class Prescription
    Public ReadOnly Property DeliveryRAGStatus As String
      Get
        If Not IsNothing(Me.PrescriptionType) Then
-         If Me.PrescriptionType.AmberMethod = PrescriptionType.AmberMethodologies.PercentageOfTimeElapsed Then
+         If Me.PrescriptionType.AmberMethod = PrescriptionType.AmberMethodologies.PercentageOftarget Then
            If PercentageOfDeliveryTarget >= 100 Then
              Return "red"
            ElseIf PercentageOfDeliveryTarget > Me.PrescriptionType.AmberNumber Then

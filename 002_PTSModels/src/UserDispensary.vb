@@ -8,6 +8,7 @@ Public Class UserDispensary
     ''' </summary>
     Public Property isDefault As Boolean
     Public Property displayOnHomepage As Boolean
+    Public Property Active As Boolean = True
 
     Public Overridable Property PTSUser As PTSUser
     Public Overridable Property Dispensary As Dispensary

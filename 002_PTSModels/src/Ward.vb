@@ -212,7 +212,7 @@ Public Class WardStockItem
                     ' With no CheckBalance transaction, FirstOrDefault gives the default Date
                     ' (DateTime.MinValue), not Nothing, so callers must test for that value.
                     checkDate = (From t In Context.WardStockTransactions
-                                Where t.WardStockItemID = Me.WardStockItemID And t.TransactionType = WardStockTransaction.TransactionTypes.CheckBalance
+                                Where t.WardStockItemID = Me.WardStockItemID And t.TransactionType = WardStockTransaction.TypeOfTransaction.Balance
                                 Order By t.TransactionDate Descending
                                 Select t.TransactionDate).FirstOrDefault
                 End Using
