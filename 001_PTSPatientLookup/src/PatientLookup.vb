@@ -337,9 +337,9 @@ DemoSupplierList:
             ' flags decide which fields are filled below.
             If IsNothing(PrescriptionType) Then
                 If PatientIDType = PatientIdTypes.Local Then
-                    PrescriptionType = New PTSModels.PrescriptionType With {.Abbreviation = "", .Active = True, .AmberMethod = PTSModels.PrescriptionType.AmberMethodologies.Minutes, .AmberNumber = 75, .Colour = "000000", .Description = "", .EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Manual, .isRegimen = False, .ItemsDescription = "Item", .LabelStyle = PTSModels.PrescriptionType.LabelStyles.Standard, .NoOfPatientsForBookingIn = 1, .PrintLabels = 1, .PrintLabelStatus = PTSModels.PrescriptionType.LabelPrintStatus.Dispensed, .PrintTickets = 0, .RecordCollection = False, .RecordDelivery = False, .requiresPassword = False, .RestartDays = 0, .SendHL7StatusChangeMessages = False, .ShowAddress = True, .ShowDOB = True, .ShowDrugs = PTSModels.PrescriptionType.DrugEntry.DoNotShow, .ShowEMail = False, .ShowFamilyname = True, .ShowForename = True, .ShowGender = False, .ShowLocalID = True, .ShowMobile = False, .ShowNationalID = False, .ShowOnHomepageStats = False, .ShowRequestedDateTime = False, .ShowTitle = False}
+                    PrescriptionType = New PTSModels.PrescriptionType With {.Abbreviation = "", .Active = True, .AmberMethod = PTSModels.PrescriptionType.AmberMethodologies.MinutesUntilTarget, .AmberNumber = 75, .Colour = "000000", .Description = "", .EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Never, .isRegimen = False, .ItemsDescription = "Item", .LabelStyle = PTSModels.PrescriptionType.LabelStyles.Normal, .NoOfPatientsForBookingIn = 1, .PrintLabels = 1, .PrintLabelStatus = PTSModels.PrescriptionType.LabelPrintStatus.Complete, .PrintTickets = 0, .RecordCollection = False, .RecordDelivery = False, .requiresPassword = False, .RestartDays = 0, .SendHL7StatusChangeMessages = False, .ShowAddress = True, .ShowDOB = True, .ShowDrugs = PTSModels.PrescriptionType.DrugEntry.NoDrug, .ShowEMail = False, .ShowFamilyname = True, .ShowForename = True, .ShowGender = False, .ShowLocalID = True, .ShowMobile = False, .ShowNationalID = False, .ShowOnHomepageStats = False, .ShowRequestedDateTime = False, .ShowTitle = False}
                 Else
-                    PrescriptionType = New PTSModels.PrescriptionType With {.Abbreviation = "", .Active = True, .AmberMethod = PTSModels.PrescriptionType.AmberMethodologies.Minutes, .AmberNumber = 75, .Colour = "000000", .Description = "", .EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Manual, .isRegimen = False, .ItemsDescription = "Item", .LabelStyle = PTSModels.PrescriptionType.LabelStyles.Standard, .NoOfPatientsForBookingIn = 1, .PrintLabels = 1, .PrintLabelStatus = PTSModels.PrescriptionType.LabelPrintStatus.Dispensed, .PrintTickets = 0, .RecordCollection = False, .RecordDelivery = False, .requiresPassword = False, .RestartDays = 0, .SendHL7StatusChangeMessages = False, .ShowAddress = True, .ShowDOB = True, .ShowDrugs = PTSModels.PrescriptionType.DrugEntry.DoNotShow, .ShowEMail = False, .ShowFamilyname = True, .ShowForename = True, .ShowGender = False, .ShowLocalID = False, .ShowMobile = False, .ShowNationalID = True, .ShowOnHomepageStats = False, .ShowRequestedDateTime = False, .ShowTitle = False}
+                    PrescriptionType = New PTSModels.PrescriptionType With {.Abbreviation = "", .Active = True, .AmberMethod = PTSModels.PrescriptionType.AmberMethodologies.MinutesUntilTarget, .AmberNumber = 75, .Colour = "000000", .Description = "", .EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Never, .isRegimen = False, .ItemsDescription = "Item", .LabelStyle = PTSModels.PrescriptionType.LabelStyles.Normal, .NoOfPatientsForBookingIn = 1, .PrintLabels = 1, .PrintLabelStatus = PTSModels.PrescriptionType.LabelPrintStatus.Complete, .PrintTickets = 0, .RecordCollection = False, .RecordDelivery = False, .requiresPassword = False, .RestartDays = 0, .SendHL7StatusChangeMessages = False, .ShowAddress = True, .ShowDOB = True, .ShowDrugs = PTSModels.PrescriptionType.DrugEntry.NoDrug, .ShowEMail = False, .ShowFamilyname = True, .ShowForename = True, .ShowGender = False, .ShowLocalID = False, .ShowMobile = False, .ShowNationalID = True, .ShowOnHomepageStats = False, .ShowRequestedDateTime = False, .ShowTitle = False}
                 End If
 
             End If
@@ -615,7 +615,7 @@ RandomLookupplease:
                 .NationalID = IIf(PatientIDType = PatientIdTypes.National, PatientID, "999 999 9468")
             Else
 
-                If PrescriptionType.ShowDrugs = PTSModels.PrescriptionType.DrugEntry.DoNotShow Then
+                If PrescriptionType.ShowDrugs = PTSModels.PrescriptionType.DrugEntry.NoDrug Then
                     .NoOfItems = 1
                     .NoOfItemsDispensed = 1
                 End If
@@ -824,10 +824,10 @@ HL7Lookup:
                                         Case "MS"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.MS
                                         Case "DR"
-                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.DR
+                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Dr
 
                                         Case "MSTR"
-                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.MSTR
+                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Master
                                         Case "MX"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.MX
                                         Case Else
@@ -982,10 +982,10 @@ HL7Lookup:
                                         Case "MS"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.MS
                                         Case "DR"
-                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.DR
+                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Dr
 
                                         Case "MSTR"
-                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.MSTR
+                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Master
                                         Case "MX"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.MX
                                         Case Else

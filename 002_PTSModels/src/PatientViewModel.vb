@@ -210,6 +210,7 @@ Public Class PatientViewModel
         Mx
         Master
         Other
+        Dr
     End Enum
 
 #End Region
