@@ -38,4 +38,13 @@ Partial Public Class ApplicationDbContext
         SYSREPEAT
         SYSREPEATDATE
     End Enum
+
+    ''' <summary>
+    ''' Activities the code names; the IDs are those of the seeded activities.
+    ''' </summary>
+    Public Enum PTSActivities
+        Start = 1
+        PrescriptionReturnedUnableDispensed = 2
+        PrescriptionCollected = 3
+    End Enum
 End Class

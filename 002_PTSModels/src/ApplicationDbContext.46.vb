@@ -128,4 +128,53 @@ Partial Public Class ApplicationDbContext
         Return result
     End Function
 
+    Public Function GetWardMessagingRecipients(WardId As Integer) As List(Of PTSUser)
+        Return UserWards.Where(Function(u) u.WardID = WardId And u.PTSUser.ReceiveDispensaryNotifications).Select(Function(u) u.PTSUser).Distinct.ToList
+    End Function
+
+    Public Function GetDispensaryMessagingRecipients(DispensaryId As Integer) As List(Of PTSUser)
+        Return UserDispensaries.Where(Function(u) u.DispensaryID = DispensaryId And u.PTSUser.ReceiveDispensaryNotifications).Select(Function(u) u.PTSUser).Distinct.ToList
+    End Function
+
+    ''' <summary>
+    ''' Ward groups holding at least one of the user's wards.
+    ''' </summary>
+    Public Function GetWardGroupListForUser(UserID As String, Optional usedForCollectionOnly As Boolean = False, Optional wardsWithStockListOnly As Boolean = False) As IEnumerable(Of WardGroup)
+        Dim wardIds = GetWardListForUser(UserID, wardsWithStockListOnly).Select(Function(w) w.WardID).ToList
+        Return WardGroups.Where(Function(g) g.Wards.Any(Function(w) wardIds.Contains(w.WardID)) And (Not usedForCollectionOnly Or g.UsedForCollection)).OrderBy(Function(g) g.Description).ToList
+    End Function
+
+    ''' <summary>
+    ''' The stock items of the given wards and dispensaries that the user works in; Nothing for a
+    ''' list means none of that kind.
+    ''' </summary>
+    Public Function GetWardStockListForUser(user As PTSUser, wardIds As List(Of Integer), dispensaryIds As List(Of Integer), Optional includeDiscontinued As Boolean = False, Optional q As String = "") As List(Of WardStockItem)
+        Dim allowedWards = GetWardListForUser(user.Id, False).Select(Function(w) w.WardID).ToList
+        Dim allowedDispensaries = GetDispensaryListForUser(user.Id).Select(Function(d) d.DispensaryID).ToList
+        Dim wards = If(wardIds, New List(Of Integer)).Where(Function(w) allowedWards.Contains(w)).ToList
+        Dim disps = If(dispensaryIds, New List(Of Integer)).Where(Function(d) allowedDispensaries.Contains(d)).ToList
+        q = If(q, "")
+        Return WardStockItems.Include(Function(w) w.Drug).
+            Where(Function(w) (wards.Contains(w.WardID.Value) Or disps.Contains(w.DispensaryID.Value)) And (includeDiscontinued Or Not w.Drug.Discontinued) And w.Drug.Description.Contains(q)).
+            OrderBy(Function(w) w.Drug.Description).ToList
+    End Function
+
+    ''' <summary>
+    ''' Users of the dispensary who can be its responsible pharmacist (a professional registration
+    ''' number and not locked out); only the user themself without SETRESPONSIBLE 2 or more.
+    ''' </summary>
+    Public Function GetResponsiblePharmacistsForDispensary(UserID As String, DispensaryId As Integer) As List(Of PTSUser)
+        Dim setOthers = Val(GetUserClaimValue(GetUserDetails(UserID, False), "SETRESPONSIBLE")) >= 2
+        Return UserDispensaries.Where(Function(u) u.DispensaryID = DispensaryId And u.PTSUser.ProfRegNo <> "" And (setOthers Or u.PTSUserId = UserID) And
+                                          Not (u.PTSUser.LockoutEnabled And u.PTSUser.LockoutEndDateUtc > Date.UtcNow)).
+            Select(Function(u) u.PTSUser).Distinct.OrderBy(Function(u) u.Name).ToList
+    End Function
+
+    ''' <summary>
+    ''' Users not yet allocated to the dispensary.
+    ''' </summary>
+    Public Function getRemainingUsersForDispensary(DispensaryId As Integer) As IEnumerable(Of PTSUser)
+        Return Users.Where(Function(u) Not u.IsTemplate And Not u.UserDispensaries.Any(Function(d) d.DispensaryID = DispensaryId)).OrderBy(Function(u) u.Name).ToList
+    End Function
+
 End Class

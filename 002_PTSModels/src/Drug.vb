@@ -157,6 +157,7 @@ Public Class Drug
         Schedule_4_CD_Benz = 512
         <Display(Name:="Schedule 5 (CD Inv)")>
         Schedule_5_CD_Inv = 1024
+        All = 2047
     End Enum
 
     ''' <summary>

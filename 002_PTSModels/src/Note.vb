@@ -328,6 +328,7 @@ Public Class Note
   ''' </summary>
   <Flags()>
   Enum MenuShown
+    All = 0
     Bookin = 1
     Details = 2
     ActionsMenu = 4

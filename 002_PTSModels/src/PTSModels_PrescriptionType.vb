@@ -83,6 +83,11 @@ Public Class PrescriptionTypeNote
         <Display(Name:="Nothing to Dispense")>
         NothingToDispense
         Assessed
+        AnyBulkAction
+        CatchAll
+        RecordCheck
+        WhenOnHold
+        atStageChange
     End Enum
 
 

@@ -372,6 +372,7 @@ Public Class Prescription
      Delivered
      <Display(Name:="StatusCancelled", ResourceType:=GetType(My.Resources.DisplayResources))>
      Cancelled
+     NULL
    End Enum
 
  End Class

@@ -288,6 +288,10 @@ Public Class PrescriptionType
         Collected = 8
         <Display(ResourceType:=GetType(My.Resources.DisplayResources), Name:="ToFollowCreated")>
         ToFollowCreation = 16
+        At_Patient_Status_Change = 32
+        At_Prescription_Status_Change = 64
+        BYPASS_OVERRIDE = 128
+        OnTransferringWard = 256
     End Enum
 
     ''' <summary>
@@ -352,6 +356,8 @@ Public Class PrescriptionType
         WardDrugList = 3
         <Display(Name:="CD Register - Don't check Disp. Stock")>
         WardStockListNoStockCheck = 4
+        Unlicensed
+        SHS
     End Enum
 
     ''' <summary>
@@ -366,6 +372,30 @@ Public Class PrescriptionType
         Stores = 2
         <Display(Name:="Requisition Form (A4)")>
         ReqForm = 3
+        Patient
+        Samples
+        Laterality
+        Split
+        Compact
+        PerItem
+        Radiopharmacy
+        PrintOnDemand
+        Problem
+        Bag
+        Bottle
+        SmallDot
+        Basu
+        CCS
+        NCSS
+        PTS
+        Multiple_Item_Labels
+        Simple_Label
+        Single_Patient_Label
+        Single_Patient_Label_wQR
+        chemoTherapy
+        normalLandscape
+        share
+        vertical
     End Enum
     ''' <summary>
     ''' Overridable so Entity Framework proxies can lazy-load these. The first four stay Nothing

@@ -157,6 +157,12 @@ Public Class SimplePrescriptionAPI
     Public Property LastActivityColour As String
 
     Public Property ShowDoses As Boolean
+    ''' <summary>
+    ''' A repeat dispensing of an earlier prescription; TypeCode is the prescription form's code (such as S.4A) and IsFitNote marks a fit note.
+    ''' </summary>
+    Public Property IsRedispense As Boolean
+    Public Property TypeCode As String = ""
+    Public Property IsFitNote As Boolean
     Public ReadOnly Property RAGColour As String
         Get
             ' Delivery statuses take their colour from DeliveryRAGStatus. All other statuses use

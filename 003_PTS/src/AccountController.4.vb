@@ -30,7 +30,7 @@ Partial Public Class AccountController
     <HttpPost>
     <AllowAnonymous>
     <ValidateAntiForgeryToken>
-    Public Async Function ForgotPassword(model As ForgotPasswordViewModel) As Task(Of ActionResult)
+    Public Async Function ForgotPassword(model As ForgotViewModel) As Task(Of ActionResult)
         ViewBag.PTSVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString()
 
         If ModelState.IsValid Then

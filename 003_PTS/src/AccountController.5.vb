@@ -127,14 +127,14 @@ Retry:
                                 ' deleted and the attempt did not log in.
                                 UserAudit = New UserAudit
                                 UserAudit.UserName = loginInfo.DefaultUserName
-                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                 UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                                 Return RedirectToAction("Login", New With {.returnUrl = returnUrl})
                             Else
                                 UserAudit = New UserAudit
                                 UserAudit.UserName = loginInfo.DefaultUserName
-                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                 UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                                 Return RedirectToAction("ExternalLoginFailure")
@@ -158,14 +158,14 @@ Retry:
                                 If secmode = "MAD" Then
                                     UserAudit = New UserAudit
                                     UserAudit.UserName = loginInfo.DefaultUserName
-                                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                     UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                                     Return RedirectToAction("Login", New With {.returnUrl = returnUrl})
                                 Else
                                     UserAudit = New UserAudit
                                     UserAudit.UserName = loginInfo.DefaultUserName
-                                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                     UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                                     Return RedirectToAction("ExternalLoginFailure")
@@ -200,7 +200,7 @@ Retry:
                     UserAudit = New UserAudit
                     UserAudit.PTSUserID = user.Id
                     UserAudit.UserName = loginInfo.DefaultUserName
-                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.LoggedInOK
+                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.WindowsLogin
                     UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                     Try
@@ -225,7 +225,7 @@ Retry:
                     UserAudit = New UserAudit
                     UserAudit.PTSUserID = user.Id
                     UserAudit.UserName = loginInfo.DefaultUserName
-                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                     UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                     Return RedirectToAction("Lockout")
@@ -241,7 +241,7 @@ Retry:
                     UserAudit = New UserAudit
                     UserAudit.PTSUserID = user.Id
                     UserAudit.UserName = loginInfo.DefaultUserName
-                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                    UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                     UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                     ' RememberMe is False so the verification step never makes the sign-in
@@ -268,7 +268,7 @@ Retry:
                             'We don't need the links for audit entries, as we've not successfully logged in.
                             UserAudit = New UserAudit
                             UserAudit.UserName = loginInfo.DefaultUserName
-                            UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                            UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                             UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                             Return RedirectToAction("Login", New With {.returnUrl = returnUrl})
@@ -283,7 +283,7 @@ Retry:
 
                             UserAudit = New UserAudit
                             UserAudit.UserName = loginInfo.DefaultUserName
-                            UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                            UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                             UserAudit.IpAddress = PTSShared.GetIPAddress()
 
                             Return RedirectToAction("ExternalLoginFailure")
@@ -311,13 +311,13 @@ Retry:
                                     If secmode = "MAD" Then
                                         UserAudit = New UserAudit
                                         UserAudit.UserName = loginInfo.DefaultUserName
-                                        UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                        UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                         UserAudit.IpAddress = PTSShared.GetIPAddress()
                                         Return RedirectToAction("Login", New With {.returnUrl = returnUrl})
                                     Else
                                         UserAudit = New UserAudit
                                         UserAudit.UserName = loginInfo.DefaultUserName
-                                        UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                        UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                         UserAudit.IpAddress = PTSShared.GetIPAddress()
                                         Return RedirectToAction("ExternalLoginFailure")
                                     End If
@@ -327,13 +327,13 @@ Retry:
                             If secmode = "MAD" Then
                                 UserAudit = New UserAudit
                                 UserAudit.UserName = loginInfo.DefaultUserName
-                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                 UserAudit.IpAddress = PTSShared.GetIPAddress()
                                 Return RedirectToAction("Login", New With {.returnUrl = returnUrl})
                             Else
                                 UserAudit = New UserAudit
                                 UserAudit.UserName = loginInfo.DefaultUserName
-                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.UnauthorisedAccessAttempt
+                                UserAudit.AuditEvent = PTSModels.UserAudit.UserAuditEventType.FailedWindowsLogin
                                 UserAudit.IpAddress = PTSShared.GetIPAddress()
                                 Return RedirectToAction("ExternalLoginFailure")
                             End If

@@ -83,7 +83,7 @@ Partial Public Class AccountController
                     For Each claim In map.JobRole.Claims
                         ThisUser.Claims.Add(New IdentityUserClaim With {.ClaimType = claim.ClaimType, .ClaimValue = claim.ClaimValue, .UserId = ThisUser.Id})
                     Next
-                    For Each view In map.JobRole.UserViews
+                    For Each view As PTSModels.UserView In map.JobRole.UserViews
                         ThisUser.UserViews.Add(New PTSModels.UserView With {.IsDefault = view.IsDefault, .PTSUserID = ThisUser.Id, .TabIndex = view.TabIndex, .HomepageTabID = view.HomepageTabID})
                     Next
                     ThisUser.JobRoleID = map.JobRoleID
@@ -196,7 +196,7 @@ Partial Public Class AccountController
                 For Each claim In map.JobRole.Claims
                     newUser.Claims.Add(New IdentityUserClaim With {.ClaimType = claim.ClaimType, .ClaimValue = claim.ClaimValue, .UserId = newUser.Id})
                 Next
-                For Each view In map.JobRole.UserViews
+                For Each view As PTSModels.UserView In map.JobRole.UserViews
                     newUser.UserViews.Add(New PTSModels.UserView With {.IsDefault = view.IsDefault, .PTSUserID = newUser.Id, .TabIndex = view.TabIndex, .HomepageTabID = view.HomepageTabID})
                 Next
                 Try

@@ -201,3 +201,49 @@ Public Class LoginViewModel
         End Set
     End Property
 End Class
+
+Public Class RegisterViewModel
+    <Required>
+    <Display(Name:="Name", ResourceType:=GetType(My.Resources.DisplayResources))>
+    Public Property Name As String
+    <Required>
+    <EmailAddress>
+    <Display(Name:="EMail", ResourceType:=GetType(My.Resources.DisplayResources))>
+    Public Property Email As String
+    <Required>
+    <DataType(DataType.Password)>
+    <Display(Name:="Password")>
+    Public Property Password As String
+    <DataType(DataType.Password)>
+    <Display(Name:="Confirm password")>
+    <Compare("Password")>
+    Public Property ConfirmPassword As String
+    Public Property WindowsLogon As String
+    ''' <summary>
+    ''' Comma-separated ward IDs, one of which is DefaultWardID.
+    ''' </summary>
+    <Required>
+    Public Property WardIDs As String
+    Public Property DefaultWardID As String
+End Class
+
+Public Class ResetPasswordViewModel
+    <Required>
+    <Display(Name:="UserNameOrEMail", ResourceType:=GetType(My.Resources.DisplayResources))>
+    Public Property UserName As String
+    <Required>
+    <DataType(DataType.Password)>
+    <Display(Name:="Password")>
+    Public Property Password As String
+    <DataType(DataType.Password)>
+    <Display(Name:="Confirm password")>
+    <Compare("Password")>
+    Public Property ConfirmPassword As String
+    Public Property Code As String
+End Class
+
+Public Class ExternalLoginConfirmationViewModel
+    <Required>
+    <Display(Name:="EMail", ResourceType:=GetType(My.Resources.DisplayResources))>
+    Public Property Email As String
+End Class

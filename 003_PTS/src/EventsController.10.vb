@@ -38,7 +38,7 @@ Partial Public Class EventsController
                 If Not IsNothing(currentPrescription) Then
                     ' Prescriptions at any of these later stages cannot be edited. The scanner
                     ' text carries the status after a "|" separator.
-                    If currentPrescription.Status = Prescription.PrescriptionStatus.Assembled Or currentPrescription.Status = Prescription.PrescriptionStatus.Dispatched Or currentPrescription.Status = Prescription.PrescriptionStatus.Dispensed Or currentPrescription.Status = Prescription.PrescriptionStatus.WithPatient Or currentPrescription.Status = Prescription.PrescriptionStatus.Offsite Or currentPrescription.Status = Prescription.PrescriptionStatus.Unplanned Then
+                    If currentPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Complete Or currentPrescription.Status = PTSModels.Prescription.PrescriptionStatus.WaitingForDelivery Or currentPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Complete Or currentPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Collected Or currentPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Delivered Or currentPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
                         Return New PTSAPIResponse With {.Prescription = Nothing, .WasError = True, .ResponseScannerText = My.Resources.DisplayResources.InvalidPrescriptionScanner & "|" & currentPrescription.Status, .ResponseText = My.Resources.DisplayResources.InvalidPrescription & " - " & currentPrescription.Status}
                     ElseIf Not IsNothing(currentPrescription.BagId) Then
                         Return New PTSAPIResponse With {.Prescription = Nothing, .WasError = True, .ResponseScannerText = $"{PTSModels.My.Resources.DisplayResources.InvalidPrescriptionScanner}|{PTSModels.My.Resources.DisplayResources.Bagged}", .ResponseText = $"{PTSModels.My.Resources.DisplayResources.InvalidPrescription} - {PTSModels.My.Resources.DisplayResources.Bagged}"}
@@ -80,7 +80,7 @@ Partial Public Class EventsController
 
                 ' Replace fills the placeholders, so "{0}->{1}" with an old count of 2 and a new
                 ' count of 4 gives "2->4".
-                Dim noOfItemsChangedNote As String = db.GetSystemNote(ApplicationDbContext.SystemNotes.NoOfItemsChanged).AbbreviatedText.Replace("{0}", currentItemsDispensed.ToString()).Replace("{1}", prescription.NoOfItems(0).ToString())
+                Dim noOfItemsChangedNote As String = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGENOITEMSDISP).AbbreviatedText.Replace("{0}", currentItemsDispensed.ToString()).Replace("{1}", prescription.NoOfItems(0).ToString())
 
                 RecordNoOfItemsChangedMessage(db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(prescription.PrescriptionId, "", False), "", True, "", False, False), currentItemsDispensed, prescription.NoOfItems(0), prescription.UserBarcode)
 

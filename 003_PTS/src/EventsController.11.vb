@@ -40,7 +40,7 @@ Partial Public Class EventsController
             If Not IsNothing(oldPrescription) Then
                 ' Prescriptions in any of these end states cannot be split. The status number is
                 ' appended to the text.
-                If oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Dispensed Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Returned Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.UnableToDispense Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.CancelledATP Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Deleted Then
+                If oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Complete Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.WaitingForDelivery Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Then
                     Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.InvalidPrescriptionScanner & "|" & CStr(oldPrescription.Status), .ResponseText = DisplayResources.InvalidPrescription & " - " & oldPrescription.Status, .WasError = True}
                 ElseIf Not IsNothing(oldPrescription.BagId) Then
                     ' A prescription that is already in a bag cannot be split.
@@ -180,8 +180,8 @@ Partial Public Class EventsController
                 ' " and "from ", so "type X" becomes "type|X".
                 Dim response As New PTSAPIResponse With {
                     .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(prescription.PrescriptionId), , True),
-                    .ResponseScannerText = db.GetSystemNote(ApplicationDbContext.SystemNotes.PrescriptionTypeChanged).AbbreviatedText.Replace("{0}", originalPrescriptionType).Replace("{1}", oldPrescription.PrescriptionType.Description).Replace("type ", "type|").Replace("from ", "from|"),
-                    .ResponseText = db.GetSystemNote(ApplicationDbContext.SystemNotes.PrescriptionTypeChanged).AbbreviatedText.Replace("{0}", originalPrescriptionType).Replace("{1}", oldPrescription.PrescriptionType.Description),
+                    .ResponseScannerText = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGETYPE).AbbreviatedText.Replace("{0}", originalPrescriptionType).Replace("{1}", oldPrescription.PrescriptionType.Description).Replace("type ", "type|").Replace("from ", "from|"),
+                    .ResponseText = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGETYPE).AbbreviatedText.Replace("{0}", originalPrescriptionType).Replace("{1}", oldPrescription.PrescriptionType.Description),
                     .WasError = False
                 }
 
@@ -380,7 +380,7 @@ Partial Public Class EventsController
 
             '' handle auto send trigger codes 
 
-            Dim applicableNotes = db.getNotesForPrescriptionTypeSendTrigger(newPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.AutoSend)
+            Dim applicableNotes = db.getNotesForPrescriptionTypeSendTrigger(newPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Creation)
             ' Only AutoSend notes for the new prescription's type that need no user input are
             ' posted, and each one targets the new prescription.
             If Not IsNothing(applicableNotes) Then
@@ -441,7 +441,7 @@ Partial Public Class EventsController
                     ' Types set to the selected printer, or a printer whose path is "LOCAL", use
                     ' the automated default printer. Other types use the new prescription's own
                     ' printer.
-                    If newPrescription.PrescriptionType.ReprintLabelPrinter = PrescriptionType.ReprintPrinters.SelectedPrinter OrElse newPrescription.Printer.Path.ToUpper = "LOCAL" Then
+                    If newPrescription.PrescriptionType.ReprintLabelPrinter = PrescriptionType.ReprintPrinters.PrescriptionPrinter OrElse newPrescription.Printer.Path.ToUpper = "LOCAL" Then
                         printerId = PTSShared.GetAutomatedDefaultPrinterId(newPrescription.DispensaryId, newPrescription.PrescriptionTypeId, currentUser.Id, newPrescriptionType.LabelStyle)
                     Else
                         printerId = newPrescription.PrinterId
@@ -472,13 +472,13 @@ Partial Public Class EventsController
                                     Case PrescriptionType.LabelStyles.chemoTherapy
                                         LabelTypeToPrint = Label.LabelTypes.Chemo
                                     Case PrescriptionType.LabelStyles.normalLandscape
-                                        LabelTypeToPrint = Label.LabelTypes.Standard
+                                        LabelTypeToPrint = Label.LabelTypes.PrescriptionLabel
                                     Case PrescriptionType.LabelStyles.vertical
                                         LabelTypeToPrint = Label.LabelTypes.Vertical
                                     Case PrescriptionType.LabelStyles.share
                                         LabelTypeToPrint = Label.LabelTypes.Share
                                     Case Else
-                                        LabelTypeToPrint = Label.LabelTypes.Standard
+                                        LabelTypeToPrint = Label.LabelTypes.PrescriptionLabel
                                 End Select
 
                                 labelsController.PrintLabels(LabelTypeToPrint, newPrescription.PrescriptionID, String.Join(",", printerNumbers), printerId, newPrescription.Dispensary.UseQRCodes)

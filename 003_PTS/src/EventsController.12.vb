@@ -96,13 +96,13 @@ Partial Public Class EventsController
                             ' The existing collected time and user are recorded as a system
                             ' note before being cleared below. The order matters because the
                             ' note reads Collected and CollectedByUser.
-                            Dim note = db.GetSystemNote(ApplicationDbContext.SystemNotes.Collected)
+                            Dim note = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCOLLECTED)
                             'post note
                             NotesController.PostNote(New PTSAPINote() With {.dateRecorded = prescription.Collected, .Note = note, .NoteId = note.NoteID, .targetId = prescription.PrescriptionID, .Text = note.AbbreviatedText, .targetType = TargetTypes.Prescription, .userBarcode = prescription.CollectedByUser.UserName})
                         End If
                         If Not IsNothing(prescription.Delivered) Then
                             ' The same applies to the delivered time and user.
-                            Dim note = db.GetSystemNote(ApplicationDbContext.SystemNotes.Delivered)
+                            Dim note = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSDELIVERED)
                             'post note
                             NotesController.PostNote(New PTSAPINote() With {.dateRecorded = prescription.Delivered, .Note = note, .NoteId = note.NoteID, .targetId = prescription.PrescriptionID, .Text = note.AbbreviatedText, .targetType = TargetTypes.Prescription, .userBarcode = prescription.DeliveredByUser.UserName})
                         End If
@@ -139,12 +139,12 @@ Partial Public Class EventsController
                         Dim completedNotes As List(Of Note) = Nothing
                         Dim collectedNotes As List(Of Note) = Nothing
                         Dim user As PTSUser = Nothing
-                        collectedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Collected)
+                        collectedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Collection)
                         user = db.GetUserDetails(userId, False)
                         ' Completed notes are fetched only when this call first set Completed.
                         ' Collected notes are always sent on this transition.
                         If sendCompletedNotes Then
-                            completedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Completed)
+                            completedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Completion)
                         End If
 
                         If sendCompletedNotes AndAlso Not IsNothing(sendCompletedNotes) Then
@@ -168,7 +168,7 @@ Partial Public Class EventsController
                             End If
                         Next
 
-                    Case Prescription.PrescriptionStatus.Completed
+                    Case Prescription.PrescriptionStatus.Complete
                         If IsNothing(prescription.Completed) Then
                             prescription.Completed = statusDate
                             prescription.CompletedBy = userId
@@ -180,7 +180,7 @@ Partial Public Class EventsController
                             calcPrescriptionTargetCompletionTime(prescription, statusDate, SuspendDuration)
                             responseText = My.Resources.DisplayResources.WaitingForCollection
                         Else
-                            prescription.Status = Prescription.PrescriptionStatus.Completed
+                            prescription.Status = Prescription.PrescriptionStatus.Complete
                             calcPrescriptionTargetCompletionTime(prescription, statusDate, SuspendDuration)
                             responseText = My.Resources.DisplayResources.Completed
                         End If
@@ -193,7 +193,7 @@ Partial Public Class EventsController
                         Next
                         Dim user As PTSUser = Nothing
                         Dim notes As List(Of Note) = Nothing
-                        notes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Completed)
+                        notes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Completion)
                         user = db.GetUserDetails(userId, False)
 
                         For Each n In notes
@@ -212,7 +212,7 @@ Partial Public Class EventsController
                                 ' trigger notes are passed and no labels are printed. If the
                                 ' parent has its own parent, the same check runs again one
                                 ' level up.
-                                ChangePrescriptionStatus(pres, Prescription.PrescriptionStatus.Completed, statusDate, userId)
+                                ChangePrescriptionStatus(pres, Prescription.PrescriptionStatus.Complete, statusDate, userId)
                                 db.SaveChanges()
                             End If
                         End If
@@ -225,7 +225,7 @@ Partial Public Class EventsController
                         If Not IsNothing(prescription.Delivered) Then
                             ' Returning to WaitingForDelivery records the old delivered time
                             ' as a note before it is cleared.
-                            Dim note = db.GetSystemNote(ApplicationDbContext.SystemNotes.Delivered)
+                            Dim note = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSDELIVERED)
                             'Cancel delivered date if returning to waiting for delivery
                             NotesController.PostNote(New PTSAPINote() With {.dateRecorded = prescription.Delivered, .Note = note, .NoteId = note.NoteID, .targetId = prescription.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = prescription.DeliveredByUser.UserName})
                         End If
@@ -267,12 +267,12 @@ Partial Public Class EventsController
                         ' that need no user input.
                         If Not bypassRequiredNotes Then
                             If sendCompletedNotes Then
-                                completedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Completed)
+                                completedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Completion)
                             End If
                             If sendRequestedNotes Then
-                                collectedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Collected)
+                                collectedNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Collection)
                             End If
-                            deliveredNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Delivered)
+                            deliveredNotes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Delivery)
                             user = db.GetUserDetails(userId, False)
 
                             If sendCompletedNotes AndAlso Not IsNothing(completedNotes) Then
@@ -338,7 +338,7 @@ Partial Public Class EventsController
                             'Send Started notes
                             Dim notes As List(Of Note) = Nothing
                             Dim user As PTSUser = Nothing
-                            notes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Started)
+                            notes = db.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start)
                             user = db.GetUserDetails(userId, False)
                             ' Started and StartedBy are set once only. On that first start,
                             ' the prescription type decides whether the target time is
@@ -422,15 +422,15 @@ Partial Public Class EventsController
                             ' The newest collection-status note, by highest
                             ' PrescriptionNoteID, decides the text. Case Else leaves
                             ' CollectionStatusText unset.
-                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.CollectionStatus).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
+                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Collection).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
                             If Not IsNothing(noteResult) Then
                                 Select Case noteResult.FlagPatient
-                                    Case Note.PatientFlagTypes.NoAction
+                                    Case Note.PatientFlagTypes.None
                                         returnValue.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
-                                    Case Note.PatientFlagTypes.Flagged
+                                    Case Note.PatientFlagTypes.DispensaryCollectionStatusFlagged
                                         returnValue.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusFlagged
                                         returnValue.Prescription.Flagged = True
-                                    Case Note.PatientFlagTypes.FlaggedAmber
+                                    Case Note.PatientFlagTypes.NoteText
                                         returnValue.Prescription.CollectionStatusText = noteResult.Text
                                         returnValue.Prescription.Flagged = True
                                     Case Else
@@ -445,15 +445,15 @@ Partial Public Class EventsController
                         If Not IsNothing(prescription.PrescriptionNotes) Then
                             ' For suspended or cancelled prescriptions, the newest suspended,
                             ' cancelled, started or recalled note decides the text.
-                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Suspended Or pn.Note.NoteType = Note.NoteTypes.Cancelled Or pn.Note.NoteType = Note.NoteTypes.Started Or pn.Note.NoteType = Note.NoteTypes.Recalled).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
+                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Cancellation Or pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
                             If Not IsNothing(noteResult) Then
                                 Select Case noteResult.FlagPatient
-                                    Case Note.PatientFlagTypes.NoAction
+                                    Case Note.PatientFlagTypes.None
                                         returnValue.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
-                                    Case Note.PatientFlagTypes.Flagged
+                                    Case Note.PatientFlagTypes.DispensaryCollectionStatusFlagged
                                         returnValue.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusFlagged
                                         returnValue.Prescription.Flagged = True
-                                    Case Note.PatientFlagTypes.FlaggedAmber
+                                    Case Note.PatientFlagTypes.NoteText
                                         returnValue.Prescription.CollectionStatusText = noteResult.Text
                                         returnValue.Prescription.Flagged = True
                                     Case Else
@@ -464,17 +464,17 @@ Partial Public Class EventsController
                         Else
                             returnValue.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
                         End If
-                    Case Prescription.PrescriptionStatus.Completed, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Delivered, Prescription.PrescriptionStatus.WaitingForCollection, Prescription.PrescriptionStatus.WaitingForDelivery
+                    Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Delivered, Prescription.PrescriptionStatus.WaitingForCollection, Prescription.PrescriptionStatus.WaitingForDelivery
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.CollectionStatus).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
+                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Collection).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
                             If Not IsNothing(noteResult) Then
                                 Select Case noteResult.FlagPatient
-                                    Case Note.PatientFlagTypes.NoAction
+                                    Case Note.PatientFlagTypes.None
                                         returnValue.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusReady
-                                    Case Note.PatientFlagTypes.Flagged
+                                    Case Note.PatientFlagTypes.DispensaryCollectionStatusFlagged
                                         returnValue.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusFlagged
                                         returnValue.Prescription.Flagged = True
-                                    Case Note.PatientFlagTypes.FlaggedAmber
+                                    Case Note.PatientFlagTypes.NoteText
                                         returnValue.Prescription.CollectionStatusText = noteResult.Text
                                         returnValue.Prescription.Flagged = True
                                     Case Else
@@ -519,13 +519,13 @@ Partial Public Class EventsController
                     ' Delivered, Cancelled, Suspended and the waiting states print nothing.
                     Select Case status
                         Case Prescription.PrescriptionStatus.Collected
-                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.AtCollection
-                        Case Prescription.PrescriptionStatus.Completed
-                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.AtCompleted
+                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Collected
+                        Case Prescription.PrescriptionStatus.Complete
+                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Complete
                         Case Prescription.PrescriptionStatus.Pending
-                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.AtPending
+                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Pending
                         Case Prescription.PrescriptionStatus.NULL
-                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.AtPlaceholder
+                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Pending
                         Case Else
                             LabelPrintStatusValue = Nothing
                     End Select
@@ -540,7 +540,7 @@ Partial Public Class EventsController
                                 Try
                                     Dim printerId As Integer = prescription.PrinterId
                                     'Get Default Printer
-                                    If prescription.Printer.Path.ToUpper = "LOCAL" OrElse prescription.PrescriptionType.ReprintLabelPrinter = PrescriptionType.ReprintPrinters.DefaultPrinter Then
+                                    If prescription.Printer.Path.ToUpper = "LOCAL" OrElse prescription.PrescriptionType.ReprintLabelPrinter = PrescriptionType.ReprintPrinters.PrescriptionPrinter Then
                                         If DontUseAutomatedDefault = False Then
                                             'Find default PTS or CCS printer associated with this logged in user
                                             printerId = PTSShared.GetAutomatedDefaultPrinterId(prescription.DispensaryId, prescription.PrescriptionTypeId, userId, prescription.PrescriptionType.LabelStyle)
@@ -551,7 +551,7 @@ Partial Public Class EventsController
                                         Try
                                             'Print Labels
                                             Dim labelIds = New List(Of Integer)
-                                            Dim LabelController = PTSShared.CreateController(Of LabelController)(Nothing)
+                                            Dim LabelController = EventsController.CreateController(Of LabelController)(Nothing)
                                             Dim labelType As Label.LabelTypes
                                             If Not IsNothing(prescription.Patients) AndAlso prescription.Patients.Count > 0 Then
                                                 ' There is one label number per dispensed item,
@@ -599,8 +599,8 @@ Partial Public Class EventsController
                             End If
 
                             'Check if repeat labels needs to be printed
-                            If prescription.Status = Prescription.PrescriptionStatus.Pending And prescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.AtPlaceholder) AndAlso IsNothing(prescription.LabelPrinted) Then
-                                LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.AtPlaceholder
+                            If prescription.Status = Prescription.PrescriptionStatus.Pending And prescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) AndAlso IsNothing(prescription.LabelPrinted) Then
+                                LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Pending
                                 'Loop back to the start and print the labels
                             Else
                                 Exit While

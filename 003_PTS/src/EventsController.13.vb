@@ -66,7 +66,7 @@ Partial Public Class EventsController
                             tempdrugNote = prescription.PrescriptionNotes
                             ' With no later event, the next Dispensary or Doctor hold note
                             ' recorded after this one ends the suspension.
-                            staticDatetime = (From P In tempdrugNote Where P.Note.NoteType = Note.NoteTypes.Dispensary_Hold Or P.Note.NoteType = Note.NoteTypes.Doctor_Hold Where P.DateRecorded > Prn.DateRecorded Select P.DateRecorded).FirstOrDefault
+                            staticDatetime = (From P In tempdrugNote Where P.Note.NoteType = Note.NoteTypes.Suspension Or P.Note.NoteType = Note.NoteTypes.Suspension Where P.DateRecorded > Prn.DateRecorded Select P.DateRecorded).FirstOrDefault
                             If staticDatetime > Prn.DateRecorded Then
                                 interval = DateDiff(DateInterval.Minute, Prn.DateRecorded, staticDatetime)
                                 If interval > Prn.Note.SuspendDuration Then
@@ -114,8 +114,8 @@ Partial Public Class EventsController
                 ' A failure adjusting the delivery time is swallowed and leaves the completion
                 ' time already shifted.
                 Try
-                    prescription.TargetDeliveryTime = DateAdd(DateInterval.Minute, suspendValue, prescription.TargetDeliveryTime)
-                    prescription.TargetDeliveryTime = DateAdd(DateInterval.Minute, suspendDuration, prescription.TargetDeliveryTime)
+                    prescription.TargetDeliveryTime = DateAdd(DateInterval.Minute, suspendValue, prescription.TargetDeliveryTime.Value)
+                    prescription.TargetDeliveryTime = DateAdd(DateInterval.Minute, suspendDuration, prescription.TargetDeliveryTime.Value)
 
                 Catch ex As Exception
                 End Try
@@ -132,7 +132,7 @@ Partial Public Class EventsController
     ''' Builds an MVC controller outside the MVC pipeline so views can be rendered from this API
     ''' controller. It wraps HttpContext.Current, so it needs a live request.
     ''' </summary>
-    Private Function CreateController(Of T As {System.Web.Mvc.Controller, New})(
+    Friend Shared Function CreateController(Of T As {System.Web.Mvc.Controller, New})(
 Optional ByVal routeData As System.Web.Routing.RouteData = Nothing) As T
 
         ' Create an instance of the controller class 
@@ -272,7 +272,7 @@ Optional ByVal routeData As System.Web.Routing.RouteData = Nothing) As T
                 'add a note
                 Using db As New ApplicationDbContext
                     Try
-                        Dim disPatientNote As Note = db.GetSystemNote(ApplicationDbContext.SystemNotes.RENRARIOPATIENTDISCREPANCY)
+                        Dim disPatientNote As Note = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSRENRARIODISCREPANCY)
                         Dim noteController As New Controllers.API.NotesController
                         ' The system note's {0} placeholder is replaced with the details held
                         ' by the service, and the note is posted as the user "ADMIN".

@@ -56,32 +56,32 @@ Partial Public Class EventsController
 
             Select Case e.event
                 Case "created"
-                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.ReceivedInWardDispensary_Dispensary_ManualSent).FirstOrDefault
+                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioCollected).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If
                 Case "loaded"
-                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.CreatedInWardDispensary_Dispensary_ManualSent).FirstOrDefault
+                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioCreated).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If
                 Case "collected"
-                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.LoadedOntoDeliveryRun_Dispensary_ManualSent).FirstOrDefault
+                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioLoaded).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If
                 Case "updated"
-                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.UpdatedInWardDispensary_Dispensary_ManualSent).FirstOrDefault
+                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioUpdated).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If
                 Case "removed"
-                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RemovedFromdeliveryRun_Dispensary_ManualSent).FirstOrDefault
+                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioRemoved).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If
                 Case "cancelled"
-                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.BagCancelledAtWardDispensary_Dispensary_ManualSent).FirstOrDefault
+                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioCancelled).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If

@@ -68,10 +68,10 @@ Partial Public Class EventsController
                                                                                         .NewValue = dispensary.Description,
                                                                                         .OldValue = oldDispensary.Description,
                                                                                         .PrescriptionID = prescription.PrescriptionID,
-                                                                                        .TypeOfChange = PrescriptionChangeAudit.ChangeTypes.Change,
+                                                                                        .TypeOfChange = PrescriptionChangeAudit.ChangeTypes.Amendment,
                                                                                         .UserID = userDetails.Id})
-                    If prescription.Status = Prescription.PrescriptionStatus.Dispensed Or prescription.Status = Prescription.PrescriptionStatus.Destroyed Or prescription.Status = Prescription.PrescriptionStatus.Returned Then
-                        ChangePrescriptionStatus(prescription, Prescription.PrescriptionStatus.Dispensary, recordedEvent.dateRecorded.Value, userDetails.Id, 0, Nothing, False, False, False)
+                    If prescription.Status = Prescription.PrescriptionStatus.Complete Or prescription.Status = Prescription.PrescriptionStatus.Cancelled Or prescription.Status = Prescription.PrescriptionStatus.WaitingForDelivery Then
+                        ChangePrescriptionStatus(prescription, Prescription.PrescriptionStatus.Pending, recordedEvent.dateRecorded.Value, userDetails.Id, 0, Nothing, False, False, False)
                     End If
                     db.SaveChanges()
                     Dim completeResponse As New PTSAPIResponse With {.Prescription = db.GetSimplePrescriptionDetails(prescription, "", True, "", False, False),
@@ -152,7 +152,7 @@ Partial Public Class EventsController
                                                                                         .NewValue = ward.Description,
                                                                                         .OldValue = presc.CurrentWard.Description,
                                                                                         .PrescriptionID = presc.PrescriptionID,
-                                                                                        .TypeOfChange = PrescriptionChangeAudit.ChangeTypes.Change,
+                                                                                        .TypeOfChange = PrescriptionChangeAudit.ChangeTypes.Amendment,
                                                                                         .UserID = user.Id})
                     presc.CurrentWardId = ward.WardID
                     db.SaveChanges()
@@ -260,7 +260,7 @@ Partial Public Class EventsController
                         End If
                     Else
                         'we need to finish the final event
-                        If prescription.Status = Prescription.PrescriptionStatus.Awaiting_Bagging Then
+                        If prescription.Status = Prescription.PrescriptionStatus.WaitingForDelivery Then
                             'get the last step
                             Dim baggingActivityId = prescription.PrescriptionType.PrescriptionTypeScanningSequences.OrderBy(Function(a) a.Sequence).Select(Function(a) a.ActivityId).LastOrDefault
                             Dim lastEvent = prescription.Events.OrderBy(Function(b) b.EventID).Select(Function(b) b.ActivityID).LastOrDefault
@@ -272,7 +272,7 @@ Partial Public Class EventsController
                                         db.Entry(ev).State = Entity.EntityState.Modified
                                     End If
                                 Next
-                                ChangePrescriptionStatus(prescription, Prescription.PrescriptionStatus.Awaiting_Consolidation,
+                                ChangePrescriptionStatus(prescription, Prescription.PrescriptionStatus.WaitingForDelivery,
                         recordedEvent.dateRecorded.Value, user.Id, 0, Nothing, False, False, False)
                             End If
                         End If

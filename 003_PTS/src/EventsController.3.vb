@@ -25,13 +25,13 @@ Partial Public Class EventsController
             If recordedEvent.targetType = PTSModels.TargetTypes.Prescription Then
                 If ChangeResponse.WasError Then
                     If CreateNote = True Then
-                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.EchoBagPatient)
+                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSBAGOK)
                         ' On error the response text is stored as it is, under the EchoBagPatient
                         ' system note.
                         NoteList.Add(New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText, .targetId = recordedEvent.targetId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
                     End If
                 Else
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ChangeDispensary)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDISPENSARYOK)
                     ' In the response text, {0} is replaced by the dispensary from before the
                     ' change and {1} by the one now on the returned prescription.
                     NoteList.Add(New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText.Replace("{0}", originalDispensary.Description).Replace("{1}", ChangeResponse.Prescription.DispensaryDescription), .targetId = recordedEvent.targetId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
@@ -42,13 +42,13 @@ Partial Public Class EventsController
                 Dim subList As List(Of PTSModels.Prescription) = db.GetPrescriptionsInBag(recordedEvent.targetId, True)
                 If ChangeResponse.WasError Then
                     If CreateNote = True Then
-                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.EchoBagPatient)
+                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSBAGOK)
                         For Each pres As Prescription In subList
                             NoteList.Add(New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText, .targetId = pres.PrescriptionId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
                         Next
                     End If
                 Else
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ChangeDispensary)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDISPENSARYOK)
                     For Each pres As PTSModels.Prescription In subList
                         NoteList.Add(New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText.Replace("{0}", originalDispensary.Description).Replace("{1}", ChangeResponse.Prescription.DispensaryDescription), .targetId = pres.PrescriptionId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
                     Next
@@ -88,7 +88,7 @@ Partial Public Class EventsController
             Try
                 Dim OriginalType As PTSModels.PrescriptionType = db.GetPrescriptionType(oldTypeId)
                 Dim updatedType As PTSModels.PrescriptionType = db.GetPrescriptionType(newTypeId)
-                aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ChangePresType)
+                aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGETYPE)
                 ' The note time is taken when the note is written, not from an event. For example,
                 ' type 2 to type 5 fills {0} and {1} with those two types' descriptions.
                 noteToPost = New PTSModels.PTSAPINote With {.NoteId = aNoteToPost.NoteID, .dateRecorded = Date.Now(), .targetId = PrescriptionId, .targetType = PTSModels.TargetTypes.Prescription, .Text = aNoteToPost.AbbreviatedText.Replace("{0}", OriginalType.Description).Replace("{1}", updatedType.Description), .userBarcode = UserBarcode}
@@ -121,8 +121,8 @@ Partial Public Class EventsController
             Dim db = New PTSModels.ApplicationDbContext
 
             Try
-                aNoteToPost1 = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ToFollowFrom)
-                aNoteToPost2 = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ToFollowTo)
+                aNoteToPost1 = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSTOFOLLOWFROM)
+                aNoteToPost2 = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSTOFOLLOWTO)
                 ' Both type lookups and both system notes are fetched before either note is built,
                 ' so a failed lookup leaves neither note posted.
                 Dim OriginalType As PTSModels.PrescriptionType = db.GetPrescriptionType(FromPrescription.TypeId)
@@ -171,11 +171,11 @@ Partial Public Class EventsController
             ' ChangeWard, and both keep the response text unchanged.
             If ChangeResponse.WasError Then
                 If CreateNote = True Then
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ChangeWardError)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDWARDERROR)
                     NewNote = (New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText, .targetId = recordedEvent.targetId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
                 End If
             Else
-                aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ChangeWard)
+                aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDWARDOK)
                 NewNote = (New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText, .targetId = recordedEvent.targetId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
             End If
             If Not IsNothing(NewNote) Then
@@ -210,7 +210,7 @@ Partial Public Class EventsController
         Try
             If baggingResponse.WasError Then
                 If CreateNote = True Then
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.BagError)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSBAGERROR)
                     ' The bag is looked up by the event's activity id, not its target id, because
                     ' the target is the prescription.
                     aBag = db.GetBag(recordedEvent.activityId)
@@ -231,12 +231,12 @@ Partial Public Class EventsController
                 ' A successful bagging is taken as an add only when the response text matches the
                 ' AddedToBag resource exactly; any other successful text is recorded as a removal.
                 If baggingResponse.ResponseText = My.Resources.DisplayResources.AddedToBag Then
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.BagAdd)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSBAGOK)
                     ' Only an add names the bag in the note text; a removal stores the bare
                     ' resource text.
                     NewNote = (New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = My.Resources.DisplayResources.AddedToBag & ": " & db.GetBag(recordedEvent.activityId).Description, .targetId = recordedEvent.targetId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
                 Else
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.BagRemove)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSBAGREMOVED)
                     NewNote = (New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = My.Resources.DisplayResources.RemovedFromBag, .targetId = recordedEvent.targetId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
                 End If
             End If
@@ -268,7 +268,7 @@ Partial Public Class EventsController
             Dim db = New PTSModels.ApplicationDbContext
 
             Try
-                aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.ChangeNoOfItems)
+                aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGENOITEMSDISP)
                 ' The counts are put in as text, so going from 3 to 5 fills {0} with "3" and {1}
                 ' with "5".
                 noteToPost = New PTSModels.PTSAPINote With {.dateRecorded = Date.Now(), .NoteId = aNoteToPost.NoteID, .Text = aNoteToPost.AbbreviatedText.Replace("{0}", oldNoOfItems.ToString).Replace("{1}", newNoOfItems.ToString), .targetId = Prescription.PrescriptionId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = UserBarcode}
@@ -303,13 +303,13 @@ Partial Public Class EventsController
                 ' Only the Dispensary status uses the shorter template. Every other status also
                 ' fills {2}, which is the WardIfMissing text with the user's dispensary or ward
                 ' list in place of its own {0}.
-                If status = Prescription.PrescriptionStatus.Dispensary Then
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.NoWardAllocationDisp)
+                If status = Prescription.PrescriptionStatus.Pending Then
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDWARDERROR)
                     ' The user name is recorded in the barcode field, because this path has no
                     ' scanned barcode.
                     noteToPost = New PTSModels.PTSAPINote With {.dateRecorded = Date.Now(), .NoteId = aNoteToPost.NoteID, .Text = aNoteToPost.AbbreviatedText.Replace("{0}", usr.Name).Replace("{1}", Prescription.CurrentWard.Description), .targetId = Prescription.PrescriptionID, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = usr.UserName}
                 Else
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.NoWardAllocationLoad)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDWARDERROR)
                     noteToPost = New PTSModels.PTSAPINote With {.dateRecorded = Date.Now(), .NoteId = aNoteToPost.NoteID, .Text = aNoteToPost.AbbreviatedText.Replace("{0}", usr.Name).Replace("{1}", Prescription.CurrentWard.Description).Replace("{2}", My.Resources.DisplayResources.WardIfMissing.Replace("{0}", usr.DispOrWardList)), .targetId = Prescription.PrescriptionID, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = usr.UserName}
                 End If
 

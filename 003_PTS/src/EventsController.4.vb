@@ -17,7 +17,7 @@ Partial Public Class EventsController
     ''' record that activity. When the type needs no delivery, recordLastActivity is left as the
     ''' caller passed it.
     ''' </summary>
-    Private Function CanPrescriptionBeBagged(prescription As Prescription, ByRef recordLastActivity As Boolean) As PTSAPIResponse
+    Friend Function CanPrescriptionBeBagged(prescription As Prescription, ByRef recordLastActivity As Boolean) As PTSAPIResponse
         Dim ptsResponse As PTSAPIResponse = Nothing
 
         If Not prescription.PrescriptionType.RecordDelivery Then
@@ -31,7 +31,7 @@ Partial Public Class EventsController
             ' Dispensed, ready, delivered and returned prescriptions can be bagged without looking
             ' at the scan history.
             Select Case prescription.Status
-                Case Prescription.PrescriptionStatus.DELETED, Prescription.PrescriptionStatus.UNKNOWN, Prescription.PrescriptionStatus.SUSPENDED, Prescription.PrescriptionStatus.CANCELED
+                Case Prescription.PrescriptionStatus.Cancelled, Prescription.PrescriptionStatus.NULL, Prescription.PrescriptionStatus.SUSPENDED, Prescription.PrescriptionStatus.Cancelled
                     ptsResponse = New PTSAPIResponse With {
                                 .Prescription = Nothing,
                                 .ResponseScannerText = My.Resources.DisplayResources.InvalidStatusForBaggingScanner,
@@ -39,7 +39,7 @@ Partial Public Class EventsController
                                 .WasError = True
                             }
                     recordLastActivity = False
-                Case Prescription.PrescriptionStatus.DISPENSED, Prescription.PrescriptionStatus.READYFORPICKUP, Prescription.PrescriptionStatus.DELIVERED, Prescription.PrescriptionStatus.RETURNEDTOPHARMACY
+                Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.WaitingForCollection, Prescription.PrescriptionStatus.DELIVERED, Prescription.PrescriptionStatus.WaitingForDelivery
                     ptsResponse = New PTSAPIResponse With {
                         .Prescription = Nothing,
                         .ResponseScannerText = "",
@@ -47,7 +47,7 @@ Partial Public Class EventsController
                         .WasError = False
                     }
                     recordLastActivity = False
-                Case Prescription.PrescriptionStatus.SCANNED
+                Case Prescription.PrescriptionStatus.Pending
                     ' Only completed scans (IsWaiting = False) count, and the one that started
                     ' latest is taken.
                     Dim lastNonWaitingEvent As [Event] = (From r In prescription.Events
@@ -140,7 +140,7 @@ Partial Public Class EventsController
     ''' </summary>
     Private Function CanBagReceivePrescription(prescription As Prescription, bag As Bag) As PTSAPIResponse
         Dim ep As PTSAPIResponse = Nothing
-        Dim notAllowedPresStatusList As Prescription.PrescriptionStatus() = {Prescription.PrescriptionStatus.DELIVERED, Prescription.PrescriptionStatus.RETURNEDTOPHARMACY}
+        Dim notAllowedPresStatusList As Prescription.PrescriptionStatus() = {Prescription.PrescriptionStatus.DELIVERED, Prescription.PrescriptionStatus.WaitingForDelivery}
 
         ' The bag must serve the prescription's current ward.
         If Not bag.Wards.Contains(prescription.CurrentWard) Then

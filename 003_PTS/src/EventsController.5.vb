@@ -54,7 +54,7 @@ Partial Public Class EventsController
             End If
         Else
             ' Non-dispensary staff must be assigned to the prescription's own ward.
-            If usr.UserWards.Where(Function(u) u.WardId = prescription.WardId).Select(Function(w) w.Ward).Count() = 0 Then
+            If usr.UserWards.Where(Function(u) u.WardId = prescription.CurrentWardId).Select(Function(w) w.Ward).Count() = 0 Then
                 result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.InvalidUserScanner, .ResponseText = DisplayResources.UserNotAllocatedToWard, .WasError = True}
             Else
                 result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = "User can Collect", .WasError = False}
@@ -85,7 +85,7 @@ Partial Public Class EventsController
                 result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = "User can Deliver", .WasError = False}
             End If
         Else
-            If usr.UserWards.Where(Function(u) u.WardId = prescription.WardId).Select(Function(w) w.Ward).Count() = 0 Then
+            If usr.UserWards.Where(Function(u) u.WardId = prescription.CurrentWardId).Select(Function(w) w.Ward).Count() = 0 Then
                 result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.InvalidUser, .ResponseText = DisplayResources.UserNotAllocatedToWard, .WasError = True}
             Else
                 result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = "User can Deliver", .WasError = False}
@@ -117,14 +117,14 @@ Partial Public Class EventsController
 
                 ' In the note text, {0} becomes the current dispensary's description and {1} the
                 ' target's.
-                result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = context.GetSystemNote(ApplicationDbContext.SystemNotes.UserCantChangeFromDispensary).AbbreviatedText.Replace("{0}", prescription.Dispensary.Description).Replace("{1}", dispensary.Description), .WasError = True}
+                result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGEDISPENSARYERROR).AbbreviatedText.Replace("{0}", prescription.Dispensary.Description).Replace("{1}", dispensary.Description), .WasError = True}
             Else
 
 
-                If IsNothing(dispensary.PrescriptionTypes.Where(Function(a) a.PrescriptionTypeId = PrescriptionType.OptionFalse).FirstOrDefault()) Then
-                    result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = context.GetSystemNote(ApplicationDbContext.SystemNotes.UserCantChangeFromDispensary).AbbreviatedText.Replace("{0}", prescription.Dispensary.Description).Replace("{1}", dispensary.Description), .WasError = True}
+                If IsNothing(dispensary.PrescriptionTypes.Where(Function(a) a.PrescriptionTypeId = prescription.PrescriptionTypeId).FirstOrDefault()) Then
+                    result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGEDISPENSARYERROR).AbbreviatedText.Replace("{0}", prescription.Dispensary.Description).Replace("{1}", dispensary.Description), .WasError = True}
                 Else
-                    result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = context.GetSystemNote(ApplicationDbContext.SystemNotes.UserCanChangeFromDispensary).AbbreviatedText.Replace("{0}", prescription.Dispensary.Description).Replace("{1}", dispensary.Description), .WasError = False}
+                    result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGEDISPENSARYOK).AbbreviatedText.Replace("{0}", prescription.Dispensary.Description).Replace("{1}", dispensary.Description), .WasError = False}
                 End If
             End If
         End Using

@@ -52,9 +52,9 @@ Partial Public Class EventsController
             ' Both outcomes read their text from a system note, filling {0} with the current
             ' ward and {1} with the target ward; the scanner text is left empty.
             If IsNothing(uw) Then
-                ret = New PTSAPIResponse() With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = dbConnection.GetSystemNote(ApplicationDbContext.SystemNotes.NoPermToChangeWard).AbbreviatedText.Replace("{0}", prescription.CurrentWard.Description).Replace("{1}", ward.Description), .WasError = True}
+                ret = New PTSAPIResponse() With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = dbConnection.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGEDWARDERROR).AbbreviatedText.Replace("{0}", prescription.CurrentWard.Description).Replace("{1}", ward.Description), .WasError = True}
             Else
-                ret = New PTSAPIResponse() With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = dbConnection.GetSystemNote(ApplicationDbContext.SystemNotes.CanChangeWard).AbbreviatedText.Replace("{0}", prescription.CurrentWard.Description).Replace("{1}", ward.Description), .WasError = False}
+                ret = New PTSAPIResponse() With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = dbConnection.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHANGEDWARDOK).AbbreviatedText.Replace("{0}", prescription.CurrentWard.Description).Replace("{1}", ward.Description), .WasError = False}
             End If
         End Using
 

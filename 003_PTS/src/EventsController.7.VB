@@ -67,7 +67,7 @@ Partial Public Class EventsController
                                  }
                     End If
 
-                Case Prescription.PrescriptionStatus.Delayed, Prescription.PrescriptionStatus.InProgress
+                Case Prescription.PrescriptionStatus.Incomplete, Prescription.PrescriptionStatus.Incomplete
                     'Could if waiting for current activity or if not a waiting activity
                     Dim lastactivity = prescription.Events.OrderBy(Function(e) e.Started).LastOrDefault
                     Dim completedactivities = New List(Of Integer)
@@ -104,7 +104,7 @@ Partial Public Class EventsController
                                 resultsetup = True
                             End If
                         ElseIf CheckGoalActivitySequencestep = CurrentActivitySequencestep Then
-                            If prescription.Status = Prescription.PrescriptionStatus.InProgress Then
+                            If prescription.Status = Prescription.PrescriptionStatus.Incomplete Then
                                 resultsetup = True
                             Else
                                 'if we are delayed i.e. waiting -only allowed to stay on the same one if the activity is optional
@@ -162,7 +162,7 @@ Partial Public Class EventsController
                         End If
                     End If
 
-                Case Prescription.PrescriptionStatus.Completed, Prescription.PrescriptionStatus.Suspended
+                Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Suspended
                     If (DateDiff(DateInterval.Day, prescription.Completed.Value, Date.Now()) <= prescription.PrescriptionType.RestartDays) Then
                         'yes within cumulative days for restart so allow the event 
                         result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = "Event can be recorded", .WasError = False}
@@ -205,8 +205,8 @@ Partial Public Class EventsController
                 db.SaveChanges()
 
                 If Not IsNothing(prescription) Then
-                    If prescription.Status = Prescription.PrescriptionStatus.InProgress Then
-                        ChangePrescriptionStatus(prescription.PrescriptionID, Prescription.PrescriptionStatus.Delayed, newevent.PTSUserID, newevent.Started, Nothing, False, True, False, False, 0)
+                    If prescription.Status = Prescription.PrescriptionStatus.Incomplete Then
+                        ChangePrescriptionStatus(prescription.PrescriptionID, Prescription.PrescriptionStatus.Incomplete, newevent.PTSUserID, newevent.Started, Nothing, False, True, False, False, 0)
                     End If
                     simpleprescription = db.GetSimplePrescriptionDetails(prescription, "", True, "", False, True)
                 End If
@@ -217,11 +217,11 @@ Partial Public Class EventsController
                         (prescription.PrescriptionType.PrescriptionTypeScanningSequences.OrderByDescending(Function(a) a.Sequence).Select(Function(a) a.ActivityId)).FirstOrDefault
                 If activity.Instant And activity.ActivityID = lastactivity Then
                     'last activity in sequence must be instant
-                    If prescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.FinalPrescription) Then
+                    If prescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Complete) Then
                         'labels to print
-                        Dim labelcontroller = PTSShared.CreateController(Of Controllers.LabelController)(Nothing)
+                        Dim labelcontroller = EventsController.CreateController(Of Controllers.LabelController)(Nothing)
                         Dim printerToUse As Integer = prescription.PrinterId
-                        If prescription.PrescriptionType.ReprintLabelPrinter = PrescriptionType.ReprintPrinters.UseAutomatedDefault OrElse prescription.Printer.Path.ToUpper = "LOCAL" Then
+                        If prescription.PrescriptionType.ReprintLabelPrinter = PrescriptionType.ReprintPrinters.AutomatedDefault OrElse prescription.Printer.Path.ToUpper = "LOCAL" Then
                             printerToUse = PTSShared.GetAutomatedDefaultPrinterId(prescription.DispensaryId, prescription.PrescriptionTypeId, userId, prescription.PrescriptionType.LabelStyle)
                         End If
                         Dim labelnumbers As New List(Of Integer)
@@ -261,12 +261,12 @@ Partial Public Class EventsController
                         SendPPMAlert(UpdateEventCount(prescription),
                                      DefaultPTSuser(),
                                      prescription.Dispensary.Description,
-                                     prescription.Location,
-                                     prescription.Dispensary.DefaultLocation,
+                                     prescription.CurrentWard.Description,
+                                     prescription.Dispensary.Description,
                                      prescription.PrescriptionType.Description,
                                      prescription.PrescriptionID,
-                                     prescription.EventCount,
-                                     prescription.LastActivity)
+                                     prescription.Events.Count,
+                                     activity.Description)
                     End Sub)
             Else
                 ThreadPool.QueueUserWorkItem(

@@ -88,7 +88,7 @@ Partial Public Class EventsController
                         ' Reopens as Active only when the status is above 1 and the last step
                         ' has not been reached.
                         If thisPresc.Status > 1 Then
-                            ChangePrescriptionStatus(thisPresc, Prescription.PrescriptionStatus.Active, started, userId)
+                            ChangePrescriptionStatus(thisPresc, Prescription.PrescriptionStatus.Incomplete, started, userId)
                         End If
                     End If
 

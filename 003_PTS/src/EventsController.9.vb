@@ -61,12 +61,12 @@ Partial Public Class EventsController
 
                 Else
                     'get list of prescriptions
-                    ps = _context.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.InProgress, theUser.Id)
+                    ps = _context.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.Incomplete, theUser.Id)
                 End If
 
             End If
             'set required notes as we need these no matter the new status
-            Dim triggers As PrescriptionTypeNote.SendTriggers = IIf(status = Prescription.PrescriptionStatus.Collected, PrescriptionTypeNote.SendTriggers.OnCollection, PrescriptionTypeNote.SendTriggers.OnDelivery)
+            Dim triggers As PrescriptionTypeNote.SendTriggers = IIf(status = Prescription.PrescriptionStatus.Collected, PrescriptionTypeNote.SendTriggers.Collection, PrescriptionTypeNote.SendTriggers.Delivery)
 
             Try
                 ' iterate through list using the ChangePrescription Status Method.
@@ -207,10 +207,10 @@ Partial Public Class EventsController
 
             Try
                 'check user is allocated to a ward for collect and deliver PTS
-                If status = Prescription.PrescriptionStatus.CanceledAtPatientRequest Or
+                If status = Prescription.PrescriptionStatus.Cancelled Or
                     status = Prescription.PrescriptionStatus.Collected Or
                     status = Prescription.PrescriptionStatus.Delivered Or
-                    status = Prescription.PrescriptionStatus.SuspendedTakenByPatient Then
+                    status = Prescription.PrescriptionStatus.Suspended Then
                     Dim activeUser As PTSUser
                     If userIdIsBarcode Then
                         activeUser = _context.GetUserDetailsFromBarcode(userId, False)
@@ -221,13 +221,13 @@ Partial Public Class EventsController
 
 
                         Select Case status
-                            Case Prescription.PrescriptionStatus.CanceledAtPatientRequest
+                            Case Prescription.PrescriptionStatus.Cancelled
                                 theResponse = CanUserCancel(activeUser)
                             Case Prescription.PrescriptionStatus.Collected
                                 theResponse = CanUserCollect(activeUser, thePrescription)
                             Case Prescription.PrescriptionStatus.Delivered
                                 theResponse = CanUserDeliver(activeUser, thePrescription)
-                            Case Prescription.PrescriptionStatus.SuspendedTakenByPatient
+                            Case Prescription.PrescriptionStatus.Suspended
                                 theResponse = CanUserSuspend(activeUser)
                         End Select
                         If theResponse.WasError Then
@@ -255,12 +255,12 @@ Partial Public Class EventsController
                     validateNoteRequirements = True
                     Notes = Nothing 'stops later null checking from failing.
                 Else
-                    If status = Prescription.PrescriptionStatus.Active Then
-                        Notes = _context.getNotesForPrescriptionTypeSendTrigger(thePrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.OnActivation)
+                    If status = Prescription.PrescriptionStatus.Incomplete Then
+                        Notes = _context.getNotesForPrescriptionTypeSendTrigger(thePrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Restart)
                     ElseIf status = Prescription.PrescriptionStatus.Collected Then
-                        Notes = _context.getNotesForPrescriptionTypeSendTrigger(thePrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.OnCollection)
+                        Notes = _context.getNotesForPrescriptionTypeSendTrigger(thePrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Collection)
                     ElseIf status = Prescription.PrescriptionStatus.Delivered Then
-                        Notes = _context.getNotesForPrescriptionTypeSendTrigger(thePrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.OnDelivery)
+                        Notes = _context.getNotesForPrescriptionTypeSendTrigger(thePrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Delivery)
                     End If
                 End If
 
@@ -316,7 +316,7 @@ Partial Public Class EventsController
                             statusHasChanged = True
                         End If
                     Case Prescription.PrescriptionStatus.Delivered
-                        If thePrescription.Status <> Prescription.PrescriptionStatus.InProgress Then
+                        If thePrescription.Status <> Prescription.PrescriptionStatus.Incomplete Then
                             If thePrescription.Status = Prescription.PrescriptionStatus.WaitingForCollection And BypassRequiredNotes = True Then
                                 statusHasChanged = False
                             Else
@@ -324,7 +324,7 @@ Partial Public Class EventsController
                             End If
                         End If
                     Case Prescription.PrescriptionStatus.Pending
-                        If thePrescription.Status <> Prescription.PrescriptionStatus.Active Then
+                        If thePrescription.Status <> Prescription.PrescriptionStatus.Incomplete Then
                             statusHasChanged = True
                         Else
                             'check the last event to see if status change is needed.
@@ -354,14 +354,14 @@ Partial Public Class EventsController
                         }
 
                     Select Case status
-                        Case Prescription.PrescriptionStatus.Active
+                        Case Prescription.PrescriptionStatus.Incomplete
                             faker = Nothing
                         Case Prescription.PrescriptionStatus.Pending
-                            faker.Note = _context.GetSystemNote(ApplicationDbContext.SystemNotes.PrescriptionFailedToEnterWorkflow)
+                            faker.Note = _context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSFIXEDCOMPLETION)
                         Case Prescription.PrescriptionStatus.Collected
-                            faker.Note = _context.GetSystemNote(ApplicationDbContext.SystemNotes.PrescriptionAutoCollected)
+                            faker.Note = _context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSMANUALCOLLECT)
                         Case Prescription.PrescriptionStatus.Delivered
-                            faker.Note = _context.GetSystemNote(ApplicationDbContext.SystemNotes.PrescriptionautoDelivered)
+                            faker.Note = _context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSMANUALDELIVER)
                     End Select
                     If Not IsNothing(faker) Then
 

@@ -126,7 +126,7 @@ Partial Public Class EventsController
     End Function
 
     <HttpPost>
-    <EnableCors(origins:="*", headers:="*", methods:="*")>
+    <EnableCors("*", "*", "*")>
     <ActionName("RecordEvent")>
     Public Function RecordEvent(recordedEvent As PTSAPIEvent) As PTSAPIResponse
         Dim dbPrescription As Prescription = Nothing
@@ -158,9 +158,9 @@ Partial Public Class EventsController
                 'getting the details of the target is of higher cost, so only do this if the event isn't a cancellation or suspension
                 If activity.PrescriptionRelated Then
                     Try
-                        If recordedEvent.targetType = TargetTypes.tPrescriptionID Then
+                        If recordedEvent.targetType = TargetTypes.Prescription Then
                             dbPrescription = db.GetMinimalPrescriptionDetails(recordedEvent.targetId)
-                        ElseIf recordedEvent.targetType = TargetTypes.tBagID Then
+                        ElseIf recordedEvent.targetType = TargetTypes.Bag Then
                             Dim bag = db.GetBag(recordedEvent.targetId)
                         End If
                     Catch ex As Exception
@@ -175,7 +175,7 @@ Partial Public Class EventsController
             If userCanRecordActivity.WasError Then Return userCanRecordActivity
 
             Select Case recordedEvent.targetType
-                Case 0, TargetTypes.tPrescriptionID
+                Case 0, TargetTypes.Prescription
                     'first, check if the prescription can be scanned
                     Try
                         If activity.PrescriptionRelated Then
@@ -204,7 +204,7 @@ Partial Public Class EventsController
 
                     'return the result
                     Return result
-                Case TargetTypes.tBagID
+                Case TargetTypes.Bag
                     'this isn't implemented! Return a bag invalid error
                     Return New PTSAPIResponse() With
                                 {.Prescription = Nothing,
@@ -267,7 +267,7 @@ Partial Public Class EventsController
                         prescription = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
 
                         'this method doesn't change status from dispensed, posted or hospital unit
-                        ChangePrescriptionStatus(prescription, PrescriptionStatus.psCancelled, recordedEvent.dateRecorded, user.Id, 0, Nothing, False, False, False)
+                        ChangePrescriptionStatus(prescription, PrescriptionStatus.Cancelled, recordedEvent.dateRecorded, user.Id, 0, Nothing, False, False, False)
                         db.SaveChanges()
 
                         Dim response = New PTSAPIResponse With {.Prescription = New SimplePrescriptionAPI With {.DispensaryId = prescription.DispensaryId, .DispensaryDescription = prescription.Dispensary.Description, .PrescriptionId = prescription.PrescriptionID, .TypeId = prescription.PrescriptionTypeId, .TypeDescription = prescription.PrescriptionType.Description, .WardId = prescription.CurrentWardId, .WardDescription = prescription.CurrentWard.Description}, .ResponseScannerText = My.Resources.DisplayResources.Cancelled, .ResponseText = My.Resources.DisplayResources.Cancelled, .WasError = False}
@@ -365,7 +365,7 @@ Partial Public Class EventsController
 
                         'this method does suspend 
                         'message will be generated in ChangePrescriptionStatus
-                        ChangePrescriptionStatus(prescription, PrescriptionStatus.psSuspended, recordedEvent.dateRecorded.Value, user.Id, recordedEvent.quantity, Nothing, False, False, False)
+                        ChangePrescriptionStatus(prescription, PrescriptionStatus.Suspended, recordedEvent.dateRecorded.Value, user.Id, recordedEvent.quantity, Nothing, False, False, False)
 
                         db.SaveChanges()
 

@@ -84,18 +84,18 @@ Partial Public Class HomeController
                 ' These lists are fetched for TEMP_SAVED whatever the prescription's own
                 ' status is. Only noteslist uses the real status. The cancel list also takes
                 ' CancelUndo notes.
-                cancellist = db.GetNotesByType(PTSModels.Note.NoteTypes.Cancellation, PTSModels.Prescription.PrescriptionStatus.TEMP_SAVED, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details)
-                cancellist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.CancelUndo, PTSModels.Prescription.PrescriptionStatus.TEMP_SAVED, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details))
-                suspendlist = db.GetNotesByType(PTSModels.Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.TEMP_SAVED, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details)
-                suspendlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.SuspendUndo, PTSModels.Prescription.PrescriptionStatus.TEMP_SAVED, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details))
+                cancellist = db.GetNotesByType(PTSModels.Note.NoteTypes.Cancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
+                cancellist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Cancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
+                suspendlist = db.GetNotesByType(PTSModels.Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
+                suspendlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
                 ' The error list combines Error notes with both CancelUndo and SuspendUndo
                 ' notes, so undo notes appear in more than one list.
-                errorlist = db.GetNotesByType(PTSModels.Note.NoteTypes.Error, PTSModels.Prescription.PrescriptionStatus.TEMP_SAVED, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details)
-                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.CancelUndo, PTSModels.Prescription.PrescriptionStatus.TEMP_SAVED, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details))
-                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.SuspendUndo, PTSModels.Prescription.PrescriptionStatus.TEMP_SAVED, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details))
+                errorlist = db.GetNotesByType(PTSModels.Note.NoteTypes.ErrorOnly, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
+                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Cancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
+                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
 
                 'get the list of dispensary notes:
-                noteslist = db.GetNotesByType(PTSModels.Note.NoteTypes.Other, thePrescription.Status, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details)
+                noteslist = db.GetNotesByType(PTSModels.Note.NoteTypes.Other, thePrescription.Status, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
                 printerList = db.GetPrintersForUser(User.Identity.GetUserId, -1, -1)
                 'get a list of cost centres
                 costCentres = db.GetCostCentres(True)
@@ -103,14 +103,14 @@ Partial Public Class HomeController
                 timeline = db.GetPrescriptionTimeline(thePrescription, User.Identity.GetUserId)
                 ' Collection and delivery notes are fetched for the COLLECTED status with role
                 ' 0, not with the user's job role.
-                collectNoteList = db.GetNotesByType(PTSModels.Note.NoteTypes.Collection, PTSModels.Prescription.PrescriptionStatus.COLLECTED, 0, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details)
-                deliverNoteList = db.GetNotesByType(PTSModels.Note.NoteTypes.Delivery, PTSModels.Prescription.PrescriptionStatus.COLLECTED, 0, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.IsEnteredByUser, PTSModels.Note.MenuShown.Prescription_Details)
+                collectNoteList = db.GetNotesByType(PTSModels.Note.NoteTypes.Collection, PTSModels.Prescription.PrescriptionStatus.COLLECTED, 0, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
+                deliverNoteList = db.GetNotesByType(PTSModels.Note.NoteTypes.Delivery, PTSModels.Prescription.PrescriptionStatus.COLLECTED, 0, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
 
-                Dim Possibles As List(Of PrescriptionType) = db.GetPrescriptionTypesForUser(User.Identity.GetUserId, -1, False).ToList
+                Dim Possibles As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, -1, False).ToList
                 Dim currenttype As PrescriptionType = thePrescription.PrescriptionType
                 ' For a TEMP_SAVED prescription, every type the user may create is offered,
                 ' and the ChangeRequestedDate filtering of the note lists is skipped.
-                If thePrescription.Status = Prescription.PrescriptionStatus.TEMP_SAVED Then
+                If thePrescription.Status = Prescription.PrescriptionStatus.Cancelled Then
                     createtofollowtypes.AddRange(Possibles)
                 Else
                     'remove any prescription types that have scanning sequences that are not part of the current prescription type
@@ -122,7 +122,7 @@ Partial Public Class HomeController
                     For Each ptype In Possibles
                         removeType = True
                         For Each seq In ptype.PrescriptionTypeScanningSequences
-                            If currenttype.PrescriptionTypeScanningSequences.Where(Function(p) p.Qualifier = seq.Qualifier).Count = 0 Then
+                            If currenttype.PrescriptionTypeScanningSequences.Where(Function(p) p.ActivityId = seq.ActivityId).Count = 0 Then
                                 removeType = False
                                 Exit For
                             End If
@@ -138,7 +138,7 @@ Partial Public Class HomeController
                         ' candidate type.
                         Dim type As PrescriptionType = db.GetPrescriptionType(createtofollowtypes(i).PrescriptionTypeID)
                         Select Case currenttype.ShowDrugs
-                            Case PrescriptionType.DrugEntry.NoDrugStrengthOrForm
+                            Case PrescriptionType.DrugEntry.NoDrug
                                 'the type must be without any drug questions 
                                 If type.ShowDrugs > 0 Then createtofollowtypes.RemoveAt(i)
                             Case Else

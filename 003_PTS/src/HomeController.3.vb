@@ -96,7 +96,7 @@ Partial Public Class HomeController
                         db.Entry(foundPrescription).CurrentValues.SetValues(prescription)
 
                         db.SaveChanges()
-                        If prescription.Status > Prescription.PrescriptionStatus.BatchCollected Then
+                        If prescription.Status > Prescription.PrescriptionStatus.Collected Then
                             db.ArchiveEvents(0)
                         End If
 
@@ -109,7 +109,7 @@ Partial Public Class HomeController
                                 Dim nc As New Controllers.API.NotesController
                                 For Each n As Note In notes
                                     If foundPrescription.PrescriptionNotes.Where(Function(a) a.NoteId = n.NoteID).Count = 0 Then
-                                        nc.PostNote(New PTSAPINote With {.dateRecorded = DateTime.Now, .NoteId = n.NoteID, .targetId = foundPrescription.PrescriptionID, .targetType = TargetTypes.PrescriptionView, .userBarcode = User.Identity.Name})
+                                        nc.PostNote(New PTSAPINote With {.dateRecorded = DateTime.Now, .NoteId = n.NoteID, .targetId = foundPrescription.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = User.Identity.Name})
                                     End If
                                 Next
                             End If
@@ -120,7 +120,7 @@ Partial Public Class HomeController
                         If Not IsNothing(batchList) AndAlso batchList.Count > 0 Then
 
                             For Each b As Prescription In batchList
-                                If b.Status = Prescription.PrescriptionStatus.PartiallyCollected Or b.Status = Prescription.PrescriptionStatus.NotCollected Or b.Status = Prescription.PrescriptionStatus.BatchCollectionFailed Or b.Status = Prescription.PrescriptionStatus.AwaitingCollectionSelected Then
+                                If b.Status = Prescription.PrescriptionStatus.Collected Or b.Status = Prescription.PrescriptionStatus.WaitingForCollection Or b.Status = Prescription.PrescriptionStatus.WaitingForCollection Or b.Status = Prescription.PrescriptionStatus.WaitingForCollection Then
                                     If b.CurrentWardId <> prescription.CurrentWardId Then b.CurrentWardId = prescription.CurrentWardId
                                 End If
                                 For Each pat As Patient In b.Patients

@@ -21,7 +21,7 @@ Partial Public Class HomeController
 
             Dim PrescriptionBeingEdited As Prescription = db.GetPrescriptionDetails(PrescriptionId)
 
-            Dim psTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Add, False, PrescriptionBeingEdited.DispensaryId).ToList
+            Dim psTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, PrescriptionBeingEdited.DispensaryId).ToList
             'remove any regimens as these already have regimen items
             For i As Integer = psTypes.Count - 1 To 0 Step -1
                 If psTypes.Item(i).isRegimen Then psTypes.RemoveAt(i)
@@ -106,7 +106,7 @@ Partial Public Class HomeController
             Dim prescriptionInfo As Prescription = db.GetPrescriptionDetails(PrescriptionId)
 
             For Each uv In myUserViews
-                Dim IDsInTabs = db.GetPrescriptionsForHomepageTab(uv.HomepageTabID, User.Identity.GetUserId, uv.HomepageTab.TabStyle, IIf(prescriptionInfo.Status = Prescription.PrescriptionStatus.InProcess, True, False), 1, 50)
+                Dim IDsInTabs = db.GetPrescriptionsForHomepageTab(uv.HomepageTabID, User.Identity.GetUserId, uv.HomepageTab.TabStyle, IIf(prescriptionInfo.Status = Prescription.PrescriptionStatus.Incomplete, True, False), 1, 50)
                 Try
                     If (From c In IDsInTabs Where c.PrescriptionID = PrescriptionId).Count = 1 Then
                         Return Json(New With {.isonhomepagetab = True}, JsonRequestBehavior.AllowGet)

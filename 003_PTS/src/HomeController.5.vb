@@ -159,7 +159,7 @@ Partial Public Class HomeController
                 Dim patients As New List(Of Patient)
                 Dim PatientNumber As Integer = rand.Next(1, 100000)
 
-                Dim BookingDetails = PTSPatientLookup.PatientLookup.GetPatientDetails(PatientNumber.ToString("d6"), PTSPatientLookup.PatientLookup.PatientIdTypes.HOSPITALCODE, PT, System.Configuration.ConfigurationManager.ConnectionStrings("DefaultConnection").ConnectionString)
+                Dim BookingDetails = PTSPatientLookup.PatientLookup.GetPatientDetails(PatientNumber.ToString("d6"), PTSPatientLookup.PatientLookup.PatientIdTypes.Local, PT, System.Configuration.ConfigurationManager.ConnectionStrings("DefaultConnection").ConnectionString)
                 Dim Patient = New Patient With {.FamilyName = BookingDetails.Patients(0).FamilyName,
                                                 .Forename = BookingDetails.Patients(0).Forename,
                                                 .Gender = BookingDetails.Patients(0).Gender,

@@ -1,6 +1,5 @@
 Imports Microsoft.AspNet.Identity
 Imports Microsoft.AspNet.Identity.EntityFramework
-Imports Microsoft.AspNet.SignalR
 Imports Microsoft.VisualBasic.CompilerServices
 Imports PTSModels
 Imports System.Data.Entity
@@ -105,7 +104,7 @@ Partial Public Class HomeController
             Dim apiNotes As List(Of PTSAPINote) = New List(Of PTSAPINote)()
             For Each currentNote In notes
                 If currentNote.PromptForDateTime Or currentNote.ChangeRequiredDate Or currentNote.PromptForFreeText Or currentNote.PromptForSignature Or currentNote.ChangeRequestedDate Then
-                    apiNotes.Add(New PTSAPINote With {.dateRecorded = Date.Now, .Note = currentNote, .NoteId = currentNote.NoteID, .signaturePTSUserID = User.Identity.GetUserId(), .signatureText = "", .signatureType = PrescriptionNote.SignatureTypes.UserNameAndPassword, .targetId = prescriptionId, .targetType = TargetTypes.Prescription, .Text = currentNote.Text, .userBarcode = User.Identity.GetUserName(), .noteDate = Date.Now})
+                    apiNotes.Add(New PTSAPINote With {.dateRecorded = Date.Now, .Note = currentNote, .NoteId = currentNote.NoteID, .signaturePTSUserID = User.Identity.GetUserId(), .signatureText = "", .signatureType = PrescriptionNote.SignatureTypes.Typed, .targetId = prescriptionId, .targetType = TargetTypes.Prescription, .Text = currentNote.Text, .userBarcode = User.Identity.GetUserName(), .noteDate = Date.Now})
                 End If
             Next
             If Not IsNothing(apiNotes) Then
@@ -139,11 +138,11 @@ Partial Public Class HomeController
                 Select Case sendTrigger
                     Case PrescriptionTypeNote.SendTriggers.AnyBulkAction
                         Select Case currentPrescription.Status
-                            Case Prescription.PrescriptionStatus.Active, Prescription.PrescriptionStatus.Validated
+                            Case Prescription.PrescriptionStatus.Pending, Prescription.PrescriptionStatus.Pending
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.WhenOnHold))
-                                notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.WhenClaimed))
-                            Case Prescription.PrescriptionStatus.Checking
-                                notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.WhenClaimed))
+                                notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start))
+                            Case Prescription.PrescriptionStatus.Pending
+                                notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start))
                         End Select
                         notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, sendTrigger))
                     Case Else
@@ -153,7 +152,7 @@ Partial Public Class HomeController
                     If currentNote.PromptForDateTime Or currentNote.ChangeRequiredDate Or currentNote.PromptForFreeText Or currentNote.PromptForSignature Then
 
                         If IsNothing(apiNotes.Where(Function(n) n.NoteId = currentNote.NoteID).FirstOrDefault) Then
-                            apiNotes.Add(New PTSAPINote With {.dateRecorded = Date.Now, .Note = currentNote, .NoteId = currentNote.NoteID, .signaturePTSUserID = User.Identity.GetUserId(), .signatureText = "", .signatureType = PrescriptionNote.SignatureTypes.UserNameAndPassword, .targetId = 0, .targetType = TargetTypes.Prescription, .Text = currentNote.Text, .userBarcode = User.Identity.GetUserName(), .noteDate = Date.Now})
+                            apiNotes.Add(New PTSAPINote With {.dateRecorded = Date.Now, .Note = currentNote, .NoteId = currentNote.NoteID, .signaturePTSUserID = User.Identity.GetUserId(), .signatureText = "", .signatureType = PrescriptionNote.SignatureTypes.Typed, .targetId = 0, .targetType = TargetTypes.Prescription, .Text = currentNote.Text, .userBarcode = User.Identity.GetUserName(), .noteDate = Date.Now})
                         End If
 
                     End If
@@ -191,7 +190,7 @@ Partial Public Class HomeController
                                                     })
             For Each prescriptionId In prescriptionIds
                 Try
-                    If status = Prescription.PrescriptionStatus.Responsible Then
+                    If status = Prescription.PrescriptionStatus.Pending Then
                         Dim apies = New PTSAPIEvent With {.activityId = 1, .dateRecorded = statusDate, .quantity = 1, .targetId = prescriptionId, .targetType = TargetTypes.Prescription, .userBarcode = User.Identity.GetUserName()}
                         eventAPI.RecordEvent(apies)
                         eventAPI.ChangePrescriptionStatus(prescriptionId, status, userId, statusDate, sendTriggerNotes, False, False, True, False, 0)

@@ -95,7 +95,7 @@ Partial Public Class HomeController
         Dim eventsController As New EventsController()
         Dim response As PTSAPIResponse
         Dim NeedsRealtimeUpdate As Boolean = False
-        PTSShared.CreateController(Of Controllers.LabelController)(Nothing)
+        EventsController.CreateController(Of Controllers.LabelController)(Nothing)
         Dim Prescription As Prescription
         Dim defaultPrinter As Printer = Nothing
         Dim labelStyle As PTSModels.Label.LabelTypes = Nothing
@@ -118,7 +118,7 @@ Partial Public Class HomeController
 
                     Dim printerId As Integer = PTSShared.GetAutomatedDefaultPrinterId(Prescription.DispensaryId, Prescription.PrescriptionTypeId, userId, Prescription.PrescriptionType.LabelStyle)
                     Dim eventToRecord As New PTSAPIEvent()
-                    eventToRecord.activityId = Controllers.API.EventsController.ActivityTypes.PrescriptionCollected
+                    eventToRecord.activityId = ApplicationDbContext.PTSActivities.PrescriptionCollected
                     eventToRecord.dateRecorded = statusDate
                     eventToRecord.quantity = 1
                     eventToRecord.targetId = prescriptionId
@@ -142,7 +142,7 @@ Partial Public Class HomeController
                     If Not IsNothing(sendTriggerNotes) Then
                         For i = sendTriggerNotes.Count - 1 To 0 Step -1
                             Dim note = sendTriggerNotes(i)
-                            If db.GetNote(note.NoteId).NoteType = Note.NoteTypes.BackdateNote Then
+                            If db.GetNote(note.NoteId).NoteType = PTSModels.Note.NoteTypes.Other Then
                                 backdateNotes.Add(note)
                                 sendTriggerNotes.Remove(note)
                             End If
@@ -157,7 +157,7 @@ Partial Public Class HomeController
                 Dim notesController As New Controllers.API.NotesController()
                 For Each noteJson In backdateNotes
                     If noteJson.dateRecorded.HasValue Then
-                        noteJson.dateRecorded = DateAdd(DateInterval.Minute, 1, noteJson.dateRecorded)
+                        noteJson.dateRecorded = DateAdd(DateInterval.Minute, 1, noteJson.dateRecorded.Value)
                         response = notesController.PostNote(noteJson)
                     End If
                 Next
@@ -165,7 +165,7 @@ Partial Public Class HomeController
                 If Not IsNothing(sendTriggerNotes) Then
                     For Each noteJson In sendTriggerNotes
                         If noteJson.dateRecorded.HasValue Then
-                            noteJson.dateRecorded = DateAdd(DateInterval.Minute, 1, noteJson.dateRecorded)
+                            noteJson.dateRecorded = DateAdd(DateInterval.Minute, 1, noteJson.dateRecorded.Value)
                         End If
                     Next
                 End If
@@ -322,17 +322,17 @@ Partial Public Class HomeController
             Dim returnPrescription As PTSAPIResponse = resp
             With prescription
                 Select Case .Status
-                    Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Processed
+                    Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Complete
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.PatientNote).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
+                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
                             If Not IsNothing(PatientFlagNote) Then
                                 Select Case PatientFlagNote.FlagPatient
-                                    Case Note.PatientFlagTypes.NoFlag
+                                    Case Note.PatientFlagTypes.None
                                         returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
-                                    Case Note.PatientFlagTypes.PatientFlagged
+                                    Case Note.PatientFlagTypes.DispensaryCollectionStatusFlagged
                                         returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusFlagged
                                         returnPrescription.Prescription.Flagged = True
-                                    Case Note.PatientFlagTypes.PatientFlaggedWithMessage
+                                    Case Note.PatientFlagTypes.NoteText
                                         returnPrescription.Prescription.CollectionStatusText = PatientFlagNote.Text
                                         returnPrescription.Prescription.Flagged = True
                                     Case Else
@@ -343,17 +343,17 @@ Partial Public Class HomeController
                         Else
                             returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
                         End If
-                    Case Prescription.PrescriptionStatus.Available, Prescription.PrescriptionStatus.InProgress
+                    Case Prescription.PrescriptionStatus.WaitingForCollection, Prescription.PrescriptionStatus.Incomplete
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.PatientNote Or pn.Note.NoteType = Note.NoteTypes.CautionNote Or pn.Note.NoteType = Note.NoteTypes.OwingNote Or pn.Note.NoteType = Note.NoteTypes.TransferNote).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
+                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
                             If Not IsNothing(PatientFlagNote) Then
                                 Select Case PatientFlagNote.FlagPatient
-                                    Case Note.PatientFlagTypes.NoFlag
+                                    Case Note.PatientFlagTypes.None
                                         returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
-                                    Case Note.PatientFlagTypes.PatientFlagged
+                                    Case Note.PatientFlagTypes.DispensaryCollectionStatusFlagged
                                         returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusFlagged
                                         returnPrescription.Prescription.Flagged = True
-                                    Case Note.PatientFlagTypes.PatientFlaggedWithMessage
+                                    Case Note.PatientFlagTypes.NoteText
                                         returnPrescription.Prescription.CollectionStatusText = PatientFlagNote.Text
                                         returnPrescription.Prescription.Flagged = True
                                     Case Else
@@ -364,18 +364,18 @@ Partial Public Class HomeController
                         Else
                             returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
                         End If
-                    Case Prescription.PrescriptionStatus.PartCollected, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.OnHold, Prescription.PrescriptionStatus.SentToPharmacy, Prescription.PrescriptionStatus.PartCollected, Prescription.PrescriptionStatus.ReadyForDelivery
+                    Case Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Suspended, Prescription.PrescriptionStatus.Pending, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.WaitingForDelivery
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.PatientNote).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
+                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
                             If Not IsNothing(PatientFlagNote) Then
                                 Select Case PatientFlagNote.FlagPatient
-                                    Case Note.PatientFlagTypes.NoFlag
+                                    Case Note.PatientFlagTypes.None
                                         returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusReady
                                         returnPrescription.Prescription.Flagged = True
-                                    Case Note.PatientFlagTypes.PatientFlagged
+                                    Case Note.PatientFlagTypes.DispensaryCollectionStatusFlagged
                                         returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusFlagged
                                         returnPrescription.Prescription.Flagged = True
-                                    Case Note.PatientFlagTypes.PatientFlaggedWithMessage
+                                    Case Note.PatientFlagTypes.NoteText
                                         returnPrescription.Prescription.CollectionStatusText = PatientFlagNote.Text
                                         returnPrescription.Prescription.Flagged = True
                                     Case Else

@@ -108,8 +108,8 @@ Partial Public Class HomeController
 
             Dim changelogLocation = HostingEnvironment.MapPath("~/Content/changelog.html")
             ' The changelog is optional. When the file is missing, changelogtext is left unset.
-            If File.Exists(changelogLocation) Then
-                Dim changes As String = File.ReadAllText(changelogLocation)
+            If IO.File.Exists(changelogLocation) Then
+                Dim changes As String = IO.File.ReadAllText(changelogLocation)
                 ViewData("changelogtext") = changes
             End If
 

@@ -17,7 +17,7 @@ Public Class BagsController
 
             ' get list of wards for user
             Dim wardslist = db.GetWardListForUser(userId, False)
-            ViewBag.PrescriptionTypes = db.GetPrescriptionTypesForUser(userId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.CREATE_PRESCRIPTION, False)
+            ViewBag.PrescriptionTypes = db.getPrescriptionTypeListForUser(userId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False)
             ViewBag.typeslist = db.GetBagTypeDescriptions()
 
             Return PartialView("CreateBagChooser", wardslist)
@@ -190,7 +190,7 @@ Public Class BagsController
                     ViewBag.canDelete = True
                 End If
                 ViewBag.noOfWards = db.GetWardListForUser(User.Identity.GetUserId, False).Count
-                ViewBag.noOftypes = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.CREATE_PRESCRIPTION, False, 0).Count
+                ViewBag.noOftypes = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, 0).Count
                 Return PartialView(currentBag)
             End If
         End Using
@@ -220,7 +220,7 @@ Public Class BagsController
                         ViewBag.canDelete = True
                     End If
                     ViewBag.noOfWards = db.GetWardListForUser(User.Identity.GetUserId, False).Count
-                    ViewBag.noOftypes = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.CREATE_PRESCRIPTION, False, 0).Count
+                    ViewBag.noOftypes = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, 0).Count
                     deletedBag = db.GetBag(bag.BagID)
                     bag.Wards = deletedBag.Wards
                     deletedBag = Nothing

@@ -190,7 +190,7 @@ Public Class BarcodeSheetController
                 End If
 
                 Dim be As BarcodePageElement
-                If typeOfTitle = BarcodePageElementTypes.HeadingText Then
+                If typeOfTitle = BarcodePageElementTypes.Title Then
                     be = New BarcodePageElement With {.BarcodeContent = "", .BarcodeLabel = text, .BarcodePageID = page.BarcodePageID, .BarcodePageElementType = typeOfTitle, .Height = 50, .Width = 795, .X = 0, .Y = 20, .ZIndex = 1, .Border = 0, .TextAlign = "text-center"}
                 Else
                     be = New BarcodePageElement With {.BarcodeContent = "", .BarcodeLabel = text, .BarcodePageID = page.BarcodePageID, .BarcodePageElementType = typeOfTitle, .Height = 350, .Width = 350, .X = 0, .Y = 20, .ZIndex = 1, .Border = 1, .TextAlign = "text-center"}
@@ -308,9 +308,9 @@ Public Class BarcodeSheetController
 
                     label = labels(i)
                     Select Case typeOfBarcode
-                        Case BarcodePageElementTypes.Barcode128A
+                        Case BarcodePageElementTypes.Normal
                             e = New BarcodePageElement With {.BarcodeContent = (bids(i)).Trim(), .BarcodeLabel = label, .BarcodePageID = page.BarcodePageID, .BarcodePageElementType = typeOfBarcode, .Height = 110, .Width = 200, .X = currentX, .Y = currentY, .ZIndex = 1, .Border = 0, .TextAlign = "text-center"}
-                        Case BarcodePageElementTypes.Qrcode
+                        Case BarcodePageElementTypes.QR
                             e = New BarcodePageElement With {.BarcodeContent = (bids(i).Replace("~", ",")).Trim(), .BarcodeLabel = label, .BarcodePageID = page.BarcodePageID, .BarcodePageElementType = typeOfBarcode, .Height = 140, .Width = 200, .X = currentX, .Y = currentY, .ZIndex = 1, .Border = 0, .TextAlign = "text-center"}
                     End Select
                     page.PageElements.Add(e)

@@ -202,12 +202,12 @@ Partial Public Class BookingInController
             viewModel.UserId = currentUser.Id
         End If
 
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.BookingIn, Prescription.PrescriptionStatus.NotStarted, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, Note.MenuShown.Main)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.ActionsMenu)
 
         If pid = 0 Then
-            ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, defaultdispensaryId), "PrescriptionTypeID", "Description")
+            ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, defaultdispensaryId), "PrescriptionTypeID", "Description")
             If CType(ViewBag.PrescriptionTypes, SelectList).Count = 0 OrElse IsNothing(CType(ViewBag.PrescriptionTypes, SelectList)) Then
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, 0), "PrescriptionTypeID", "Description")
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, 0), "PrescriptionTypeID", "Description")
                 If CType(ViewBag.PrescriptionTypes, SelectList).Count > 0 Then
                     defaultdispensaryId = (From t In db.PrescriptionTypes
                                From d In t.Dispensaries
@@ -224,26 +224,26 @@ Partial Public Class BookingInController
 
             If CType(ViewBag.PrescriptionTypes, SelectList).Count = 1 Then
                 pid = CInt(CType(ViewBag.PrescriptionTypes, SelectList)(0).Value)
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, defaultdispensaryId), "PrescriptionTypeID", "Description", pid)
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, defaultdispensaryId), "PrescriptionTypeID", "Description", pid)
             End If
         Else
             '*********************************************
             '           Prescription Type Combo
             '*********************************************
             Try
-                If Not IsNothing((From t In db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, defaultdispensaryId) Where t.PrescriptionTypeID = pid).FirstOrDefault) Then
-                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, defaultdispensaryId), "PrescriptionTypeID", "Description", pid)
+                If Not IsNothing((From t In db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, defaultdispensaryId) Where t.PrescriptionTypeID = pid).FirstOrDefault) Then
+                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, defaultdispensaryId), "PrescriptionTypeID", "Description", pid)
                 Else
-                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, defaultdispensaryId), "PrescriptionTypeID", "Description")
+                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, defaultdispensaryId), "PrescriptionTypeID", "Description")
                 End If
             Catch ex As Exception
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, defaultdispensaryId), "PrescriptionTypeID", "Description")
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, defaultdispensaryId), "PrescriptionTypeID", "Description")
             End Try
         End If
         '*********************************************
         '               Batch Types Combo
         '*********************************************
-        Dim batchtypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, defaultdispensaryId).ToList
+        Dim batchtypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, defaultdispensaryId).ToList
         For idx As Integer = batchtypes.Count - 1 To 0 Step -1
             If batchtypes(idx).isRegimen = True Then
                 batchtypes.RemoveAt(idx)
@@ -282,46 +282,46 @@ Partial Public Class BookingInController
             viewModel.PrescriptionType = pt
 
             Select Case pt.EPrescribeStartType
-                Case PrescriptionType.EPrescribeStartTypes.Start
-                    viewModel.StartType = BookingInViewModel.StartTypes.Start
+                Case PrescriptionType.EPrescribeStartTypes.Always
+                    viewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
 
-                Case PrescriptionType.EPrescribeStartTypes.AskDispense
+                Case PrescriptionType.EPrescribeStartTypes.Never
                     If Not IsNothing(dispensary) Then
                         If dispensary.IsOpen Then
-                            viewModel.StartType = BookingInViewModel.StartTypes.Start
+                            viewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
                         Else
-                            viewModel.StartType = BookingInViewModel.StartTypes.NoStart
+                            viewModel.StartType = BookingInViewModel.StartTypes.Bookin
                         End If
                     End If
 
-                Case PrescriptionType.EPrescribeStartTypes.NoStart
-                    viewModel.StartType = BookingInViewModel.StartTypes.NoStart
+                Case PrescriptionType.EPrescribeStartTypes.Never
+                    viewModel.StartType = BookingInViewModel.StartTypes.Bookin
             End Select
 
-            If viewModel.StartType = BookingInViewModel.StartTypes.Start Then
-                ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.BookingIn, Prescription.PrescriptionStatus.InProgress, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, Note.MenuShown.Main)
-                ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspend, Prescription.PrescriptionStatus.InProgress, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, Note.MenuShown.Main)
+            If viewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart Then
+                ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Incomplete, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.ActionsMenu)
+                ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Incomplete, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.ActionsMenu)
             End If
 
             viewModel.Patients = New List(Of PatientViewModel)
 
             If pt.PrintLabels < 1 Then
-                viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoBarcode
+                viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
             Else
                 If Not IsNothing(dispensary) AndAlso dispensary.UseQRCodes = True Then
-                    viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.QRCode
+                    viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.QR
                 Else
-                    viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Barcode
+                    viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Normal
                 End If
             End If
 
-            If Not pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.NotStarted) Then
-                If pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Started) Then
-                    If viewModel.StartType <> BookingInViewModel.StartTypes.Start Then
-                        viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoBarcode
+            If Not pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
+                If pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Incomplete) Then
+                    If viewModel.StartType <> BookingInViewModel.StartTypes.BookinAndStart Then
+                        viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                     End If
                 Else
-                    viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoBarcode
+                    viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                 End If
             End If
 
@@ -426,11 +426,11 @@ Partial Public Class BookingInController
 
             Dim notesfromtype As New List(Of Note)
             Select Case viewModel.StartType
-                Case BookingInViewModel.StartTypes.NoStart
-                    notesfromtype = db.getNotesForPrescriptionTypeSendTrigger(pid, PrescriptionTypeNote.SendTriggers.BookIn)
+                Case BookingInViewModel.StartTypes.Bookin
+                    notesfromtype = db.getNotesForPrescriptionTypeSendTrigger(pid, PrescriptionTypeNote.SendTriggers.Creation)
 
-                Case BookingInViewModel.StartTypes.Start
-                    notesfromtype = db.getNotesForPrescriptionTypeSendTrigger(pid, PrescriptionTypeNote.SendTriggers.BookIn)
+                Case BookingInViewModel.StartTypes.BookinAndStart
+                    notesfromtype = db.getNotesForPrescriptionTypeSendTrigger(pid, PrescriptionTypeNote.SendTriggers.Creation)
                     notesfromtype.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pid, PrescriptionTypeNote.SendTriggers.Start))
             End Select
 
@@ -472,8 +472,8 @@ Partial Public Class BookingInController
             End If
         Else
             viewModel.RequiredByDateTime = bookindatetime
-            viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoBarcode
-            viewModel.StartType = BookingInViewModel.StartTypes.NoStart
+            viewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
+            viewModel.StartType = BookingInViewModel.StartTypes.Bookin
             viewModel.requiresPassword = False
             viewModel.PrescriptionType = Nothing
             viewModel.RepeatDate = Nothing

@@ -47,7 +47,7 @@ Namespace Controllers
                     If IIf(p.NationalID Is Nothing, "", p.NationalID) & IIf(p.LocalID Is Nothing, "", p.LocalID) & IIf(p.Forename Is Nothing, "", p.Forename) & IIf(p.FamilyName Is Nothing, "", p.FamilyName) = "" Then
                         Dim remPatient As Boolean = True
                         If p.ShowNationalID = False And p.ShowLocalID = False And p.ShowForename = False And p.ShowFamilyname = False Then
-                            If p.ShowDrugs > PrescriptionType.DrugEntry.None Then
+                            If p.ShowDrugs > PrescriptionType.DrugEntry.NoDrug Then
                                 If IsNothing(p.Drugs) OrElse p.Drugs.Count = 0 Then
                                     remPatient = True
                                 Else
@@ -83,7 +83,7 @@ Namespace Controllers
                         GoTo StupidModelStateErrorDance
                     End If
 
-                    If pt.ShowDrugs = PrescriptionType.DrugEntry.One Or pt.ShowDrugs = PrescriptionType.DrugEntry.Many Then
+                    If pt.ShowDrugs = PrescriptionType.DrugEntry.SingleDrug Or pt.ShowDrugs = PrescriptionType.DrugEntry.MultipleDrugs Then
                         '## Check that all patients has a drug ##
                         Dim drugCount As Integer = 0
                         For Each p As PatientViewModel In BookingInViewModel.Patients
@@ -114,7 +114,7 @@ Namespace Controllers
                                             If Not IsNothing(wsi) Then
                                                 If wsi.NoOfStockDoses <= 0 Then
                                                     If Not IsNothing(pt) Then
-                                                        If pt.DrugSourceList = PrescriptionType.DrugSourceLists.WardStockDrugsOnly Then
+                                                        If pt.DrugSourceList = PrescriptionType.DrugSourceLists.WardStockList Then
                                                             ViewBag.Notification = "new PNotify({
                                                                      title: '" & NotificationText(BookingInViewModel.PrescriptionDescription) & " NOT created!',
                                                                      text: 'Error booking-in:<br/><br/>" & Server.HtmlEncode(wsi.Drug.Description) & " is not in Stock.<br/><br/>Please contact " & db.GetDispensary(BookingInViewModel.DispensaryId).Description & " if you require this drug.<br/>',
@@ -123,7 +123,7 @@ Namespace Controllers
                                                                      buttons: {sticker: false}
                                                                      });"
                                                             GoTo StupidModelStateErrorDance
-                                                        ElseIf pt.DrugSourceList = PrescriptionType.DrugSourceLists.WardStockDrugsFirst Then
+                                                        ElseIf pt.DrugSourceList = PrescriptionType.DrugSourceLists.WardStockListNoStockCheck Then
                                                             Notification = Server.HtmlEncode(wsi.Drug.Description) & " is not in Stock; supply may be delayed.<br/><br/>Please contact " & db.GetDispensary(BookingInViewModel.DispensaryId).Description & " to confirm when it will be supplied.<br/>"
                                                         End If
                                                     Else
@@ -138,7 +138,7 @@ Namespace Controllers
                                                     End If
                                                 ElseIf wsi.NoOfStockDoses < pd.NoOfDosesDispensed Then
                                                     If Not IsNothing(pt) Then
-                                                        If pt.DrugSourceList <> PrescriptionType.DrugSourceLists.WardStockDrugsFirst Then
+                                                        If pt.DrugSourceList <> PrescriptionType.DrugSourceLists.WardStockListNoStockCheck Then
                                                             pd.NoOfDosesDispensed = wsi.NoOfStockDoses
                                                             dosecap = dosecap & "<br/>" & db.GetDispensary(BookingInViewModel.DispensaryId).Description & " only has " & wsi.NoOfStockDoses & " " & PTSHelpers.GetPlural(wsi.Drug.DoseUnits.ToString, "doses", wsi.NoOfStockDoses) & " of " & Server.HtmlEncode(wsi.Drug.Description) & " in stock.<br/>"
                                                         Else
@@ -239,7 +239,7 @@ Namespace Controllers
                             If BookingInViewModel.StartType = 1 Then
                                 .Started = BookingInViewModel.StartedDateTime
                                 .StartedBy = BookingInViewModel.UserId
-                                .Status = Prescription.PrescriptionStatus.Requested
+                                .Status = Prescription.PrescriptionStatus.Pending
                                 allnew = True
                             Else
                                 .Status = Prescription.PrescriptionStatus.Pending
@@ -255,7 +255,7 @@ Namespace Controllers
                             If Not IsNothing(BookingInViewModel.Notes) Then
                                 For Each bookedNote In BookingInViewModel.Notes
                                     Dim SuspendType As Note = db.GetNote(bookedNote.NoteId)
-                                    If SuspendType.NoteType = Note.NoteTypes.TargetTimeFirstInStatus Or SuspendType.NoteType = Note.NoteTypes.TargetTimeSetPassword Then
+                                    If SuspendType.NoteType = Note.NoteTypes.Other Or SuspendType.NoteType = Note.NoteTypes.Other Then
                                         If Not bookedNote.Text.Contains("[CHANGEREQUIREDDATE]") Then
                                             .TargetCompletionTime = DateAdd(DateInterval.Minute, SuspendType.SuspendDuration, .TargetCompletionTime)
                                         End If
@@ -343,7 +343,7 @@ Namespace Controllers
                         If BookingInViewModel.StartType = 1 Then
                             .Started = BookingInViewModel.StartedDateTime
                             .StartedBy = BookingInViewModel.UserId
-                            .Status = Prescription.PrescriptionStatus.Requested
+                            .Status = Prescription.PrescriptionStatus.Pending
                             allnew = True
                         Else
                             .Status = Prescription.PrescriptionStatus.Pending
@@ -529,8 +529,8 @@ Namespace Controllers
 
                             If BookingInViewModel.RepeatedPrescriptionId > 0 Then
                                 '## Add a note to the original presc to explain that the repeat presc was booked in ##
-                                Dim NoteBookInExplanation As Note = db.GetSystemNote(ApplicationDbContext.SystemNotes.RepeatPrescriptionBookedIn)
-                                Dim NoteOpenExplanation As Note = db.GetSystemNote(ApplicationDbContext.SystemNotes.RepeatPrescriptionBookedOpen)
+                                Dim NoteBookInExplanation As Note = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSREPEAT)
+                                Dim NoteOpenExplanation As Note = db.GetSystemNote(ApplicationDbContext.SystemNotes.SYSREPEATDATE)
                                 If Not IsNothing(NoteBookInExplanation) Then
                                     noteApi.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .Note = NoteBookInExplanation, .NoteId = NoteBookInExplanation.NoteID, .targetId = BookingInViewModel.RepeatedPrescriptionId, .Text = NoteBookInExplanation.AbbreviatedText.Replace("{0}", BookingInViewModel.RequestedDateTime.ToString("dd MMM yyyy")).Replace("{1}", BookingInViewModel.RequestedDateTime.ToString("HH:mm")).Replace("{2}", " Id: " & result.Prescription.PrescriptionId), .targetType = TargetTypes.Prescription, .userBarcode = userDetails.UserName})
                                     Dim pn As PrescriptionNote = db.PrescriptionNotes.Where(Function(n) n.PrescriptionID = BookingInViewModel.RepeatedPrescriptionId And n.NoteID = NoteOpenExplanation.NoteID).FirstOrDefault
@@ -689,9 +689,9 @@ Namespace Controllers
                                         End Try
 
 
-                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.RequestedPrescription
+                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.Pending
                                         If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
-                                            hasNotes = PrescriptionType.LabelPrintStatus.PendingPrescription
+                                            hasNotes = PrescriptionType.LabelPrintStatus.Pending
                                         End If
 
 
@@ -707,7 +707,7 @@ Namespace Controllers
                                         End If
 
                                         '## Now check if the presc is open and print out open labels too ##
-                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Requested And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.PendingPrescription) Then
+                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
                                             labels.Add(result.Prescription.PrescriptionId)
                                             cands.Add(IIf(result.Prescription.TicketNumber <> "", True, False))
                                             chtns.Add(IIf(result.Prescription.Notes.Count > 1 OrElse result.Prescription.Notes.Where(Function(n) n.Text.Contains("[IDQR]")).Count > 0, True, False))
@@ -748,9 +748,9 @@ Namespace Controllers
                                         End Try
 
 
-                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.RequestedPrescription
+                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.Pending
                                         If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
-                                            hasNotes = PrescriptionType.LabelPrintStatus.PendingPrescription
+                                            hasNotes = PrescriptionType.LabelPrintStatus.Pending
                                         End If
 
                                         '## Only add labels based on info the p/t should have printed ##
@@ -765,7 +765,7 @@ Namespace Controllers
                                         End If
 
                                         '## Now check if the presc is open and print out open labels too ##
-                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Requested And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.PendingPrescription) Then
+                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
                                             labels.Add(result.Prescription.PrescriptionId)
                                             cands.Add(IIf(result.Prescription.TicketNumber <> "", True, False))
                                             chtns.Add(IIf(result.Prescription.Notes.Count > 1 OrElse result.Prescription.Notes.Where(Function(n) n.Text.Contains("[IDQR]")).Count > 0, True, False))
@@ -964,14 +964,14 @@ StupidModelStateErrorDance:
                 '#### Populate notes object ####
                 If BookingInViewModel.StartType = 1 Then
                     '## Only add notes if we are in requested mode and not pending
-                    ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.CancelReasons, Prescription.PrescriptionStatus.Requested, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.CreateOnBehalf, Note.MenuShown.SuspendPendPresc)
-                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.TargetTimeFirstInStatus, Prescription.PrescriptionStatus.Requested, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.CreateOnBehalf, Note.MenuShown.SuspendPendPresc)
+                    ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Cancellation, Prescription.PrescriptionStatus.Pending, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
+                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
                 End If
 
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(userDetails.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.CreateOnBehalf, True, temp), "PrescriptionTypeID", "Description", BookingInViewModel.PrescriptionTypeId)
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(userDetails.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, temp), "PrescriptionTypeID", "Description", BookingInViewModel.PrescriptionTypeId)
 
 
-                Dim batchTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.CreateOnBehalf, True, temp).ToList
+                Dim batchTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, temp).ToList
                 '### OK we have a list of prescriptiontypes for the current user. Now we need to remove all the regimin presc from the list
 
                 For i As Integer = batchTypes.Count - 1 To 0 Step -1
@@ -998,8 +998,8 @@ StupidModelStateErrorDance:
                                                     Select w.Ward), "WardID", "Description", BookingInViewModel.WardId)
                 Else
                     '### GP ####
-                    ViewBag.Wards = New SelectList(From w In userDetails.UserWards Where w.Ward.IsOpen = True
-                                                   Order By w.Ward.Description Select w.Ward,
+                    ViewBag.Wards = New SelectList((From w In userDetails.UserWards Where w.Ward.IsOpen = True
+                                                   Order By w.Ward.Description Select w.Ward),
                                                    "WardID", "Description", BookingInViewModel.WardId)
                 End If
                 ViewBag.postcodeAPIKey = db.GetAppSetting("GETADDAPI")

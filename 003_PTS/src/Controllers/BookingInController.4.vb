@@ -44,7 +44,7 @@ Partial Public Class BookingInController
         ' Defaults are seeded only for fields this prescription type shows. DOB starts at the
         ' current date and time.
         If pt.ShowGender Then
-            patient.Gender = PatientViewModel.Genders.NotSpecified
+            patient.Gender = PatientViewModel.Genders.Unknown
         End If
         If pt.ShowDOB Then
             patient.DOB = DateTime.Now
@@ -84,10 +84,10 @@ Partial Public Class BookingInController
         ' one.
         ExistingBatches.Add(Batch)
 
-        ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Prescribe, True, DispensaryID), "PrescriptionTypeID", "Description", DispensaryID)
+        ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryID), "PrescriptionTypeID", "Description", DispensaryID)
         ' This is a second query turned into its own list, so removing regimens does not change
         ' the PrescriptionTypes list above.
-        Dim BatchTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Prescribe, True, DispensaryID).ToList
+        Dim BatchTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryID).ToList
         'remove regimens
         For i As Integer = BatchTypes.Count - 1 To 0 Step -1
             If BatchTypes.Item(i).isRegimen = True Then
@@ -96,12 +96,12 @@ Partial Public Class BookingInController
         Next
         ViewBag.BatchTypes = New SelectList(BatchTypes, "PrescriptionTypeID", "Description")
         Dim ptsUser As PTSUser = db.GetUserDetails(User.Identity.GetUserId(), False)
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Batches, Prescription.PrescriptionStatus.Prescribing, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Prescribe, Note.MenuShown.BookingIn)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
         ' For DispAuthorized types the Prescribing notes are replaced by DispensingAuthorised ones
         ' and a suspend list is added. Other types get no Suspendlist.
-        If pt.EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.DispAuthorized Then
-            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Batches, Prescription.PrescriptionStatus.DispensingAuthorised, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Prescribe, Note.MenuShown.BookingIn)
-            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspend, Prescription.PrescriptionStatus.DispensingAuthorised, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Prescribe, Note.MenuShown.BookingIn)
+        If pt.EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.Always Then
+            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Pending, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
         End If
         Return PartialView("~/Views/Shared/RegimenItemViewmodelList.vbhtml", ExistingBatches)
     End Function
@@ -150,15 +150,15 @@ Partial Public Class BookingInController
         Dim notes As List(Of Note) = Nothing
         Dim noteviewmodels As New List(Of NoteViewModel)
         Select Case sendTrigger
-            Case PrescriptionTypeNote.SendTriggers.Initial
-                notes = db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Initial)
-            Case PrescriptionTypeNote.SendTriggers.Sent
+            Case PrescriptionTypeNote.SendTriggers.Creation
+                notes = db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
+            Case PrescriptionTypeNote.SendTriggers.Creation
                 ' Sent shows the Initial notes followed by the Sent notes. Any other trigger
                 ' leaves notes as Nothing, so an empty list is rendered.
-                notes = db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Initial)
-                notes.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Sent))
+                notes = db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
+                notes.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation))
         End Select
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Batches, Prescription.PrescriptionStatus.Prescribing, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Prescribe, Note.MenuShown.BookingIn)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
         Dim allowContinueDelete As Boolean = False
         ' Deletion is offered only when the user's DELETENOTE claim is exactly "2". A missing or
         ' different value leaves it off for every note.
@@ -217,7 +217,7 @@ Partial Public Class BookingInController
                 If d.UseQRCodes Then
                     buttonVisibility = BookingInViewModel.BarcodeTypes.QR
                 Else
-                    buttonVisibility = BookingInViewModel.BarcodeTypes.DM
+                    buttonVisibility = BookingInViewModel.BarcodeTypes.QR
                 End If
             End If
 
@@ -225,9 +225,9 @@ Partial Public Class BookingInController
             ' hides it only for the Initial trigger, so it shows once the booking is Sent. With
             ' neither flag, or a null status (GetValueOrDefault gives no flags), it is always
             ' None.
-            If Not pt.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Prepare) Then
-                If pt.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Dispensing) Then
-                    If sendTrigger = PrescriptionTypeNote.SendTriggers.Initial Then
+            If Not pt.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Incomplete) Then
+                If pt.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Incomplete) Then
+                    If sendTrigger = PrescriptionTypeNote.SendTriggers.Creation Then
                         buttonVisibility = BookingInViewModel.BarcodeTypes.None
                     End If
                 Else

@@ -126,25 +126,25 @@ Partial Public Class BookingInController
 
             'Get start type options on prescription type
             Select Case prescType.EPrescribeStartType
-                Case PrescriptionType.EPrescribeStartTypes.Send
-                    BookingInViewModel.StartType = BookingInViewModel.StartTypes.Send
+                Case PrescriptionType.EPrescribeStartTypes.Always
+                    BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
                 ' StartOrDate follows whether the dispensary is open now. An open dispensary
                 ' starts as Send, and a closed or unknown one starts as Date.
-                Case PrescriptionType.EPrescribeStartTypes.StartOrDate
+                Case PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
                     If Not IsNothing(dispensary) Then
                         'Set to the current status of the dispensary
                         If dispensary.IsOpen = True Then
-                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.Send
+                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
                         Else
-                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.Date
+                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
                         End If
                     Else
                         'If dispensary nothing, then probably first time in
-                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.Date
+                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
                     End If
-                Case PrescriptionType.EPrescribeStartTypes.Date
+                Case PrescriptionType.EPrescribeStartTypes.Never
                     'Force to Date Passed 
-                    BookingInViewModel.StartType = BookingInViewModel.StartTypes.Date
+                    BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
             End Select
 
             'Readonly 
@@ -171,11 +171,11 @@ Partial Public Class BookingInController
             Select Case BookingInViewModel.StartType
                 ' A Date start gets only Send-trigger notes. A Send start gets Send notes followed
                 ' by Start notes. Any other start type leaves the list empty.
-                Case BookingInViewModel.StartTypes.Date
+                Case BookingInViewModel.StartTypes.Bookin
                     'On Date, just get the send trigger notes
-                    reportVoices = db.getNotesForPrescriptionTypeSendTrigger(prescType.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Send)
-                Case BookingInViewModel.StartTypes.Send
-                    reportVoices = db.getNotesForPrescriptionTypeSendTrigger(prescType.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Send)
+                    reportVoices = db.getNotesForPrescriptionTypeSendTrigger(prescType.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
+                Case BookingInViewModel.StartTypes.BookinAndStart
+                    reportVoices = db.getNotesForPrescriptionTypeSendTrigger(prescType.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
                     reportVoices.AddRange(db.getNotesForPrescriptionTypeSendTrigger(prescType.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Start))
             End Select
 
@@ -281,16 +281,16 @@ Partial Public Class BookingInController
         End If
 
         'Get system notes allowed on New Order page
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.SystemNote, Prescription.PrescriptionStatus.NotStarted, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder, Note.MenuShown.BookingInMenu)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.System, Prescription.PrescriptionStatus.Pending, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
 
         ' A Send start replaces the NotStarted system notes with InProgress ones and adds the
         ' cancel-type notes as the suspend list.
-        If BookingInViewModel.StartType = BookingInViewModel.StartTypes.Send Then
+        If BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart Then
 
             'Get suspend notes list
-            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.SystemNote, Prescription.PrescriptionStatus.InProgress, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder, Note.MenuShown.BookingInMenu)
+            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.System, Prescription.PrescriptionStatus.Incomplete, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
 
-            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.CancelNote, Prescription.PrescriptionStatus.InProgress, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder, Note.MenuShown.BookingInMenu)
+            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Cancellation, Prescription.PrescriptionStatus.Incomplete, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
 
         End If
 
@@ -301,25 +301,25 @@ Partial Public Class BookingInController
             Dim hasPrescription As PrescriptionType =
                 db.getPrescriptionTypeListForUser(
                     BookingInViewModel.UserId,
-                    PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder,
+                    PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create,
                     True,
                     DispensaryId) _
             .Where(Function(x) x.PrescriptionTypeID = BookingInViewModel.PrescriptionTypeId).FirstOrDefault
 
             If Not IsNothing(hasPrescription) Then
                 ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(User.Identity.GetUserId,
-                        PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder, True, DispensaryId),
+                        PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId),
                             "PrescriptionTypeID", "Description", BookingInViewModel.PrescriptionTypeId)
             Else
                 ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(User.Identity.GetUserId,
-                        PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder, True, DispensaryId),
+                        PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId),
                             "PrescriptionTypeID", "Description")
 
             End If
         Catch Ex As Exception
             ' Any failure while checking falls back to the same list with nothing preselected.
             ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(User.Identity.GetUserId,
-                                        PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder, True, DispensaryId),
+                                        PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId),
                                         "PrescriptionTypeID", "Description")
 
         End Try
@@ -327,7 +327,7 @@ Partial Public Class BookingInController
         'Get possible Batch Item Types to change to
         Dim bitypes As List(Of PrescriptionType) =
                 db.getPrescriptionTypeListForUser(User.Identity.GetUserId,
-                                PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.NewOrder, True, DispensaryId).ToList
+                                PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId).ToList
         ' The loop runs backwards so that RemoveAt does not shift items that have not yet been
         ' checked. Regimen types never appear as batch types.
         For i = bitypes.Count - 1 To 0 Step -1
@@ -344,20 +344,20 @@ Partial Public Class BookingInController
             If prescType.PrintLabels < 1 Then
                 ' A PrintLabels value below 1 turns labels off, whatever the dispensary's QR
                 ' setting.
-                BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoLabels
+                BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
             ElseIf dispensary.UseQRCodes = True Then
                 BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.QR
             Else
-                BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Linear
+                BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Normal
             End If
 
             'Adjust for print on states
             If Not prescType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.BYPASS_OVERRIDE) Then
-                If prescType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.PRINT_ON_SEND) Then
-                    If Not BookingInViewModel.StartType = BookingInViewModel.StartTypes.Send Then _
-                        BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoLabels
+                If prescType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
+                    If Not BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart Then _
+                        BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                 Else
-                    BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoLabels
+                    BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                 End If
             End If
 
@@ -402,7 +402,7 @@ Partial Public Class BookingInController
 
 
         Else
-            BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.NoLabels
+            BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
         End If
 
         'Populate Wards if Dispensary User

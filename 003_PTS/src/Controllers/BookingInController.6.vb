@@ -177,23 +177,23 @@ Partial Public Class BookingInController
             ViewBag.Users = New SelectList(userList, "value", "text", BookingInViewModel.UserId)
         End If
 
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.BookingIn, Prescription.PrescriptionStatus.None, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookingIn, Note.MenuShown.PrescriptionTools)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.NULL, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.ActionsMenu)
         Try
             ' The posted prescription type is preselected only when the list contains a regimen
             ' type. If the check throws, the list is shown with nothing selected.
-            If Not (IsNothing(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookingIn, True, BookingInViewModel.DispensaryId).FirstOrDefault(Function(p) p.isRegimen))) Then
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookingIn, True, BookingInViewModel.DispensaryId), "PrescriptionTypeID", "Description", BookingInViewModel.PrescriptionTypeId)
+            If Not (IsNothing(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, BookingInViewModel.DispensaryId).FirstOrDefault(Function(p) p.isRegimen))) Then
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, BookingInViewModel.DispensaryId), "PrescriptionTypeID", "Description", BookingInViewModel.PrescriptionTypeId)
             Else
 
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookingIn, True, BookingInViewModel.DispensaryId), "PrescriptionTypeID", "Description")
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, BookingInViewModel.DispensaryId), "PrescriptionTypeID", "Description")
             End If
         Catch ex As Exception
-            ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookingIn, True, BookingInViewModel.DispensaryId), "PrescriptionTypeID", "Description")
+            ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(BookingInViewModel.UserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, BookingInViewModel.DispensaryId), "PrescriptionTypeID", "Description")
 
         End Try
 
         ' This list is built for the signed-in user, not BookingInViewModel.UserId.
-        Dim batchTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookingIn, True,
+        Dim batchTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True,
         BookingInViewModel.DispensaryId).ToList()
 
         ' Walking backwards keeps RemoveAt from shifting items that have not been checked yet.

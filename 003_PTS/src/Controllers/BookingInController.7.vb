@@ -72,7 +72,7 @@ Partial Public Class BookingInController
         End If
 
         ' Default notes for Active status with job role 0. This may be replaced further down.
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.ShowOnBookingIn, PTSModels.Prescription.PrescriptionStatus.Active, 0, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, Note.MenuShown.BookingIn)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, PTSModels.Prescription.PrescriptionStatus.Incomplete, 0, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
 
         If IsDispStaff = "True" Then
             ' Staff choose from the dispensary's open wards, others from their own open wards.
@@ -127,12 +127,12 @@ Partial Public Class BookingInController
                 If pres.PrintLabels < 1 Then
                     ' PrintLabels below 1 turns barcodes off, whatever the dispensary's QR
                     ' setting.
-                    BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Off
+                    BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                 Else
                     If selDisp.UseQRCodes Then
                         BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.QR
                     Else
-                        BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.BarCode
+                        BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Normal
                     End If
                 End If
 
@@ -140,27 +140,27 @@ Partial Public Class BookingInController
                 Select Case pres.EPrescribeStartType
                     ' Any start type value not listed here leaves StartType as it was posted.
                     Case PrescriptionType.EPrescribeStartTypes.Always
-                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.EPrescribe
-                    Case PrescriptionType.EPrescribeStartTypes.WhenOpen
+                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
+                    Case PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
                         ' WhenOpen queues immediately when the dispensary is closed or missing.
                         If Not IsNothing(selDisp) Then
                             If selDisp.IsOpen(Date.MinValue) Then
-                                BookingInViewModel.StartType = BookingInViewModel.StartTypes.EPrescribe
+                                BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
                             Else
-                                BookingInViewModel.StartType = BookingInViewModel.StartTypes.QueueNow
+                                BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
                             End If
                         Else
-                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.QueueNow
+                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
                         End If
                     Case PrescriptionType.EPrescribeStartTypes.Never
-                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.QueueNow
+                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
                 End Select
 
                 ' An EPrescribe start replaces the Active-status notes list with Suspended-status
                 ' lists filtered by the user's job role. Suspendlist is only set here.
-                If BookingInViewModel.StartType = BookingInViewModel.StartTypes.EPrescribe Then
-                    ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.ShowOnBookingIn, PTSModels.Prescription.PrescriptionStatus.Suspended, usr.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, Note.MenuShown.BookingIn)
-                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.PopOnBookin, PTSModels.Prescription.PrescriptionStatus.Suspended, usr.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, Note.MenuShown.BookingIn)
+                If BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin Then
+                    ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, PTSModels.Prescription.PrescriptionStatus.Suspended, usr.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Other, PTSModels.Prescription.PrescriptionStatus.Suspended, usr.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
                 End If
 
                 ' Select Case True runs only the first case whose flag is set. With
@@ -172,11 +172,11 @@ Partial Public Class BookingInController
                 Select Case True
                     Case pres.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.At_Prescription_Status_Change)
                     Case pres.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.At_Patient_Status_Change)
-                        If BookingInViewModel.StartType <> BookingInViewModel.StartTypes.EPrescribe Then
-                            BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Off
+                        If BookingInViewModel.StartType <> BookingInViewModel.StartTypes.Bookin Then
+                            BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                         End If
                     Case Else
-                        BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Off
+                        BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                 End Select
 
                 ' This replaces the unfiltered (-1) printer list with printers for this type.
@@ -203,17 +203,17 @@ Partial Public Class BookingInController
                 ' The type is preselected only if the user may book it in at this dispensary. On
                 ' failure the list is shown with nothing selected.
                 Try
-                    If Not IsNothing(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId).Where(Function(t) CInt(t.PrescriptionTypeID) = PrescriptionTypeId).FirstOrDefault) Then
-                        ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId), "PrescriptionTypeID", "Description", PrescriptionTypeId)
+                    If Not IsNothing(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId).Where(Function(t) CInt(t.PrescriptionTypeID) = PrescriptionTypeId).FirstOrDefault) Then
+                        ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId), "PrescriptionTypeID", "Description", PrescriptionTypeId)
                     Else
-                        ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId), "PrescriptionTypeID", "Description")
+                        ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId), "PrescriptionTypeID", "Description")
                     End If
                 Catch ex As Exception
-                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId), "PrescriptionTypeID", "Description")
+                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId), "PrescriptionTypeID", "Description")
                 End Try
 
                 ' Batch types are the user's bookable types here minus regimen types.
-                Dim BatchTypeList As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId).ToList
+                Dim BatchTypeList As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId).ToList
                 ' The loop runs backwards so RemoveAt does not shift entries not yet visited.
                 For t As Integer = BatchTypeList.Count - 1 To 0 Step -1
                     If BatchTypeList(t).isRegimen Then
@@ -223,7 +223,7 @@ Partial Public Class BookingInController
                 ViewBag.BatchTypes = New SelectList(BatchTypeList, "PrescriptionTypeID", "Description")
 
                 ' Notes tied to the type at booking-in and at stage change are both shown.
-                Dim ntesc As List(Of PTSModels.Note) = db.getNotesForPrescriptionTypeSendTrigger(pres.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.atBookin)
+                Dim ntesc As List(Of PTSModels.Note) = db.getNotesForPrescriptionTypeSendTrigger(pres.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
                 ntesc.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pres.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.atStageChange))
 
 
@@ -285,10 +285,10 @@ Partial Public Class BookingInController
             Else
                 ' This list is unselected unless exactly one type is bookable, in which case that
                 ' type is selected.
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId), "PrescriptionTypeID", "Description")
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId), "PrescriptionTypeID", "Description")
                 If CType(ViewBag.PrescriptionTypes, SelectList).Count = 1 Then
                     PrescriptionTypeId = CType(ViewBag.PrescriptionTypes, SelectList)(0).Value
-                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId), "PrescriptionTypeID", "Description", PrescriptionTypeId)
+                    ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId), "PrescriptionTypeID", "Description", PrescriptionTypeId)
                 End If
                 BookingInViewModel.PrescriptionTypeId = PrescriptionTypeId
                 BookingInViewModel.PrescriptionType = db.GetPrescriptionType(PrescriptionTypeId)
@@ -305,7 +305,7 @@ Partial Public Class BookingInController
                     ViewBag.ShowDoseFrequency = "false"
                 End If
 
-                Dim BatchTypeList As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId).ToList
+                Dim BatchTypeList As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId).ToList
                 For t As Integer = BatchTypeList.Count - 1 To 0 Step -1
                     If BatchTypeList(t).isRegimen Then
                         BatchTypeList.RemoveAt(t)
@@ -315,11 +315,11 @@ Partial Public Class BookingInController
             End If
         Else
             ' With no type resolved, barcodes default to off.
-            BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Off
-            ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId), "PrescriptionTypeID", "Description")
+            BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
+            ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId), "PrescriptionTypeID", "Description")
             If CType(ViewBag.PrescriptionTypes, SelectList).Count = 1 Then
                 PrescriptionTypeId = CType(ViewBag.PrescriptionTypes, SelectList)(0).Value
-                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId), "PrescriptionTypeID", "Description", PrescriptionTypeId)
+                ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(usr.Id(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId), "PrescriptionTypeID", "Description", PrescriptionTypeId)
             End If
             BookingInViewModel.PrescriptionTypeId = PrescriptionTypeId
             BookingInViewModel.PrescriptionType = db.GetPrescriptionType(PrescriptionTypeId)
@@ -336,7 +336,7 @@ Partial Public Class BookingInController
                 ViewBag.ShowDoseFrequency = "false"
             End If
 
-            Dim BatchTypeList As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, True, DispensaryId).ToList
+            Dim BatchTypeList As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, DispensaryId).ToList
             For t As Integer = BatchTypeList.Count - 1 To 0 Step -1
                 If BatchTypeList(t).isRegimen Then
                     BatchTypeList.RemoveAt(t)

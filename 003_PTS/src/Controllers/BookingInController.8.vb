@@ -68,18 +68,18 @@ Partial Public Class BookingInController
                     dList = pt.DrugSourceList
                     cd = pt.ApplicableSchedules
 
-                    If pt.DrugSourceList = PrescriptionType.DrugSourceLists.WardBased Then
+                    If pt.DrugSourceList = PrescriptionType.DrugSourceLists.WardDrugList Then
                         wds = pt.DrugStockType
                     End If
                 Else
-                    dList = PrescriptionType.DrugSourceLists.All
+                    dList = PrescriptionType.DrugSourceLists.DrugsTable
                 End If
 
                 ' For unlicensed, SHS or ward-based lists, and only when a prescription type was
                 ' given, the search is not limited to the dispensary; passing 0 removes that
                 ' filter.
                 If (dList = PrescriptionType.DrugSourceLists.Unlicensed Or dList = PrescriptionType.DrugSourceLists.SHS Or
-                    dList = PrescriptionType.DrugSourceLists.WardBased) And prescriptiontypeid > 0 Then
+                    dList = PrescriptionType.DrugSourceLists.WardDrugList) And prescriptiontypeid > 0 Then
                     dispensaryid = 0
                 End If
 

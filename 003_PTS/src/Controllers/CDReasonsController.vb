@@ -87,7 +87,7 @@ Public Class CDReasonsController
                 'User not authorised to edit reasons
             End If
 
-            Dim reason As New CDReasonForAmendment With {.ApplicableRegisters = CDReasonForAmendment.ApplicableRegister.Invoices_Requests, .Description = "New Reason for Amendment/Removal/Destruction", .Type = CDReasonForAmendment.AmendmentType.Invoice_Amendment}
+            Dim reason As New CDReasonForAmendment With {.ApplicableRegisters = CDReasonForAmendment.ApplicableRegister.Dispensary, .Description = "New Reason for Amendment/Removal/Destruction", .Type = CDReasonForAmendment.AmendmentType.Amendment}
             Try
                 db.CDReasonsForAmendment.Add(reason)
                 db.SaveChanges()

@@ -174,7 +174,7 @@ Namespace Controllers
                     Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
                 End If
 
-                If ctx.Dispensaries.Count + 1 > PTSShared.MaxDispensaries Then
+                If ctx.Dispensaries.Count + 1 > PTSModels.PTSHelpers.MaxDispensaries Then
                     Return New HttpStatusCodeResult(HttpStatusCode.BadRequest)
                 End If
 

@@ -18,7 +18,7 @@ Public Class DrugsController
 
 
                 If q <> "" Then
-                Dim data = db.SearchDrugsForUser(User.Identity.GetUserId, q, PrescriptionType.DrugSourceLists.all, True, 0, 0, CInt(PrescriptionType.DrugControlLevels.All), PrescriptionType.WardDrugStocks.doesntMatter)
+                Dim data = db.SearchDrugsForUser(User.Identity.GetUserId, q, PrescriptionType.DrugSourceLists.DrugsTable, True, 0, 0, CInt(Drug.ControlledDrugCategory.All), PrescriptionType.WardDrugStocks.Both)
                     Return Json(data, JsonRequestBehavior.AllowGet)
                 End If
         End Using
@@ -88,7 +88,7 @@ Public Class DrugsController
                 drug = New PTSModels.Drug With {
                     .DrugID = drugID,
                     .Description = description,
-                    .ControlledDrug = PTSModels.Drug.ControlledDrugCategory.Schedule_3,
+                    .ControlledDrug = PTSModels.Drug.ControlledDrugCategory.Schedule_3_CD_No_Register,
                     .Discontinued = False,
                     .DoseUnits = "doses",
                     .Strength = "?",

@@ -42,7 +42,7 @@ Public Class HomepageTabsController
                 Dim newTab As New HomepageTab With {.Description = My.Resources.DisplayResources._New & " " & My.Resources.DisplayResources.HomePageView & " " & dbPTS.HomepageTabs.Select(Function(h) h).Count.ToString,
                                                     .RefreshSeconds = 60,
                                                     .ShowPrescriptionIds = True,
-                                                    .ShowProgressBar = HomepageTab.ProgressBarTypes.ForNextSection,
+                                                    .ShowProgressBar = HomepageTab.ProgressBarTypes.ActivityProgress,
                                                     .ShowRelatedBatches = False,
                                                     .TabStyle = HomepageTab.TabStyles.NURSE}
                 newTab.HomepageTabFilters = New List(Of PTSModels.HomepageTabFilter)

@@ -73,7 +73,7 @@ Namespace Controllers
                     Case Label.LabelTypes.Dispensary
                         'Add Dispensary information as additional data
                         label.AdditionalData = ctx.GetDispensary(label.DataId)
-                    Case Label.LabelTypes.Ward
+                    Case Label.LabelTypes.WardCollection
                         'Add Ward information as additional data
                         label.AdditionalData = ctx.GetWard(label.DataId)
                     Case Label.LabelTypes.WardPrescription
@@ -85,14 +85,14 @@ Namespace Controllers
                     Case Label.LabelTypes.WardPrescriptionDescription
                         'Add Prescription information as additional data
                         label.AdditionalData = ctx.GetPrescriptionType(label.DataId)
-                    Case Label.LabelTypes.User
+                    Case Label.LabelTypes.PTSUser
                         'Add User information as additional data
                         Dim u As PTSUser = ctx.GetUserDetails(label.DataId)
                         label.AdditionalData = u
                         ViewBag.DispensaryStaff = ctx.GetUserClaimValue(u, "DISPENSARYSTAFF")
                         ViewBag.Collect = ctx.GetUserClaimValue(u, "COLLECT")
                         ViewBag.Deliver = ctx.GetUserClaimValue(u, "DELIVER")
-                    Case Label.LabelTypes.Medication
+                    Case Label.LabelTypes.Drug
                         'Add Medication information as additional data
                         label.AdditionalData = ctx.GetDrug(label.DataId)
                     Case Label.LabelTypes.Note
@@ -117,7 +117,7 @@ Namespace Controllers
                         label.AdditionalData = ctx.GetWard(label.DataId)
                     Case Label.LabelTypes.Fragmin
                         label.AdditionalData = ctx.GetWard(label.DataId)
-                    Case Label.LabelTypes.WardGroup
+                    Case Label.LabelTypes.WardGroupCollection
                         label.AdditionalData = ctx.GetWardGroup(label.DataId)
                     Case Label.LabelTypes.PrescriptionInfo
                         label.AdditionalData = ctx.GetDispensary(label.DataId)
@@ -140,7 +140,7 @@ Namespace Controllers
                 Dim labelPrinter As Printer = ctx.GetPrinter(PrinterId)
                 ' lc is only used for its ControllerContext, which Rotativa needs to render the
                 ' Index view into an image.
-                Dim lc As LabelController = PTSShared.CreateController(Of LabelController)(Nothing)
+                Dim lc As LabelController = EventsController.CreateController(Of LabelController)(Nothing)
                 Dim labels As New List(Of Label)
 
                 ' Every comma-separated id becomes one or more labels. For prescription types, a
@@ -224,8 +224,8 @@ Namespace Controllers
                             Next
                         Case Label.LabelTypes.NurseTicket
                             labels.Add(New Label With {.LabelType = Label.LabelTypes.NurseTicket, .DataId = id, .AdditionalDataId = 0, .AdditionalData = ctx.GetUserDetails(id, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
-                        Case Label.LabelTypes.User
-                            labels.Add(New Label With {.LabelType = Label.LabelTypes.User, .DataId = id, .AdditionalDataId = 0, .AdditionalData = ctx.GetUserDetails(id, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
+                        Case Label.LabelTypes.PTSUser
+                            labels.Add(New Label With {.LabelType = Label.LabelTypes.PTSUser, .DataId = id, .AdditionalDataId = 0, .AdditionalData = ctx.GetUserDetails(id, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
                         Case Else
                             labels.Add(New Label With {.LabelType = LabelType, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
                     End Select

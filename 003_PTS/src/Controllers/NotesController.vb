@@ -63,11 +63,11 @@ Public Class NotesController
                 ' permission. Template users whose DISPENSARYSTAFF claim is "True" get View; every
                 ' other template gets Edit.
                 Dim jobRoleList As List(Of PTSUser) = db.Users.Where(Function(t) t.IsTemplate = True).ToList()
-                For Each user In jobRoleList
+                For Each user As PTSModels.PTSUser In jobRoleList
                     'Create the note role permission from all of the users
                     note.NoteRolePermissions.Add(New NoteRolePermission With {
                         .JobRoleID = user.JobRoleID,
-                        .Permission = If(user.Claims.Where(Function(c) c.ClaimType = "DISPENSARYSTAFF").Select(Function(c) c.ClaimValue).FirstOrDefault = "True", PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Edit),
+                        .Permission = If(user.Claims.Where(Function(c) c.ClaimType = "DISPENSARYSTAFF").Select(Function(c) c.ClaimValue).FirstOrDefault = "True", PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create),
                         .NoteID = note.NoteID
                     })
                 Next
@@ -181,11 +181,11 @@ Public Class NotesController
             End If
             If ModelState.IsValid Then
                 'Make sure we are not blocking anything
-                If note.NoteType = Note.NoteTypes.None Or note.NoteType = Note.NoteTypes.Other Then
+                If note.NoteType = Note.NoteTypes.Other Or note.NoteType = Note.NoteTypes.Other Then
                     note.SuspendDuration = 0
                     note.ErrorActivityID = Nothing
                     note.ErrorActivity = Nothing
-                ElseIf note.NoteType = Note.NoteTypes.Error Or note.NoteType = Note.NoteTypes.Reject Then
+                ElseIf note.NoteType = Note.NoteTypes.ErrorOnly Or note.NoteType = Note.NoteTypes.ErrorWithCancellation Then
                     note.SuspendDuration = 0
                     ' Nothing becomes 0 so that the single check below handles both a missing and
                     ' an unselected activity.
@@ -195,14 +195,14 @@ Public Class NotesController
                     If note.ErrorActivityID = 0 Then
                         ModelState.AddModelError("ErrorActivityID", My.Resources.DisplayResources.MustChooseErrorActivity)
                     End If
-                ElseIf note.NoteType = Note.NoteTypes.ReInformPharmacy Then
+                ElseIf note.NoteType = Note.NoteTypes.Other Then
                     If IsNothing(note.ErrorActivityID) Then
                         note.ErrorActivityID = 0
                     End If
                     If note.ErrorActivityID = 0 Then
                         ModelState.AddModelError("ErrorActivityID", My.Resources.DisplayResources.MustChooseErrorActivity)
                     End If
-                ElseIf note.NoteType = Note.NoteTypes.Suspend Then
+                ElseIf note.NoteType = Note.NoteTypes.Suspension Then
                     note.ErrorActivityID = Nothing
                     note.ErrorActivity = Nothing
                     ' Suspend notes need a non-zero duration and never keep an error activity. For

@@ -49,13 +49,13 @@ Public Class PrescriptionTypesController
                 .TargetDeliveryMins = 180
                 .Colour = "000000"
                 .PublicStatusCheckSecurityField = "LOCALID"
-                .EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.StartOnArrival
-                .PrintLabelStatus = PrescriptionType.LabelPrintStatus.AtBookingIn
+                .EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.Always
+                .PrintLabelStatus = PrescriptionType.LabelPrintStatus.Pending
                 .ShowOnHomepageStats = True
                 .RecalculateTargetCompletionTimeOnStart = True
                 .SendHL7StatusChangeMessages = False
                 .isRegimen = False
-                .LabelStyle = PrescriptionType.LabelStyles.Standard
+                .LabelStyle = PrescriptionType.LabelStyles.Normal
             End With
 
             Dim myDispensary = db.GetDispensaryListForUser(User.Identity.GetUserId()).FirstOrDefault()
@@ -73,7 +73,7 @@ Public Class PrescriptionTypesController
                 '       May be replaced by the current active users of the PT
                 For Each RenrarioUser In db.Users.Where(Function(t) t.IsTemplate = True).ToList
                     '   Get the staff level for the user - Practitioner have access to everything except delete
-                    Dim myStaffLevel As PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions = If(RenrarioUser.Claims.Where(Function(c) c.ClaimType = "DISPENSARYSTAFF").Select(Function(c) c.ClaimValue).FirstOrDefault = "True", PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Practitioner, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Clerk)
+                    Dim myStaffLevel As PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions = If(RenrarioUser.Claims.Where(Function(c) c.ClaimType = "DISPENSARYSTAFF").Select(Function(c) c.ClaimValue).FirstOrDefault = "True", PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View)
                     prescriptionType.PrescriptionTypeRolePermissions.Add(New PrescriptionTypeRolePermission With {.JobRoleID = RenrarioUser.JobRoleID, .Permission = myStaffLevel, .PrescriptionTypeID = prescriptionType.PrescriptionTypeID})
                 Next
 
@@ -108,7 +108,7 @@ Public Class PrescriptionTypesController
             ViewBag.usingCDRegister = db.GetAppSetting("CDLICKEY")
 
             Dim listOfLabelLabelStylesCol As IEnumerable(Of PrescriptionType.LabelStyles) = [Enum].GetValues(GetType(PrescriptionType.LabelStyles)).Cast(Of PrescriptionType.LabelStyles)()
-            Dim listOfLabelLabelStyles = (From e As PrescriptionType.LabelStyles In listOfLabelLabelStylesCol Where e <> PrescriptionType.LabelStyles.NotSet
+            Dim listOfLabelLabelStyles = (From e As PrescriptionType.LabelStyles In listOfLabelLabelStylesCol Where e <> PrescriptionType.LabelStyles.Normal
                                           Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)})
             ViewBag.labelStyleList = listOfLabelLabelStyles
             ' Uses a CDR system?
@@ -122,7 +122,7 @@ Public Class PrescriptionTypesController
             Else
                 ' Setup the DropList
                 Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.CDRegister And e <> PrescriptionType.DrugSourceLists.CDCentre
+                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
                                         Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                 ViewBag.mydrugSourceList = listOfSourceList
@@ -161,7 +161,7 @@ Public Class PrescriptionTypesController
             ViewBag.usingCDRegister = db.GetAppSetting("CDLICKEY")
 
             Dim listOfLabelLabelStylesCol As IEnumerable(Of PrescriptionType.LabelStyles) = [Enum].GetValues(GetType(PrescriptionType.LabelStyles)).Cast(Of PrescriptionType.LabelStyles)()
-            Dim listOfLabelLabelStyles = (From e As PrescriptionType.LabelStyles In listOfLabelLabelStylesCol Where e <> PrescriptionType.LabelStyles.NotSet
+            Dim listOfLabelLabelStyles = (From e As PrescriptionType.LabelStyles In listOfLabelLabelStylesCol Where e <> PrescriptionType.LabelStyles.Normal
                                           Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)})
             ViewBag.labelStyleList = listOfLabelLabelStyles
             ' Uses a CDR system?
@@ -175,7 +175,7 @@ Public Class PrescriptionTypesController
             Else
                 ' Setup the DropList
                 Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.CDRegister And e <> PrescriptionType.DrugSourceLists.CDCentre
+                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
                                         Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                 ViewBag.mydrugSourceList = listOfSourceList
@@ -262,7 +262,7 @@ Public Class PrescriptionTypesController
                 ViewBag.usingCDRegister = db.GetAppSetting("CDLICKEY")
 
                 Dim listOfLabelLabelStylesCol As IEnumerable(Of PrescriptionType.LabelStyles) = [Enum].GetValues(GetType(PrescriptionType.LabelStyles)).Cast(Of PrescriptionType.LabelStyles)()
-                Dim listOfLabelLabelStyles = (From e As PrescriptionType.LabelStyles In listOfLabelLabelStylesCol Where e <> PrescriptionType.LabelStyles.NotSet
+                Dim listOfLabelLabelStyles = (From e As PrescriptionType.LabelStyles In listOfLabelLabelStylesCol Where e <> PrescriptionType.LabelStyles.Normal
                                               Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)})
                 ViewBag.labelStyleList = listOfLabelLabelStyles
 
@@ -277,7 +277,7 @@ Public Class PrescriptionTypesController
                 Else
                     ' Setup the DropList
                     Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                    Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.CDRegister And e <> PrescriptionType.DrugSourceLists.CDCentre
+                    Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
                                             Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                     ViewBag.mydrugSourceList = listOfSourceList
@@ -434,7 +434,7 @@ Public Class PrescriptionTypesController
             Try
                 Dim myPrinters = db.DispensaryPrinters.Where(Function(p) p.DispensaryID = dispensaryId).ToList
                 For Each printer In myPrinters
-                    Dim autoDefaults = printer.isAutomatedDefault.Split(",", StringSplitOptions.RemoveEmptyEntries).ToList
+                    Dim autoDefaults = printer.isAutomatedDefault.Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToList
                     If printer.PrinterID = printerId Then
                         autoDefaults.Add(prescriptionTypeId.ToString)
 

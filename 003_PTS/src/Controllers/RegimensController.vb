@@ -155,7 +155,7 @@ Public Class RegimensController
         Using db As New ApplicationDbContext
             ' Types flagged isRegimen are left out, so a regimen cannot be offered as an item of
             ' another regimen.
-            ViewBag.PrescriptionTypes = db.GetPrescriptionTypesForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.ManageAll, True).Where(Function(r) r.isRegimen = False).ToList()
+            ViewBag.PrescriptionTypes = db.getPrescriptionTypeListForUser(User.Identity.GetUserId(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True).Where(Function(r) r.isRegimen = False).ToList()
 
             ViewBag.regimenId = regimenId
             Return PartialView("CreateRegimenItem")

@@ -30,7 +30,7 @@ Namespace Controllers
             Using db = New ApplicationDbContext
 
                 'Prescription type filter
-                Dim prescriptionTypes = db.GetPrescriptionTypesForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, False) _
+                Dim prescriptionTypes = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, False) _
                     .Select(Function(a) New KeyValuePair(Of Integer, String)(a.PrescriptionTypeID, a.Description)).OrderBy(Function(o) o.Value).ToList()
                 ViewBag.PresTypes = New MultiSelectList(prescriptionTypes, "key", "value")
 
@@ -90,11 +90,11 @@ Namespace Controllers
                 ' in both the error and suspend lists, Cancellation notes in both the error and
                 ' cancel lists, and the cancel list also takes notes of type None.
                 ViewBag.ErrorNotes = New MultiSelectList(noteList.
-                                                    Where(Function(e) e.NoteType = Note.NoteTypes.Error Or e.NoteType = Note.NoteTypes.Cancellation Or e.NoteType = Note.NoteTypes.Suspension), "NoteID", "AbbreviatedText")
+                                                    Where(Function(e) e.NoteType = Note.NoteTypes.ErrorOnly Or e.NoteType = Note.NoteTypes.Cancellation Or e.NoteType = Note.NoteTypes.Suspension), "NoteID", "AbbreviatedText")
                 ViewBag.SuspendNotes = New MultiSelectList(noteList.
-                                                      Where(Function(s) s.NoteType = Note.NoteTypes.Suspension Or s.NoteType = Note.NoteTypes.General), "NoteID", "AbbreviatedText")
+                                                      Where(Function(s) s.NoteType = Note.NoteTypes.Suspension Or s.NoteType = Note.NoteTypes.Other), "NoteID", "AbbreviatedText")
                 ViewBag.CancelNotes = New MultiSelectList(noteList.
-                                                     Where(Function(c) c.NoteType = Note.NoteTypes.Cancellation Or c.NoteType = Note.NoteTypes.None), "NoteID", "AbbreviatedText")
+                                                     Where(Function(c) c.NoteType = Note.NoteTypes.Cancellation Or c.NoteType = Note.NoteTypes.Other), "NoteID", "AbbreviatedText")
                 ViewBag.SystemNotes = New MultiSelectList(noteList.
                                                      Where(Function(s) s.NoteType = Note.NoteTypes.System), "NoteID", "AbbreviatedText")
                 ViewBag.OtherNotes = New MultiSelectList(noteList.

@@ -25,7 +25,7 @@ Partial Public Class UsersController
     ''' user. The result is sorted by label, so the order of the Add calls below never reaches the
     ''' caller.
     ''' </summary>
-    Private Function GetFilterList(ByVal whichList As filterListType, Optional ByVal reportType As Enums.ReportType = Enums.ReportType.Prescription) As List(Of KeyValuePair(Of String, String))
+    Private Function GetFilterList(ByVal whichList As filterListType, Optional ByVal reportType As ReportType = ReportType.Prescription) As List(Of KeyValuePair(Of String, String))
         Dim LocalIDLabel As String
         Dim NationalIDLabel As String
         ' Both patient-ID labels are read on every call, even for lists that don't use them. The
@@ -41,13 +41,13 @@ Partial Public Class UsersController
         If whichList = filterListType.ColumnList Then
             ' Only Activity, CDRegister and Prescription produce columns. Any other report type
             ' returns an empty list. The optional parameter defaults to Prescription.
-            If reportType = Enums.ReportType.Activity Then
+            If reportType = ReportType.Activity Then
                 filterList.Add(New KeyValuePair(Of String, String)("ActivityId", DisplayResources.Activity))
                 filterList.Add(New KeyValuePair(Of String, String)("Started", DisplayResources.Started & " " & DisplayResources._Date))
                 filterList.Add(New KeyValuePair(Of String, String)("PTSUserId", DisplayResources.User))
                 filterList.Add(New KeyValuePair(Of String, String)("PTSUserDispensaryId", DisplayResources.Dispensary))
                 filterList.Add(New KeyValuePair(Of String, String)("PTSUserJobRoleId", DisplayResources.JobRole))
-            ElseIf reportType = Enums.ReportType.CDRegister Then
+            ElseIf reportType = ReportType.CDRegister Then
                 ' The CD register columns have no date-part or duration breakdowns like the
                 ' prescription report. Each key appears once, and the list holds exactly twelve
                 ' entries.
@@ -69,7 +69,7 @@ Partial Public Class UsersController
                 filterList.Add(New KeyValuePair(Of String, String)("WardId", DisplayResources.Wards))
                 filterList.Add(New KeyValuePair(Of String, String)("DispensaryId", DisplayResources.Dispensaries))
                 filterList.Add(New KeyValuePair(Of String, String)("DrugId", DisplayResources.Drugs))
-            ElseIf reportType = Enums.ReportType.Prescription Then
+            ElseIf reportType = ReportType.Prescription Then
                 filterList.Add(New KeyValuePair(Of String, String)("Status", DisplayResources.Status))
                 filterList.Add(New KeyValuePair(Of String, String)("RAGStatus", DisplayResources.RAGStatus))
                 filterList.Add(New KeyValuePair(Of String, String)("PrescriptionId", DisplayResources.PrescriptionID))
@@ -158,7 +158,7 @@ Partial Public Class UsersController
         Else
             ' Every report type except CDRegister falls through to the prescription filter set,
             ' including Activity, which has no filter list of its own.
-            If reportType = Enums.ReportType.CDRegister Then
+            If reportType = ReportType.CDRegister Then
                 filterList.Add(New KeyValuePair(Of String, String)("TransactionDate", "Transaction Date"))
                 filterList.Add(New KeyValuePair(Of String, String)("RequisitionNumber", "Requisition no."))
                 ' This is the same combined label as in the CD register column list. Keep the two

@@ -16,6 +16,7 @@ Namespace Controllers
             Filter
             Sort
 
+            ColumnList
         End Enum
 
     End Class

@@ -112,9 +112,9 @@ Partial Public Class UsersController
                             End If
 
                             If Not IsNothing(NewUser.DefaultBookinPrescriptionType) Then
-                                ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(NewUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, False, 0), "PrescriptionTypeID", "Description", NewUser.DefaultBookinPrescriptionType.PrescriptionTypeID)
+                                ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(NewUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, 0), "PrescriptionTypeID", "Description", NewUser.DefaultBookinPrescriptionType.PrescriptionTypeID)
                             Else
-                                ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(NewUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, False, 0), "PrescriptionTypeID", "Description")
+                                ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(NewUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, 0), "PrescriptionTypeID", "Description")
                             End If
 
                             If Not IsNothing(NewUser.DefaultBookinWard) Then

@@ -58,9 +58,9 @@ Namespace Controllers
                     ViewBag.printers = New SelectList(context.GetPrintersForUser(id, -1, -1), "PrinterID", "Description")
                 End If
                 If Not IsNothing(eduser.DefaultBookinPrescriptionType) Then
-                    ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, False, 0), "PrescriptionTypeID", "Description", eduser.DefaultBookinPrescriptionType.PrescriptionTypeID)
+                    ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, 0), "PrescriptionTypeID", "Description", eduser.DefaultBookinPrescriptionType.PrescriptionTypeID)
                 Else
-                    ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.BookIn, False, 0), "PrescriptionTypeID", "Description")
+                    ViewBag.types = New SelectList(context.getPrescriptionTypeListForUser(id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, 0), "PrescriptionTypeID", "Description")
                 End If
 
                 If Not IsNothing(eduser.DefaultBookinWard) Then

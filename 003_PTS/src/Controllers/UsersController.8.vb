@@ -50,7 +50,7 @@ Partial Public Class UsersController
             ViewBag.SortDirections = New SelectList(sortDirections, "key", "value")
 
             ' prescription types
-            Dim presTypes = context.GetPrescriptionTypesForUser(userId, 1, False).Select(Function(a) New KeyValuePair(Of Integer, String)(a.PrescriptionTypeID, a.Description)).ToList.OrderBy(Function(o) o.Value).ToList
+            Dim presTypes = context.getPrescriptionTypeListForUser(userId, 1, False).Select(Function(a) New KeyValuePair(Of Integer, String)(a.PrescriptionTypeID, a.Description)).ToList.OrderBy(Function(o) o.Value).ToList
             ViewBag.PresTypes = New MultiSelectList(presTypes, "key", "value")
 
             ' wards
@@ -120,19 +120,19 @@ Partial Public Class UsersController
 
             ' error notes
             Dim errorNotes = New MultiSelectList((From n As Note In context.GetNotesForUser(userId, True)
-                                                  Where n.NoteType = PTSModels.Note.NoteTypes.Error Or n.NoteType = PTSModels.Note.NoteTypes.DataEntry Or n.NoteType = PTSModels.Note.NoteTypes.Allocation
+                                                  Where n.NoteType = PTSModels.Note.NoteTypes.ErrorOnly Or n.NoteType = PTSModels.Note.NoteTypes.ErrorOnly Or n.NoteType = PTSModels.Note.NoteTypes.Other
                                                   Order By n.AbbreviatedText), "NoteID", "AbbreviatedText")
             ViewBag.ErrorNotes = errorNotes
 
             ' suspend notes
             Dim suspendNotes = New MultiSelectList((From n As Note In context.GetNotesForUser(userId, True)
-                                                    Where n.NoteType = PTSModels.Note.NoteTypes.Allocation Or n.NoteType = PTSModels.Note.NoteTypes.Suspend
+                                                    Where n.NoteType = PTSModels.Note.NoteTypes.Other Or n.NoteType = PTSModels.Note.NoteTypes.Suspension
                                                     Order By n.AbbreviatedText), "NoteID", "AbbreviatedText")
             ViewBag.SuspendNotes = suspendNotes
 
             ' cancel notes
             Dim cancelNotes = New MultiSelectList((From n As Note In context.GetNotesForUser(userId, True)
-                                                   Where n.NoteType = PTSModels.Note.NoteTypes.DataEntry Or n.NoteType = PTSModels.Note.NoteTypes.None
+                                                   Where n.NoteType = PTSModels.Note.NoteTypes.ErrorOnly Or n.NoteType = PTSModels.Note.NoteTypes.Other
                                                    Order By n.AbbreviatedText), "NoteID", "AbbreviatedText")
             ViewBag.CancelNotes = cancelNotes
 

@@ -143,7 +143,7 @@ Partial Public Class UsersController
                         If UserTemplate = 0 Then
                             sourceUser = allUserTemplates.Where(Function(u) u.Id = ptsuser.Id).FirstOrDefault
                         Else
-                            sourceUser = allUserTemplates.Where(Function(u) u.Roles.Select(Function(r) r.Role.Name).Contains(UserTemplate)).FirstOrDefault
+                            sourceUser = allUserTemplates.Where(Function(u) u.JobRoleID = UserTemplate).FirstOrDefault
                         End If
 
                         For Each userview In sourceUser.UserViews
@@ -211,7 +211,7 @@ Partial Public Class UsersController
                         If UserTemplate = 0 Then
                             sourceUser = allUserTemplates.Where(Function(u) u.Id = ptsuser.Id).FirstOrDefault
                         Else
-                            sourceUser = allUserTemplates.Where(Function(u) u.Roles.Select(Function(r) r.Role.Name).Contains(UserTemplate)).FirstOrDefault
+                            sourceUser = allUserTemplates.Where(Function(u) u.JobRoleID = UserTemplate).FirstOrDefault
                         End If
 
                         For Each claim In sourceUser.Claims

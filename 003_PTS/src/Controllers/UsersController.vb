@@ -58,7 +58,7 @@ Partial Public Class UsersController
             Next
 
             'create user views
-            For Each view In defaultusertemplate.UserViews
+            For Each view As PTSModels.UserView In defaultusertemplate.UserViews
                 userdetail.UserViews.Add(New UserView With {.IsDefault = view.IsDefault, .PTSUserID = userdetail.Id, .TabIndex = view.TabIndex, .HomepageTabID = view.HomepageTabID})
             Next
 
@@ -95,9 +95,9 @@ Partial Public Class UsersController
                 End If
                 'reset default prescription type combo
                 If Not IsNothing(userdetail.DefaultBookinPrescriptionType) Then
-                    ViewBag.types = New SelectList(db.getPrescriptionTypeListForUser(userdetail.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.RoleMember, False, 0), "PrescriptionTypeID", "Description", userdetail.DefaultBookinPrescriptionType.PrescriptionTypeID)
+                    ViewBag.types = New SelectList(db.getPrescriptionTypeListForUser(userdetail.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, False, 0), "PrescriptionTypeID", "Description", userdetail.DefaultBookinPrescriptionType.PrescriptionTypeID)
                 Else
-                    ViewBag.types = New SelectList(db.getPrescriptionTypeListForUser(userdetail.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.RoleMember, False, 0), "PrescriptionTypeID", "Description")
+                    ViewBag.types = New SelectList(db.getPrescriptionTypeListForUser(userdetail.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, False, 0), "PrescriptionTypeID", "Description")
                 End If
                 'reset default ward combo
                 If Not IsNothing(userdetail.DefaultBookinWard) Then

@@ -27,10 +27,10 @@ Namespace Controllers
                     ' identifier.
                     If ptDisabled = "LOCAL" Then
                         ViewBag.patientIdDescription = ctx.GetAppSetting("LOCALID")
-                        ViewBag.patientList = PatientLookup.GetActiveInpatientsOnWard(item.Ward.EPrescribingID, PatientLookup.PatientIdTypes.LocalHospitalNumber, patsError)
+                        ViewBag.patientList = PatientLookup.GetActiveInpatientsOnWard(item.Ward.EPrescribingID, PatientLookup.PatientIdTypes.Local, patsError)
                     Else
                         ViewBag.patientIdDescription = ctx.GetAppSetting("NATIONALID")
-                        ViewBag.patientList = PatientLookup.GetActiveInpatientsOnWard(item.Ward.EPrescribingID, PatientLookup.PatientIdTypes.NhsNumber, patsError)
+                        ViewBag.patientList = PatientLookup.GetActiveInpatientsOnWard(item.Ward.EPrescribingID, PatientLookup.PatientIdTypes.National, patsError)
                     End If
 
                     ' The lookup can report a failure through patsError without throwing; it is
@@ -53,7 +53,7 @@ Namespace Controllers
                     .NoOfPatientDoses = Nothing,
                     .NoOfStockDoses = Nothing,
                     .TransactionDate = Date.Now,
-                    .TransactionType = WardStockTransaction.TypeOfTransaction.WardAdministration,
+                    .TransactionType = WardStockTransaction.TypeOfTransaction.AdministerWardStock,
                     .WardStockItemID = WardStockItemID,
                     .WardStockItem = item
                 }

@@ -186,12 +186,12 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.AmendAmounts, WardStockTransaction.TypeOfTransaction.DestroyWardStock, WardStockTransaction.TypeOfTransaction.AdministerToPatient, WardStockTransaction.TypeOfTransaction.RemoveFromWardStock
+                        Case WardStockTransaction.TypeOfTransaction.AmendWardStock, WardStockTransaction.TypeOfTransaction.DestroyWardStock, WardStockTransaction.TypeOfTransaction.AdministerPatientStock, WardStockTransaction.TypeOfTransaction.RemoveWardStock
                             'validate Stock Levels (if necessary)
                             If WardStockTransaction.NoOfStockDoses = 0 Then
                                 ' Only AmendAmounts may record zero stock doses. Every other
                                 ' ward-stock movement must move at least one dose.
-                                If Not WardStockTransaction.TransactionType = WardStockTransaction.TypeOfTransaction.AmendAmounts Then
+                                If Not WardStockTransaction.TransactionType = WardStockTransaction.TypeOfTransaction.AmendWardStock Then
                                     Return Json(New With {.success = False, .message = "No. Of Stock Doses cannot be 0."}, JsonRequestBehavior.AllowGet)
                                 End If
                             End If
@@ -204,7 +204,7 @@ Partial Public Class WardStockController
 
                             ' Only AdministerToPatient keeps patient details. Other ward-stock
                             ' movements are stored without a patient.
-                            If Not WardStockTransaction.TransactionType = WardStockTransaction.TypeOfTransaction.AdministerToPatient Then
+                            If Not WardStockTransaction.TransactionType = WardStockTransaction.TypeOfTransaction.AdministerPatientStock Then
                                 WardStockTransaction.PatientID = ""
                                 WardStockTransaction.PatientName = ""
                             End If
@@ -236,7 +236,7 @@ Partial Public Class WardStockController
                         ' A stock check moves nothing. Its dose fields are set to Nothing, and the
                         ' sums treat Nothing as 0, so this row adds nothing to later running
                         ' totals. WSI totals are left unchanged.
-                        Case WardStockTransaction.TypeOfTransaction.StockCheck
+                        Case WardStockTransaction.TypeOfTransaction.Balance
                             WardStockTransaction.PatientID = ""
                             WardStockTransaction.PatientName = ""
                             ' Nothing rather than 0 marks these fields as not applicable for a
@@ -317,7 +317,7 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.ReceiveStock
+                        Case WardStockTransaction.TypeOfTransaction.ReceiveWardStock
                             ' A stock receipt needs positive doses and a requisition number. This
                             ' is the path that keeps the requisition number on the row.
                             If WardStockTransaction.NoOfStockDoses.GetValueOrDefault <= 0 Or WardStockTransaction.RequisitionNumber = "" Then
@@ -353,7 +353,7 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.RecordAmendments
+                        Case WardStockTransaction.TypeOfTransaction.AmendWardStock
                             ' Recorded amendments also require a supplier. The dose count must be
                             ' positive, and it is added to the ward total as given.
                             If WardStockTransaction.NoOfStockDoses.GetValueOrDefault <= 0 Or WardStockTransaction.RequisitionNumber = "" Or WardStockTransaction.Supplier = "" Then
@@ -383,7 +383,7 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.ReturnStock
+                        Case WardStockTransaction.TypeOfTransaction.ReceiveFromWard
                             ' A return needs positive stock doses and a ward, where zero counts as
                             ' no ward. The doses are added to the ward total as given.
                             If WardStockTransaction.NoOfStockDoses > 0 Then
@@ -418,7 +418,7 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.AdministerTTO
+                        Case WardStockTransaction.TypeOfTransaction.AdministerTTOStock
                             ' AdministerTTO needs a patient, positive stock doses and a ward. The
                             ' dose count is added to the ward stock total as given.
                             If WardStockTransaction.PatientID <> "" Then

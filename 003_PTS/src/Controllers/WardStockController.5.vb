@@ -176,7 +176,7 @@ Namespace Controllers
                     If q <> "" Then
                         ' Patients(0) throws when the list is empty, and the catch then returns
                         ' Nothing.
-                        Dim pt As PatientViewModel = PatientLookup.GetPatientDetails(q, IIf(db.GetAppSetting("CDPATID") = "LOCAL", PatientLookup.PatientIdTypes.UserPatientId, PatientLookup.PatientIdTypes.NationalId), Nothing, ConfigurationManager.ConnectionStrings("DefaultConnection").ConnectionString).Patients(0)
+                        Dim pt As PatientViewModel = PatientLookup.GetPatientDetails(q, IIf(db.GetAppSetting("CDPATID") = "LOCAL", PatientLookup.PatientIdTypes.Local, PatientLookup.PatientIdTypes.National), Nothing, ConfigurationManager.ConnectionStrings("DefaultConnection").ConnectionString).Patients(0)
                         If Not IsNothing(pt) Then
                             ' A patient named "Not Found" is treated as no match.
                             If pt.Forename = "Not" And pt.FamilyName = "Found" Then

@@ -133,7 +133,7 @@ Namespace Controllers
                                 .ReasonNotes = "",
                                 .WardStockItemID = wsid,
                                 .TransactionDate = DateTime.Now,
-                                .TransactionType = WardStockTransaction.TypeOfTransaction.CheckBalance,
+                                .TransactionType = WardStockTransaction.TypeOfTransaction.Balance,
                                 .WitnessID = recipientID
                             }
 

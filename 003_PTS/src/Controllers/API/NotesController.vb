@@ -333,7 +333,7 @@ Namespace Controllers.API
                                 'Check Prescription is in correct state and correct status
                                 Select Case nt
                                     Case Note.NoteTypes.Cancellation,
-                                        Note.NoteTypes.EmergencyCancellation
+                                        Note.NoteTypes.Cancellation
 
                                         'Can assume when checking to cancel a drug that had been cancelled or completed prior to this note that all events have
                                         ' been lodged prior to this note, otherwise the cancel would not have been possible.
@@ -353,10 +353,10 @@ Namespace Controllers.API
                                                     punch = p.PrescriptionNotes.Select(Function(n) n).OrderByDescending(Function(a) a.DateRecorded).Take(1).FirstOrDefault()
 
                                                     If Not IsNothing(punch) Then
-                                                        If punch.Note.NoteType = Note.NoteTypes.EmergencySuspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
+                                                        If punch.Note.NoteType = Note.NoteTypes.Suspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
                                                             If Not IsNothing(p.Events) Then
                                                                 If Not IsNothing(p.Events.Where(Function(e) e.Started > punch.DateRecorded).FirstOrDefault()) Then
-                                                                    p.Status = Prescription.PrescriptionStatus.Started
+                                                                    p.Status = Prescription.PrescriptionStatus.Incomplete
                                                                 Else
                                                                     p.Status = Prescription.PrescriptionStatus.Suspended
                                                                 End If
@@ -364,17 +364,17 @@ Namespace Controllers.API
                                                                 p.Status = Prescription.PrescriptionStatus.Pending
                                                             End If
                                                         Else
-                                                            p.Status = Prescription.PrescriptionStatus.Started
+                                                            p.Status = Prescription.PrescriptionStatus.Incomplete
                                                         End If
                                                     Else
-                                                        p.Status = Prescription.PrescriptionStatus.Started
+                                                        p.Status = Prescription.PrescriptionStatus.Incomplete
                                                     End If
                                                 End If
                                             End If
 
                                         ElseIf dRecorded > p.Completed Then
                                             If Not IsNothing(p.Completed) Then
-                                                p.Status = Prescription.PrescriptionStatus.Awaiting_collection_delivery
+                                                p.Status = Prescription.PrescriptionStatus.WaitingForCollection
                                             End If
                                             If Not IsNothing(p.Collected) Then
                                                 p.Status = Prescription.PrescriptionStatus.Collected
@@ -386,14 +386,14 @@ Namespace Controllers.API
                                         db.Entry(p).State = EntityState.Modified
 
                                     Case Note.NoteTypes.Suspension,
-                                        Note.NoteTypes.EmergencySuspension
+                                        Note.NoteTypes.Suspension
                                         Dim d As Date = prNote.DateRecorded
 
                                         p = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
 
                                         If sd > 0 And Not p.FixedCompletionTime Then
                                             Dim evTime As [Event] = If(Not IsNothing(p.Events), p.Events.Where(Function(ev) ev.Started > d).FirstOrDefault, Nothing)
-                                            Dim pnTime As PrescriptionNote = If(Not IsNothing(p.PrescriptionNotes), p.PrescriptionNotes.Where(Function(pn) pn.DateRecorded > d And (pn.Note.NoteType = Note.NoteTypes.EmergencySuspension Or pn.Note.NoteType = Note.NoteTypes.Suspension)).FirstOrDefault, Nothing)
+                                            Dim pnTime As PrescriptionNote = If(Not IsNothing(p.PrescriptionNotes), p.PrescriptionNotes.Where(Function(pn) pn.DateRecorded > d And (pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Suspension)).FirstOrDefault, Nothing)
                                             If IsNothing(evTime) And IsNothing(pnTime) Then
                                                 'Do Nothing as the suspensions that need to be reversed have already completed
                                                 sd = sd
@@ -418,12 +418,12 @@ Namespace Controllers.API
 
 
                                             If Not IsNothing(punch) Then
-                                                If punch.Note.NoteType = Note.NoteTypes.Cancellation Or punch.Note.NoteType = Note.NoteTypes.EmergencyCancellation Then
+                                                If punch.Note.NoteType = Note.NoteTypes.Cancellation Or punch.Note.NoteType = Note.NoteTypes.Cancellation Then
                                                     p.Status = Prescription.PrescriptionStatus.Cancelled
-                                                ElseIf punch.Note.NoteType = Note.NoteTypes.EmergencySuspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
+                                                ElseIf punch.Note.NoteType = Note.NoteTypes.Suspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
                                                     If Not IsNothing(p.Events) Then
                                                         If Not IsNothing(p.Events.Where(Function(e) e.Started > punch.DateRecorded).FirstOrDefault()) Then
-                                                            p.Status = Prescription.PrescriptionStatus.Started
+                                                            p.Status = Prescription.PrescriptionStatus.Incomplete
                                                         Else
                                                             p.Status = Prescription.PrescriptionStatus.Suspended
                                                         End If
@@ -432,12 +432,12 @@ Namespace Controllers.API
                                                     End If
                                                 Else
                                                     If Not IsNothing(p.Started) Then
-                                                        p.Status = Prescription.PrescriptionStatus.Started
+                                                        p.Status = Prescription.PrescriptionStatus.Incomplete
                                                     Else
                                                         p.Status = Prescription.PrescriptionStatus.Pending
                                                     End If
                                                     If Not IsNothing(p.Completed) Then
-                                                        p.Status = Prescription.PrescriptionStatus.Awaiting_collection_delivery
+                                                        p.Status = Prescription.PrescriptionStatus.WaitingForCollection
                                                     End If
                                                     If Not IsNothing(p.Collected) Then
                                                         p.Status = Prescription.PrescriptionStatus.Collected
@@ -448,12 +448,12 @@ Namespace Controllers.API
                                                 End If
                                             Else
                                                 If Not IsNothing(p.Started) Then
-                                                    p.Status = Prescription.PrescriptionStatus.Started
+                                                    p.Status = Prescription.PrescriptionStatus.Incomplete
                                                 Else
                                                     p.Status = Prescription.PrescriptionStatus.Pending
                                                 End If
                                                 If Not IsNothing(p.Completed) Then
-                                                    p.Status = Prescription.PrescriptionStatus.Awaiting_collection_delivery
+                                                    p.Status = Prescription.PrescriptionStatus.WaitingForCollection
                                                 End If
                                                 If Not IsNothing(p.Collected) Then
                                                     p.Status = Prescription.PrescriptionStatus.Collected
@@ -464,12 +464,12 @@ Namespace Controllers.API
                                             End If
                                         Else
                                             If Not IsNothing(p.Started) Then
-                                                p.Status = Prescription.PrescriptionStatus.Started
+                                                p.Status = Prescription.PrescriptionStatus.Incomplete
                                             Else
                                                 p.Status = Prescription.PrescriptionStatus.Pending
                                             End If
                                             If Not IsNothing(p.Completed) Then
-                                                p.Status = Prescription.PrescriptionStatus.Awaiting_collection_delivery
+                                                p.Status = Prescription.PrescriptionStatus.WaitingForCollection
                                             End If
                                             If Not IsNothing(p.Collected) Then
                                                 p.Status = Prescription.PrescriptionStatus.Collected
@@ -554,8 +554,8 @@ Namespace Controllers.API
             Using db As New ApplicationDbContext
                 Dim lst As New List(Of Note)
                 Dim prescriptions As IEnumerable(Of SimplePrescriptionAPI)
-                If status = PrescriptionTypeNote.SendTriggers.Added Then
-                    prescriptions = db.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.Awaiting_collection, "")
+                If status = PrescriptionTypeNote.SendTriggers.Creation Then
+                    prescriptions = db.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.WaitingForCollection, "")
                 Else
                     Dim u As PTSUser = db.GetUserDetailsFromBarcode(userId, False)
                     If IsNothing(u) Then
@@ -564,7 +564,7 @@ Namespace Controllers.API
                     If IsNothing(u) Then
                         prescriptions = Nothing
                     Else
-                        prescriptions = db.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.Awaiting_delivery, u.Id)
+                        prescriptions = db.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.WaitingForDelivery, u.Id)
 
                     End If
                 End If
@@ -638,8 +638,8 @@ Namespace Controllers.API
             End Select
 
 
-            If note.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Or note.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Sent Or
-                note.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Or note.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Sent Then
+            If note.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Or note.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Sent Or
+                note.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Or note.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Sent Then
                 Return New PTSAPIResponse With {
                     .Prescription = Nothing,
                     .ResponseScannerText = DisplayResources.InvalidNoteScanner,
@@ -767,7 +767,7 @@ Namespace Controllers.API
                     End If
 
                 End If
-            ElseIf recordedNote.NoteType = Note.NoteTypes.UnnaturalDischarge Then
+            ElseIf recordedNote.NoteType = Note.NoteTypes.Other Then
                 'Special case as UD notes can be made against a medication with no activity yet record so just need to
                 'check if user has permission to do this as a generic note
                 Return New PTSAPIResponse With {
@@ -854,7 +854,7 @@ Namespace Controllers.API
                     If msg.Contains("|") Then msg = msg.Replace("|", pr.SignatureUser.Name)
                     If Not IsNothing(pr) Then
 
-                        If pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Then
+                        If pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Then
                             'Only one patient so handle that message
                             If Not IsNothing(pr.Prescription.Patients) Then
                                 If pr.Prescription.Patients.Count = 1 Then
@@ -870,28 +870,28 @@ Namespace Controllers.API
 
                                         End If
                                     Else
-                                        pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                        pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                     End If
                                 End If
                             Else
-                                pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                             End If
                             Dim n As New PTSAPIResponse With {
                               .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(pr.PrescriptionID, "", False), "", True, "", False, False),
                                     .ResponseScannerText = "",
                                     .ResponseText = pr.PatientTextMessageStatus,
-                                    .WasError = IIf(pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Delivered Or
-                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Seen Or
-                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Processed Or
-                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged Or
-                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.Unconfirmed Or
-                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.FailedConfirmation, True, False)
+                                    .WasError = IIf(pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidNumber Or
+                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidEMail Or
+                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedProviderError Or
+                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress Or
+                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError Or
+                                    pr.PatientTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedOtherError, True, False)
                                 }
 
                             HomepageHub.MessageStatusChanged(n)
                         End If
 
-                        If pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Then
+                        If pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Then
                             'Handle text messages to the ward messanging list
                             Dim s As List(Of PTSUser) = db.GetWardMessagingRecipients(pr.Prescription.CurrentWardId)
                             Dim c As Integer = 0
@@ -919,7 +919,7 @@ Namespace Controllers.API
                                 Next
 
                                 If c = 0 And e = 0 Then
-                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                 ElseIf c > 0 And e = 0 Then
                                     pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.Sent
                                 ElseIf e > 0 And c = 0 Then
@@ -928,25 +928,25 @@ Namespace Controllers.API
                                     pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.Sent
                                 End If
                             Else
-                                pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                             End If
 
                             Dim n As New PTSAPIResponse With {
                                .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(pr.PrescriptionID, "", False), "", True, "", False, False),
                                     .ResponseScannerText = "",
                                     .ResponseText = pr.WardTextMessageStatus,
-                                    .WasError = IIf(pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.Delivered Or
-                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.Seen Or
-                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.Processed Or
-                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged Or
-                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.Unconfirmed Or
-                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.FailedConfirmation, True, False)
+                                    .WasError = IIf(pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidNumber Or
+                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidEMail Or
+                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedProviderError Or
+                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress Or
+                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError Or
+                                    pr.WardTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedOtherError, True, False)
                                 }
 
                             HomepageHub.MessageStatusChanged(n)
                         End If
 
-                        If pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Then
+                        If pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Then
                             'Only one patient so handle that message
                             If Not IsNothing(pr.Prescription.Patients) Then
                                 If pr.Prescription.Patients.Count = 1 Then
@@ -954,28 +954,28 @@ Namespace Controllers.API
                                     If Not IsNothing(pr.Prescription.Patients.First.EMail) Then
                                         pr.PatientEMailMessageStatus = Messaging.SendEMail(pr.Prescription.Patients.First.EMail, String.Concat(DisplayResources.Message, phn), msg)
                                     Else
-                                        pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                        pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                     End If
                                 End If
                             Else
-                                pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                             End If
                             Dim n As New PTSAPIResponse With {
                             .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(pr.PrescriptionID, "", False), "", True, "", False, False),
                                     .ResponseScannerText = "",
                                     .ResponseText = pr.PatientEMailMessageStatus,
-                                    .WasError = IIf(pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Delivered Or
-                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Seen Or
-                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Processed Or
-                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged Or
-                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Unconfirmed Or
-                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.FailedConfirmation, True, False)
+                                    .WasError = IIf(pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidNumber Or
+                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidEMail Or
+                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedProviderError Or
+                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress Or
+                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError Or
+                                    pr.PatientEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedOtherError, True, False)
                             }
 
                             HomepageHub.MessageStatusChanged(n)
                         End If
 
-                        If pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Then
+                        If pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Then
                             Dim subject As String = ""
                             If Not IsNothing(pr.Prescription.Patients) Then
                                 If pr.Prescription.Patients.Count = 1 Then
@@ -988,10 +988,10 @@ Namespace Controllers.API
                                         End If
                                     End If
                                 Else
-                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                 End If
                             Else
-                                pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                             End If
 
                             If subject <> "" Then
@@ -1012,7 +1012,7 @@ Namespace Controllers.API
                                     Next
 
                                     If c = 0 And e = 0 Then
-                                        pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                        pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                     ElseIf c > 0 And e = 0 Then
                                         pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Sent
                                     ElseIf e > 0 And c = 0 Then
@@ -1021,19 +1021,19 @@ Namespace Controllers.API
                                         pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Sent
                                     End If
                                 Else
-                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                 End If
 
                                 Dim n As New PTSAPIResponse With {
                         .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(pr.PrescriptionID, "", False), "", True, "", False, False),
                                     .ResponseScannerText = "",
                                     .ResponseText = pr.WardEMailMessageStatus,
-                                    .WasError = IIf(pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Delivered Or
-                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Seen Or
-                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Processed Or
-                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged Or
-                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Unconfirmed Or
-                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.FailedConfirmation, True, False)
+                                    .WasError = IIf(pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidNumber Or
+                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidEMail Or
+                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedProviderError Or
+                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress Or
+                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError Or
+                                    pr.WardEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedOtherError, True, False)
                                 }
 
                                 HomepageHub.MessageStatusChanged(n)
@@ -1041,7 +1041,7 @@ Namespace Controllers.API
                         End If
 
 
-                        If pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Then
+                        If pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Then
                             'Handle text messages to the Dispensary Staff messanging list
                             Dim s As List(Of PTSUser) = db.GetDispensaryMessagingRecipients(pr.Prescription.DispensaryId)
                             Dim c As Integer = 0
@@ -1067,7 +1067,7 @@ Namespace Controllers.API
                                             e += 1
                                         End If
                                         If c = 0 And e = 0 Then
-                                            pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                            pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                         ElseIf c > 0 And e = 0 Then
                                             pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.Sent
                                         ElseIf e > 0 And c = 0 Then
@@ -1078,25 +1078,25 @@ Namespace Controllers.API
                                     End If
                                 Next
                             Else
-                                pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                             End If
 
                             Dim n As New PTSAPIResponse With {
                             .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(pr.PrescriptionID, "", False), "", True, "", False, False),
                                     .ResponseScannerText = "",
                                     .ResponseText = pr.DispensaryTextMessageStatus,
-                                    .WasError = IIf(pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.Delivered Or
-                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.Seen Or
-                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.Processed Or
-                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged Or
-                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.Unconfirmed Or
-                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.FailedConfirmation, True, False)
+                                    .WasError = IIf(pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidNumber Or
+                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidEMail Or
+                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedProviderError Or
+                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress Or
+                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError Or
+                                    pr.DispensaryTextMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedOtherError, True, False)
                                 }
 
                             HomepageHub.MessageStatusChanged(n)
 
                         End If
-                        If pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.ReadyToProcess Then
+                        If pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Pending Then
                             'Handle e-mail messages to the Dispensary staff messanging list
                             Dim s As List(Of PTSUser) = db.GetDispensaryMessagingRecipients(pr.Prescription.DispensaryId)
                             Dim c As Integer = 0
@@ -1116,7 +1116,7 @@ Namespace Controllers.API
                                             es = retval
                                         End If
                                         If c = 0 And e = 0 Then
-                                            pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                            pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                                         ElseIf c > 0 And e = 0 Then
                                             pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Sent
                                         ElseIf e > 0 And c = 0 Then
@@ -1127,19 +1127,19 @@ Namespace Controllers.API
                                     End If
                                 Next
                             Else
-                                pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged
+                                pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress
                             End If
 
                             Dim n As New PTSAPIResponse With {
                             .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(pr.PrescriptionID, "", False), "", True, "", False, False),
                                     .ResponseScannerText = "",
                                     .ResponseText = pr.DispensaryEMailMessageStatus,
-                                    .WasError = IIf(pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Delivered Or
-                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Seen Or
-                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Processed Or
-                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.NotMessaged Or
-                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.Unconfirmed Or
-                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.FailedConfirmation, True, False)
+                                    .WasError = IIf(pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidNumber Or
+                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedInvalidEMail Or
+                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedProviderError Or
+                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedNoAddress Or
+                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError Or
+                                    pr.DispensaryEMailMessageStatus = PrescriptionNote.NoteMessageStatus.SendFailedOtherError, True, False)
                                 }
 
                             HomepageHub.MessageStatusChanged(n)
@@ -1147,7 +1147,7 @@ Namespace Controllers.API
                         End If
 
                         If pr.Note.NoteType = Note.NoteTypes.Cancellation Or
-                            pr.Note.NoteType = Note.NoteTypes.EmergencyCancellation Then
+                            pr.Note.NoteType = Note.NoteTypes.Cancellation Then
                             'Cancel the Prescription
                             Dim el As New EventsController
                             Dim UserBarcode As String = db.GetBarcodeForUser(pr.RecordedByID)
@@ -1159,11 +1159,11 @@ Namespace Controllers.API
                                 .targetType = TargetTypes.Prescription,
                                 .userBarcode = UserBarcode
                             })
-                        ElseIf pr.Note.NoteType = Note.NoteTypes.EmergencySuspension Or
+                        ElseIf pr.Note.NoteType = Note.NoteTypes.Suspension Or
                             pr.Note.NoteType = Note.NoteTypes.Suspension Then
                             'Suspend the Prescription
                             If pr.Prescription.Status = Prescription.PrescriptionStatus.Pending Or
-                                pr.Prescription.Status = Prescription.PrescriptionStatus.Started Or
+                                pr.Prescription.Status = Prescription.PrescriptionStatus.Incomplete Or
                                 pr.Prescription.Status = Prescription.PrescriptionStatus.Suspended Then
                                 Dim el As New EventsController
                                 Dim UserBarcode As String = db.GetBarcodeForUser(pr.RecordedByID)
@@ -1209,9 +1209,9 @@ Namespace Controllers.API
 
             Using db As New ApplicationDbContext
                 If userId <> "" Then
-                    Return db.GetNotesByType(noteType, minStatus, db.Users.Where(Function(u) u.Id = userId).Select(Function(u) u.JobRoleID).FirstOrDefault(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.AsList, whichMenu)
+                    Return db.GetNotesByType(noteType, minStatus, db.Users.Where(Function(u) u.Id = userId).Select(Function(u) u.JobRoleID).FirstOrDefault(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, whichMenu)
                 Else
-                    Return db.GetNotesByType(noteType, minStatus, 0, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.AsList, Note.MenuShown.All)
+                    Return db.GetNotesByType(noteType, minStatus, 0, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, Note.MenuShown.All)
                 End If
             End Using
 

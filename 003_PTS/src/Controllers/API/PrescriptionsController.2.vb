@@ -83,7 +83,7 @@ Namespace Controllers.API
             End Using
         End Function
         <Route("api/prescriptions/GetWardDetailsFromEPrescribingID")>
-        <EnableCors(origins:="*", headers:="*", methods:="*")>
+        <EnableCors("*", "*", "*")>
         Public Function GetWardDetailsFromEPrescribingID(ByVal id As String) As Ward
             Using db As New ApplicationDbContext
                 db.Configuration.ProxyCreationEnabled = False
@@ -182,7 +182,7 @@ Namespace Controllers.API
         ''' <param name="id">The patient id (nhs or local)</param>
         ''' <param name="admissionDate">The inpatient episode (containing the location when inpatient prescriptions are required</param>
         ''' <returns>Collection of associated prescriptions</returns>
-        <ApiExplorerSettings(IgnoreApi:=True), EnableCors(origins:="*", headers:="*", methods:="*")>
+        <ApiExplorerSettings(IgnoreApi:=True), EnableCors("*", "*", "*")>
         Public Function GetPrecriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
             Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", "YOUR_ADMIN_PASSWORD", admissionDate)
         End Function
@@ -193,7 +193,7 @@ Namespace Controllers.API
         ''' <param name="id">The patient id (nhs or local)</param>
         ''' <param name="admissionDate">The inpatient episode (containing the location when inpatient prescriptions are required</param>
         ''' <returns>Collection of associated prescriptions</returns>
-        <ApiExplorerSettings(IgnoreApi:=True), EnableCors(origins:="*", headers:="*", methods:="*")>
+        <ApiExplorerSettings(IgnoreApi:=True), EnableCors("*", "*", "*")>
         Public Function GetPrescriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
             Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", "YOUR_ADMIN_PASSWORD", admissionDate)
         End Function

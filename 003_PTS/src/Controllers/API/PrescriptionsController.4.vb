@@ -15,7 +15,7 @@ Namespace Controllers.API
         Inherits System.Web.Http.ApiController
 
         ' POST: api/Prescriptions
-        <EnableCors(origins:="*", headers:="*", methods:="*")>
+        <EnableCors("*", "*", "*")>
         <ApiExplorerSettings(IgnoreApi:=True)>
         Function PostPrescription(prescription As PTSModels.Prescription,
                                   Optional start As Boolean? = Nothing,
@@ -376,11 +376,11 @@ Namespace Controllers.API
                         If IsNothing(start) Then
                             'set start state from the prescription type
                             Select Case .PrescriptionType.EPrescribeStartType
-                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.Open
+                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
                                     start = True
-                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.Dispensary
+                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
                                     start = .Dispensary.IsOpen
-                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.Closed
+                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.Never
                                     start = False
                             End Select
                         End If
@@ -423,7 +423,7 @@ Namespace Controllers.API
                             Else
                                 .Started = prescription.Started
                             End If
-                            .Status = PTSModels.Prescription.PrescriptionStatus.Waiting
+                            .Status = PTSModels.Prescription.PrescriptionStatus.Pending
                             If prescriptionDetails.TargetCompletionTime <> DateAdd(DateInterval.Minute, .PrescriptionType.TargetCompletionMins, .Requested) And Not prescriptionDetails.PrescriptionType.isRegimen Then
                                 .FixedCompletionTime = True
                             Else
@@ -457,7 +457,7 @@ Namespace Controllers.API
                             End If
 
                         Else
-                            .Status = PTSModels.Prescription.PrescriptionStatus.Waiting_start
+                            .Status = PTSModels.Prescription.PrescriptionStatus.Pending
                         End If
                         .TargetDeliveryTime = prescription.TargetDeliveryTime
 
@@ -473,11 +473,11 @@ Namespace Controllers.API
                             For Each _patient In prescription.Patients
                                 ' default unknown gender if empty
                                 If _patient.Gender = Nothing Then
-                                    _patient.Gender = PTSModels.Patient.Genders.Default_or_Unknown
+                                    _patient.Gender = PTSModels.Patient.Genders.Unknown
                                 End If
                                 ' default unknown title if empty
                                 If _patient.Title = Nothing Then
-                                    _patient.Title = PTSModels.Patient.Titles.Default_or_Unknown
+                                    _patient.Title = PTSModels.Patient.Titles.Unknown
                                 End If
                                 ' Just check options here - service will complain about consistency
                                 Dim _eprPatient As New PTSModels.Patient With {
@@ -703,7 +703,7 @@ Namespace Controllers.API
 
                         ' If an existing prescription is found we merge into it rather than adding a duplicate.
                         If existingPrescrs.Count > 0 Then
-                            If prescriptionDetails.PrescriptionType.ShowDrugs = PTSModels.PrescriptionType.DrugEntry.None Then
+                            If prescriptionDetails.PrescriptionType.ShowDrugs = PTSModels.PrescriptionType.DrugEntry.NoDrug Then
                                 Dim existingPrescr As PTSModels.Prescription = existingPrescrs.Where(Function(p) Not p.ReachedEPrescribeCutoff AndAlso p.PrescriptionTypeId = prescriptionDetails.PrescriptionTypeId).FirstOrDefault
                                 If Not IsNothing(existingPrescr) Then
                                     existingPrescrs.Clear()
@@ -748,9 +748,9 @@ Namespace Controllers.API
                                         prescriptionDetails.Patients(0).NoOfItemsDispensed = If(prescriptionDetails.Patients(0).NoOfItemsDispensed - existingNoOfItemsDispensed < 1, 1, prescriptionDetails.Patients(0).NoOfItemsDispensed - existingNoOfItemsDispensed)
                                     End If
                                     existingPrescrs.Clear()
-                                    If prescriptionDetails.PrescriptionType.EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Closed Then
+                                    If prescriptionDetails.PrescriptionType.EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Never Then
                                         start = False
-                                        prescriptionDetails.Status = PTSModels.Prescription.PrescriptionStatus.Waiting_start
+                                        prescriptionDetails.Status = PTSModels.Prescription.PrescriptionStatus.Pending
                                     End If
                                     _context.Prescriptions.Add(prescriptionDetails)
                                 End If
@@ -1132,7 +1132,7 @@ Namespace Controllers.API
                         Return response
                     End Try
                     Dim existingNotes As List(Of PTSModels.Note) = _context.getNotesForPrescriptionTypeSendTrigger(If(existingPrescrs.Count = 0, prescriptionDetails.PrescriptionTypeId, existingPrescrs(0).PrescriptionTypeId),
-                                                                                                                   If(start, PTSModels.PrescriptionTypeNote.SendTriggers.Waiting, PTSModels.PrescriptionTypeNote.SendTriggers.Waiting_start))
+                                                                                                                   If(start, PTSModels.PrescriptionTypeNote.SendTriggers.Start, PTSModels.PrescriptionTypeNote.SendTriggers.Creation))
 
                     If Not IsNothing(existingNotes) AndAlso existingNotes.Count > 0 Then
                         If Not IsNothing(notes) Then
@@ -1214,7 +1214,7 @@ Namespace Controllers.API
                     End If
                     If start Then
 
-                        If existingPrescrs.Count = 0 OrElse existingPrescrs(0).Status = PTSModels.Prescription.PrescriptionStatus.Waiting_start Then
+                        If existingPrescrs.Count = 0 OrElse existingPrescrs(0).Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
                             Dim therebyEvent As New PTSModels.PTSAPIEvent With {
                                 .activityId = 1,
                                 .dateRecorded = prescriptionDetails.Started,
@@ -1230,8 +1230,8 @@ Namespace Controllers.API
 
                                 Dim _notes As New List(Of PTSModels.PTSAPINote)
 
-                                If existingPrescrs.Count = 0 AndAlso prescriptionDetails.PrescriptionType.EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Closed AndAlso prescriptionDetails.Status = PTSModels.Prescription.PrescriptionStatus.Waiting Then
-                                    existingNotes_13 = _context.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PTSModels.PrescriptionTypeNote.SendTriggers.Waiting)
+                                If existingPrescrs.Count = 0 AndAlso prescriptionDetails.PrescriptionType.EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Never AndAlso prescriptionDetails.Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
+                                    existingNotes_13 = _context.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PTSModels.PrescriptionTypeNote.SendTriggers.Start)
 
                                     If Not IsNothing(existingNotes_13) Then
                                         For Each _note In existingNotes_13
@@ -1251,7 +1251,7 @@ Namespace Controllers.API
                                 End If
 
                                 eventController.ChangePrescriptionStatus(CType(therebyEvent.targetId, Integer),
-                                                                         PTSModels.Prescription.PrescriptionStatus.Waiting,
+                                                                         PTSModels.Prescription.PrescriptionStatus.Pending,
                                                                          therebyEvent.userBarcode,
                                                                          therebyEvent.dateRecorded,
                                                                          _notes,
@@ -1266,12 +1266,12 @@ Namespace Controllers.API
                     If Not IsNothing(notes) AndAlso existingPrescrs.Count = 0 Then
                         For Each nt In notes
                             Dim suspendNote As PTSModels.Note = _context.GetNote(nt.NoteId)
-                            If suspendNote.NoteType = PTSModels.Note.NoteTypes.Suspended_Note Then
+                            If suspendNote.NoteType = PTSModels.Note.NoteTypes.Suspension Then
 
                                 eventController.ChangePrescriptionStatus(prescriptionDetails.PrescriptionID,
                                                                          PTSModels.Prescription.PrescriptionStatus.Suspended,
                                                                          _context.GetBarcodeForUser(prescriptionDetails.StartedBy),
-                                                                         DateAdd(DateInterval.Second, 1, prescriptionDetails.Started),
+                                                                         DateAdd(DateInterval.Second, 1, prescriptionDetails.Started.Value),
                                                                          Nothing,
                                                                          True,
                                                                          True,
@@ -1305,7 +1305,7 @@ Namespace Controllers.API
                     Dim prescrForRepeatCheck As PTSModels.Prescription = If(existingPrescrs.Count = 0, prescriptionDetails, existingPrescrs(0))
                     Try
                         If prescrForRepeatCheck.RepeatDate.HasValue Then
-                            Dim _startRepeatNote As PTSModels.Note = _context.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.StartRepeatNote)
+                            Dim _startRepeatNote As PTSModels.Note = _context.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSREPEAT)
 
                             If IsNothing(prescrForRepeatCheck.PrescriptionNotes) OrElse prescrForRepeatCheck.PrescriptionNotes.Where(Function(pn) pn.NoteID = _startRepeatNote.NoteID).Count = 0 Then
                                 noteController.PostNote(New PTSModels.PTSAPINote With {.dateRecorded = DateTime.Now, .NoteId = _startRepeatNote.NoteID, .targetId = prescrForRepeatCheck.PrescriptionID, .targetType = PTSModels.TargetTypes.prescription, .userBarcode = prescriptionDetails.RequestedByUser.UserName, .Text = _startRepeatNote.AbbreviatedText.Replace("{0}", prescrForRepeatCheck.RepeatDate.Value.ToString("dd/MM/yyyy"))})
@@ -1328,8 +1328,8 @@ Namespace Controllers.API
 
                     If (Not start) AndAlso (response.ResponseText.StartsWith(My.Resources.DisplayResources.Prescription)) Then
                         'creation
-                        Dim Printlabel As Boolean = prescriptionDetails.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PTSModels.PrescriptionType.LabelPrintStatus.Waiting_start) AndAlso Not IsNothing(prescriptionDetails.PrescriptionType.PrintLabelStatus)
-                        eventController.ChangePrescriptionStatus(prescriptionDetails.PrescriptionID, PTSModels.Prescription.PrescriptionStatus.Waiting_start, prescriptionDetails.RequestedBy, prescriptionDetails.Requested, Nothing, False, False, Printlabel, ignoreDuplicateCheck, 0)
+                        Dim Printlabel As Boolean = prescriptionDetails.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PTSModels.PrescriptionType.LabelPrintStatus.Pending) AndAlso Not IsNothing(prescriptionDetails.PrescriptionType.PrintLabelStatus)
+                        eventController.ChangePrescriptionStatus(prescriptionDetails.PrescriptionID, PTSModels.Prescription.PrescriptionStatus.Pending, prescriptionDetails.RequestedBy, prescriptionDetails.Requested, Nothing, False, False, Printlabel, ignoreDuplicateCheck, 0)
                     End If
                 Catch ex As Exception
                     Try

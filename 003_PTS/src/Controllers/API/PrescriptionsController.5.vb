@@ -195,8 +195,8 @@ Namespace Controllers.API
                     Select Case prescription.PrescriptionType.LabelStyle
                         Case PrescriptionType.LabelStyles.Split
                             labelCtrl.PrintLabels(Label.LabelTypes.SplitPrescription, CStr(prescriptionId), "2", printerId, prescription.Dispensary.UseQRCodes)
-                        Case PrescriptionType.LabelStyles.Standard
-                            labelCtrl.PrintLabels(Label.LabelTypes.Prescription, CStr(prescriptionId), "", printerId, prescription.Dispensary.UseQRCodes)
+                        Case PrescriptionType.LabelStyles.Normal
+                            labelCtrl.PrintLabels(Label.LabelTypes.PrescriptionLabel, CStr(prescriptionId), "", printerId, prescription.Dispensary.UseQRCodes)
                         Case PrescriptionType.LabelStyles.Compact
                             labelCtrl.PrintLabels(Label.LabelTypes.CompactPrescription, CStr(prescriptionId), "", printerId, prescription.Dispensary.UseQRCodes)
                         Case PrescriptionType.LabelStyles.PerItem
@@ -236,7 +236,7 @@ Namespace Controllers.API
         Public Function ChangePrescriptionStatus(prescription As PrescriptionWithStatusChangeInfo) As PTSAPIResponse
 
             Dim eventsCtrl As New EventsController
-            If prescription.Status = PTSModels.Prescription.PrescriptionStatus.CollectedByPharmacy Or prescription.Status = PTSModels.Prescription.PrescriptionStatus.CollectionOverdue Then
+            If prescription.Status = PTSModels.Prescription.PrescriptionStatus.Collected Or prescription.Status = PTSModels.Prescription.PrescriptionStatus.WaitingForCollection Then
                 Return New PTSAPIResponse() With {
                     .Prescription = Nothing,
                     .ResponseScannerText = "",
@@ -247,8 +247,8 @@ Namespace Controllers.API
             Using dbContext As ApplicationDbContext = New ApplicationDbContext
                 Dim user = dbContext.GetSimpleUserDetailsFromBarcode(prescription.UserBarcode)
                 Try
-                    If prescription.Status = PTSModels.Prescription.PrescriptionStatus.DispensingInProgress Then
-                        Dim freeTextNotes = (From n In dbContext.getNotesForPrescriptionTypeSendTrigger(dbContext.GetPrescriptionDetails(prescription.PrescriptionId).PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.OnDispensingStarted)
+                    If prescription.Status = PTSModels.Prescription.PrescriptionStatus.Incomplete Then
+                        Dim freeTextNotes = (From n In dbContext.getNotesForPrescriptionTypeSendTrigger(dbContext.GetPrescriptionDetails(prescription.PrescriptionId).PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start)
                             Where n.PromptForFreeText Or n.PromptForSignature).ToList()
                         If freeTextNotes.Count > 0 Then
                             Dim apiResponse As PTSAPIResponse = New PTSAPIResponse()

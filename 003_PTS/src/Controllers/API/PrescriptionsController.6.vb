@@ -49,19 +49,19 @@ Namespace Controllers.API
                         If db.GetUserClaimValue(user, "ENDOFDAY") = "True" Then
 
                             Dim openScripts = (From p In db.PrescriptionTypes From n In p.PrescriptionTypeNotes Where
-                                               n.SendTrigger = PrescriptionTypeNote.SendTriggers.DispensaryClosure
+                                               n.SendTrigger = PrescriptionTypeNote.SendTriggers.DispensaryClosing
                                                Select p.PrescriptionTypeID).ToArray
 
                             'look for closing procedures to record
                             Dim open As Date = Now.Date
                             Dim prescriptions = db.Prescriptions.Where(
-                                Function(p) p.Status = PrescriptionStatusEnum.Active And
+                                Function(p) p.Status = Prescription.PrescriptionStatus.Incomplete And
                                             p.DispensaryId = DispensaryId And
                                             p.Started >= open).ToList
 
                             If Not IsNothing(dispensary.DispensaryClosingActivityID) Then
                                 For Each prescription In prescriptions
-                                    If DateTime.Now > DateAdd(DateInterval.Minute, prescription.PrescriptionType.dispensaryCloseNotesDelay, dispensary.PreviousClosingTime(Date.MinValue)) Or dispensary.BankHolidays.Where(Function(day) day = open).Count > 0 Then
+                                    If DateTime.Now > DateAdd(DateInterval.Minute, prescription.PrescriptionType.dispensaryCloseNotesDelay, dispensary.PreviousClosingTime(Date.MinValue)) Or dispensary.BankHolidays.Where(Function(day) day.Date = open).Count > 0 Then
                                         If Not prescription.Events.Select(Function(a) a).LastOrDefault.IsWaiting Then
                                             Try
                                                 Dim lastEvent = prescription.Events.Select(Function(a) a).LastOrDefault()
@@ -98,17 +98,17 @@ Namespace Controllers.API
 
                             ' Look for any checks to add close timing checks to, check any that have not been ended early
                             prescriptions = db.Prescriptions.Where(
-                                Function(p) p.Status = PrescriptionStatusEnum.Active And
+                                Function(p) p.Status = Prescription.PrescriptionStatus.Incomplete And
                                             p.DispensaryId = DispensaryId And
                                             p.Started >= open).ToList
                             For Each openId As Integer In openScripts
-                                Dim notesToAdd = (From n In db.GetPrescriptionType(openId).PrescriptionTypeNotes Where n.SendTrigger = PrescriptionTypeNote.SendTriggers.DispensaryClosure).Select(Function(m) m.NoteID).ToArray
+                                Dim notesToAdd = (From n In db.GetPrescriptionType(openId).PrescriptionTypeNotes Where n.SendTrigger = PrescriptionTypeNote.SendTriggers.DispensaryClosing).Select(Function(m) m.NoteID).ToArray
                                 For Each prescription In prescriptions.Where(Function(p) p.PrescriptionTypeId = openId).ToList
                                     ' Can only record once per prescription, so if already recorded then disregard
                                     For Each openNoteId In notesToAdd
                                         If prescription.PrescriptionNotes.Where(
                                                 Function(n) n.NoteId = openNoteId).Count = 0 Then
-                                            If DateTime.Now > DateAdd(DateInterval.Minute, prescription.PrescriptionType.dispensaryCloseNotesDelay, dispensary.PreviousClosingTime(Date.MinValue)) Or dispensary.BankHolidays.Where(Function(day) day = open).Count > 0 Then
+                                            If DateTime.Now > DateAdd(DateInterval.Minute, prescription.PrescriptionType.dispensaryCloseNotesDelay, dispensary.PreviousClosingTime(Date.MinValue)) Or dispensary.BankHolidays.Where(Function(day) day.Date = open).Count > 0 Then
                                                 Dim response As PTSAPIResponse = notesController.PostNote(New PTSAPINote With {
                                                     .dateRecorded = Now(),
                                                     .NoteId = openNoteId,

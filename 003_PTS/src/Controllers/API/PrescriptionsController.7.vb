@@ -32,7 +32,7 @@ Namespace Controllers.API
                 If Not IsNothing(Prescription) AndAlso Not IsNothing(CheckPrescription) Then
                     If CheckAPIEvent.activityId <> CheckAPIEvent.targetId Then
                         'ids dont match!
-                        CheckPrescriptionNote = _context.GetSystemNote(ApplicationDbContext.SystemNotes.IdsDontMatch)
+                        CheckPrescriptionNote = _context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHECKNOTOK)
                         ResultString = "Prescripion Check QR Id {0} for {1} does not match Id {2} for {3}!"
                         ResultString = ResultString.Replace("{2}", Prescription.PrescriptionID.ToString()).Replace("{3}", If(Not IsNothing(Prescription.Patients) AndAlso Prescription.Patients.Count > 0, Prescription.Patients(0).FullName, ""))
                         ResultString = ResultString.Replace("{0}", CheckPrescription.PrescriptionID.ToString()).Replace("{1}", If(Not IsNothing(CheckPrescription.Patients) AndAlso CheckPrescription.Patients.Count > 0, CheckPrescription.Patients(0).FullName, ""))
@@ -43,7 +43,7 @@ Namespace Controllers.API
                         'ids do match...
                         ResultString = "Prescripion Id {0} for {1} checked and confirmed!"
                         ResultString = ResultString.Replace("{0}", Prescription.PrescriptionID.ToString()).Replace("{1}", If(Not IsNothing(Prescription.Patients) AndAlso Prescription.Patients.Count > 0, Prescription.Patients(0).FullName, ""))
-                        CheckPrescriptionNote = _context.GetSystemNote(ApplicationDbContext.SystemNotes.PrescriptionCheck)
+                        CheckPrescriptionNote = _context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHECKOK)
                         CheckPrescriptionNoteAPI = New PTSAPINote With {.dateRecorded = CheckAPIEvent.dateRecorded, .NoteId = CheckPrescriptionNote.NoteID, .Text = ResultString, .targetId = CheckAPIEvent.targetId, .targetType = TargetTypes.Prescription, .userBarcode = CheckAPIEvent.userBarcode}
                         Result = NotesAPI.PostNote(CheckPrescriptionNoteAPI)
                         If Not Result.WasError And CheckAPIEvent.quantity = 1 Then
@@ -77,7 +77,7 @@ Namespace Controllers.API
                     'fail
                 Else
                     'passed
-                    CheckPrescriptionNote = _context.GetSystemNote(ApplicationDbContext.SystemNotes.PrescriptionCheck)
+                    CheckPrescriptionNote = _context.GetSystemNote(ApplicationDbContext.SystemNotes.SYSCHECKOK)
                 End If
             End Using
         End Function
