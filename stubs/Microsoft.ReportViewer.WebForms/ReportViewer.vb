@@ -47,7 +47,7 @@ Namespace Microsoft.Reporting.WebForms
         ''' <summary>GET {ReportServerUrl}?{ReportPath}&amp;rs:Format=...&amp;rc:(device info)...&amp;(parameters), as the current Windows user.</summary>
         Public Function Render(format As String, deviceInfo As String, ByRef mimeType As String, ByRef encoding As String, ByRef fileNameExtension As String, ByRef streams As String(), ByRef warnings As Warning()) As Byte()
             Dim q As New Text.StringBuilder(ReportServerUrl.ToString().TrimEnd("/"c) & "?" & Uri.EscapeDataString(ReportPath).Replace("%2F", "/") & "&rs:Command=Render&rs:Format=" & Uri.EscapeDataString(format))
-            Dim add = Sub(name As String, value As String) q.Append("&" & Uri.EscapeDataString(name) & "=" & Uri.EscapeDataString(If(value, "")))
+            Dim add = Sub(name As String, value As String) q.Append("&" & name & "=" & Uri.EscapeDataString(If(value, "")))
             If Not String.IsNullOrWhiteSpace(deviceInfo) Then
                 For Each e In XElement.Parse(deviceInfo).Elements()
                     add("rc:" & e.Name.LocalName, e.Value)
@@ -55,11 +55,13 @@ Namespace Microsoft.Reporting.WebForms
             End If
             If PageSettings IsNot Nothing Then
                 Dim inch = Function(hundredths As Integer) (hundredths / 100).ToString(CultureInfo.InvariantCulture) & "in"
-                Dim size = PageSettings.PaperSize
-                add("rc:PageWidth", inch(If(PageSettings.Landscape, size.Height, size.Width)))
-                add("rc:PageHeight", inch(If(PageSettings.Landscape, size.Width, size.Height)))
-                add("rc:MarginTop", inch(PageSettings.Margins.Top)) : add("rc:MarginBottom", inch(PageSettings.Margins.Bottom))
-                add("rc:MarginLeft", inch(PageSettings.Margins.Left)) : add("rc:MarginRight", inch(PageSettings.Margins.Right))
+                Try
+                    Dim size = PageSettings.PaperSize, m = PageSettings.Margins, wide = PageSettings.Landscape
+                    add("rc:PageWidth", inch(If(wide, size.Height, size.Width))) : add("rc:PageHeight", inch(If(wide, size.Width, size.Height)))
+                    add("rc:MarginTop", inch(m.Top)) : add("rc:MarginBottom", inch(m.Bottom)) : add("rc:MarginLeft", inch(m.Left)) : add("rc:MarginRight", inch(m.Right))
+                Catch ex As InvalidPrinterException
+                    ' Mono reads page settings only when a printer is installed; the report's own page size is used then.
+                End Try
             End If
             For Each p In _parameters
                 add(p.Name, p.Value)

@@ -1,0 +1,1 @@
+<%@ Application Inherits="PTS.MvcApplication" Language="VB" %>

@@ -1,0 +1,42 @@
+#!/usr/bin/env bash
+# Builds PTS and starts it on 127.0.0.1: MariaDB (schema and starting data loaded when empty), the
+# stand-ins of stubs/, mono-fastcgi-server4 with stubs/vbnc first on PATH, and nginx in front.
+# Run scripts/setup.sh once first. Stop with scripts/stop.sh.
+set -euo pipefail
+ROOT="$(cd "$(dirname "$0")/.." && pwd)"
+PORT="${PTS_PORT:-8080}"
+RUN="$ROOT/.run"
+mkdir -p "$RUN/nginx"
+cd "$ROOT"
+dotnet build PTS.slnx -v q -nologo >"$RUN/build.log" || { cat "$RUN/build.log"; exit 1; }
+scripts/db.sh
+scripts/stubs.sh
+export PATH="$ROOT/stubs/vbnc:$PATH" MONO_IOMAP=all ELMAH_LOG_DIR="$RUN"
+pkill -f fastcgi-mono-server4 || true
+nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
+cat >"$RUN/nginx/nginx.conf" <<CONF
+pid $RUN/nginx/nginx.pid;
+error_log $RUN/nginx/error.log;
+events { worker_connections 256; }
+http {
+  access_log $RUN/nginx/access.log;
+  client_body_temp_path $RUN/nginx; proxy_temp_path $RUN/nginx; fastcgi_temp_path $RUN/nginx;
+  uwsgi_temp_path $RUN/nginx; scgi_temp_path $RUN/nginx;
+  client_max_body_size 20m;
+  server {
+    listen 127.0.0.1:$PORT;
+    root $ROOT/003_PTS/src;
+    location / {
+      fastcgi_pass 127.0.0.1:9000;
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_param PATH_INFO "";
+      fastcgi_read_timeout 600;
+    }
+  }
+}
+CONF
+[ -f "$RUN/nginx/nginx.pid" ] && nginx -c "$RUN/nginx/nginx.conf" -s stop 2>/dev/null || true
+nginx -c "$RUN/nginx/nginx.conf"
+for i in $(seq 1 120); do curl -s -o /dev/null "http://127.0.0.1:$PORT/Account/Login" && break; sleep 1; done
+echo "PTS is running at http://127.0.0.1:$PORT/ (user admin, password Admin#2026)"
