@@ -1,0 +1,86 @@
+Imports System.Configuration
+Imports System.IO
+Imports System.Security.Claims
+Imports System.Web
+Imports System.Web.Mvc
+Imports System.Web.Routing
+Imports Microsoft.Owin
+Imports MySql.Data.MySqlClient
+Imports System.Data.Entity
+Imports Microsoft.AspNet.Identity.Owin
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Loads db/schema.sql and db/seed.sql into a fresh test database (pts_test, or PTS_TEST_DB) once per run.
+''' </summary>
+Public Class DatabaseFixture
+    Public Shared ReadOnly Property Root As String
+    Public Const AdminId As String = "a0000000-0000-0000-0000-000000000001"
+
+    Shared Sub New()
+        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(d.FullName, "db", "schema.sql"))
+            d = d.Parent
+        End While
+        Root = d.FullName
+        Dim setting = ConfigurationManager.ConnectionStrings("DefaultConnection")
+        Dim name = If(Environment.GetEnvironmentVariable("PTS_TEST_DB"), "pts_test")
+        Dim builder As New MySqlConnectionStringBuilder(setting.ConnectionString) With {.Database = name}
+        Dim readOnlyField = GetType(ConfigurationElement).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).First(Function(f) f.FieldType Is GetType(Boolean) AndAlso f.Name.ToLower.Contains("readonly"))
+        readOnlyField.SetValue(setting, False)
+        setting.ConnectionString = builder.ConnectionString
+        Data.Entity.Database.SetInitializer(Of ApplicationDbContext)(Nothing)
+        builder.Database = ""
+        Using c As New MySqlConnection(builder.ConnectionString)
+            c.Open()
+            Call New MySqlCommand($"DROP DATABASE IF EXISTS `{name}`; CREATE DATABASE `{name}` CHARACTER SET utf8mb4; USE `{name}`;", c).ExecuteNonQuery()
+            For Each script In {"schema.sql", "seed.sql"}
+                Call New MySqlScript(c, File.ReadAllText(Path.Combine(Root, "db", script))).Execute()
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs an action with HttpContext.Current signed in as the user, with the user's stored claims.
+    ''' </summary>
+    Public Shared Function SignIn(userId As String) As ClaimsPrincipal
+        Dim identity As New ClaimsIdentity("ApplicationCookie")
+        Using db As New ApplicationDbContext
+            Dim user = db.Users.Include("Claims").FirstOrDefault(Function(u) u.Id = userId)
+            identity.AddClaim(New Claim(ClaimTypes.NameIdentifier, userId))
+            identity.AddClaim(New Claim(ClaimTypes.Name, user.UserName))
+            For Each c In user.Claims
+                identity.AddClaim(New Claim(CStr(c.ClaimType), If(c.ClaimValue, "")))
+            Next
+        End Using
+        Dim principal As New ClaimsPrincipal(identity)
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New StringWriter())) With {.User = principal}
+        Return principal
+    End Function
+
+    ''' <summary>
+    ''' Gives the MVC controller the current request, with an OWIN environment holding the managers.
+    ''' </summary>
+    Public Shared Function Prepare(Of T As ControllerBase)(controller As T) As T
+        If HttpContext.Current Is Nothing Then HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New StringWriter()))
+        Dim owin As New OwinContext()
+        Dim options As New Microsoft.AspNet.Identity.Owin.IdentityFactoryOptions(Of ApplicationUserManager)
+        owin.Set(New ApplicationDbContext())
+        owin.Set(ApplicationUserManager.Create(options, owin))
+        owin.Set(ApplicationSignInManager.Create(Nothing, owin))
+        HttpContext.Current.Items("owin.Environment") = owin.Environment
+        Dim routeData As New RouteData()
+        routeData.Values("controller") = GetType(T).Name.Replace("Controller", "")
+        controller.ControllerContext = New ControllerContext(New HttpContextWrapper(HttpContext.Current), routeData, controller)
+        If TypeOf controller Is Controller Then
+            DirectCast(DirectCast(controller, Object), Controller).Url = New UrlHelper(controller.ControllerContext.RequestContext, RouteTable.Routes)
+        End If
+        Return controller
+    End Function
+End Class
+
+<CollectionDefinition("Database")>
+Public Class DatabaseCollection
+    Implements ICollectionFixture(Of DatabaseFixture)
+End Class
