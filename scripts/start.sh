@@ -1,10 +1,12 @@
 #!/usr/bin/env bash
 # Builds PTS and starts it on 127.0.0.1: MariaDB (schema and starting data loaded when empty), the
 # stand-ins of stubs/, mono-fastcgi-server4 with stubs/vbnc first on PATH, and nginx in front.
-# Run scripts/setup.sh once first. Stop with scripts/stop.sh.
+# Run scripts/setup.sh once first. Stop with scripts/stop.sh. PTS_PORT and PTS_FCGI_PORT change
+# the ports (8080 and 9000).
 set -euo pipefail
 ROOT="$(cd "$(dirname "$0")/.." && pwd)"
 PORT="${PTS_PORT:-8080}"
+FCGI_PORT="${PTS_FCGI_PORT:-9000}"
 RUN="$ROOT/.run"
 mkdir -p "$RUN/nginx"
 cd "$ROOT"
@@ -12,8 +14,8 @@ dotnet build PTS.slnx -v q -nologo >"$RUN/build.log" || { cat "$RUN/build.log"; 
 scripts/db.sh
 scripts/stubs.sh
 export PATH="$ROOT/stubs/vbnc:$PATH" MONO_IOMAP=all ELMAH_LOG_DIR="$RUN"
-pkill -f fastcgi-mono-server4 || true
-nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
+pkill -f "fastcgi-mono-server4.*$ROOT/003_PTS" || true
+nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:$FCGI_PORT >"$RUN/fastcgi.log" 2>&1 &
 cat >"$RUN/nginx/nginx.conf" <<CONF
 pid $RUN/nginx/nginx.pid;
 error_log $RUN/nginx/error.log;
@@ -27,7 +29,7 @@ http {
     listen 127.0.0.1:$PORT;
     root $ROOT/003_PTS/src;
     location / {
-      fastcgi_pass 127.0.0.1:9000;
+      fastcgi_pass 127.0.0.1:$FCGI_PORT;
       include /etc/nginx/fastcgi_params;
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_param PATH_INFO "";

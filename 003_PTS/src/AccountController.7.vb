@@ -64,9 +64,7 @@ Partial Public Class AccountController
         If Not ModelState.IsValid Then Return View(model)
         Dim user = Await UserManager.FindByNameAsync(model.UserName)
         Dim result = Await SignInManager.PasswordSignInAsync(model.UserName, model.Password, model.RememberMe, shouldLockout:=True)
-        db.UserAudits.Add(New UserAudit With {.PTSUserID = If(user?.Id, ""), .UserName = model.UserName, .IpAddress = PTSShared.GetIPAddress(),
-                          .AuditEvent = If(result = SignInStatus.Success, UserAudit.UserAuditEventType.FormsLogin, UserAudit.UserAuditEventType.FailedFormsLogin)})
-        db.SaveChanges()
+        Audit(user?.Id, model.UserName, If(result = SignInStatus.Success, UserAudit.UserAuditEventType.FormsLogin, UserAudit.UserAuditEventType.FailedFormsLogin))
         Select Case result
             Case SignInStatus.Success
                 Return RedirectToLocal(returnUrl)
@@ -91,8 +89,7 @@ Partial Public Class AccountController
     <HttpPost>
     <ValidateAntiForgeryToken>
     Public Function LogOff() As ActionResult
-        db.UserAudits.Add(New UserAudit With {.PTSUserID = User.Identity.GetUserId(), .UserName = User.Identity.GetUserName(), .IpAddress = PTSShared.GetIPAddress(), .AuditEvent = UserAudit.UserAuditEventType.Logout})
-        db.SaveChanges()
+        Audit(User.Identity.GetUserId(), User.Identity.GetUserName(), UserAudit.UserAuditEventType.Logout)
         AuthenticationManager.SignOut(DefaultAuthenticationTypes.ApplicationCookie)
         Return RedirectToAction("Index", "Home")
     End Function
@@ -144,6 +141,17 @@ Partial Public Class AccountController
     Public Function ResetPasswordConfirmation() As ActionResult
         Return View()
     End Function
+
+    ''' <summary>
+    ''' An audit row for the sign-in; a failure to write it never stops the sign-in.
+    ''' </summary>
+    Private Sub Audit(userId As String, userName As String, auditEvent As UserAudit.UserAuditEventType)
+        Try
+            db.UserAudits.Add(New UserAudit With {.PTSUserID = If(userId, ""), .UserName = userName, .IpAddress = PTSShared.GetIPAddress(), .AuditEvent = auditEvent})
+            db.SaveChanges()
+        Catch ex As Exception
+        End Try
+    End Sub
 
     Private Sub AddErrors(result As IdentityResult)
         For Each e In result.Errors

@@ -24,14 +24,16 @@ Public Class DatabaseFixture
             d = d.Parent
         End While
         Root = d.FullName
-        Dim setting = ConfigurationManager.ConnectionStrings("DefaultConnection")
+        ' The tests run outside a web host; HttpContext.Current makes Mono read configuration as a web
+        ' application's, so the test configuration is also written as that application's web.config.
         Dim name = If(Environment.GetEnvironmentVariable("PTS_TEST_DB"), "pts_test")
-        Dim builder As New MySqlConnectionStringBuilder(setting.ConnectionString) With {.Database = name}
-        Dim readOnlyField = GetType(ConfigurationElement).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).First(Function(f) f.FieldType Is GetType(Boolean) AndAlso f.Name.ToLower.Contains("readonly"))
-        readOnlyField.SetValue(setting, False)
-        setting.ConnectionString = builder.ConnectionString
+        Dim bin = AppDomain.CurrentDomain.BaseDirectory
+        Dim config = File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Replace("database=pts_test;", $"database={name};")
+        File.WriteAllText(Path.Combine(bin, "web.config"), config)
+        AppDomain.CurrentDomain.SetData(".appPath", bin)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        Dim builder As New MySqlConnectionStringBuilder(Text.RegularExpressions.Regex.Match(config, "connectionString=""([^""]*)""").Groups(1).Value) With {.Database = ""}
         Data.Entity.Database.SetInitializer(Of ApplicationDbContext)(Nothing)
-        builder.Database = ""
         Using c As New MySqlConnection(builder.ConnectionString)
             c.Open()
             Call New MySqlCommand($"DROP DATABASE IF EXISTS `{name}`; CREATE DATABASE `{name}` CHARACTER SET utf8mb4; USE `{name}`;", c).ExecuteNonQuery()
