@@ -1,3 +1,4 @@
+Imports System.Data.Entity
 Imports System.Web.Mvc
 Imports Microsoft.AspNet.Identity
 Imports Microsoft.AspNet.Identity.Owin
@@ -97,7 +98,7 @@ Partial Public Class AccountController
     <AllowAnonymous>
     Public Function Register() As ActionResult
         If db.GetAppSetting("ALLOWREG") <> "True" Then Return RedirectToAction("ExternalLoginFailure", New With {.allowreg = db.GetAppSetting("ALLOWREG")})
-        ViewBag.Wards = New SelectList(db.GetWards(), "WardID", "Description")
+        ViewBag.Dispensaries = db.Dispensaries.Where(Function(d) d.ShowOnLogin And d.Wards.Count > 0).Include(Function(a) a.Wards.Select(Function(w) w.Ward)).ToList
         Return View()
     End Function
 
@@ -109,6 +110,23 @@ Partial Public Class AccountController
     <AllowAnonymous>
     Public Function ResetPassword(code As String) As ActionResult
         Return If(code Is Nothing, View("Error"), View())
+    End Function
+
+    ' POST: /Account/VerifyCode
+    <HttpPost>
+    <AllowAnonymous>
+    <ValidateAntiForgeryToken>
+    Public Async Function VerifyCode(model As VerifyCodeViewModel) As Task(Of ActionResult)
+        If Not ModelState.IsValid Then Return View(model)
+        Select Case Await SignInManager.TwoFactorSignInAsync(model.Provider, model.Code, model.RememberMe, model.RememberBrowser)
+            Case SignInStatus.Success
+                Return RedirectToLocal(model.ReturnUrl)
+            Case SignInStatus.LockedOut
+                Return View("Lockout")
+            Case Else
+                ModelState.AddModelError("", "Invalid code.")
+                Return View(model)
+        End Select
     End Function
 
     <AllowAnonymous>
