@@ -67,7 +67,7 @@ Public Class DatabaseFixture
     Public Shared Function Prepare(Of T As ControllerBase)(controller As T) As T
         If HttpContext.Current Is Nothing Then HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New StringWriter()))
         Dim owin As New OwinContext()
-        Dim options As New Microsoft.AspNet.Identity.Owin.IdentityFactoryOptions(Of ApplicationUserManager)
+        Dim options As New IdentityFactoryOptions(Of ApplicationUserManager) With {.DataProtectionProvider = New PlainProtection}
         owin.Set(New ApplicationDbContext())
         owin.Set(ApplicationUserManager.Create(options, owin))
         owin.Set(ApplicationSignInManager.Create(Nothing, owin))
@@ -79,6 +79,22 @@ Public Class DatabaseFixture
             DirectCast(DirectCast(controller, Object), Controller).Url = New UrlHelper(controller.ControllerContext.RequestContext, RouteTable.Routes)
         End If
         Return controller
+    End Function
+End Class
+
+''' <summary>
+''' Tokens protected by nothing: Mono has no DPAPI, and the site host's protection is not there in tests.
+''' </summary>
+Public Class PlainProtection
+    Implements Microsoft.Owin.Security.DataProtection.IDataProtectionProvider, Microsoft.Owin.Security.DataProtection.IDataProtector
+    Public Function Create(ParamArray purposes() As String) As Microsoft.Owin.Security.DataProtection.IDataProtector Implements Microsoft.Owin.Security.DataProtection.IDataProtectionProvider.Create
+        Return Me
+    End Function
+    Public Function Protect(data() As Byte) As Byte() Implements Microsoft.Owin.Security.DataProtection.IDataProtector.Protect
+        Return data
+    End Function
+    Public Function Unprotect(data() As Byte) As Byte() Implements Microsoft.Owin.Security.DataProtection.IDataProtector.Unprotect
+        Return data
     End Function
 End Class
 

@@ -1,0 +1,35 @@
+Imports System.Web.Mvc
+Imports System.Web.Routing
+
+''' <summary>
+''' The start pieces the jobs rest on: routes, filters and the home page.
+''' </summary>
+<Collection("Database")>
+Public Class StartTests
+
+    <Fact>
+    Public Sub TheSiteRootIsTheHomePageAndUrlsNameControllerAndAction()
+        Dim routes As New RouteCollection
+        RouteConfig.RegisterRoutes(routes)
+        Dim route = DirectCast(routes("Default"), Route)
+        Assert.Equal("{controller}/{action}", route.Url)
+        Assert.Equal("Home", route.Defaults("controller"))
+        Assert.Equal("Index", route.Defaults("action"))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorsAreHandledByTheGlobalFilter()
+        Dim filters As New GlobalFilterCollection
+        FilterConfig.RegisterGlobalFilters(filters)
+        Assert.Contains(filters, Function(f) TypeOf f.Instance Is HandleErrorAttribute)
+    End Sub
+
+    <Fact>
+    Public Sub HomePageListsTheSignedInUsersTabs()
+        DatabaseFixture.SignIn(DatabaseFixture.AdminId)
+        Dim result = Assert.IsType(Of ViewResult)(DatabaseFixture.Prepare(New HomeController()).Index())
+        Dim tabs = Assert.IsType(Of List(Of UserView))(result.Model)
+        Assert.Equal({"Prescriptions", "Activities"}, tabs.Select(Function(t) t.HomepageTab.Description))
+    End Sub
+
+End Class
