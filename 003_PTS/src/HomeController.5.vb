@@ -171,7 +171,7 @@ Partial Public Class HomeController
                                                 .VisitNumber = BookingDetails.Patients(0).VisitNumber}
                 patients.Add(Patient)
 
-                Prescription = New Prescription With {.Dispensary = dispensary,
+                Prescription = New Prescription With {.Dispensary = dispensary, .DispensaryId = dispensary.DispensaryID, .OriginatingWardId = Ward.WardID, .PrescriptionTypeId = PT.PrescriptionTypeID, .PrinterId = DP.PrinterID,
                                                      .OriginalDispensaryId = .Dispensary.DispensaryID,
                                                      .OriginatingWard = Ward,
                                                      .CurrentWard = Ward,
@@ -182,7 +182,7 @@ Partial Public Class HomeController
                                                      .Started = DateTime.Now,
                                                      .TargetCompletionTime = DateAdd(DateInterval.Minute, PT.TargetCompletionMins, Date.Now),
                                                      .TargetDeliveryTime = DateAdd(DateInterval.Minute, PT.TargetDeliveryMins, Now),
-                                                     .StartedBy = user}
+                                                     .StartedBy = user, .RequestedBy = user}
 
 
                 If pc.PostPrescription(Prescription, Nothing, Nothing, False).WasError Then
