@@ -1,39 +1,20 @@
-// Page script of the PTS site: the actions menu, the homepage tabs and the live hub.
+// Page script of the PTS site: the actions menu on every page (its homepage actions are in home.js).
 var pts = {
     actionsMenu: function () {
         var menu = $('#actionsMenu');
         if (menu.length) menu.load('/Home/loadActionsMenu', { Controller: menu.data('controller') });
-    },
-    home: {
-        loadTab: function (link) {
-            var id = $(link).data('userview');
-            $('#header' + id).load('/Home/LoadHeader', { userViewID: id });
-            $('#body' + id).load($(link).data('events') == 1 ? '/Home/LoadEvents' : '/Home/LoadPrescriptions', { userViewID: id }, function (response, status) {
-                if (status === 'error') $('#body' + id).html('<p class="text-muted">No prescriptions to show.</p>');
+        menu.on('click', '[data-action=about]', function () {
+            if (!$('#aboutModal').length) $('body').append('<div id="aboutModal" class="modal fade" tabindex="-1"><div class="modal-dialog"><div class="modal-content"></div></div></div>');
+            $('#aboutModal .modal-content').load('/Home/About', function () { $('#aboutModal').modal('show'); });
+            return false;
+        });
+        menu.on('click', '[data-action=defaultDispensary]', function () {
+            $.post('/Home/ChangeUsersDefaultDispensary', { userId: $(this).closest('[data-user]').data('user'), dispensaryId: $(this).data('id') }, function (r) {
+                alert(r.success ? r.message : r.error);
+                if (r.success) location.reload();
             });
-            $.get('/Home/GetTabCount', { userViewID: id }, function (n) { $('#count' + id).text(n); });
-        },
-        reload: function () { pts.home.loadTab($('#homepageTabs li.active a')); },
-        init: function () {
-            $('#homepageTabs a').on('shown.bs.tab', function () { pts.home.loadTab(this); });
-            pts.home.reload();
-            $(document).on('click', '[data-prescription]', function () {
-                $('#detailsContent').load('/Home/Details', { id: $(this).data('prescription') }, function () { $('#details').modal('show'); });
-            });
-            var hub = $.connection && $.connection.homepageHub;
-            if (!hub) return;
-            var say = function (r) {
-                $('#hubStatus').text((r.ResponseText || '') + (r.Prescription ? ' (' + r.Prescription.PrescriptionId + ')' : ''));
-                pts.home.reload();
-            };
-            hub.client.eventRecorded = say;
-            hub.client.statusChanged = say;
-            hub.client.messageStatusChanged = say;
-            hub.client.responsiblePharmacistChanged = say;
-            hub.client.bulkUpdateStarted = function (r) { $('#hubStatus').text('Bulk update started'); };
-            hub.client.bulkUpdateCompleted = say;
-            $.connection.hub.start().done(function () { $('#hubStatus').text('Connected'); });
-        }
+            return false;
+        });
     }
 };
 $(pts.actionsMenu);
