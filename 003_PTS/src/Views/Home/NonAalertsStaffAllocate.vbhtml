@@ -1,0 +1,2 @@
+@ModelType IEnumerable(Of SimplePrescriptionAPI)
+@Html.Partial("_PrescriptionList", Model)
