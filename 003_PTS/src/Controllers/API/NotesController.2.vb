@@ -21,7 +21,7 @@ Namespace Controllers.API
                 Dim messageStatus = Function(send As Boolean) If(send, PrescriptionNote.NoteMessageStatus.Pending, PrescriptionNote.NoteMessageStatus.NotApplicable)
                 Dim text = If(recordedNote.Text <> "", recordedNote.Text, baseNote.Text)
                 If recordedNote.noteFreeText <> "" Then text &= " " & recordedNote.noteFreeText
-                If recordedNote.noteDate.HasValue Then text &= " " & recordedNote.noteDate.Value.ToString("dd/MM/yyyy HH:mm")
+                If baseNote.PromptForDateTime AndAlso recordedNote.noteDate.HasValue Then text &= " " & recordedNote.noteDate.Value.ToString("dd/MM/yyyy HH:mm")
                 Dim pn As New PrescriptionNote With {
                     .PrescriptionID = prescription.PrescriptionID, .NoteID = baseNote.NoteID, .RecordedByID = userId,
                     .DateRecorded = recordedNote.dateRecorded.GetValueOrDefault(Date.Now), .Text = text,
