@@ -56,17 +56,17 @@ Partial Public Class EventsController
 
             Select Case e.event
                 Case "created"
-                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioCollected).FirstOrDefault
-                    If Not IsNothing(note) Then
-                        nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
-                    End If
-                Case "loaded"
                     Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioCreated).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If
-                Case "collected"
+                Case "loaded"
                     Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioLoaded).FirstOrDefault
+                    If Not IsNothing(note) Then
+                        nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
+                    End If
+                Case "collected"
+                    Dim note = pres.PrescriptionType.PrescriptionTypeNotes.Where(Function(n) n.SendTrigger = PrescriptionTypeNote.SendTriggers.RenrarioCollected).FirstOrDefault
                     If Not IsNothing(note) Then
                         nc.PostNote(New PTSAPINote With {.dateRecorded = Date.Now, .NoteId = note.NoteID, .targetId = pres.PrescriptionID, .targetType = TargetTypes.Prescription, .userBarcode = "ADMIN"})
                     End If
