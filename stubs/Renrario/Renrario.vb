@@ -70,22 +70,28 @@ Module Renrario
                         reply = If(parts(1) = "orders", Orders, Bags).FirstOrDefault(Function(x) parts.Length > 2 AndAlso x("id") = HttpUtility.UrlDecode(parts(2)))
                         If reply Is Nothing Then status = 404
                     Case "POST /admin/events"
-                        reply = PostEvent(q("event"), If(q("resource"), "order"), Orders.LastOrDefault(Function(x) x("reference") = q("reference") OrElse x("id") = q("id")), status)
+                        reply = LockerEvent(q("event"), If(q("resource"), "order"), Orders.LastOrDefault(Function(x) x("reference") = q("reference") OrElse x("id") = q("id")), status)
                     Case Else
                         status = 404
                         reply = New With {.error = "not found"}
                 End Select
             End SyncLock
+            ' The site asks for a token while it handles the event, so the event is posted outside the lock.
+            If route = "POST /admin/events" AndAlso status = 200 Then reply = PostEvent(reply, status)
             Console.WriteLine("{0} {1} -> {2}", c.Request.HttpMethod, c.Request.Url.PathAndQuery, status)
         Catch ex As Exception
             status = 500
             reply = New With {.error = ex.Message}
         End Try
-        Dim bytes = Text.Encoding.UTF8.GetBytes(Json.Serialize(reply))
-        c.Response.StatusCode = status
-        c.Response.ContentType = "application/json"
-        c.Response.OutputStream.Write(bytes, 0, bytes.Length)
-        c.Response.Close()
+        Try
+            Dim bytes = Text.Encoding.UTF8.GetBytes(Json.Serialize(reply))
+            c.Response.StatusCode = status
+            c.Response.ContentType = "application/json"
+            c.Response.OutputStream.Write(bytes, 0, bytes.Length)
+            c.Response.Close()
+        Catch ex As Exception
+            Console.WriteLine("reply not sent: " & ex.Message)
+        End Try
     End Sub
 
     Function Field(d As Dictionary(Of String, Object), key As String) As String
@@ -96,8 +102,8 @@ Module Renrario
         Return Guid.NewGuid.ToString("N").Substring(0, 12)
     End Function
 
-    ''' <summary>Sets the order's status and posts the event for the order, or for its bag, to the webhook; answers with the site's reply.</summary>
-    Function PostEvent(name As String, resource As String, order As Dictionary(Of String, Object), ByRef status As Integer) As Object
+    ''' <summary>Sets the order's status and gives the event for the order, or for its bag (made on first use).</summary>
+    Function LockerEvent(name As String, resource As String, order As Dictionary(Of String, Object), ByRef status As Integer) As Object
         If order Is Nothing OrElse Webhook Is Nothing OrElse name = "" Then
             status = 400
             Return New With {.error = If(order Is Nothing, "no such order", If(Webhook Is Nothing, "no webhook registered", "no event"))}
@@ -112,19 +118,26 @@ Module Renrario
             End If
             id = bag("id")
         End If
+        Return New Dictionary(Of String, Object) From {{"resource", resource}, {"id", id}, {"event", name}, {"timestamp", Date.UtcNow.ToString("o")}}
+    End Function
+
+    ''' <summary>Posts the event to the webhook and adds the site's reply status to it.</summary>
+    Function PostEvent(e As Dictionary(Of String, Object), ByRef status As Integer) As Object
         Dim req = WebRequest.Create(Webhook)
         req.Method = "POST"
         req.ContentType = "application/json"
         Using w As New StreamWriter(req.GetRequestStream())
-            w.Write(Json.Serialize(New With {.resource = resource, .id = id, .event = name, .timestamp = Date.UtcNow.ToString("o")}))
+            w.Write(Json.Serialize(e))
         End Using
+        e("webhook") = Webhook
         Try
             Using resp = DirectCast(req.GetResponse(), HttpWebResponse)
-                Return New With {.webhook = Webhook, .status = CInt(resp.StatusCode), .resource = resource, .id = id}
+                e("status") = CInt(resp.StatusCode)
             End Using
         Catch ex As WebException When ex.Response IsNot Nothing
             status = 502
-            Return New With {.webhook = Webhook, .status = CInt(DirectCast(ex.Response, HttpWebResponse).StatusCode), .resource = resource, .id = id}
+            e("status") = CInt(DirectCast(ex.Response, HttpWebResponse).StatusCode)
         End Try
+        Return e
     End Function
 End Module
