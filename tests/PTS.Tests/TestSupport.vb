@@ -26,10 +26,15 @@ Public Class DatabaseFixture
         Root = d.FullName
         ' The tests run outside a web host; HttpContext.Current makes Mono read configuration as a web
         ' application's, so the test configuration is also written as that application's web.config.
+        ' Where there is no HttpContext (other threads) the program's own configuration is read, so it
+        ' names the same database.
         Dim name = If(Environment.GetEnvironmentVariable("PTS_TEST_DB"), "pts_test")
         Dim bin = AppDomain.CurrentDomain.BaseDirectory
-        Dim config = File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Replace("database=pts_test;", $"database={name};")
+        Dim configFile = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
+        Dim config = Text.RegularExpressions.Regex.Replace(File.ReadAllText(configFile), "database=[^;]*;", $"database={name};")
         File.WriteAllText(Path.Combine(bin, "web.config"), config)
+        File.WriteAllText(configFile, config)
+        ConfigurationManager.RefreshSection("connectionStrings")
         AppDomain.CurrentDomain.SetData(".appPath", bin)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
         Dim builder As New MySqlConnectionStringBuilder(Text.RegularExpressions.Regex.Match(config, "connectionString=""([^""]*)""").Groups(1).Value) With {.Database = ""}
