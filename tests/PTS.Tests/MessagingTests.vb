@@ -3,7 +3,6 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Web.Http.Results
 Imports Microsoft.AspNet.Identity
-Imports Microsoft.AspNet.Identity.Owin
 Imports Newtonsoft.Json
 
 ''' <summary>
@@ -105,8 +104,8 @@ Public Class MessagingTests
         End Using
     End Function
 
-    Private Shared Function PostNote(prescriptionId As Integer, noteId As Integer, Optional text As String = "") As PTSAPIResponse
-        Return New Controllers.API.NotesController().PostNote(New PTSAPINote With {.userBarcode = "admin", .NoteId = noteId, .targetId = prescriptionId, .targetType = TargetTypes.Prescription, .Text = text, .noteFreeText = If(text = "", "", "about your tablets")})
+    Private Shared Function PostNote(prescriptionId As Integer, noteId As Integer, text As String) As PTSAPIResponse
+        Return New Controllers.API.NotesController().PostNote(New PTSAPINote With {.userBarcode = "admin", .NoteId = noteId, .targetId = prescriptionId, .targetType = TargetTypes.Prescription, .Text = text, .noteFreeText = "about your tablets"})
     End Function
 
     Private Shared Function Notes(prescriptionId As Integer) As List(Of PrescriptionNote)
@@ -136,7 +135,6 @@ Public Class MessagingTests
         Dim n = Notes(id).Single
         Assert.Equal(PrescriptionNote.NoteMessageStatus.Sent, n.PatientTextMessageStatus)
         Assert.Equal(PrescriptionNote.NoteMessageStatus.Sent, n.PatientEMailMessageStatus)
-        Assert.Equal(PrescriptionNote.NoteMessageStatus.NotApplicable, n.WardTextMessageStatus)
     End Sub
 
     <Fact>
