@@ -128,10 +128,12 @@ INSERT INTO Notes (NoteID, Text, AbbreviatedText, NoteType, NoteMinPrescriptionD
 (29,'Patient to be contacted','Contact patient',2,8,1,0,2,'fa-comment','428bca',1,1,0,0,0,0,0,NULL,0,15),
 (30,'Wrong drug selected','Error',3,0,0,0,0,'fa-exclamation-triangle','cc0000',0,0,0,0,0,0,0,4,0,15),
 (31,'Ready for collection','Collection',7,0,0,0,1,'fa-hand-paper-o','009933',0,0,0,0,0,0,0,NULL,0,15),
-(32,'Delivered to the ward','Delivery',8,0,0,0,0,'fa-truck','009933',0,0,0,0,0,0,0,NULL,0,15);
+(32,'Delivered to the ward','Delivery',8,0,0,0,0,'fa-truck','009933',0,0,0,0,0,0,0,NULL,0,15),
+(33,'Handed to the patient','Handed over',2,0,0,0,0,'fa-check','009933',0,0,0,0,0,0,0,NULL,0,15),
+(34,'Signed for by the ward','Signed for',2,0,0,0,0,'fa-check','009933',0,0,0,0,0,0,0,NULL,0,15);
 INSERT INTO NoteRolePermissions (NoteID, JobRoleID, Permission)
 SELECT n.NoteID, r.JobRoleID, IF(r.JobRoleID = 3, 1, 2) FROM Notes n CROSS JOIN JobRoles r WHERE n.NoteID >= 27;
-INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALUES (1,31,3),(1,32,4);
+INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALUES (1,33,3),(1,34,4);
 
 INSERT INTO HomepageTabs (HomepageTabID, Description, TabStyle, ReportList, RefreshSeconds, DisplayPrescriptionStatsOnGroupHeader, DisplayItemStatsOnGroupHeader, DisplayAverageWaitOnColStatusGroupHeader, ShowProgressBar, ShowRelatedBatches, ShowPrescriptionIds) VALUES
 (1,'Prescriptions',0,NULL,60,1,1,1,1,0,0),
