@@ -33,10 +33,10 @@ Partial Public Class ApplicationDbContext
                 wslist = (From d In WardStockItems Where d.WardID = WardId).AsNoTracking.Select(Of Drug)(Function(d) d.Drug).ToList
             End If
             If wslist Is Nothing Then
-                Return (From d In dwslist Select New KeyValuePair(Of String, String)(d.Description, d.Description)).Distinct.ToList
+                Return (From d In dwslist Select New KeyValuePair(Of String, String)(d.DrugID, d.Description)).Distinct.ToList
             Else
-                ' Key and value are both DisplayName, so Distinct merges drugs sharing one name.
-                Return (From d In dwslist Where Not wslist.Contains(d) Select New KeyValuePair(Of String, String)(d.Description, d.Description)).Distinct.ToList
+                ' Keyed by DrugID, which the stock list's Create form posts; drugs already listed are left out.
+                Return (From d In dwslist Where Not wslist.Any(Function(w) w.DrugID = d.DrugID) Select New KeyValuePair(Of String, String)(d.DrugID, d.Description)).Distinct.ToList
             End If
         Catch ex As Exception
 

@@ -186,7 +186,7 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.AmendWardStock, WardStockTransaction.TypeOfTransaction.DestroyWardStock, WardStockTransaction.TypeOfTransaction.AdministerPatientStock, WardStockTransaction.TypeOfTransaction.RemoveWardStock
+                        Case WardStockTransaction.TypeOfTransaction.AmendWardStock, WardStockTransaction.TypeOfTransaction.DestroyWardStock, WardStockTransaction.TypeOfTransaction.AdministerWardStock, WardStockTransaction.TypeOfTransaction.RemoveWardStock
                             'validate Stock Levels (if necessary)
                             If WardStockTransaction.NoOfStockDoses = 0 Then
                                 ' Only AmendAmounts may record zero stock doses. Every other
@@ -202,9 +202,9 @@ Partial Public Class WardStockController
                                 End If
                             End If
 
-                            ' Only AdministerToPatient keeps patient details. Other ward-stock
+                            ' Only AdministerWardStock keeps patient details. Other ward-stock
                             ' movements are stored without a patient.
-                            If Not WardStockTransaction.TransactionType = WardStockTransaction.TypeOfTransaction.AdministerPatientStock Then
+                            If Not WardStockTransaction.TransactionType = WardStockTransaction.TypeOfTransaction.AdministerWardStock Then
                                 WardStockTransaction.PatientID = ""
                                 WardStockTransaction.PatientName = ""
                             End If
@@ -353,8 +353,8 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.AmendWardStock
-                            ' Recorded amendments also require a supplier. The dose count must be
+                        Case WardStockTransaction.TypeOfTransaction.ReceiveSupplierStock
+                            ' Supplier receipts also require a supplier. The dose count must be
                             ' positive, and it is added to the ward total as given.
                             If WardStockTransaction.NoOfStockDoses.GetValueOrDefault <= 0 Or WardStockTransaction.RequisitionNumber = "" Or WardStockTransaction.Supplier = "" Then
                                 Return Json(New With {.success = False, .message = "Incomplete Stock Information."}, JsonRequestBehavior.AllowGet)
@@ -418,8 +418,8 @@ Partial Public Class WardStockController
                             WardStockTransaction.RunningTotal = stockDosesRunningTotal + patientDosesRunningTotal + TTODosesRunningTotal
                             DB.WardStockTransactions.Add(WardStockTransaction)
 
-                        Case WardStockTransaction.TypeOfTransaction.AdministerTTOStock
-                            ' AdministerTTO needs a patient, positive stock doses and a ward. The
+                        Case WardStockTransaction.TypeOfTransaction.ReceivePatientStockFromWard
+                            ' A receipt from a ward needs a patient, positive stock doses and a ward. The
                             ' dose count is added to the ward stock total as given.
                             If WardStockTransaction.PatientID <> "" Then
                                 If WardStockTransaction.NoOfStockDoses > 0 Then
