@@ -137,7 +137,8 @@ INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALU
 
 INSERT INTO HomepageTabs (HomepageTabID, Description, TabStyle, ReportList, RefreshSeconds, DisplayPrescriptionStatsOnGroupHeader, DisplayItemStatsOnGroupHeader, DisplayAverageWaitOnColStatusGroupHeader, ShowProgressBar, ShowRelatedBatches, ShowPrescriptionIds) VALUES
 (1,'Prescriptions',0,NULL,60,1,1,1,1,0,0),
-(2,'Activities',11,NULL,60,0,0,0,0,0,0);
+(2,'Activities',11,NULL,60,0,0,0,0,0,0),
+(3,'Report centre',35,NULL,0,0,0,0,0,0,0);
 
 -- Users: the administrator and one template user per job role.
 INSERT INTO AspNetUsers (Id, Name, ProfRegNo, ReceiveDispensaryNotifications, DefaultBookinPrinterID, DefaultBookinPrescriptionTypeID, DefaultBookinWardID, JobRoleID, EPrescribingID, PasswordDate, IsTemplate, TemplateUsedOnCreation, PTSActiveDirectoryToJobRoleMapID,
@@ -175,4 +176,5 @@ SELECT Id, 1, 1, 1, 1 FROM AspNetUsers WHERE JobRoleID IN (1,2);
 INSERT INTO UserWards (PTSUserId, WardID, IsDefault)
 SELECT Id, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0 FROM AspNetUsers;
 INSERT INTO UserViews (PTSUserID, HomepageTabID, IsDefault, TabIndex)
-SELECT Id, 1, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0, 2 FROM AspNetUsers WHERE JobRoleID IN (1,2);
+SELECT Id, 1, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0, 2 FROM AspNetUsers WHERE JobRoleID IN (1,2)
+UNION ALL SELECT Id, 3, 0, 3 FROM AspNetUsers WHERE JobRoleID IN (1,2);

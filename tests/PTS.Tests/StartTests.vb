@@ -29,7 +29,7 @@ Public Class StartTests
         DatabaseFixture.SignIn(DatabaseFixture.AdminId)
         Dim result = Assert.IsType(Of ViewResult)(DatabaseFixture.Prepare(New HomeController()).Index())
         Dim tabs = Assert.IsType(Of List(Of UserView))(result.Model)
-        Assert.Equal({"Prescriptions", "Activities"}, tabs.Select(Function(t) t.HomepageTab.Description))
+        Assert.Equal({"Prescriptions", "Activities", "Report centre"}, tabs.Select(Function(t) t.HomepageTab.Description))
     End Sub
 
 End Class
