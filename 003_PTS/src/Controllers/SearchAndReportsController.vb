@@ -7,6 +7,15 @@ Namespace Controllers
 Public Class SearchAndReportsController
     Inherits Controller
 
+    ' GET: SearchAndReports/Index: the report centre on the user's report views (Activities style); the
+    ' CD register reports are offered only with a valid CD register licence.
+    Function Index() As ActionResult
+        Using db As New ApplicationDbContext
+            ViewBag.CDLicence = CBool(db.GetAppSetting("CDLICKEY"))
+            Return View(db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Activities}))
+        End Using
+    End Function
+
     ' GET: SearchAndReports
     Function ReportSearch(q As String) As JsonResult
         If q <> "" Then
@@ -102,8 +111,9 @@ Public Class SearchAndReportsController
                 ' by that ID, so this save must come before it.
                 db.SaveChanges()
 
-                ' Create matching UserView
-                db.UserViews.Add(New UserView With {.HomepageTabID = t.HomepageTabID, .IsDefault = False, .PTSUserID = User.Identity.GetUserId, .TabIndex = db.UserViews.Where(Function(u) u.PTSUserID = User.Identity.GetUserId).Count() + 1})
+                ' Create matching UserView (the user id is read first: LINQ to Entities cannot translate GetUserId)
+                Dim userId = User.Identity.GetUserId
+                db.UserViews.Add(New UserView With {.HomepageTabID = t.HomepageTabID, .IsDefault = False, .PTSUserID = userId, .TabIndex = db.UserViews.Where(Function(u) u.PTSUserID = userId).Count() + 1})
                 ' The new view takes a TabIndex one past the user's current number of views, e.g.
                 ' 3 existing views give 4, which places it after them.
                 db.SaveChanges()
