@@ -148,12 +148,12 @@ Optional ByVal routeData As System.Web.Routing.RouteData = Nothing) As T
             routeData = New System.Web.Routing.RouteData()
         End If
         ' The view engine finds views through the controller route value, taken from the type
-        ' name. Example: ReportsController gives "reports".
+        ' name as it stands, since view folders are found case-sensitively here. Example:
+        ' ReportsController gives "Reports".
         If Not routeData.Values.ContainsKey("controller") AndAlso Not routeData.Values.ContainsKey("Controller") Then
             routeData.Values.Add("controller", newController.GetType().
               Name.
-              ToLower().
-              Replace("controller", ""))
+              Replace("Controller", ""))
         End If
         newController.ControllerContext = New System.Web.Mvc.ControllerContext(httpContext, routeData, newController)
 

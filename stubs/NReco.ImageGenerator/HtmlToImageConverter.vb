@@ -14,7 +14,9 @@ Namespace NReco.ImageGenerator
             Dim fmt = imageFormat.ToLowerInvariant()
             Dim baseName = Path.Combine(Path.GetTempPath(), "htmltoimage-" & Guid.NewGuid().ToString("N"))
             Dim htmlFile = baseName & ".html", imageFile = baseName & "." & fmt
-            File.WriteAllText(htmlFile, htmlContent, Text.Encoding.UTF8)
+            ' Debian's wkhtmltoimage (Qt unpatched) ignores --zoom, so Zoom is also applied as CSS zoom.
+            Dim head = htmlContent.IndexOf("<head>", StringComparison.OrdinalIgnoreCase)
+            File.WriteAllText(htmlFile, htmlContent.Insert(If(head < 0, 0, head + 6), "<style>html{zoom:" & Zoom.ToString(CultureInfo.InvariantCulture) & "}</style>"), Text.Encoding.UTF8)
             Try
                 Dim args = String.Format("-q --format {0} --zoom {1} {2} ""{3}"" ""{4}""", fmt, Zoom.ToString(CultureInfo.InvariantCulture), CustomArgs, htmlFile, imageFile)
                 Dim psi As New ProcessStartInfo("wkhtmltoimage", args) With {.UseShellExecute = False, .RedirectStandardError = True, .CreateNoWindow = True}

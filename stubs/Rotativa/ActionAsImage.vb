@@ -33,7 +33,9 @@ Namespace Rotativa
             Dim html As String = RenderHtml(context)
             ' Relative links (images, styles) resolve against the site, as when the page is browsed.
             Dim head As Integer = html.IndexOf("<head>", StringComparison.OrdinalIgnoreCase)
-            html = html.Insert(If(head < 0, 0, head + 6), "<base href=""" & root & """>")
+            ' Debian's wkhtmltoimage (Qt unpatched) ignores --zoom, so a --zoom switch is applied as CSS zoom.
+            Dim zoom = Text.RegularExpressions.Regex.Match(If(CustomSwitches, ""), "--zoom\s+([0-9.]+)")
+            html = html.Insert(If(head < 0, 0, head + 6), "<base href=""" & root & """>" & If(zoom.Success, "<style>html{zoom:" & zoom.Groups(1).Value & "}</style>", ""))
             Dim tmp As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
             Dim src As String = tmp & ".html", dst As String = tmp & "." & Format.ToString()
             Try
@@ -41,7 +43,9 @@ Namespace Rotativa
                 Dim args As String = "-q --format " & Format.ToString()
                 If PageWidth > 0 Then args &= " --width " & PageWidth
                 If PageHeight > 0 Then args &= " --height " & PageHeight
-                For Each name As String In req.Cookies.AllKeys
+                ' The session cookie is left out: with it, the page's image requests would wait for this
+                ' request's session lock.
+                For Each name As String In req.Cookies.AllKeys.Where(Function(n) n <> "ASP.NET_SessionId")
                     args &= " --cookie """ & name & """ """ & req.Cookies(name).Value & """"
                 Next
                 args &= " " & CustomSwitches & " """ & src & """ """ & dst & """"

@@ -1,0 +1,67 @@
+@ModelType Label
+@Code
+    ' The label alone, 287 x 144 px: PrintLabels renders this page to an image for the printer.
+    Layout = Nothing
+    Dim d As Object = Model.AdditionalData
+    If d Is Nothing AndAlso Integer.TryParse(Model.DataId, Nothing) AndAlso {Label.LabelTypes.PrescriptionLabel, Label.LabelTypes.PrescriptionTicket, Label.LabelTypes.SplitPrescription, Label.LabelTypes.CompactPrescription, Label.LabelTypes.PrescriptionItems}.Contains(Model.LabelType) Then
+        Using ctx As New ApplicationDbContext
+            d = ctx.GetPrescriptionDetails(CInt(Model.DataId))
+        End Using
+    End If
+    Dim code As String = Model.DataId
+    Dim heading As String = Model.LabelType.ToString()
+    Dim lines As New List(Of String)
+    If TypeOf d Is Prescription Then
+        Dim p As Prescription = d
+        code = p.PrescriptionID.ToString()
+        heading = p.PrescriptionType.Description & " " & p.formattedTicketNumber
+        For Each pt In If(p.Patients, New List(Of Patient))
+            lines.Add(pt.FullName)
+            If pt.LocalID <> "" Then lines.Add(ViewBag.LocalId & ": " & pt.LocalID)
+            If pt.NationalID <> "" Then lines.Add(ViewBag.NationalId & ": " & pt.NationalID)
+        Next
+        If p.CurrentWard IsNot Nothing Then lines.Add(p.CurrentWard.Description)
+        If Model.AdditionalDataId > 0 AndAlso Model.LabelType = Label.LabelTypes.PrescriptionItems Then lines.Add("Item " & Model.AdditionalDataId)
+    ElseIf TypeOf d Is PTSUser Then
+        code = d.UserName
+        lines.Add(d.Name)
+    ElseIf TypeOf d Is Note Then
+        lines.Add(d.Text)
+    ElseIf d IsNot Nothing AndAlso d.GetType().GetProperty("Description") IsNot Nothing Then
+        lines.Add(d.Description)
+    End If
+    If ViewBag.Ward IsNot Nothing Then lines.Add(ViewBag.Ward.Description)
+End Code
+<!DOCTYPE html>
+<html>
+<head>
+    <meta charset="utf-8" />
+    <title>@heading</title>
+    <style>
+        body { margin: 0; font-family: Arial, sans-serif; }
+        .label { width: 287px; height: 144px; overflow: hidden; position: relative; box-sizing: border-box; padding: 4px; }
+        .label .company { font-size: 8px; }
+        .label h1 { font-size: 13px; margin: 2px 0; }
+        .label p { font-size: 11px; margin: 0; }
+        .label.withqr p { margin-right: 94px; }
+        .label .qr { position: absolute; right: 4px; top: 22px; }
+        .label .code1d { position: absolute; left: 4px; bottom: 4px; }
+    </style>
+</head>
+<body>
+    <div class='label @(If(Model.UseQRCode, "withqr", ""))'>
+        <div class="company">@ViewBag.Company</div>
+        <h1>@heading</h1>
+        @For Each l In lines
+            @<p>@l</p>
+        Next
+        @If code <> "" Then
+            If Model.UseQRCode Then
+                @<img class="qr" src="@Url.Action("GetQRCode", "Label", New With {.code = code, .height = 90, .width = 90})" width="90" height="90" />
+            Else
+                @<img class="code1d" src="@Url.Action("Get1DCode", "Label", New With {.code = code, .height = 36, .width = 279})" width="279" height="36" />
+            End If
+        End If
+    </div>
+</body>
+</html>
