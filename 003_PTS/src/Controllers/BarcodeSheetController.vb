@@ -11,6 +11,9 @@ Namespace Controllers
 Public Class BarcodeSheetController
     Inherits System.Web.Mvc.Controller
 
+    Function Index() As ActionResult
+        Return View()
+    End Function
 
     Function Create() As ActionResult
 

@@ -12,6 +12,10 @@ Namespace Controllers
 Public Class PrintersController
     Inherits System.Web.Mvc.Controller
 
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     Public Function PrintersSearch(q As String) As JsonResult
         Using db As New ApplicationDbContext
             If q <> "" Then
