@@ -9,3 +9,4 @@ start() { # name, command...
   nohup "${@:2}" >"$RUN/$1.log" 2>&1 &
 }
 start reportserver mono "$ROOT/stubs/ReportServer/bin/Debug/net48/ReportServer.exe" 8085
+bash "$ROOT/stubs/Printer/setup.sh"
