@@ -1440,6 +1440,3 @@ ALTER TABLE `Scanners` ADD CONSTRAINT Scanner_TypeConstraint_From_Device_To_Scan
 	REFERENCES Devices (DeviceID)
  ON DELETE NO ACTION ON UPDATE NO ACTION;
 
-
--- SQL Server's NEWID() for Entity Framework's OrderBy(Guid.NewGuid) (a random order), as MariaDB's UUID().
-CREATE FUNCTION NewGuid() RETURNS char(36) NOT DETERMINISTIC RETURN UUID();
