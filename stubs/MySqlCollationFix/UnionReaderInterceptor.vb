@@ -1,7 +1,9 @@
 ' Stand-in for SQL Server's typing of UNION results: MariaDB types a column of a UNION as text when its
 ' first branch holds NULL, so Entity Framework's Include queries get "1"/"0" where they read a Boolean.
 ' Also stands in for the canonical function CurrentUtcDateTime (Date.UtcNow in a query), which MySQL's provider
-' leaves as a call to a function of that name in the database.
+' leaves as a call to a function of that name in the database, and likewise NewGuid (OrderBy(Guid.NewGuid), a random
+' order) as MariaDB's UUID(); and for the LIKE that String.Contains/StartsWith/EndsWith of a query parameter give,
+' where the provider writes the parameter's name inside the pattern ('%p__linq__0%') instead of its value.
 ' Registered in the entityFramework/interceptors section of the configuration.
 Imports System.Data.Common
 Imports System.Data.Entity.Infrastructure.Interception
@@ -16,6 +18,8 @@ Namespace MySqlCollationFix
 
         Public Sub ReaderExecuting(command As DbCommand, context As DbCommandInterceptionContext(Of DbDataReader)) Implements IDbCommandInterceptor.ReaderExecuting
             If command.CommandText.Contains("CurrentUtcDateTime") Then command.CommandText = Text.RegularExpressions.Regex.Replace(command.CommandText, "(`?\w+`?\.)?`?CurrentUtcDateTime`?\(\)", "UTC_TIMESTAMP()")
+            If command.CommandText.Contains("NewGuid") Then command.CommandText = Text.RegularExpressions.Regex.Replace(command.CommandText, "(`?\w+`?\.)?`?NewGuid`?\(\)", "UUID()")
+            If command.CommandText.Contains("p__linq__") Then command.CommandText = Text.RegularExpressions.Regex.Replace(command.CommandText, "LIKE '(%?)(p__linq__\d+)(%?)'", "LIKE CONCAT('$1', @$2, '$3')")
         End Sub
         Public Sub NonQueryExecuting(command As DbCommand, context As DbCommandInterceptionContext(Of Integer)) Implements IDbCommandInterceptor.NonQueryExecuting
         End Sub
