@@ -1440,3 +1440,7 @@ ALTER TABLE `Scanners` ADD CONSTRAINT Scanner_TypeConstraint_From_Device_To_Scan
 	REFERENCES Devices (DeviceID)
  ON DELETE NO ACTION ON UPDATE NO ACTION;
 
+
+-- Entity Framework's canonical date functions that MySQL's provider leaves as calls to database functions of these names.
+CREATE FUNCTION TruncateTime(d DATETIME) RETURNS DATETIME DETERMINISTIC RETURN DATE(d);
+CREATE FUNCTION AddMinutes(d DATETIME, n INT) RETURNS DATETIME DETERMINISTIC RETURN d + INTERVAL n MINUTE;
