@@ -167,8 +167,8 @@ Partial Public Class ApplicationDbContext
     ''' </summary>
     Public Function GetResponsiblePharmacistsForDispensary(UserID As String, DispensaryId As Integer) As List(Of PTSUser)
         Dim setOthers = Val(GetUserClaimValue(GetUserDetails(UserID, False), "SETRESPONSIBLE")) >= 2
-        Return UserDispensaries.Where(Function(u) u.DispensaryID = DispensaryId And u.PTSUser.ProfRegNo <> "" And (setOthers Or u.PTSUserId = UserID) And
-                                          Not (u.PTSUser.LockoutEnabled And u.PTSUser.LockoutEndDateUtc > Date.UtcNow)).
+        Return UserDispensaries.Where(Function(u) u.DispensaryID = DispensaryId And Not String.IsNullOrEmpty(u.PTSUser.ProfRegNo) And (setOthers Or u.PTSUserId = UserID) And
+                                          (Not u.PTSUser.LockoutEnabled OrElse Not u.PTSUser.LockoutEndDateUtc.HasValue OrElse u.PTSUser.LockoutEndDateUtc <= Date.UtcNow)).
             Select(Function(u) u.PTSUser).Distinct.OrderBy(Function(u) u.Name).ToList
     End Function
 
