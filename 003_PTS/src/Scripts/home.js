@@ -44,13 +44,14 @@ pts.home = {
     reload: function () { pts.home.loadTab(pts.home.activeTab()); },
 
     // A prescription's details, in the modal.
-    open: function (id) {
+    open: function (id, answer) {
         $('#detailsContent').load('/Home/Details?id=' + id, function (response, status) {
             if (status === 'error') $('#detailsContent').html('<div class="modal-body">This prescription could not be loaded.</div>');
+            if (answer) pts.home.say('#detailsMessage', answer);
             $('#details').modal('show');
         });
     },
-    refresh: function () { pts.home.open($('#prescriptionDetails').data('id')); pts.home.reload(); },
+    refresh: function (r) { pts.home.open($('#prescriptionDetails').data('id'), r); pts.home.reload(); },
     details: function (action, el) {
         var box = $('#prescriptionDetails'), id = box.data('id'), msg = '#detailsMessage', done = pts.home.refresh;
         switch (action) {
@@ -71,6 +72,7 @@ pts.home = {
             case 'recordEvent': return pts.home.post('/Home/RecordEvent', { PrescriptionId: id, ActivityId: $('#activityId').val() }, done, msg);
             case 'note':
                 var noteId = $('#noteId').val(), text = $('#noteId option:selected').text();
+                if (!noteId) return;
                 return $.get('/Home/GetNoteHTML', { NoteId: noteId, PrescriptionID: id }, function (html) {
                     pts.home.prompt('#detailsPrompt', html, 'Record note', function (f) {
                         var data = { PrescriptionId: id, NoteId: noteId, NoteText: text };
@@ -201,6 +203,7 @@ pts.home = {
         pts.home.widgets();
         pts.home.message();
         pts.home.hub(pts.home.live);
+        window.showPrescriptionDetails = pts.home.open; // named in the links of system notes and booking-in messages
     },
 
     // The test scanner page: records what a scanner would send to api/events.

@@ -111,7 +111,7 @@ End Code
                 <div class="input-group">
                     <select class="form-control" id="bagId">
                         @For Each b In If(CType(ViewBag.bags, List(Of Bag)), New List(Of Bag))
-                            @<option value="@b.BagID">@b.Description</option>
+                            @<option value="@b.BagID">@Html.Raw(b.Description)</option>
                         Next
                     </select>
                     <span class="input-group-btn"><button class="btn btn-default" data-action="bag">Add to bag</button>
@@ -141,14 +141,14 @@ End Code
     <h5>Notes</h5>
     <ul class="list-unstyled">
         @For Each n In If(Model.PrescriptionNotes, New List(Of PrescriptionNote)).OrderBy(Function(x) x.DateRecorded)
-            @<li><i class="fa @n.Icon" style="color:#@n.IconColour"></i> @n.DateRecorded @n.Text <span class="text-muted">@(If(n.recordedByUser IsNot Nothing, n.recordedByUser.Name, ""))</span>
+            @<li><span class="label" style="background-color:#@n.IconColour"><i class="fa @n.Icon"></i> @Html.Raw(n.Text)</span> @n.DateRecorded <span class="text-muted">@(If(n.recordedByUser IsNot Nothing, n.recordedByUser.Name, ""))</span>
                 <a href="#" class="text-danger" data-action="deleteNote" data-note="@n.PrescriptionNoteID" title="Delete"><i class="fa fa-times"></i></a></li>
         Next
     </ul>
     <h5>Timeline</h5>
     <ul class="list-unstyled small">
         @For Each t In If(CType(ViewBag.timeline, List(Of TimelineEvent)), New List(Of TimelineEvent))
-            @<li><i class="fa @t.Icon" style="color:#@t.IconColour"></i> @t.Started @t.HeaderText <span class="text-muted">@t.DetailText</span></li>
+            @<li><i class="fa @t.Icon" style="color:#@t.IconColour"></i> @t.Started @Html.Raw(t.HeaderText) <span class="text-muted">@Html.Raw(t.DetailText)</span></li>
         Next
     </ul>
     @If Model.PrescriptionChangeAudits.Count > 0 Then
