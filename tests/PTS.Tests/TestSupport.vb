@@ -30,6 +30,8 @@ Public Class DatabaseFixture
         Dim bin = AppDomain.CurrentDomain.BaseDirectory
         Dim config = File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Replace("database=pts_test;", $"database={name};")
         File.WriteAllText(Path.Combine(bin, "web.config"), config)
+        ' Entity Framework reads the connection from the first configuration it opens, which may be this one.
+        File.WriteAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, config)
         AppDomain.CurrentDomain.SetData(".appPath", bin)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
         Dim builder As New MySqlConnectionStringBuilder(Text.RegularExpressions.Regex.Match(config, "connectionString=""([^""]*)""").Groups(1).Value) With {.Database = ""}
