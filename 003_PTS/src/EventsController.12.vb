@@ -393,11 +393,18 @@ Partial Public Class EventsController
                         End If
 
                     Case Prescription.PrescriptionStatus.Incomplete
-                        ' Started (booked in, restarted): it keeps the first start time and user.
+                        ' Started, or restarted: it keeps the first start time and user and is no
+                        ' longer completed, collected or delivered.
                         If IsNothing(prescription.Started) Then
                             prescription.Started = statusDate
                             prescription.StartedBy = userId
                         End If
+                        prescription.Completed = Nothing
+                        prescription.Collected = Nothing
+                        prescription.Delivered = Nothing
+                        prescription.CompletedBy = Nothing
+                        prescription.CollectedBy = Nothing
+                        prescription.DeliveredBy = Nothing
                         prescription.Status = Prescription.PrescriptionStatus.Incomplete
                         responseText = My.Resources.DisplayResources.Started
                     Case Prescription.PrescriptionStatus.NULL

@@ -10,6 +10,9 @@ Namespace Controllers.API
         ''' </summary>
         Private Function ProcessNote(userId As String, recordedNote As PTSAPINote, prescription As Prescription) As PTSAPIResponse
             Dim prescriptionNoteId As Integer
+            ' A prescription is passed in only by a status change posting its trigger notes; their
+            ' collection or delivery is that change itself, so it is not made again.
+            Dim changeStatus = prescription Is Nothing
             Using db As New ApplicationDbContext
                 Dim baseNote As Note = db.GetNote(recordedNote.NoteId)
                 Dim check = DoesNoteContainAllRequiredData(baseNote, recordedNote)
@@ -38,7 +41,7 @@ Namespace Controllers.API
                 db.SaveChanges()
                 prescriptionNoteId = pn.PrescriptionNoteID
             End Using
-            ProcessNoteTasks(prescriptionNoteId)
+            ProcessNoteTasks(prescriptionNoteId, changeStatus)
             Using db As New ApplicationDbContext
                 Return New PTSAPIResponse With {
                     .Prescription = db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(prescription.PrescriptionID, "", False), "", True, "", True, False),

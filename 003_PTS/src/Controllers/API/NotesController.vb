@@ -842,7 +842,7 @@ Namespace Controllers.API
             }
         End Function
 
-        Private Sub ProcessNoteTasks(ByVal PrescriptionNoteId As Integer)
+        Private Sub ProcessNoteTasks(ByVal PrescriptionNoteId As Integer, Optional ByVal changeStatus As Boolean = True)
 
             Try
 
@@ -1178,10 +1178,10 @@ Namespace Controllers.API
                                 pr.Prescription.Status = Prescription.PrescriptionStatus.Suspended
                                 pr.Prescription.TargetCompletionTime = res.Prescription.TargetCompletionTime
                             End If
-                        ElseIf pr.Note.NoteType = Note.NoteTypes.Collection Then
+                        ElseIf changeStatus AndAlso pr.Note.NoteType = Note.NoteTypes.Collection Then
                             Dim el As New EventsController
                             el.ChangePrescriptionStatus(pr.PrescriptionID, Prescription.PrescriptionStatus.Collected, pr.RecordedByID, pr.DateRecorded, Nothing, False, True, False, False, 0)
-                        ElseIf pr.Note.NoteType = Note.NoteTypes.Delivery Then
+                        ElseIf changeStatus AndAlso pr.Note.NoteType = Note.NoteTypes.Delivery Then
                             Dim el As New EventsController
                             el.ChangePrescriptionStatus(pr.PrescriptionID, Prescription.PrescriptionStatus.Delivered, pr.RecordedByID, pr.DateRecorded, Nothing, False, True, False, False, 0)
                         End If

@@ -19,7 +19,7 @@ Namespace Controllers.API
 
 
         <Route("api/prescriptions/GetPrescriptions")>
-        Function GetPrescriptions(ByVal userViewID As Integer, ByVal userId As String, Optional page As Integer = 1, Optional forceUpdate As Boolean = False, Optional ByRef prescriptionIds As List(Of Integer) = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
+        Function GetPrescriptions(ByVal userViewID As Integer, ByVal userId As String, Optional page As Integer = 1, Optional forceUpdate As Boolean = False, <FromUri> Optional prescriptionIds As List(Of Integer) = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
 
             Using db As New ApplicationDbContext
 
