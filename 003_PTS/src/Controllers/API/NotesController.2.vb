@@ -23,7 +23,7 @@ Namespace Controllers.API
                 End If
                 Dim messageStatus = Function(send As Boolean) If(send, PrescriptionNote.NoteMessageStatus.Pending, PrescriptionNote.NoteMessageStatus.NotApplicable)
                 Dim text = If(recordedNote.Text <> "", recordedNote.Text, baseNote.Text)
-                If recordedNote.noteFreeText <> "" Then text &= " " & recordedNote.noteFreeText
+                If recordedNote.noteFreeText <> "" Then text = If(text.Contains("^"), text.Replace("^", recordedNote.noteFreeText), text & " " & recordedNote.noteFreeText)
                 If recordedNote.noteDate.HasValue Then text &= " " & recordedNote.noteDate.Value.ToString("dd/MM/yyyy HH:mm")
                 Dim pn As New PrescriptionNote With {
                     .PrescriptionID = prescription.PrescriptionID, .NoteID = baseNote.NoteID, .RecordedByID = userId,
