@@ -1,0 +1,218 @@
+Imports System.Data.Entity
+Imports Microsoft.AspNet.Identity.EntityFramework
+Imports PTS.Controllers.API
+Imports DisplayResources = PTS.My.Resources.DisplayResources
+Imports Status = PTSModels.Prescription.PrescriptionStatus
+
+''' <summary>
+''' The events API (api/events) on prescriptions made through the prescriptions API.
+''' </summary>
+<Collection("Database")>
+Public Class EventsApiTests
+
+    Public Sub New()
+        DatabaseFixture.SignIn(DatabaseFixture.AdminId)
+    End Sub
+
+    ''' <summary>A scan of a prescription; the activity id also names the bag, ward or dispensary.</summary>
+    Friend Shared Function Scan(id As Integer, activityId As Integer, Optional user As String = "admin") As PTSAPIEvent
+        Return New PTSAPIEvent With {.userBarcode = user, .targetId = id, .targetType = TargetTypes.Prescription, .activityId = activityId, .dateRecorded = Date.Now}
+    End Function
+
+    Friend Shared Function Stored(id As Integer) As Prescription
+        Using db As New ApplicationDbContext
+            Return db.GetPrescriptionDetails(id)
+        End Using
+    End Function
+
+    ''' <summary>A ward nurse of Ward B only, with the ward template's claims and no registration number.</summary>
+    Friend Shared Function WardNurse() As String
+        Using db As New ApplicationDbContext
+            If Not db.Users.Any(Function(u) u.UserName = "wardnurse") Then
+                Dim nurse As New PTSUser With {.UserName = "wardnurse", .Name = "Ward Nurse", .JobRoleID = 3, .SecurityStamp = "nurse"}
+                nurse.UserWards = New List(Of UserWard) From {New UserWard With {.PTSUserId = nurse.Id, .WardID = 2, .IsDefault = True}}
+                For Each c In db.Users.Include("Claims").Single(Function(u) u.Id = "TEMPLATE3").Claims.ToList
+                    nurse.Claims.Add(New IdentityUserClaim With {.UserId = nurse.Id, .ClaimType = c.ClaimType, .ClaimValue = c.ClaimValue})
+                Next
+                db.Users.Add(nurse)
+                db.SaveChanges()
+            End If
+        End Using
+        Return "wardnurse"
+    End Function
+
+    ''' <summary>Takes out the bags and responsible pharmacists a test made: the settings BAGS and RESPHARM follow them.</summary>
+    Friend Shared Sub RemoveBagsAndPharmacists()
+        Using db As New ApplicationDbContext
+            db.Database.ExecuteSqlCommand("UPDATE Prescriptions SET BagId = NULL; DELETE FROM WardBags; DELETE FROM Bags; DELETE FROM ResponsiblePharmacists;")
+        End Using
+    End Sub
+
+    Private Shared Function NewId(Optional start As Boolean = False) As Integer
+        Return PrescriptionsApiTests.NewPrescription(start).Prescription.PrescriptionId
+    End Function
+
+    <Fact>
+    Public Sub GetConnectionAnswersWithTheApplicationTitle()
+        Dim response = New EventsController().GetConnection()
+        Assert.False(response.WasError)
+        Assert.Equal(DisplayResources.AppTitle, response.ResponseText)
+    End Sub
+
+    <Fact>
+    Public Sub ScansStartABookedInPrescriptionAndFollowTheSequence()
+        Dim id = NewId()
+        Dim events As New EventsController
+        Assert.Equal(DisplayResources.ActivityPending, events.RecordEvent(Scan(id, 4)).ResponseText)
+        Assert.Equal(Status.Incomplete, events.RecordEvent(Scan(id, 1)).Prescription.Status)
+        Assert.True(events.RecordEvent(Scan(id, 5)).WasError)
+        Assert.False(events.RecordEvent(Scan(id, 4)).WasError)
+        Assert.False(events.RecordEvent(Scan(id, 5)).WasError)
+        Dim p = Stored(id)
+        Assert.NotNull(p.Started)
+        Assert.Equal({1, 4, 5}, p.Events.OrderBy(Function(e) e.EventID).Select(Function(e) e.ActivityID))
+    End Sub
+
+    <Fact>
+    Public Sub ScansOfUnknownUsersOrPrescriptionsOrWithoutTheClaimAreRefused()
+        Dim id = NewId()
+        Dim events As New EventsController
+        Assert.Equal(DisplayResources.UnknownUser, events.RecordEvent(Scan(id, 1, "nobody")).ResponseText)
+        Assert.Equal(DisplayResources.UnknownPrescription, events.RecordEvent(Scan(999999, 1)).ResponseText)
+        Assert.Contains("Ward Nurse", events.RecordEvent(Scan(id, 4, WardNurse())).ResponseText)
+        Assert.Empty(Stored(id).Events)
+    End Sub
+
+    <Fact>
+    Public Sub ResponsiblePharmacistStartsAndEndsAndNeedsARegistrationNumber()
+        Dim events As New EventsController
+        Dim pharmacist = Function(user As String) New PTSAPIResponsiblePharmacist With {.responsiblePharmacistBarcode = user, .recordedByBarcode = user, .dispensaryId = 1, .dateResponsible = Date.Now}
+        Dim responsible = Function() New ApplicationDbContext().ResponsiblePharmacists.Any(Function(r) r.PTSUserID = DatabaseFixture.AdminId And r.Ended Is Nothing)
+        Assert.False(events.RecordResponsiblePharmacist(pharmacist("admin")).WasError)
+        Assert.True(responsible())
+        Assert.Contains("no longer responsible", events.EndResponsiblePharmacist(pharmacist("admin")).ResponseText)
+        Assert.False(responsible())
+        Assert.Equal(DisplayResources.CannotBeResponsible, events.RecordResponsiblePharmacist(pharmacist(WardNurse())).ResponseText)
+        RemoveBagsAndPharmacists()
+    End Sub
+
+    <Fact>
+    Public Sub SuspendAndCancelNeedTheirClaims()
+        Dim id = NewId()
+        Dim events As New EventsController
+        Assert.Equal(DisplayResources.InvalidUserDispensary, events.RecordSuspension(Scan(id, 0, WardNurse())).ResponseText)
+        Assert.Equal(DisplayResources.InvalidUser, events.RecordCancellation(Scan(id, 0, WardNurse())).ResponseText)
+        Assert.Equal(Status.Suspended, events.RecordSuspension(Scan(id, 0)).Prescription.Status)
+        Assert.Equal(DisplayResources.Cancelled, events.RecordCancellation(Scan(id, 0)).ResponseText)
+        Dim p = Stored(id)
+        Assert.Equal(Status.Cancelled, p.Status)
+        Assert.NotNull(p.Cancelled)
+    End Sub
+
+    <Fact>
+    Public Sub WardAndDispensaryMovesAreAuditedAndOnlyFromTheUsersWards()
+        Dim id = NewId()
+        Dim events As New EventsController
+        Assert.True(events.RecordWardChange(Scan(id, 2, WardNurse())).WasError)
+        Assert.Equal("Ward changed", events.RecordWardChange(Scan(id, 2)).ResponseText)
+        Assert.Equal("Dispensary changed", events.RecordDispensaryChange(Scan(id, 1)).ResponseText)
+        Dim p = Stored(id)
+        Assert.Equal(2, p.CurrentWardId)
+        Assert.Equal({"CurrentWardId", "DispensaryId"}, p.PrescriptionChangeAudits.Select(Function(a) a.FieldChanged).OrderBy(Function(f) f))
+        Assert.Equal({"Ward changed", "Ward not changed"}, p.PrescriptionNotes.Where(Function(n) n.Text.StartsWith("Ward")).Select(Function(n) n.Text).OrderBy(Function(t) t))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyAFullyScannedPrescriptionGoesIntoABagForItsWard()
+        Dim id = NewId()
+        Dim bags As New List(Of Bag)
+        Using db As New ApplicationDbContext
+            For Each ward In {1, 2}
+                bags.Add(db.Bags.Add(New Bag With {.Description = "Bag", .Wards = New List(Of Ward) From {db.Wards.Find(ward)}}))
+            Next
+            db.SaveChanges()
+        End Using
+        Dim events As New EventsController
+        Assert.Equal(DisplayResources.InvalidStatusForBagging, events.AddToBag(Scan(id, bags(0).BagID)).ResponseText)
+        events.RecordEvent(Scan(id, 1))
+        events.RecordEvent(Scan(id, 4))
+        Assert.Equal(DisplayResources.InvalidStatusForBagging, events.AddToBag(Scan(id, bags(0).BagID)).ResponseText)
+        events.RecordEvent(Scan(id, 5))
+        Assert.Equal(DisplayResources.InvalidBag, events.AddToBag(Scan(id, bags(1).BagID)).ResponseText)
+        Assert.Equal(DisplayResources.AddedToBag, events.AddToBag(Scan(id, bags(0).BagID)).ResponseText)
+        Assert.Equal(bags(0).BagID, Stored(id).BagId)
+        Assert.Equal(DisplayResources.RemovedFromBag, events.RemoveFromBag(Scan(id, bags(0).BagID)).ResponseText)
+        events.AddToBag(Scan(id, bags(0).BagID))
+        Assert.False(events.RemoveMultiplePrescriptionsFromBag({Scan(id, bags(0).BagID)}.ToList).Single.WasError)
+        Assert.Null(Stored(id).BagId)
+        ' An unknown bag is made by SQL Server's SQL, which MariaDB refuses.
+        Assert.True(events.AddToBag(Scan(id, 999999)).WasError)
+        RemoveBagsAndPharmacists()
+    End Sub
+
+    <Fact>
+    Public Sub StatusChangesFollowTheTypeAndNeedTheNotesTheyPromptFor()
+        Dim id = NewId(True)
+        Dim events As New EventsController
+        Dim change = Function(status As Status, notes As List(Of PTSAPINote)) events.ChangePrescriptionStatus(id, status, DatabaseFixture.AdminId, Date.Now, notes)
+        Assert.Equal(Status.WaitingForCollection, change(Status.Complete, Nothing).Prescription.Status)
+        Assert.Equal(Status.Incomplete, change(Status.Incomplete, Nothing).Prescription.Status)
+        Assert.Null(Stored(id).Completed)
+        change(Status.Complete, Nothing)
+        Dim prompting As New Note With {.Text = "Collected by ^", .AbbreviatedText = "Collected by", .NoteType = Note.NoteTypes.Collection}
+        Using db As New ApplicationDbContext
+            db.Notes.Add(prompting)
+            db.PrescriptionTypeNotes.Add(New PrescriptionTypeNote With {.PrescriptionTypeID = 1, .Note = prompting, .SendTrigger = PrescriptionTypeNote.SendTriggers.Collection})
+            db.SaveChanges()
+        End Using
+        Try
+            Assert.Equal(DisplayResources.NoStatusChangeNotes, change(Status.Collected, Nothing).ResponseText)
+            Dim given As New PTSAPINote With {.NoteId = prompting.NoteID, .noteFreeText = "the porter", .userBarcode = "admin", .targetType = TargetTypes.Prescription, .dateRecorded = Date.Now}
+            Assert.Equal(Status.WaitingForDelivery, change(Status.Collected, New List(Of PTSAPINote) From {given}).Prescription.Status)
+            Assert.Equal(Status.Delivered, change(Status.Delivered, Nothing).Prescription.Status)
+            Dim p = Stored(id)
+            Assert.Contains(p.PrescriptionNotes, Function(n) n.Text = "Collected by the porter")
+            Assert.NotNull(p.Delivered)
+        Finally
+            Using db As New ApplicationDbContext
+                db.PrescriptionTypeNotes.RemoveRange(db.PrescriptionTypeNotes.Where(Function(n) n.NoteID = prompting.NoteID))
+                db.SaveChanges()
+            End Using
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WardStatusChangeCompletesTheStartedPrescriptionsOfTheWard()
+        Dim started = NewId(True)
+        Dim booked = NewId()
+        Dim response = New EventsController().ChangeWardOrWardGroupPrescriptionsStatus(1, EventsController.TargetTypes.Ward, Status.Complete, "admin", Date.Now, Nothing, True)
+        Assert.False(response.WasError)
+        Assert.Equal(Status.WaitingForCollection, Stored(started).Status)
+        Assert.Equal(Status.Pending, Stored(booked).Status)
+    End Sub
+
+    <Fact>
+    Public Sub DispensedCountIsCorrectedAndSplitIntoAToFollowPrescription()
+        Dim id = NewId(True)
+        Dim events As New EventsController
+        Dim counts = Function(n As Integer) New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1, .NoOfItems = New List(Of Integer) From {n}}
+        Assert.True(events.ChangeNoOfItemsDispensed(counts(3)).WasError)
+        Using db As New ApplicationDbContext
+            db.PatientDrugs.RemoveRange(db.PatientDrugs.Where(Function(d) d.Patient.PrescriptionId = id))
+            db.SaveChanges()
+        End Using
+        Assert.False(events.ChangeNoOfItemsDispensed(counts(3)).WasError)
+        Assert.Equal(3, Stored(id).Patients.Single.NoOfItemsDispensed)
+        Assert.Equal(DisplayResources.TooManyItems, events.CreateToFollow(counts(4)).ResponseText)
+        Dim toFollow = events.CreateToFollow(counts(1)).Prescription.PrescriptionId
+        Assert.Equal(2, Stored(id).Patients.Single.NoOfItemsDispensed)
+        Assert.Equal(1, Stored(toFollow).Patients.Single.NoOfItemsDispensed)
+    End Sub
+
+    <Fact>
+    Public Sub TabListsFromSqlServerStoredProceduresAnswerNothing()
+        Assert.Null(New EventsController().GetEvents(2, DatabaseFixture.AdminId))
+        Assert.Null(New PrescriptionsController().GetPrescriptions(1, DatabaseFixture.AdminId))
+    End Sub
+
+End Class

@@ -1,0 +1,157 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Web.Http
+Imports System.Web.Http.Results
+Imports PTS.Controllers.API
+Imports DisplayResources = PTS.My.Resources.DisplayResources
+Imports Status = PTSModels.Prescription.PrescriptionStatus
+
+''' <summary>
+''' The prescriptions API (api/prescriptions).
+''' </summary>
+<Collection("Database")>
+Public Class PrescriptionsApiTests
+
+    Public Sub New()
+        DatabaseFixture.SignIn(DatabaseFixture.AdminId)
+    End Sub
+
+    ''' <summary>Books in (or starts) a prescription on Ward A for a new patient, or for the patient given.</summary>
+    Friend Shared Function NewPrescription(Optional start As Boolean = False, Optional localId As String = Nothing) As PTSAPIResponse
+        Dim p As New Prescription With {.OriginatingWardId = 1, .PrescriptionTypeId = 1, .RequestedBy = DatabaseFixture.AdminId,
+            .Patients = New List(Of Patient) From {New Patient With {.Forename = "Ann", .FamilyName = "Smith", .DOB = New Date(1950, 1, 2), .NoOfItems = 2, .NoOfItemsDispensed = 2,
+                .LocalID = If(localId, Guid.NewGuid.ToString("N").Substring(0, 8)), .Drugs = New List(Of PatientDrug) From {New PatientDrug With {.DrugID = "D001", .NoOfDoses = 10}}}}}
+        Return Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = p, .start = start})
+    End Function
+
+    Private Shared Function Api() As PrescriptionsController
+        Return New PrescriptionsController With {.Request = New HttpRequestMessage(), .Configuration = New HttpConfiguration()}
+    End Function
+
+    <Fact>
+    Public Sub HelloWorldAndTheReferenceDataAnswer()
+        Dim api = PrescriptionsApiTests.Api()
+        Assert.StartsWith("Version:", api.HelloWorld().ResponseText)
+        Assert.Equal("Discharge prescription", api.GetPrescriptionTypeDetails(1).Description)
+        Assert.Null(api.GetPrescriptionTypeDetailsFromOrderType("none", "none"))
+        Assert.Equal("Main Pharmacy", api.GetDispensaryDetails(1).Description)
+        Assert.Equal("Main Pharmacy", api.GetDispensaryDetailsFromEPrescribingID("MAIN").Description)
+        Assert.Equal("Ward A", api.GetWardDetailsFromEPrescribingID("WA").Description)
+        Assert.Equal("Paracetamol 500mg tablets", api.GetDrugDetails("D001").Description)
+    End Sub
+
+    <Fact>
+    Public Sub PostedPrescriptionsAreBookedInOrStartedMergedForTheSamePatientAndRefusedForUnknownWards()
+        Dim localId = Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim booked = NewPrescription(False, localId).Prescription
+        Assert.Equal(Status.Pending, booked.Status)
+        Assert.Equal(booked.PrescriptionId, NewPrescription(False, localId).Prescription.PrescriptionId)
+        Dim started = EventsApiTests.Stored(NewPrescription(True).Prescription.PrescriptionId)
+        Assert.Equal(Status.Incomplete, started.Status)
+        Assert.Equal(1, started.Events.Single.ActivityID)
+        Dim unknown = Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = New Prescription With {.OriginatingWardId = 999}})
+        Assert.Equal("Unknown Ward", unknown.ResponseText)
+    End Sub
+
+    <Fact>
+    Public Sub PrescriptionsAreReadByIdPatientOrBagOnlyWithAUsersPassword()
+        Dim localId = Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim id = NewPrescription(False, localId).Prescription.PrescriptionId
+        Call New EventsController().ChangePrescriptionStatus(id, Status.Complete, DatabaseFixture.AdminId, Date.Now, Nothing)
+        Dim bag As New Bag With {.Description = "Bag"}
+        Using db As New ApplicationDbContext
+            db.Bags.Add(bag)
+            db.SaveChanges()
+            db.Prescriptions.Find(id).BagId = bag.BagID
+            db.SaveChanges()
+        End Using
+        Dim api = PrescriptionsApiTests.Api()
+        Assert.Equal(id, api.GetPrescription(id, "admin", "Admin#2026").Prescription.PrescriptionId)
+        Assert.Equal(DisplayResources.UnknownUser, api.GetPrescription(id, "admin", "wrong").ResponseText)
+        Dim byPatient = Assert.IsType(Of OkNegotiatedContentResult(Of List(Of SimplePrescriptionAPI)))(api.GetPrescriptionsForNationalOrLocalId(localId, "admin", "Admin#2026"))
+        Assert.Equal(id, byPatient.Content.Single.PrescriptionId)
+        Assert.IsType(Of UnauthorizedResult)(api.GetPrescriptionsForNationalOrLocalId(localId, "admin", "wrong"))
+        Dim inBag = Assert.IsType(Of OkNegotiatedContentResult(Of List(Of SimplePrescriptionAPI)))(api.GetPrescriptionsInBag(bag.BagID, "admin", "Admin#2026"))
+        Assert.Equal(id, inBag.Content.Single.PrescriptionId)
+        Assert.IsType(Of NotFoundResult)(api.GetPrescriptionsInBag(999999, "admin", "Admin#2026"))
+        EventsApiTests.RemoveBagsAndPharmacists()
+    End Sub
+
+    <Fact>
+    Public Sub PublicStatusCheckNeedsThePatientsDateOfBirth()
+        Dim id = NewPrescription().Prescription.PrescriptionId
+        Dim api = PrescriptionsApiTests.Api()
+        Assert.Equal("DOB", api.GetSecurityCheckFieldForPrescription(id).ResponseScannerText)
+        Assert.Equal(DisplayResources.UnknownPrescription, api.GetSecurityCheckFieldForPrescription(999999).ResponseText)
+        Assert.Equal(id, api.GetPrescriptionStatus(id, "02/01").Prescription.PrescriptionId)
+        Assert.Equal(DisplayResources.CheckValidationFailed, api.GetPrescriptionStatus(id, "03/01").ResponseText)
+    End Sub
+
+    <Fact>
+    Public Sub PrintPrescriptionPrintsTheLabelsOfAKnownPrescription()
+        Dim api = PrescriptionsApiTests.Api()
+        Assert.Equal(DisplayResources.OK, api.PrintPrescription(NewPrescription().Prescription.PrescriptionId, 2).ResponseText)
+        Assert.Equal("Invalid Prescription", api.PrintPrescription(999999, 2).ResponseText)
+    End Sub
+
+    <Fact>
+    Public Sub StatusChangesByTheApiStartWithAScanAndLeaveCollectionToTheWard()
+        Dim id = NewPrescription().Prescription.PrescriptionId
+        Dim api = PrescriptionsApiTests.Api()
+        Dim change = Function(status As Status) New PrescriptionWithStatusChangeInfo With {.PrescriptionId = id, .Status = status, .StatusDate = Date.Now, .UserBarcode = "admin"}
+        Assert.Equal(Status.Incomplete, api.ChangePrescriptionStatus(change(Status.Incomplete)).Prescription.Status)
+        Assert.Equal(DisplayResources.InvalidStatus, api.ChangePrescriptionStatus(change(Status.Collected)).ResponseText)
+        Assert.Equal(HttpStatusCode.OK, api.ChangeMultiplePrescriptionStatus({change(Status.Complete)}.ToList).StatusCode)
+        Dim p = EventsApiTests.Stored(id)
+        Assert.Equal(Status.WaitingForCollection, p.Status)
+        Assert.Equal(1, p.Events.Single.ActivityID)
+    End Sub
+
+    <Fact>
+    Public Sub CostCentresAndDrugsAreAddedThenUpdated()
+        Dim api = PrescriptionsApiTests.Api()
+        Assert.StartsWith("Created", api.AddOrUpdateCostCentreDetails(New CostCentre With {.CostCentreID = "CC9", .Description = "Ward A"}).ResponseText)
+        Assert.StartsWith("Updated", api.AddOrUpdateCostCentreDetails(New CostCentre With {.CostCentreID = "CC9", .Description = "Ward B"}).ResponseText)
+        Assert.Equal("Ward B", api.GetCostCentreDetails("CC9").Description)
+        Assert.StartsWith("Created", api.AddOrUpdateDrugDetails(New Drug With {.DrugID = "D009", .Description = "Ibuprofen"}).ResponseText)
+        Assert.StartsWith("Updated", api.AddOrUpdateDrugDetails(New Drug With {.DrugID = "D009", .Description = "Ibuprofen 400mg"}).ResponseText)
+        Assert.Equal("Ibuprofen 400mg", api.GetDrugDetails("D009").Description)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheDispensaryNeedsItClosedAndTheEndOfDayClaim()
+        Dim holiday As New DispensaryBankHoliday With {.DispensaryID = 1, .Date = Date.Today}
+        Using db As New ApplicationDbContext
+            db.DispensaryBankHolidays.Add(holiday)
+            db.SaveChanges()
+        End Using
+        Try
+            Dim api = PrescriptionsApiTests.Api()
+            Assert.Equal("Invalid Dispensary", api.CloseDispensary(999, "admin").ResponseText)
+            Assert.Equal("Invalid User", api.CloseDispensary(1, "nobody").ResponseText)
+            Assert.Contains("does not have permission", api.CloseDispensary(1, EventsApiTests.WardNurse()).ResponseText)
+            Assert.False(api.CloseDispensary(1, "admin").WasError)
+        Finally
+            Using db As New ApplicationDbContext
+                db.Entry(holiday).State = Data.Entity.EntityState.Deleted
+                db.SaveChanges()
+            End Using
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CheckingAgainstTheQrCodeRecordsTheResultAndCollectsAMatch()
+        Dim id = NewPrescription(True).Prescription.PrescriptionId
+        Dim other = NewPrescription().Prescription.PrescriptionId
+        Dim api = PrescriptionsApiTests.Api()
+        Dim check = Function(qr As Integer, quantity As Integer) api.CheckPrescriptionDetails(New PTSAPIEvent With {.targetId = id, .activityId = qr, .quantity = quantity, .userBarcode = "admin", .targetType = TargetTypes.Prescription, .dateRecorded = Date.Now})
+        Assert.Contains("does not match", check(other, 1).ResponseText)
+        Assert.Null(EventsApiTests.Stored(id).Collected)
+        Assert.EndsWith("Prescription Collected.", check(id, 1).ResponseText)
+        Dim p = EventsApiTests.Stored(id)
+        Assert.NotNull(p.Collected)
+        Assert.Equal({"Check failed", "Check passed"}, p.PrescriptionNotes.Where(Function(n) n.Note.Text.StartsWith("SYSCHECK")).Select(Function(n) n.Note.AbbreviatedText).OrderBy(Function(t) t))
+        Assert.Equal("Invalid Prescription Id(s)", check(999999, 1).ResponseText)
+    End Sub
+
+End Class
