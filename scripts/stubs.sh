@@ -5,7 +5,7 @@ ROOT="$(cd "$(dirname "$0")/.." && pwd)"
 RUN="$ROOT/.run"
 mkdir -p "$RUN"
 start() { # name, command...
-  pkill -f "$2" 2>/dev/null || true
+  pkill -f "${*:2}" 2>/dev/null || true
   nohup "${@:2}" >"$RUN/$1.log" 2>&1 &
 }
 start reportserver mono "$ROOT/stubs/ReportServer/bin/Debug/net48/ReportServer.exe" 8085
