@@ -141,7 +141,7 @@ Partial Public Class UsersController
                         ' Add new user views
                         Dim sourceUser As PTSUser
                         If UserTemplate = 0 Then
-                            sourceUser = allUserTemplates.Where(Function(u) u.Id = ptsuser.Id).FirstOrDefault
+                            sourceUser = allUserTemplates.Where(Function(u) u.JobRoleID = ptsuser.JobRoleID).FirstOrDefault
                         Else
                             sourceUser = allUserTemplates.Where(Function(u) u.JobRoleID = UserTemplate).FirstOrDefault
                         End If
@@ -209,7 +209,7 @@ Partial Public Class UsersController
                         ' correctly render claim entities that we can assign to our target user
                         Dim sourceUser As PTSUser
                         If UserTemplate = 0 Then
-                            sourceUser = allUserTemplates.Where(Function(u) u.Id = ptsuser.Id).FirstOrDefault
+                            sourceUser = allUserTemplates.Where(Function(u) u.JobRoleID = ptsuser.JobRoleID).FirstOrDefault
                         Else
                             sourceUser = allUserTemplates.Where(Function(u) u.JobRoleID = UserTemplate).FirstOrDefault
                         End If
