@@ -122,7 +122,7 @@ Public Class PrescriptionTypesController
             Else
                 ' Setup the DropList
                 Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
+                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.WardStockListNoStockCheck
                                         Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                 ViewBag.mydrugSourceList = listOfSourceList
@@ -175,7 +175,7 @@ Public Class PrescriptionTypesController
             Else
                 ' Setup the DropList
                 Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
+                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.WardStockListNoStockCheck
                                         Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                 ViewBag.mydrugSourceList = listOfSourceList
@@ -277,7 +277,7 @@ Public Class PrescriptionTypesController
                 Else
                     ' Setup the DropList
                     Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                    Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
+                    Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.WardStockListNoStockCheck
                                             Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                     ViewBag.mydrugSourceList = listOfSourceList
