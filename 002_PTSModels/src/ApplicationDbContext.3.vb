@@ -21,9 +21,9 @@ Partial Public Class ApplicationDbContext
         Try
             Dim x = (From a In Activities Where a.PrescriptionRelated = True Select a).ToList()
             ' Except uses Activity's default equality. Both lists are loaded through this context,
-            ' so a prescription-related activity appears as the same tracked instance in each and
+            ' so an activity the role already has appears as the same tracked instance in each and
             ' is removed.
-            Return (From j In JobRoles Where j.JobRoleID = jobRoleId Select j).SelectMany(Function(j) j.Activities, Function(j, a) New With {j, a}).Where(Function(ja) ja.j.JobRoleID = jobRoleId).Select(Function(ja) ja.a).ToList.Except(x)
+            Return x.Except((From j In JobRoles Where j.JobRoleID = jobRoleId Select j).SelectMany(Function(j) j.Activities, Function(j, a) New With {j, a}).Where(Function(ja) ja.j.JobRoleID = jobRoleId).Select(Function(ja) ja.a).ToList)
         Catch ex As Exception
             ' Any failure yields Nothing, not an empty list, so callers must check for Nothing.
             Return Nothing
