@@ -66,8 +66,8 @@ Public Class DrugsController
                 Else
                     ViewBag.canDelete = True
                 End If
-                ViewBag.noOfGTINs = drug.GTINs.Count
                 drug.GTINs = db.GetDrug(drug.DrugID).GTINs
+                ViewBag.noOfGTINs = drug.GTINs.Count
                 Return PartialView(drug)
             End If
         End Using
