@@ -13,6 +13,11 @@ Namespace Controllers
 Public Class ActivitiesController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /Activities
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     Public Function ActivitiesSearch(q As String) As JsonResult
         Using _db = New ApplicationDbContext
             If q <> "" Then

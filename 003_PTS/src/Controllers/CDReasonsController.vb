@@ -10,6 +10,11 @@ Namespace Controllers
 Public Class CDReasonsController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /CDReasons
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     ' GET: CDReasons/CDReasonsSearch?q={searchvalue}
     Function CDReasonsSearch(q As String) As JsonResult
         Using db As New ApplicationDbContext

@@ -15,6 +15,11 @@ Namespace Controllers
 ''' </summary>
 Public Class CostCentresController
     Inherits System.Web.Mvc.Controller
+
+    ' GET: /CostCentres
+    Function Index() As ActionResult
+        Return View()
+    End Function
     '
     ' GET: /CostCentres/
     Function CostCentresSearch(q As String) As JsonResult

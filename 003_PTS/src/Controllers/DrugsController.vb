@@ -10,6 +10,11 @@ Namespace Controllers
 Public Class DrugsController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /Drugs
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     ''' <summary>
     ''' Return a set of drug codes and descriptions that can be used by the search box.
     ''' </summary>

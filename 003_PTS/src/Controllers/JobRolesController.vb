@@ -11,6 +11,11 @@ Namespace Controllers
 Public Class JobRolesController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /JobRoles
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     Function JobrolesSearch(q As String) As JsonResult
         Using db As New ApplicationDbContext()
             If q <> "" Then

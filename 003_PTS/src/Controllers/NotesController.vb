@@ -11,6 +11,11 @@ Namespace Controllers
 Public Class NotesController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /Notes
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
 
     ''' <summary>
     ''' Loads a Create Action which in turn will load the edit action, setting the values for the add action.

@@ -10,6 +10,11 @@ Namespace Controllers
 Public Class PrescriptionTypesController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /PrescriptionTypes
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     ' GET: /Admin/PrescriptionTypes/Create
     Function Create() As ActionResult
         Using db As New ApplicationDbContext

@@ -11,6 +11,11 @@ Namespace Controllers
 Public Class RegimensController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /Regimens
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     ''' <summary>
     ''' Returns a JsonResult containing IEnumerable of KeyValuePairs 
     ''' </summary>
