@@ -1,0 +1,4 @@
+@ModelType List(Of NoteViewModel)
+@For Each n In Model
+    @Html.Partial("~/Views/Shared/EditorTemplates/NoteViewmodel.vbhtml", n)
+Next
