@@ -1,7 +1,8 @@
 -- Starting data for an empty PTS database: settings, one administrator (user name admin,
 -- password Admin#2026), the job-role template users TEMPLATE<jobRoleId>, one dispensary, two
--- wards, one prescription type with its scanning sequence, the base activities and notes, and the
--- homepage tabs. No licence keys.
+-- wards, a prescription type and a regimen type with their scanning sequences, one regimen, the
+-- base activities and notes, and the homepage tabs. No licence keys. The patient look-up reads
+-- the PAS stand-in (stubs/PAS/pas.sql) over ODBC.
 SET NAMES utf8mb4;
 
 INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
@@ -20,12 +21,12 @@ INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
 ('CDSOPURL','CD procedure address','http://127.0.0.1:8080/Content/cdsop.html',NULL),
 ('NATIONALID','National ID name','NHS Number',NULL),
 ('LOCALID','Local ID name','Hospital Number',NULL),
-('PASDSNS','Patient administration system','DEMO','NONE, DEMO, HL7,host;port,... or ODBC connection strings'),
+('PASDSNS','Patient administration system','Driver={MariaDB Unicode};Server=127.0.0.1;Port=3306;Database=JAC;User=pas;Password=pas','NONE, DEMO, HL7,host;port,... or ODBC connection strings'),
 ('NATIDF','National ID format','{PATIENTID}',NULL),
 ('LOCALIDF','Local ID format','{PATIENTID}',NULL),
-('NATIDQRY','National ID query','',NULL),
-('LOCALIDQRY','Local ID query','',NULL),
-('NAMEQRY','Name query','',NULL),
+('NATIDQRY','National ID query','SELECT b.nhs_no AS NationalID, h.lnkphn AS LocalID, b.forenames AS Forename, b.surname AS FamilyName, b.dob AS DOB, CASE b.sex WHEN ''M'' THEN 1 WHEN ''F'' THEN 2 ELSE 0 END AS Gender, CASE b.title WHEN ''MS'' THEN 1 WHEN ''MISS'' THEN 2 WHEN ''MRS'' THEN 3 WHEN ''MR'' THEN 4 WHEN ''DR'' THEN 8 ELSE 0 END AS Title, b.address AS Address, b.mobile AS Mobile, b.email AS EMail, IFNULL(w.code, '''') AS WardID FROM JAC.patient_basic b JOIN JAC.patient_hospital_no h ON h.lnkpid = b.lnkpid LEFT JOIN JAC_Super.x_active_inpatients a ON a.lnkpid = b.lnkpid LEFT JOIN JAC.ward w ON w.lnklrb = a.lnklrb WHERE b.nhs_no = {PATIENTID} ORDER BY h.lnkphn',NULL),
+('LOCALIDQRY','Local ID query','SELECT b.nhs_no AS NationalID, h.lnkphn AS LocalID, b.forenames AS Forename, b.surname AS FamilyName, b.dob AS DOB, CASE b.sex WHEN ''M'' THEN 1 WHEN ''F'' THEN 2 ELSE 0 END AS Gender, CASE b.title WHEN ''MS'' THEN 1 WHEN ''MISS'' THEN 2 WHEN ''MRS'' THEN 3 WHEN ''MR'' THEN 4 WHEN ''DR'' THEN 8 ELSE 0 END AS Title, b.address AS Address, b.mobile AS Mobile, b.email AS EMail, IFNULL(w.code, '''') AS WardID FROM JAC.patient_basic b JOIN JAC.patient_hospital_no h ON h.lnkpid = b.lnkpid LEFT JOIN JAC_Super.x_active_inpatients a ON a.lnkpid = b.lnkpid LEFT JOIN JAC.ward w ON w.lnklrb = a.lnklrb WHERE h.lnkphn = {PATIENTID}',NULL),
+('NAMEQRY','Name query','SELECT b.nhs_no AS NationalID, h.lnkphn AS LocalID, b.forenames AS Forename, b.surname AS FamilyName, b.dob AS DOB, CASE b.sex WHEN ''M'' THEN 1 WHEN ''F'' THEN 2 ELSE 0 END AS Gender, b.address AS Address, b.mobile AS Mobile, b.email AS EMail FROM JAC.patient_basic b JOIN JAC.patient_hospital_no h ON h.lnkpid = b.lnkpid WHERE b.forenames = {FORENAME} AND b.surname = {FAMILYNAME} AND b.dob = {DOB} ORDER BY h.lnkphn',NULL),
 ('GETADDAPI','Address look-up key','',NULL),
 ('REPORTSLST','Report service','http://127.0.0.1:8085/ReportServer/reportservice2010.asmx',NULL),
 ('REPORTSURL','Prescription reports','http://127.0.0.1:8085/ReportServer?/PTS/',NULL),
@@ -84,16 +85,20 @@ INSERT INTO PrescriptionTypes (PrescriptionTypeID, Description, Abbreviation, It
   ShowNationalID, ShowLocalID, ShowVisitNumber, ShowTitle, ShowForename, ShowFamilyname, ShowGender, ShowDOB, ShowMobile, ShowEMail, ShowAddress, ShowDrugs, DrugSourceList, DrugStockType, ShowDoseUnits, ShowDoseFrequency, ShowRequestedDateTime, ShowCostCentres,
   AmberMethod, AmberNumber, Active, SendHL7StatusChangeMessages, SendHL7ActivityChangeMessages, RestartDays, Colour, PublicStatusCheckSecurityField, EPrescribeStartType, PrintLabelStatus, ReprintLabelPrinter, ShowOnHomepageStats, RecalculateTargetCompletionTimeOnStart,
   isRegimen, requiresPassword, dispensaryCloseNotesDelay, RenrarioIntegration, ExcludeFromGroupCollection, ApplicableSchedules, RepeatFrequency) VALUES
-(1,'Discharge prescription','TTO','Items',120,240,0,0,0,1,1,1,0, 1,1,0,1,1,1,1,1,1,1,1,1,0,2,1,1,1,0, 0,75,1,0,0,7,'3366ff','DOB',1,NULL,0,1,0, 0,0,0,0,0,2047,0);
-INSERT INTO DispensaryPrescriptionTypes (Dispensary_DispensaryID, PrescriptionType_PrescriptionTypeID) VALUES (1,1);
-INSERT INTO PrescriptionTypeScanningSequences (PrescriptionTypeScanningSequenceId, PrescriptionTypeId, Sequence, ActivityId, IsOptional, ePrescribeCutOff) VALUES (1,1,1,1,0,0),(2,1,2,4,0,0),(3,1,3,5,0,0);
-INSERT INTO PrescriptionTypeRolePermissions (PrescriptionTypeRolePermissionID, PrescriptionTypeID, JobRoleID, Permission) VALUES (1,1,1,2),(2,1,2,2),(3,1,3,1);
+(1,'Discharge prescription','TTO','Items',120,240,0,0,0,1,1,1,0, 1,1,0,1,1,1,1,1,1,1,1,1,0,2,1,1,1,0, 0,75,1,0,0,7,'3366ff','DOB',1,NULL,0,1,0, 0,0,0,0,0,2047,0),
+(2,'Chemotherapy regimen','REG','Items',120,240,0,0,0,1,1,1,0, 1,1,0,1,1,1,1,1,1,1,1,0,0,2,1,1,1,0, 0,75,1,0,0,7,'cc6600','DOB',1,NULL,0,1,0, 1,0,0,0,0,2047,0);
+INSERT INTO DispensaryPrescriptionTypes (Dispensary_DispensaryID, PrescriptionType_PrescriptionTypeID) VALUES (1,1),(1,2);
+INSERT INTO PrescriptionTypeScanningSequences (PrescriptionTypeScanningSequenceId, PrescriptionTypeId, Sequence, ActivityId, IsOptional, ePrescribeCutOff) VALUES (1,1,1,1,0,0),(2,1,2,4,0,0),(3,1,3,5,0,0),(4,2,1,1,0,0),(5,2,2,4,0,0),(6,2,3,5,0,0);
+INSERT INTO PrescriptionTypeRolePermissions (PrescriptionTypeRolePermissionID, PrescriptionTypeID, JobRoleID, Permission) VALUES (1,1,1,2),(2,1,2,2),(3,1,3,1),(4,2,1,2),(5,2,2,2),(6,2,3,1);
 
 INSERT INTO Drugs (DrugID, Description, Discontinued, ControlledDrug, DoseUnits, MinDoses, Strength, RequiresWitness) VALUES
 ('D001','Paracetamol 500mg tablets',0,1,'tablets',1,'500mg',0),
 ('D002','Amoxicillin 250mg capsules',0,1,'capsules',1,'250mg',0),
 ('D003','Morphine sulfate 10mg/5ml oral solution',0,4,'ml',1,'10mg/5ml',1);
 INSERT INTO DispensaryDrugs (DispensaryDrugID, DispensaryID, DrugID) VALUES (1,1,'D001'),(2,1,'D002'),(3,1,'D003');
+-- A regimen: its items are booked in as batches of the discharge type, dated from the dispensary's opening times.
+INSERT INTO Regimens (RegimenID, Description) VALUES (1,'Weekly pain relief');
+INSERT INTO RegimenItems (RegimenItemID, RegimenID, PrescriptionTypeID, DrugID, Schedule, Doses, WeeklyRepititions, RepetitionType) VALUES (1,1,1,'D001',0,2,3,1),(2,1,1,'D002',1,1,1,1);
 
 -- System notes carry the SystemNotes member name as their text; NoteType 6 is System.
 INSERT INTO Notes (NoteID, Text, AbbreviatedText, NoteType, NoteMinPrescriptionDisplayStatus, DisplayOnLabel, DisplayOnTicket, FlagPatient, Icon, IconColour, SendPatientTextMessage, SendPatientEMailMessage, SendWardTextMessage, SendWardEMailMessage, SendDispensaryTextMessage, SendDispensaryEMailMessage, SuspendDuration, ErrorActivityID, HideOnResumption, ShowWhere) VALUES
