@@ -72,8 +72,6 @@ Partial Public Class ApplicationDbContext
                 Include(Function(notes) notes.PrescriptionNotes.Select(Function(a) a.recordedByUser)).
                 Include(Function(notes) notes.PrescriptionNotes.Select(Function(b) b.SignatureUser)).
                 Include(Function(notes) notes.PrescriptionNotes.Select(Function(c) c.Note)).
-                Include(Function(audits) audits.PrescriptionChangeAudits).
-                Include(Function(audits) audits.PrescriptionChangeAudits.Select(Function(a) a.User)).
                 Include(Function(files) files.Attachments).
                 Include(Function(files) files.Attachments.Select(Function(a) a.PTSUser)).
                 FirstOrDefault(Function(p) p.PrescriptionID = prescriptionId)
@@ -102,9 +100,14 @@ Partial Public Class ApplicationDbContext
                 Include(Function(notes) notes.PrescriptionNotes.Select(Function(a) a.recordedByUser)).
                 Include(Function(notes) notes.PrescriptionNotes.Select(Function(b) b.SignatureUser)).
                 Include(Function(notes) notes.PrescriptionNotes.Select(Function(c) c.Note)).
-                Include(Function(audits) audits.PrescriptionChangeAudits).
-                Include(Function(audits) audits.PrescriptionChangeAudits.Select(Function(a) a.User)).
                 FirstOrDefault(Function(p) p.PrescriptionID = prescriptionId)
+            End If
+
+            ' MySQL's provider cannot build the include query with the change audits as well
+            ' (NullReferenceException), so they and their users are loaded after it.
+            If Not IsNothing(prescription) Then
+                Entry(prescription).Collection(Function(audits) audits.PrescriptionChangeAudits).Load()
+                prescription.PrescriptionChangeAudits.ForEach(Sub(a) Entry(a).Reference(Function(u) u.User).Load())
             End If
 
             '' get the events if not already retrieved (they can be quite large subsets
