@@ -45,69 +45,41 @@ Partial Public Class ApplicationDbContext
             Database.Log = Sub(s As String)
                            End Sub
 
-            ' The two branches differ only in Attachments and Attachments.PTSUser. Any other
-            ' include change has to be made in both branches.
-            If loadFiles Then
-                prescription = Prescriptions.Include(Function(a) a.Patients).
-                Include(Function(patients) patients.Patients.Select(Function(c) c.CostCentre)).
-                Include(Function(patients) patients.Patients.Select(Function(d) d.Drugs)).
-                Include("Patients.Drugs.Drug").
-                Include(Function(types) types.PrescriptionType).
-                Include(Function(s) s.PrescriptionType.PrescriptionTypeScanningSequences.Select(Function(a) a.Activity)).
-                Include(Function(p) p.Printer).
-                Include(Function(c) c.OriginatingWard).
-                Include(Function(c) c.CurrentWard).
-                Include(Function(d) d.Dispensary).
-                Include(Function(dp) dp.Dispensary.DispensaryPrinters).
-                Include(Function(events) events.Events.Select(Function(a) a.Activity)).
-                Include(Function(events) events.Events.Select(Function(u) u.PTSUser)).
-                Include(Function(re) re.RequestedByUser).
-                Include(Function(st) st.StartedByUser).
-                Include(Function(co) co.CompletedByUser).
-                Include(Function(cl) cl.CollectedByUser).
-                Include(Function(de) de.DeliveredByUser).
-                Include(Function(ba) ba.BaggedByUser).
-                Include(Function(ca) ca.CancelledByUser).
-                Include(Function(b) b.Bag).
-                Include(Function(notes) notes.PrescriptionNotes.Select(Function(a) a.recordedByUser)).
-                Include(Function(notes) notes.PrescriptionNotes.Select(Function(b) b.SignatureUser)).
-                Include(Function(notes) notes.PrescriptionNotes.Select(Function(c) c.Note)).
-                Include(Function(files) files.Attachments).
-                Include(Function(files) files.Attachments.Select(Function(a) a.PTSUser)).
-                FirstOrDefault(Function(p) p.PrescriptionID = prescriptionId)
-            Else
-                prescription = Prescriptions.Include(Function(a) a.Patients).
-                Include(Function(patients) patients.Patients.Select(Function(c) c.CostCentre)).
-                Include(Function(patients) patients.Patients.Select(Function(d) d.Drugs)).
-                Include("Patients.Drugs.Drug").
-                Include(Function(types) types.PrescriptionType).
-                Include(Function(s) s.PrescriptionType.PrescriptionTypeScanningSequences.Select(Function(a) a.Activity)).
-                Include(Function(p) p.Printer).
-                Include(Function(c) c.OriginatingWard).
-                Include(Function(c) c.CurrentWard).
-                Include(Function(d) d.Dispensary).
-                Include(Function(dp) dp.Dispensary.DispensaryPrinters).
-                Include(Function(events) events.Events.Select(Function(a) a.Activity)).
-                Include(Function(events) events.Events.Select(Function(u) u.PTSUser)).
-                Include(Function(re) re.RequestedByUser).
-                Include(Function(st) st.StartedByUser).
-                Include(Function(co) co.CompletedByUser).
-                Include(Function(cl) cl.CollectedByUser).
-                Include(Function(de) de.DeliveredByUser).
-                Include(Function(ba) ba.BaggedByUser).
-                Include(Function(ca) ca.CancelledByUser).
-                Include(Function(b) b.Bag).
-                Include(Function(notes) notes.PrescriptionNotes.Select(Function(a) a.recordedByUser)).
-                Include(Function(notes) notes.PrescriptionNotes.Select(Function(b) b.SignatureUser)).
-                Include(Function(notes) notes.PrescriptionNotes.Select(Function(c) c.Note)).
-                FirstOrDefault(Function(p) p.PrescriptionID = prescriptionId)
-            End If
+            prescription = Prescriptions.Include(Function(a) a.Patients).
+            Include(Function(patients) patients.Patients.Select(Function(c) c.CostCentre)).
+            Include(Function(patients) patients.Patients.Select(Function(d) d.Drugs)).
+            Include("Patients.Drugs.Drug").
+            Include(Function(types) types.PrescriptionType).
+            Include(Function(s) s.PrescriptionType.PrescriptionTypeScanningSequences.Select(Function(a) a.Activity)).
+            Include(Function(p) p.Printer).
+            Include(Function(c) c.OriginatingWard).
+            Include(Function(c) c.CurrentWard).
+            Include(Function(d) d.Dispensary).
+            Include(Function(dp) dp.Dispensary.DispensaryPrinters).
+            Include(Function(events) events.Events.Select(Function(a) a.Activity)).
+            Include(Function(events) events.Events.Select(Function(u) u.PTSUser)).
+            Include(Function(re) re.RequestedByUser).
+            Include(Function(st) st.StartedByUser).
+            Include(Function(co) co.CompletedByUser).
+            Include(Function(cl) cl.CollectedByUser).
+            Include(Function(de) de.DeliveredByUser).
+            Include(Function(ba) ba.BaggedByUser).
+            Include(Function(ca) ca.CancelledByUser).
+            Include(Function(b) b.Bag).
+            Include(Function(notes) notes.PrescriptionNotes.Select(Function(a) a.recordedByUser)).
+            Include(Function(notes) notes.PrescriptionNotes.Select(Function(b) b.SignatureUser)).
+            Include(Function(notes) notes.PrescriptionNotes.Select(Function(c) c.Note)).
+            FirstOrDefault(Function(p) p.PrescriptionID = prescriptionId)
 
-            ' MySQL's provider cannot build the include query with the change audits as well
-            ' (NullReferenceException), so they and their users are loaded after it.
+            ' MySQL's provider cannot build the include query with the change audits or the
+            ' attachments as well (NullReferenceException), so they and their users are loaded after it.
             If Not IsNothing(prescription) Then
                 Entry(prescription).Collection(Function(audits) audits.PrescriptionChangeAudits).Load()
                 prescription.PrescriptionChangeAudits.ForEach(Sub(a) Entry(a).Reference(Function(u) u.User).Load())
+                If loadFiles Then
+                    Entry(prescription).Collection(Function(files) files.Attachments).Load()
+                    prescription.Attachments.ForEach(Sub(a) Entry(a).Reference(Function(u) u.PTSUser).Load())
+                End If
             End If
 
             '' get the events if not already retrieved (they can be quite large subsets
