@@ -255,7 +255,7 @@ Partial Public Class BookingInController
                 ' Keyed anonymous properties make Distinct compare by value and text, so a user
                 ' reached through more than one claim or link is listed once.
                 ViewBag.Users = New SelectList(dispensary.UserDispensaries.SelectMany(Function(u) u.PTSUser.Claims, Function(u, c) New With {.u = u, .c = c}) _
-                        .Where(Function(a) Not (a.u.PTSUser.LockoutEnabled = True And (IsNothing(a.u.PTSUser.LockoutEndDateUtc) OrElse a.u.PTSUser.LockoutEndDateUtc < DateTime.UtcNow)) _
+                        .Where(Function(a) (Not a.u.PTSUser.LockoutEnabled OrElse IsNothing(a.u.PTSUser.LockoutEndDateUtc) OrElse a.u.PTSUser.LockoutEndDateUtc < DateTime.UtcNow) _
                             AndAlso a.c.ClaimType = "BOOKIN" AndAlso a.c.ClaimValue = "True" AndAlso Not a.u.PTSUser.IsTemplate) _
                         .OrderBy(Function(a) a.u.PTSUser.Name) _
                         .Select(Function(a) New With {Key .value = a.u.PTSUser.Id, Key .text = a.u.PTSUser.Name}) _
@@ -266,7 +266,7 @@ Partial Public Class BookingInController
                 ' through that user's wards.
                 ViewBag.Users = New SelectList(CurrentUser.UserWards.Select(Function(x) x.Ward).SelectMany(Function(u) u.UserWards, Function(u, c) New With {.u = u, .c = c}) _
                         .SelectMany(Function(a) a.c.PTSUser.Claims, Function(a, claims) New With {.a = a, .claims = claims}) _
-                        .Where(Function(a) Not (a.a.c.PTSUser.LockoutEnabled = True And (IsNothing(a.a.c.PTSUser.LockoutEndDateUtc) OrElse a.a.c.PTSUser.LockoutEndDateUtc < DateTime.UtcNow)) _
+                        .Where(Function(a) (Not a.a.c.PTSUser.LockoutEnabled OrElse IsNothing(a.a.c.PTSUser.LockoutEndDateUtc) OrElse a.a.c.PTSUser.LockoutEndDateUtc < DateTime.UtcNow) _
                             AndAlso a.claims.ClaimType = "BOOKIN" AndAlso a.claims.ClaimValue = "True" AndAlso Not a.a.c.PTSUser.IsTemplate) _
                         .OrderBy(Function(a) a.a.c.PTSUser.Name) _
                         .Select(Function(a) New With {Key .value = a.a.c.PTSUser.Id, Key .text = a.a.c.PTSUser.Name}) _
