@@ -133,14 +133,17 @@ INSERT INTO Notes (NoteID, Text, AbbreviatedText, NoteType, NoteMinPrescriptionD
 (29,'Patient to be contacted','Contact patient',2,8,1,0,2,'fa-comment','428bca',1,1,0,0,0,0,0,NULL,0,15),
 (30,'Wrong drug selected','Error',3,0,0,0,0,'fa-exclamation-triangle','cc0000',0,0,0,0,0,0,0,4,0,15),
 (31,'Ready for collection','Collection',7,0,0,0,1,'fa-hand-paper-o','009933',0,0,0,0,0,0,0,NULL,0,15),
-(32,'Delivered to the ward','Delivery',8,0,0,0,0,'fa-truck','009933',0,0,0,0,0,0,0,NULL,0,15);
+(32,'Delivered to the ward','Delivery',8,0,0,0,0,'fa-truck','009933',0,0,0,0,0,0,0,NULL,0,15),
+(33,'Handed to the patient','Handed over',2,0,0,0,0,'fa-check','009933',0,0,0,0,0,0,0,NULL,0,15),
+(34,'Signed for by the ward','Signed for',2,0,0,0,0,'fa-check','009933',0,0,0,0,0,0,0,NULL,0,15);
 INSERT INTO NoteRolePermissions (NoteID, JobRoleID, Permission)
 SELECT n.NoteID, r.JobRoleID, IF(r.JobRoleID = 3, 1, 2) FROM Notes n CROSS JOIN JobRoles r WHERE n.NoteID >= 27;
-INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALUES (1,31,3),(1,32,4);
+INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALUES (1,33,3),(1,34,4);
 
 INSERT INTO HomepageTabs (HomepageTabID, Description, TabStyle, ReportList, RefreshSeconds, DisplayPrescriptionStatsOnGroupHeader, DisplayItemStatsOnGroupHeader, DisplayAverageWaitOnColStatusGroupHeader, ShowProgressBar, ShowRelatedBatches, ShowPrescriptionIds) VALUES
 (1,'Prescriptions',0,NULL,60,1,1,1,1,0,0),
-(2,'Activities',11,NULL,60,0,0,0,0,0,0);
+(2,'Activities',11,NULL,60,0,0,0,0,0,0),
+(3,'Report centre',35,NULL,0,0,0,0,0,0,0);
 
 -- Users: the administrator and one template user per job role.
 INSERT INTO AspNetUsers (Id, Name, ProfRegNo, ReceiveDispensaryNotifications, DefaultBookinPrinterID, DefaultBookinPrescriptionTypeID, DefaultBookinWardID, JobRoleID, EPrescribingID, PasswordDate, IsTemplate, TemplateUsedOnCreation, PTSActiveDirectoryToJobRoleMapID,
@@ -164,11 +167,11 @@ INSERT INTO seedclaims VALUES
 ('ACTIVITIES','ADMIN','NONE','NONE'),('BAGS','ADMIN','NONE','NONE'),('DISPENSARIES','ADMIN','NONE','NONE'),('DRUGS','ADMIN','NONE','NONE'),('USERS','ADMIN','NONE','NONE'),
 ('JOBROLES','ADMIN','NONE','NONE'),('NOTES','ADMIN','NONE','NONE'),('TYPES','ADMIN','NONE','NONE'),('REGIMENS','ADMIN','NONE','NONE'),('COSTCENTRES','ADMIN','NONE','NONE'),
 ('CDREASONSFORAMENDMENT','ADMIN','NONE','NONE'),('WARDS','ADMIN','NONE','NONE'),('WARDGROUPS','ADMIN','NONE','NONE'),('USERVIEWS','ADMIN','NONE','NONE'),
-('PRINTERS','ADMIN','NONE','NONE'),('BARCODESHEETS','ADMIN','NONE','NONE'),('MISC','ADMIN','NONE','NONE'),('WARDSTOCKLIST','ADMIN','VIEW','VIEW'),('CDCREATEUSER','2','0','0'),
-('CDKEYHANDOVER','2','2','2'),('CDBALANCE','2','2','2'),('CDRECEIVEWARDSTOCK','2','2','2'),('CDRECEIVEPATIENTSTOCK','2','2','2'),('CDRECEIVESUPPLIERSTOCK','2','2','0'),
-('CDRECEIVEFROMWARD','2','2','0'),('CDRECEIVEPATIENTSTOCKFROMWARD','2','2','0'),('CDAMENDWARDSTOCK','2','2','0'),('CDAMENDPATIENTSTOCK','2','2','0'),
-('CDADMINISTERWARDSTOCK','2','2','2'),('CDADMINISTERPATIENTSTOCK','2','2','2'),('CDREMOVEWARDSTOCK','2','2','0'),('CDREMOVEPATIENTSTOCK','2','2','0'),
-('CDDESTROYWARDSTOCK','2','2','0'),('CDDESTROYPATIENTSTOCK','2','2','0'),('ISGENERIC','False','False','False'),('ERROR','True','True','False'),('BAG','True','True','False');
+('PRINTERS','ADMIN','NONE','NONE'),('BARCODESHEETS','ADMIN','NONE','NONE'),('MISC','ADMIN','NONE','NONE'),('WARDSTOCKLIST','ADMIN','VIEW','VIEW'),('CDCREATEUSER','BOTH','NONE','NONE'),
+('CDKEYHANDOVER','BOTH','BOTH','BOTH'),('CDBALANCE','BOTH','BOTH','BOTH'),('CDRECEIVEWARDSTOCK','BOTH','BOTH','BOTH'),('CDRECEIVEPATIENTSTOCK','BOTH','BOTH','BOTH'),('CDRECEIVESUPPLIERSTOCK','BOTH','BOTH','NONE'),
+('CDRECEIVEFROMWARD','BOTH','BOTH','NONE'),('CDRECEIVEPATIENTSTOCKFROMWARD','BOTH','BOTH','NONE'),('CDAMENDWARDSTOCK','BOTH','BOTH','NONE'),('CDAMENDPATIENTSTOCK','BOTH','BOTH','NONE'),
+('CDADMINISTERWARDSTOCK','BOTH','BOTH','BOTH'),('CDADMINISTERPATIENTSTOCK','BOTH','BOTH','BOTH'),('CDREMOVEWARDSTOCK','BOTH','BOTH','NONE'),('CDREMOVEPATIENTSTOCK','BOTH','BOTH','NONE'),
+('CDDESTROYWARDSTOCK','BOTH','BOTH','NONE'),('CDDESTROYPATIENTSTOCK','BOTH','BOTH','NONE'),('ISGENERIC','False','False','False'),('ERROR','True','True','False'),('BAG','True','True','False');
 INSERT INTO AspNetUserClaims (UserId, ClaimType, ClaimValue)
 SELECT u.Id, c.ClaimType, CASE u.JobRoleID WHEN 1 THEN c.AdminValue WHEN 2 THEN c.StaffValue ELSE c.WardValue END FROM AspNetUsers u CROSS JOIN seedclaims c;
 DROP TEMPORARY TABLE seedclaims;
@@ -178,4 +181,5 @@ SELECT Id, 1, 1, 1, 1 FROM AspNetUsers WHERE JobRoleID IN (1,2);
 INSERT INTO UserWards (PTSUserId, WardID, IsDefault)
 SELECT Id, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0 FROM AspNetUsers;
 INSERT INTO UserViews (PTSUserID, HomepageTabID, IsDefault, TabIndex)
-SELECT Id, 1, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0, 2 FROM AspNetUsers WHERE JobRoleID IN (1,2);
+SELECT Id, 1, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0, 2 FROM AspNetUsers WHERE JobRoleID IN (1,2)
+UNION ALL SELECT Id, 3, 0, 3 FROM AspNetUsers WHERE JobRoleID IN (1,2);
