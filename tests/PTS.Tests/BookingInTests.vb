@@ -1,0 +1,128 @@
+Imports System.Web
+Imports System.Web.Mvc
+Imports PTS.Controllers
+
+<Collection("Database")>
+Public Class BookingInTests
+
+    Public Sub New()
+        StandIns.Ensure()
+    End Sub
+
+    Private Shared Function BookingIn() As BookingInController
+        DatabaseFixture.SignIn(DatabaseFixture.AdminId)
+        Return DatabaseFixture.Prepare(New BookingInController())
+    End Function
+
+    Private Shared Function Form(typeId As Integer, ParamArray patients As PatientViewModel()) As BookingInViewModel
+        Return New BookingInViewModel With {.PrescriptionTypeId = typeId, .DispensaryId = 1, .WardId = 1, .PrinterId = 2, .UserId = DatabaseFixture.AdminId,
+            .RequestedDateTime = Date.Now, .StartedDateTime = Date.Now, .RequiredByDateTime = Date.Now.AddHours(2), .DeliveredByDateTime = Date.Now.AddHours(4), .Patients = patients.ToList}
+    End Function
+
+    Private Shared Function Looked(localId As String, Optional drug As String = "D001") As PatientViewModel
+        Dim p = CType(BookingIn().patientIdLookup(localId, PTSPatientLookup.PatientLookup.PatientIdTypes.Local, 1, 1).Data, BookingInViewModel).Patients(0)
+        If drug IsNot Nothing Then p.Drugs = New List(Of PatientDrugViewModel) From {New PatientDrugViewModel With {.DrugID = drug, .NoOfDoses = 1, .NoOfDosesDispensed = 1}}
+        Return p
+    End Function
+
+    Private Shared Function Notification(result As ActionResult) As String
+        Return Assert.IsType(Of PartialViewResult)(result).ViewBag.Notification
+    End Function
+
+    <Fact>
+    Public Sub OpeningBookingInGivesTheFormWithTheUsersDefaults()
+        Dim view = Assert.IsType(Of PartialViewResult)(BookingIn().Index())
+        Dim m = Assert.IsType(Of BookingInViewModel)(view.Model)
+        Assert.Equal({1, 1, 1}, {m.DispensaryId, m.PrescriptionTypeId, m.WardId})
+        Assert.Single(m.Patients)
+        Assert.Contains(CType(view.ViewBag.Users, SelectList), Function(u) u.Value = DatabaseFixture.AdminId)
+    End Sub
+
+    <Fact>
+    Public Sub BookingInAPatientFromThePasCreatesThePrescriptionWithItsTicketAndStartEvent()
+        Assert.Equal(PatientViewModel.Duplicates.NotADuplicate, Looked("H100004", Nothing).Duplicate)
+        Dim p = Looked("H100004")
+        Assert.Equal("Derek Dyer", p.Forename & " " & p.FamilyName)
+        Dim result = Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(Form(1, p)))
+        Assert.Contains("created successfully", CStr(result.RouteValues("notification")))
+        Using db As New ApplicationDbContext
+            Dim saved = db.Prescriptions.Include("Patients.Drugs").Include("Events").Single(Function(x) x.Patients.Any(Function(a) a.LocalID = "H100004"))
+            Assert.Equal(0, saved.TicketNumber)
+            Assert.Equal("D001", saved.Patients.Single.Drugs.Single.DrugID)
+            Assert.Equal(1, saved.Events.Single.ActivityID)
+        End Using
+        Assert.Equal(PatientViewModel.Duplicates.DuplicateSameType, Looked("H100004", Nothing).Duplicate)
+    End Sub
+
+    <Fact>
+    Public Sub BookingInRefusesAMissingPatientOrDrugAndAWrongPassword()
+        Assert.Contains("Must provide details of at least one patient", Notification(BookingIn().Index(Form(1, New PatientViewModel))))
+        Assert.Contains("Must provide details of at least one drug", Notification(BookingIn().Index(Form(1, Looked("H100001", Nothing)))))
+        Using db As New ApplicationDbContext
+            db.PrescriptionTypes.Find(1).requiresPassword = True
+            db.SaveChanges()
+        End Using
+        Try
+            Dim f = Form(1, Looked("H100001"))
+            f.Password = "wrong"
+            Assert.Contains("Invalid Password", Notification(BookingIn().Index(f)))
+            f.Password = "Admin#2026"
+            Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(f))
+        Finally
+            Using db As New ApplicationDbContext
+                db.PrescriptionTypes.Find(1).requiresPassword = False
+                db.SaveChanges()
+            End Using
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ARegimenBooksInAsItsBatchesDatedFromTheOpeningTimes()
+        Dim f = Form(2, Looked("H100003", Nothing))
+        f.RequestedDateTime = New Date(2026, 12, 13, 12, 0, 0)
+        f.RequiredByDateTime = f.RequestedDateTime.AddHours(2)
+        f.selectedRegimenID = 1
+        Dim m = Assert.IsType(Of BookingInViewModel)(Assert.IsType(Of PartialViewResult)(BookingIn().RegimenChanged(f)).Model)
+        ' Sunday 12:00 is open, so the first batch keeps its time; the others take their weekday's opening time.
+        Assert.Equal({"13 12:00 D001", "14 08:00 D002", "20 09:00 D001", "27 09:00 D001"}, m.Batches.Select(Function(b) b.Requested.ToString("dd HH:mm ") & b.DrugID))
+        m.isRegimin = True
+        Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(m))
+        Using db As New ApplicationDbContext
+            Dim parent = db.Prescriptions.Single(Function(x) x.PrescriptionTypeId = 2 AndAlso x.Patients.Any(Function(a) a.LocalID = "H100003"))
+            Assert.Equal(4, db.Prescriptions.Count(Function(x) x.ParentPrescriptionID = parent.PrescriptionID))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheFormIsRebuiltAndItsFragmentsServed()
+        Dim m = CType(Assert.IsType(Of PartialViewResult)(BookingIn().PrescriptionTypeChanged(Form(2))).Model, BookingInViewModel)
+        Assert.True(m.isRegimin)
+        Assert.Single(m.Patients)
+        Assert.Equal("Index", Assert.IsType(Of PartialViewResult)(BookingIn().DispensaryChanged(Form(1))).ViewName)
+        Dim patient = CType(BookingIn().AddPatient(1, 1, Guid.NewGuid.ToString).Model, PatientViewModel)
+        Assert.True(patient.ShowNationalID AndAlso patient.Drugs IsNot Nothing)
+        Assert.Equal("D002", CType(BookingIn().AddDrug("D002", Guid.NewGuid.ToString, "Patients[0]", PrescriptionType.DrugEntry.SingleDrug, 1).Model, PatientDrugViewModel).DrugID)
+        Assert.Equal(28, CType(BookingIn().AddNote(28, "").Model, NoteViewModel).NoteId)
+        Assert.Equal("NotesList", BookingIn().ReloadNotes(PrescriptionTypeNote.SendTriggers.Creation, "", 1).ViewName)
+        Assert.Equal(CInt(BookingInViewModel.BarcodeTypes.None), BookingIn().ReloadPrintButton(PrescriptionTypeNote.SendTriggers.Creation, 1, 1))
+        Assert.True(BookingIn().ShowDosesForPrescriptionType(1))
+        Assert.Equal("Amoxicillin 250mg capsules", CType(BookingIn().DrugSearch("amox", 1, 1).Data, IEnumerable(Of KeyValuePair(Of String, String))).Single.Value)
+    End Sub
+
+    Private Class Upload
+        Inherits HttpPostedFileBase
+        Private ReadOnly data As Byte() = Text.Encoding.UTF8.GetBytes("LocalID" & vbTab & "FamilyName" & vbLf & "H1" & vbTab & "Ash")
+        Public Overrides ReadOnly Property ContentLength As Integer = data.Length
+        Public Overrides ReadOnly Property InputStream As IO.Stream = New IO.MemoryStream(data)
+    End Class
+
+    <Fact>
+    Public Sub PatientImportReadsTheFileLineByLine()
+        DatabaseFixture.SignIn(DatabaseFixture.AdminId)
+        Dim controller = DatabaseFixture.Prepare(New PatientImportController())
+        controller.Index(New Upload)
+        Assert.Contains("Successfully imported 0 / 2 records", CStr(controller.ViewBag.Result))
+        controller.Index(Nothing)
+        Assert.Contains("No File Selected!", CStr(controller.ViewBag.Result))
+    End Sub
+End Class
