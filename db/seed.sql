@@ -1,8 +1,9 @@
 -- Starting data for an empty PTS database: settings, one administrator (user name admin,
 -- password Admin#2026), the job-role template users TEMPLATE<jobRoleId>, one dispensary, two
 -- wards, a prescription type and a regimen type with their scanning sequences, one regimen, the
--- base activities and notes, and the homepage tabs. No licence keys. The patient look-up reads
--- the PAS stand-in (stubs/PAS/pas.sql) over ODBC.
+-- base activities and notes, and the homepage tabs. No licence keys. The patient look-up makes up
+-- patients (DEMO); its queries read the PAS stand-in (stubs/PAS/pas.sql) when PASDSNS is set to
+-- Driver={MariaDB Unicode};Server=127.0.0.1;Port=3306;Database=JAC;User=pas;Password=pas
 SET NAMES utf8mb4;
 
 INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
@@ -21,7 +22,7 @@ INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
 ('CDSOPURL','CD procedure address','http://127.0.0.1:8080/Content/cdsop.html',NULL),
 ('NATIONALID','National ID name','NHS Number',NULL),
 ('LOCALID','Local ID name','Hospital Number',NULL),
-('PASDSNS','Patient administration system','Driver={MariaDB Unicode};Server=127.0.0.1;Port=3306;Database=JAC;User=pas;Password=pas','NONE, DEMO, HL7,host;port,... or ODBC connection strings'),
+('PASDSNS','Patient administration system','DEMO','NONE, DEMO, HL7,host;port,... or ODBC connection strings'),
 ('NATIDF','National ID format','{PATIENTID}',NULL),
 ('LOCALIDF','Local ID format','{PATIENTID}',NULL),
 ('NATIDQRY','National ID query','SELECT b.nhs_no AS NationalID, h.lnkphn AS LocalID, b.forenames AS Forename, b.surname AS FamilyName, b.dob AS DOB, CASE b.sex WHEN ''M'' THEN 1 WHEN ''F'' THEN 2 ELSE 0 END AS Gender, CASE b.title WHEN ''MS'' THEN 1 WHEN ''MISS'' THEN 2 WHEN ''MRS'' THEN 3 WHEN ''MR'' THEN 4 WHEN ''DR'' THEN 8 ELSE 0 END AS Title, b.address AS Address, b.mobile AS Mobile, b.email AS EMail, IFNULL(w.code, '''') AS WardID FROM JAC.patient_basic b JOIN JAC.patient_hospital_no h ON h.lnkpid = b.lnkpid LEFT JOIN JAC_Super.x_active_inpatients a ON a.lnkpid = b.lnkpid LEFT JOIN JAC.ward w ON w.lnklrb = a.lnklrb WHERE b.nhs_no = {PATIENTID} ORDER BY h.lnkphn',NULL),
