@@ -20,7 +20,10 @@ Public Class BookingInTests
     End Function
 
     Private Shared Function Looked(localId As String, Optional drug As String = "D001") As PatientViewModel
-        Dim p = CType(BookingIn().patientIdLookup(localId, PTSPatientLookup.PatientLookup.PatientIdTypes.Local, 1, 1).Data, BookingInViewModel).Patients(0)
+        Dim p As PatientViewModel
+        Using New SettingsScope(StandIns.Odbc)
+            p = CType(BookingIn().patientIdLookup(localId, PTSPatientLookup.PatientLookup.PatientIdTypes.Local, 1, 1).Data, BookingInViewModel).Patients(0)
+        End Using
         If drug IsNot Nothing Then p.Drugs = New List(Of PatientDrugViewModel) From {New PatientDrugViewModel With {.DrugID = drug, .NoOfDoses = 1, .NoOfDosesDispensed = 1}}
         Return p
     End Function

@@ -33,20 +33,36 @@ Friend Module StandIns
         ready = True
     End Sub
 
-    ''' <summary>Sets AppSettings rows and gives back their old values.</summary>
-    Function Settings(values As Dictionary(Of String, String)) As Dictionary(Of String, String)
-        Dim old As New Dictionary(Of String, String)
+    ''' <summary>The PASDSNS value that reads the PAS stand-in over ODBC (the seeded queries read its tables).</summary>
+    Friend ReadOnly Odbc As New Dictionary(Of String, String) From {{"PASDSNS", "Driver={MariaDB Unicode};Server=127.0.0.1;Port=3306;Database=JAC;User=pas;Password=pas"}}
+End Module
+
+''' <summary>Sets AppSettings rows for a test and puts the old values back when disposed.</summary>
+Friend Class SettingsScope
+    Implements IDisposable
+    Private ReadOnly old As Dictionary(Of String, String)
+
+    Sub New(values As Dictionary(Of String, String))
+        old = Apply(values)
+    End Sub
+
+    Private Shared Function Apply(values As Dictionary(Of String, String)) As Dictionary(Of String, String)
+        Dim was As New Dictionary(Of String, String)
         Using db As New ApplicationDbContext
             For Each v In values
                 Dim row = db.AppSettings.Find(v.Key)
-                old(v.Key) = row.Value
+                was(v.Key) = row.Value
                 row.Value = v.Value
             Next
             db.SaveChanges()
         End Using
-        Return old
+        Return was
     End Function
-End Module
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Apply(old)
+    End Sub
+End Class
 
 <Collection("Database")>
 Public Class PatientLookupTests
@@ -59,46 +75,43 @@ Public Class PatientLookupTests
 
     <Fact>
     Public Sub OdbcModeReadsThePasDatabase()
-        Dim p = PatientLookup.GetPatientDetails("943 476 5919", PatientLookup.PatientIdTypes.National, Discharge)
-        Assert.Equal({"Archer", "Alice", "H100001", "07700900001"}, {p.Patients(0).FamilyName, p.Patients(0).Forename, p.Patients(0).LocalID, p.Patients(0).Mobile})
-        Assert.Equal(New Date(1950, 4, 12), p.Patients(0).DOB.Value)
-        Assert.Equal(PatientViewModel.Titles.Mrs, p.Patients(0).Title)
-        Assert.Equal(1, p.WardId)
-        Assert.Equal("9434765870", PatientLookup.GetPatientDetails("h200002", PatientLookup.PatientIdTypes.Local, Discharge).Patients(0).NationalID)
-        Assert.Equal("Not Found", PatientLookup.GetPatientDetails("H999999", PatientLookup.PatientIdTypes.Local, Discharge).Patients(0).FullName)
-        Assert.Equal({"9434765870", "9434765919"}, PatientLookup.GetActiveInpatientsOnWard("WA", PatientLookup.PatientIdTypes.National).Select(Function(x) x.Key).OrderBy(Function(x) x))
-        Assert.Equal(3, PatientLookup.GetActiveInpatientsOnWard("WA", PatientLookup.PatientIdTypes.Local).Count)
-        Assert.Equal("H100002", PatientLookup.GetPatientFromNameAndDOB("Brian", "Baker", New Date(1962, 9, 30), "").LocalID)
-        Assert.Null(PatientLookup.GetPatientFromNameAndDOB("Brian", "Baker", New Date(1962, 9, 29), ""))
+        Using New SettingsScope(StandIns.Odbc)
+            Dim p = PatientLookup.GetPatientDetails("943 476 5919", PatientLookup.PatientIdTypes.National, Discharge)
+            Assert.Equal({"Archer", "Alice", "H100001", "07700900001"}, {p.Patients(0).FamilyName, p.Patients(0).Forename, p.Patients(0).LocalID, p.Patients(0).Mobile})
+            Assert.Equal(New Date(1950, 4, 12), p.Patients(0).DOB.Value)
+            Assert.Equal(PatientViewModel.Titles.Mrs, p.Patients(0).Title)
+            Assert.Equal(1, p.WardId)
+            Assert.Equal("9434765870", PatientLookup.GetPatientDetails("h200002", PatientLookup.PatientIdTypes.Local, Discharge).Patients(0).NationalID)
+            Assert.Equal("Not Found", PatientLookup.GetPatientDetails("H999999", PatientLookup.PatientIdTypes.Local, Discharge).Patients(0).FullName)
+            Assert.Equal({"9434765870", "9434765919"}, PatientLookup.GetActiveInpatientsOnWard("WA", PatientLookup.PatientIdTypes.National).Select(Function(x) x.Key).OrderBy(Function(x) x))
+            Assert.Equal(3, PatientLookup.GetActiveInpatientsOnWard("WA", PatientLookup.PatientIdTypes.Local).Count)
+            Assert.Equal("H100002", PatientLookup.GetPatientFromNameAndDOB("Brian", "Baker", New Date(1962, 9, 30), "").LocalID)
+            Assert.Null(PatientLookup.GetPatientFromNameAndDOB("Brian", "Baker", New Date(1962, 9, 29), ""))
+        End Using
     End Sub
 
     <Fact>
     Public Sub Hl7ModeAsksThePeerForThePatient()
-        Dim old = StandIns.Settings(New Dictionary(Of String, String) From {{"PASDSNS", "HL7,127.0.0.1;2575"}, {"NATIDQRY", "NHS"}, {"LOCALIDQRY", "MRN"}})
-        Try
+        Using New SettingsScope(New Dictionary(Of String, String) From {{"PASDSNS", "HL7,127.0.0.1;2575"}, {"NATIDQRY", "NHS"}, {"LOCALIDQRY", "MRN"}})
             Dim p = PatientLookup.GetPatientDetails("9434765846", PatientLookup.PatientIdTypes.National, Discharge).Patients.Single
             Assert.Equal({"Ellis", "Edward", "H300001", "07700900005"}, {p.FamilyName, p.Forename, p.LocalID, p.Mobile})
             Assert.Equal(PatientViewModel.Genders.Male, p.Gender)
             Assert.Equal(New Date(1958, 2, 14), p.DOB.Value)
             Assert.Equal("fiona.fox@mail.example", PatientLookup.GetPatientDetails("H300002", PatientLookup.PatientIdTypes.Local, Discharge).Patients(0).EMail)
             Assert.Null(PatientLookup.GetPatientFromNameAndDOB("Fiona", "Fox", New Date(1991, 7, 30), ""))
-        Finally
-            StandIns.Settings(old)
-        End Try
+        End Using
     End Sub
 
     <Fact>
     Public Sub DemoModeMakesUpAPatientAndNoneFindsNothing()
-        Dim old = StandIns.Settings(New Dictionary(Of String, String) From {{"PASDSNS", "DEMO"}})
-        Try
+        Using New SettingsScope(New Dictionary(Of String, String) From {{"PASDSNS", "DEMO"}})
             Assert.Equal("ABC123", PatientLookup.GetPatientDetails("abc 123", PatientLookup.PatientIdTypes.Local, Discharge).Patients(0).LocalID)
             Assert.Null(PatientLookup.GetPatientDetails("abc defg", PatientLookup.PatientIdTypes.Local, Discharge))
             Assert.Equal(3, PatientLookup.GetSupplierName("medical products").Count)
-            StandIns.Settings(New Dictionary(Of String, String) From {{"PASDSNS", "NONE"}})
+        End Using
+        Using New SettingsScope(New Dictionary(Of String, String) From {{"PASDSNS", "NONE"}})
             Assert.Null(PatientLookup.GetPatientDetails("H100001", PatientLookup.PatientIdTypes.Local, Discharge))
             Assert.Null(PatientLookup.GetActiveInpatientsOnWard("WA", PatientLookup.PatientIdTypes.Local))
-        Finally
-            StandIns.Settings(old)
-        End Try
+        End Using
     End Sub
 End Class
