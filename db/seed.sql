@@ -48,7 +48,7 @@ INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
 ('SMSUSER','Text message user','pts',NULL),
 ('SMSPASS','Text message password','pts',NULL),
 ('SMSAPIID','Text message key','PTS',NULL),
-('HL7RCVRS','HL7 receivers','127.0.0.1;2576;PTSRECEIVER',NULL),
+('HL7RCVRS','HL7 receivers','127.0.0.1;2575;PTSRECEIVER',NULL),
 ('MEDURL','Renrario address','http://127.0.0.1:8088',NULL),
 ('MEDID','Renrario client','pts',NULL),
 ('MEDSEC','Renrario secret','pts-secret',NULL),

@@ -13,3 +13,5 @@ start mailserver mono "$ROOT/stubs/MailServer/bin/Debug/net48/MailServer.exe" 25
 start smsgateway mono "$ROOT/stubs/SmsGateway/bin/Debug/net48/SmsGateway.exe" 8087 "$RUN/sms"
 start renrario mono "$ROOT/stubs/Renrario/bin/Debug/net48/Renrario.exe" 8088
 bash "$ROOT/stubs/Printer/setup.sh"
+mysql < "$ROOT/stubs/PAS/pas.sql"
+start hl7peer mono "$ROOT/stubs/HL7Peer/bin/Debug/net48/HL7Peer.exe" 2575 "$RUN/hl7peer.log"
