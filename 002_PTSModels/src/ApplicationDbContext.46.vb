@@ -91,6 +91,8 @@ Partial Public Class ApplicationDbContext
     Public Function GetSimplePrescriptionDetails(prescription As Prescription, Optional groupingProperty As String = "", Optional dispensaryStaff As Boolean = True, Optional userId As String = "", Optional loadNotes As Boolean = False, Optional loadEvents As Boolean = False) As SimplePrescriptionAPI
         If IsNothing(prescription) Then Return Nothing
         Dim p = prescription
+        ' A prescription read by a context that is already closed is read again by this one.
+        If prescription.PrescriptionID > 0 AndAlso Entry(prescription).State = Data.Entity.EntityState.Detached Then p = If(GetPrescriptionDetails(prescription.PrescriptionID), prescription)
         Dim patient = p.Patients?.FirstOrDefault
         Dim lastEvent = p.Events?.OrderBy(Function(e) e.Started).LastOrDefault
         Dim lastDone = p.Events?.Where(Function(e) Not e.IsWaiting).OrderBy(Function(e) e.Started).LastOrDefault
