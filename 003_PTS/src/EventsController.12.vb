@@ -392,6 +392,14 @@ Partial Public Class EventsController
                             calcPrescriptionTargetCompletionTime(prescription, statusDate, SuspendDuration)
                         End If
 
+                    Case Prescription.PrescriptionStatus.Incomplete
+                        ' Started (booked in, restarted): it keeps the first start time and user.
+                        If IsNothing(prescription.Started) Then
+                            prescription.Started = statusDate
+                            prescription.StartedBy = userId
+                        End If
+                        prescription.Status = Prescription.PrescriptionStatus.Incomplete
+                        responseText = My.Resources.DisplayResources.Started
                     Case Prescription.PrescriptionStatus.NULL
                         ' NULL is the placeholder state. It clears Started as well, and it
                         ' does not recalculate the target completion time.

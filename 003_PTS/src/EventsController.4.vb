@@ -47,7 +47,7 @@ Partial Public Class EventsController
                         .WasError = False
                     }
                     recordLastActivity = False
-                Case Prescription.PrescriptionStatus.Pending
+                Case Prescription.PrescriptionStatus.Incomplete
                     ' Only completed scans (IsWaiting = False) count, and the one that started
                     ' latest is taken.
                     Dim lastNonWaitingEvent As [Event] = (From r In prescription.Events

@@ -124,8 +124,8 @@ Partial Public Class EventsController
                             'we have skipped a step(s)..(therefore consider optional ones completed as can also skip the hidden ones)
                             '  try to determine if any of the skipped steps have been completed by continuing back through the sequence until we find the last completed step
 
-                            ' add all optional steps to completed activities
-                            For Each [step] In prescription.PrescriptionType.PrescriptionTypeScanningSequences.OrderBy(Function(o) o.Sequence).Where(Function(x) x.IsOptional = True)
+                            ' add the steps after the current one, up to the first that is not optional
+                            For Each [step] In prescription.PrescriptionType.PrescriptionTypeScanningSequences.OrderBy(Function(o) o.Sequence).Where(Function(x) x.Sequence > CurrentActivitySequencestep)
                                 completedactivities.Add([step].ActivityId)
                                 If Not [step].IsOptional Then Exit For
                             Next
@@ -205,7 +205,8 @@ Partial Public Class EventsController
                 db.SaveChanges()
 
                 If Not IsNothing(prescription) Then
-                    If prescription.Status = Prescription.PrescriptionStatus.Incomplete Then
+                    ' The first activity recorded on a booked-in prescription starts it.
+                    If prescription.Status = Prescription.PrescriptionStatus.Pending Then
                         ChangePrescriptionStatus(prescription.PrescriptionID, Prescription.PrescriptionStatus.Incomplete, newevent.PTSUserID, newevent.Started, Nothing, False, True, False, False, 0)
                     End If
                     simpleprescription = db.GetSimplePrescriptionDetails(prescription, "", True, "", False, True)

@@ -159,7 +159,9 @@ Partial Public Class EventsController
                 If activity.PrescriptionRelated Then
                     Try
                         If recordedEvent.targetType = TargetTypes.Prescription Then
-                            dbPrescription = db.GetMinimalPrescriptionDetails(recordedEvent.targetId)
+                            ' The checks, the event and its label and alert read the patients, ward, dispensary and
+                            ' printer after this context is closed, so they are loaded with it.
+                            dbPrescription = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
                         ElseIf recordedEvent.targetType = TargetTypes.Bag Then
                             Dim bag = db.GetBag(recordedEvent.targetId)
                         End If

@@ -554,7 +554,7 @@ Namespace Controllers.API
             Using db As New ApplicationDbContext
                 Dim lst As New List(Of Note)
                 Dim prescriptions As IEnumerable(Of SimplePrescriptionAPI)
-                If status = PrescriptionTypeNote.SendTriggers.Creation Then
+                If status = PrescriptionTypeNote.SendTriggers.Collection Then
                     prescriptions = db.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.WaitingForCollection, "")
                 Else
                     Dim u As PTSUser = db.GetUserDetailsFromBarcode(userId, False)

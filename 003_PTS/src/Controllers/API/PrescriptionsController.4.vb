@@ -376,7 +376,7 @@ Namespace Controllers.API
                         If IsNothing(start) Then
                             'set start state from the prescription type
                             Select Case .PrescriptionType.EPrescribeStartType
-                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
+                                Case PTSModels.PrescriptionType.EPrescribeStartTypes.Always
                                     start = True
                                 Case PTSModels.PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
                                     start = .Dispensary.IsOpen
@@ -423,7 +423,7 @@ Namespace Controllers.API
                             Else
                                 .Started = prescription.Started
                             End If
-                            .Status = PTSModels.Prescription.PrescriptionStatus.Pending
+                            .Status = PTSModels.Prescription.PrescriptionStatus.Incomplete
                             If prescriptionDetails.TargetCompletionTime <> DateAdd(DateInterval.Minute, .PrescriptionType.TargetCompletionMins, .Requested) And Not prescriptionDetails.PrescriptionType.isRegimen Then
                                 .FixedCompletionTime = True
                             Else
@@ -572,6 +572,8 @@ Namespace Controllers.API
                     Dim nhsNumber As String = ""
                     Dim mergeMode As Boolean = False
                     Dim visitNumber As String = ""
+                    ' Worked out here: MySQL's provider has no AddMinutes to run in the query.
+                    Dim duplicatesFrom As Date = DateAdd(DateInterval.Minute, -prescriptionDetails.Dispensary.DuplicateCheckDuration, prescriptionDetails.Requested)
 
                     If ignoreDuplicateCheck Then
                         _context.Prescriptions.Add(prescriptionDetails)
@@ -631,7 +633,7 @@ Namespace Controllers.API
                                     End If
                                     existingPrescrs.AddRange(From pres In _context.Prescriptions
                                                              From pat In pres.Patients
-                                                             Where pres.Requested >= DbFunctions.AddMinutes(prescriptionDetails.Requested, -prescriptionDetails.Dispensary.DuplicateCheckDuration) And pat.NationalID = nhsNumber And (pres.PrescriptionTypeId = prescriptionDetails.PrescriptionTypeId Or pres.OriginalPrescriptionTypeId = prescriptionDetails.PrescriptionTypeId)
+                                                             Where pres.Requested >= duplicatesFrom And pat.NationalID = nhsNumber And (pres.PrescriptionTypeId = prescriptionDetails.PrescriptionTypeId Or pres.OriginalPrescriptionTypeId = prescriptionDetails.PrescriptionTypeId)
                                                              Select pres)
 
                                     If existingPrescrs.Count > 0 Then
@@ -684,7 +686,7 @@ Namespace Controllers.API
                                     End If
                                     existingPrescrs.AddRange(From pres In _context.Prescriptions
                                                              From pat In pres.Patients
-                                                             Where pres.Requested >= DbFunctions.AddMinutes(prescriptionDetails.Requested, -prescriptionDetails.Dispensary.DuplicateCheckDuration) And pat.LocalID = nhsNumber And (pres.PrescriptionTypeId = prescriptionDetails.PrescriptionTypeId Or pres.OriginalPrescriptionTypeId = prescriptionDetails.PrescriptionTypeId)
+                                                             Where pres.Requested >= duplicatesFrom And pat.LocalID = nhsNumber And (pres.PrescriptionTypeId = prescriptionDetails.PrescriptionTypeId Or pres.OriginalPrescriptionTypeId = prescriptionDetails.PrescriptionTypeId)
                                                              Select pres)
 
                                     If existingPrescrs.Count > 0 Then
@@ -1230,7 +1232,7 @@ Namespace Controllers.API
 
                                 Dim _notes As New List(Of PTSModels.PTSAPINote)
 
-                                If existingPrescrs.Count = 0 AndAlso prescriptionDetails.PrescriptionType.EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Never AndAlso prescriptionDetails.Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
+                                If existingPrescrs.Count = 0 AndAlso prescriptionDetails.PrescriptionType.EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Never AndAlso prescriptionDetails.Status = PTSModels.Prescription.PrescriptionStatus.Incomplete Then
                                     existingNotes_13 = _context.getNotesForPrescriptionTypeSendTrigger(prescription.PrescriptionTypeId, PTSModels.PrescriptionTypeNote.SendTriggers.Start)
 
                                     If Not IsNothing(existingNotes_13) Then
@@ -1251,7 +1253,7 @@ Namespace Controllers.API
                                 End If
 
                                 eventController.ChangePrescriptionStatus(CType(therebyEvent.targetId, Integer),
-                                                                         PTSModels.Prescription.PrescriptionStatus.Pending,
+                                                                         PTSModels.Prescription.PrescriptionStatus.Incomplete,
                                                                          therebyEvent.userBarcode,
                                                                          therebyEvent.dateRecorded,
                                                                          _notes,
