@@ -1,5 +1,7 @@
 ' Stand-in for SQL Server's typing of UNION results: MariaDB types a column of a UNION as text when its
 ' first branch holds NULL, so Entity Framework's Include queries get "1"/"0" where they read a Boolean.
+' Also stands in for the canonical function CurrentUtcDateTime (Date.UtcNow in a query), which MySQL's provider
+' leaves as a call to a function of that name in the database.
 ' Registered in the entityFramework/interceptors section of the configuration.
 Imports System.Data.Common
 Imports System.Data.Entity.Infrastructure.Interception
@@ -13,6 +15,7 @@ Namespace MySqlCollationFix
         End Sub
 
         Public Sub ReaderExecuting(command As DbCommand, context As DbCommandInterceptionContext(Of DbDataReader)) Implements IDbCommandInterceptor.ReaderExecuting
+            If command.CommandText.Contains("CurrentUtcDateTime") Then command.CommandText = Text.RegularExpressions.Regex.Replace(command.CommandText, "(`?\w+`?\.)?`?CurrentUtcDateTime`?\(\)", "UTC_TIMESTAMP()")
         End Sub
         Public Sub NonQueryExecuting(command As DbCommand, context As DbCommandInterceptionContext(Of Integer)) Implements IDbCommandInterceptor.NonQueryExecuting
         End Sub
