@@ -13,7 +13,11 @@ Partial Public Class ApplicationDbContext
         ' Loads the whole graph in one query so callers can read nested dispensaries,
         ' sequences, notes and role permissions without further queries. Returns Nothing when
         ' no prescription type has this ID.
-        Dim result As PrescriptionType = (From p In PrescriptionTypes.Include(Function(a) a.Dispensaries).Include(Function(a) From x In a.Dispensaries Select x.PrescriptionTypes).Include(Function(a) From x In a.Dispensaries Select x.DispensaryPrinters).Include(Function(b) b.EPrescribeOrderTypeMappings).Include(Function(c) c.PrescriptionTypeNotes).Include(Function(d) d.PrescriptionTypeScanningSequences).Include(Function(e) From f In e.PrescriptionTypeScanningSequences Select f.Activity).Include(Function(e) From f In e.PrescriptionTypeScanningSequences Select f.Activity.JobRoles).Include(Function(g) From h In g.PrescriptionTypeNotes Select h.Note).Include(Function(i) i.PrescriptionTypeRolePermissions).Include(Function(j) From k In j.PrescriptionTypeRolePermissions Select k.JobRole) Where p.PrescriptionTypeID = PrescriptionTypeId).FirstOrDefault
+        Dim result As PrescriptionType = (From p In PrescriptionTypes.Include(Function(a) a.Dispensaries).Include(Function(a) From x In a.Dispensaries Select x.PrescriptionTypes).Include(Function(b) b.EPrescribeOrderTypeMappings).Include(Function(c) c.PrescriptionTypeNotes).Include(Function(d) d.PrescriptionTypeScanningSequences).Include(Function(e) From f In e.PrescriptionTypeScanningSequences Select f.Activity).Include(Function(e) From f In e.PrescriptionTypeScanningSequences Select f.Activity.JobRoles).Include(Function(g) From h In g.PrescriptionTypeNotes Select h.Note).Include(Function(i) i.PrescriptionTypeRolePermissions).Include(Function(j) From k In j.PrescriptionTypeRolePermissions Select k.JobRole) Where p.PrescriptionTypeID = PrescriptionTypeId).FirstOrDefault
+
+        ' MySQL's provider cannot build the query with both collections of the dispensaries, so
+        ' their printers are loaded after it.
+        If Not IsNothing(result) Then result.Dispensaries.ForEach(Sub(d) Entry(d).Collection(Function(x) x.DispensaryPrinters).Load())
 
         If Not IsNothing(result) AndAlso Not IsNothing(result.PrescriptionTypeRolePermissions) Then
             Dim returnList As List(Of PrescriptionTypeRolePermission) = result.PrescriptionTypeRolePermissions
