@@ -9,6 +9,10 @@ Namespace Controllers
 Public Class BagsController
     Inherits System.Web.Mvc.Controller
 
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     '
     ' GET: /Bags/GetCreateBagChooser
     Function GetCreateBagChooser(userId As String) As PartialViewResult

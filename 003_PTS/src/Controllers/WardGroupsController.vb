@@ -9,6 +9,10 @@ Namespace Controllers
 Public Class WardGroupsController
     Inherits System.Web.Mvc.Controller
 
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     Function WardGroupsSearch(ByVal q As String) As JsonResult
         Using db As New ApplicationDbContext
             If q <> "" Then

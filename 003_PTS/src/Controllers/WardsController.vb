@@ -11,6 +11,9 @@ Namespace Controllers
     Public Class WardsController
         Inherits System.Web.Mvc.Controller
 
+        Function Index() As ActionResult
+            Return View()
+        End Function
 
         Function WardsSearch(ByVal q As String) As JsonResult
             Using db As New ApplicationDbContext
@@ -207,6 +210,29 @@ Namespace Controllers
             End Using
         End Function
 
+
+        <HttpPost()>
+        <ActionName("Delete")>
+        Function DeleteConfirmed(ByVal id As Integer) As ActionResult
+            Using db As New ApplicationDbContext
+                Dim claims = TryCast(User.Identity, ClaimsIdentity).Claims
+                If claims.Where(Function(c) c.Type = "WARDS").Select(Function(c) c.Value).FirstOrDefault <> "ADMIN" Then
+                    Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
+                End If
+                Try
+                    db.Wards.Remove(db.GetWard(id, True))
+                    db.SaveChanges()
+                    Return Json(New With {.success = True, .[error] = ""}, JsonRequestBehavior.AllowGet)
+                Catch ex As Exception
+                    Try
+                        Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+                    Catch exe As Exception
+
+                    End Try
+                    Return Json(New With {.success = False, .[error] = ex.Message}, JsonRequestBehavior.AllowGet)
+                End Try
+            End Using
+        End Function
 
         Function AddDispensariesToWard(ByVal wardId As Integer, ByVal dispensaryIds As String, Optional defaultDispensaryId As Integer = -1) As ActionResult
 
