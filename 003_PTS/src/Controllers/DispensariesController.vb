@@ -9,6 +9,10 @@ Namespace Controllers
     Public Class DispensariesController
         Inherits System.Web.Mvc.Controller
 
+        Function Index() As ActionResult
+            Return View()
+        End Function
+
         Function DispensariesSearch(q As String) As JsonResult
             Using db As New PTSModels.ApplicationDbContext()
                 If q <> "" Then
@@ -641,7 +645,7 @@ Namespace Controllers
 
                 If Not IsNothing(dispensary) Then
                     Try
-                        dispensary.Wards.Remove(dispensary.Wards.Find(Function(a) a.WardID = wardId))
+                        ctx.Entry(dispensary.Wards.Find(Function(a) a.WardID = wardId)).State = EntityState.Deleted
                         ctx.SaveChanges()
                     Catch ex As Exception
                         Try
