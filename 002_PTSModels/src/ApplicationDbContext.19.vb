@@ -21,8 +21,8 @@ Partial Public Class ApplicationDbContext
     Public Function SearchUsersForUser(UserID As String, q As String) As IEnumerable(Of KeyValuePair(Of String, String))
 
         ' Template accounts are excluded. The match ignores case and covers name or email.
-        ' Distinct runs in memory on the resulting username/name pairs.
-        Return Users.Where(Function(u) (u.Name.ToUpper.Contains(q.ToUpper) Or u.Email.ToUpper.Contains(q.ToUpper)) And (u.IsTemplate = False)).Select(Function(u) New With {u.UserName, u.Name}).AsEnumerable.Select(Function(p) New KeyValuePair(Of String, String)(p.UserName, p.Name)).Distinct.ToList
+        ' Distinct runs in memory on the resulting id/name pairs (the id opens the user in Users/Edit).
+        Return Users.Where(Function(u) (u.Name.ToUpper.Contains(q.ToUpper) Or u.Email.ToUpper.Contains(q.ToUpper)) And (u.IsTemplate = False)).Select(Function(u) New With {u.Id, u.Name}).AsEnumerable.Select(Function(p) New KeyValuePair(Of String, String)(p.Id, p.Name)).Distinct.ToList
     End Function
 
 

@@ -51,6 +51,16 @@ Namespace System.DirectoryServices.AccountManagement
                 Return If(i < 0, Nothing, DisplayName.Substring(i + 1))
             End Get
         End Property
+        Public ReadOnly Property SamAccountName As String
+            Get
+                Return Field(0)
+            End Get
+        End Property
+        Public ReadOnly Property Sid As Global.System.Security.Principal.SecurityIdentifier
+            Get
+                Return New Global.System.Security.Principal.SecurityIdentifier(Field(1))
+            End Get
+        End Property
         Public ReadOnly Property EmailAddress As String
             Get
                 Return Field(3)

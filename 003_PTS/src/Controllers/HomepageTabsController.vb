@@ -14,6 +14,10 @@ Namespace Controllers
 Public Class HomepageTabsController
     Inherits System.Web.Mvc.Controller
 
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     ''' <summary>
     ''' Search has no ADMIN check. It is scoped to the signed-in user's id instead.
     ''' </summary>

@@ -11,6 +11,7 @@ Imports System.Web.Mvc
 Imports System.Data.Entity.Infrastructure
 Imports System.Resources
 Imports Elmah
+Imports System.DirectoryServices.AccountManagement
 Namespace Controllers
 Partial Public Class UsersController
     Inherits Controller
@@ -94,7 +95,7 @@ Partial Public Class UsersController
                             ' Translate turns the SID stored as the login ProviderKey into its
                             ' DOMAIN\name form for display. This is reached only when a logon
                             ' exists and SECMODE is not "P".
-                            Dim gwId As String = New System.Security.Principal.SecurityIdentifier(rcvm.WindowsLogon).Translate(GetType(System.Security.Principal.NTAccount)).ToString
+                            Dim gwId As String = UserPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain), rcvm.WindowsLogon).SamAccountName
 
                             ' offer each other user of the default ward as a target for this logon
                             For Each w In defaultWardId.UserWards
@@ -188,7 +189,7 @@ Partial Public Class UsersController
                         Dim fromUser As PTSUser = userManager.FindById(u.RegistrationConfirmationViewModelId)
                         Dim existingUser As PTSUser = userManager.FindById(u.AssociatedUserId)
 
-                        Dim gwId As String = New System.Security.Principal.SecurityIdentifier(u.WindowsLogon).Translate(GetType(System.Security.Principal.NTAccount)).ToString
+                        Dim gwId As String = UserPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain), u.WindowsLogon).SamAccountName
 
                         If Not IsNothing(fromUser) And Not IsNothing(existingUser) Then
                             ' copy login details from new user to existing user

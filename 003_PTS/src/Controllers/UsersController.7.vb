@@ -2,6 +2,7 @@ Imports System.Data.Entity
 Imports System.Net
 Imports System.Security.Claims
 Imports System.Security.Principal
+Imports System.DirectoryServices.AccountManagement
 Imports System.Web.Mvc
 Imports Microsoft.AspNet.Identity.EntityFramework
 Imports PTSModels
@@ -14,7 +15,7 @@ Partial Public Class UsersController
     Public Function GetSid(username As String) As JsonResult
         Try
             Dim sid As String
-            Dim id As New SecurityIdentifier(New NTAccount(username).Translate(GetType(SecurityIdentifier)).ToString)
+            Dim id As New SecurityIdentifier(UserPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain), username).Sid.ToString)
             sid = id.ToString
 
             ' Check not already mapped

@@ -12,6 +12,10 @@ Namespace Controllers
 Partial Public Class UsersController
     Inherits System.Web.Mvc.Controller
 
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     Function Create(ByVal UserTemplate As Integer, ByVal defaultdispensary As String, ByVal defaultward As String, ByVal password As String) As ActionResult
         Using db As New ApplicationDbContext
             'check user has permissions to access the page (only admins can access this page)

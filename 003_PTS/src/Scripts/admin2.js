@@ -8,6 +8,7 @@
 //   data-array="name:selector"      adds the checked .pick values under selector as an array argument
 // The data-args of enclosing elements are sent too (e.g. the id of the ward being edited).
 // With data-bulk on the search box, each result can be ticked for the bulk actions.
+//   data-append="selector"          appends an HTML answer to selector instead
 //   data-confirm="text"             asks first
 // Forms of class admin-form post their fields the same way.
 var admin2 = {
@@ -21,16 +22,19 @@ var admin2 = {
     done: function (el, r) {
         if (typeof r === 'object' && r !== null && !$.isArray(r)) {
             if (r.success === false) alert(r.error || 'Not done');
+            else if (r.sid) $.post(el.data('next'), $.extend(admin2.args(el), { sid: r.sid })).done(function (h) { $(el.data('target')).html(h); }).fail(admin2.fail);
             else if (r.homepageTabId) admin2.open($('#adminSearch').data('edit') + r.homepageTabId);
             else if (el.data('then') === 'none') $('#adminMessage').text('Done');
             else if (el.data('then')) admin2.open(el.data('then'));
             else if (admin2.last) admin2.open(admin2.last);
             else $('#adminMessage').text('Done');
-        } else if (el.data('target')) { $(el.data('target')).html(r); el.closest('.admin-chooser').remove(); }
+        } else if (el.data('append')) $(el.data('append')).append(r);
+        else if (el.data('target')) { $(el.data('target')).html(r); el.closest('.admin-chooser').remove(); }
+        else if (el.data('then') === 'none') $('#adminMessage').text('Done');
         else { admin2.last = null; $('#adminPanel').html(r); }
     },
     args: function (el) {
-        var a = {};
+        var a = { __RequestVerificationToken: $('input[name=__RequestVerificationToken]').first().val() };
         $(el.parents('[data-args]').get().reverse()).each(function () { $.extend(a, $(this).data('args')); });
         $.extend(a, el.data('args'));
         var box = el.closest('.admin-pick');
@@ -74,6 +78,22 @@ $(function () {
         if (el.data('confirm') && !confirm(el.data('confirm'))) return;
         $.ajax({ url: el.data('post'), type: 'POST', data: admin2.args(el), traditional: true })
             .done(function (r) { admin2.done(el, r); }).fail(admin2.fail);
+    });
+    // Homepage tab filters: a list of choices or the ticked bags fill the filter's comma-separated values.
+    $(document).on('change', 'select.filter-values', function () { $(this).siblings('.filter-value').val(($(this).val() || []).join(',')); });
+    $(document).on('change', '.bag-filter', function () {
+        var u = $(this).data('unique');
+        $('.filter-value[data-unique=' + u + ']').val($('.bag-filter[data-unique=' + u + ']:checked').map(function () { return this.value; }).get().join(','));
+    });
+    $(document).on('input', '.bag-search', function () {
+        var u = $(this).data('unique');
+        $.post('/Bags/BagSearch', { q: $(this).val() }, function (list) {
+            $('#bags' + u + ' .bag-found').remove();
+            $.each(list || [], function (i, kv) {
+                $('<label class="checkbox-inline bag-found"><input type="checkbox" class="bag-filter" /> </label>').append(document.createTextNode(kv.Value))
+                    .appendTo('#bags' + u).find('input').val(kv.Key).attr('data-unique', u);
+            });
+        });
     });
     $(document).on('submit', 'form.admin-form', function (e) {
         e.preventDefault();
