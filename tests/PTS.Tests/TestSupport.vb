@@ -30,6 +30,9 @@ Public Class DatabaseFixture
         Dim bin = AppDomain.CurrentDomain.BaseDirectory
         Dim config = File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Replace("database=pts_test;", $"database={name};")
         File.WriteAllText(Path.Combine(bin, "web.config"), config)
+        ' A context made before any HttpContext (e.g. by SignIn) reads the test's own configuration: same database.
+        File.WriteAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, config)
+        ConfigurationManager.RefreshSection("connectionStrings")
         AppDomain.CurrentDomain.SetData(".appPath", bin)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
         Dim builder As New MySqlConnectionStringBuilder(Text.RegularExpressions.Regex.Match(config, "connectionString=""([^""]*)""").Groups(1).Value) With {.Database = ""}
