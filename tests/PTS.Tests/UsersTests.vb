@@ -62,7 +62,7 @@ Public Class UsersTests
         Dim file = IO.Path.GetTempFileName()
         IO.File.WriteAllText(file, "merger" & vbTab & "S-1-5-21-9-9-9-1002" & vbLf)
         Environment.SetEnvironmentVariable("AD_DIRECTORY_FILE", file)
-        Dim confirm = NewUser(3), deny = NewUser(3), merge = NewUser(3)
+        Dim confirm = NewUser(3), deny = NewUser(3), merge = NewUser(3), port = New ApplicationDbContext().GetAppSetting("EMAILPORT")
         Using db As New ApplicationDbContext
             db.Database.ExecuteSqlCommand("UPDATE AspNetUsers SET LockoutEndDateUtc = '2120-01-01', Email = 'reg@ward.example' WHERE Id IN (@p0, @p1, @p2)", confirm.Id, deny.Id, merge.Id)
             db.Database.ExecuteSqlCommand("UPDATE AppSettings SET Value = '1' WHERE AppSettingID = 'EMAILPORT'")
@@ -79,7 +79,7 @@ Public Class UsersTests
             Assert.False(Admin2Tests.Succeeded(result))
         Finally
             Using db As New ApplicationDbContext
-                db.Database.ExecuteSqlCommand("UPDATE AppSettings SET Value = '2525' WHERE AppSettingID = 'EMAILPORT'")
+                db.Database.ExecuteSqlCommand("UPDATE AppSettings SET Value = @p0 WHERE AppSettingID = 'EMAILPORT'", port)
             End Using
         End Try
         Using db As New ApplicationDbContext
