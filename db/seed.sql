@@ -72,7 +72,7 @@ INSERT INTO JobRoleActivities (JobRole_JobRoleID, Activity_ActivityID) VALUES (1
 INSERT INTO Dispensaries (DispensaryID, Description, ClearBookedInBy, DuplicateCheckDuration, UseQRCodes, TicketNumberFormat, TicketNumberResetDuration, TicketNumberStart, TicketNumbersSpanTypes, MinimumWait, AvgWaitLastHourOnly, ShowResponsiblePharmacist, CollectionStatusIncomplete, CollectionStatusReady, CollectionStatusFlagged,
   MondayOpeningTime, MondayClosingTime, TuesdayOpeningTime, TuesdayClosingTime, WednesdayOpeningTime, WednesdayClosingTime, ThursdayOpeningTime, ThursdayClosingTime, FridayOpeningTime, FridayClosingTime, SaturdayOpeningTime, SaturdayClosingTime, SundayOpeningTime, SundayClosingTime,
   ContactInformation, ShowOnLogin, EPrescribingID, UsingCDKeyHandovers, BalanceCheckInterval) VALUES
-(1,'Main Pharmacy',1,120,0,'A',0,1,0,20,1,1,'In progress','Ready for collection','Come to Counter',
+(1,'Main Pharmacy',1,120,0,'A#',0,1,0,20,1,1,'In progress','Ready for collection','Come to Counter',
  '08:00','20:00','08:00','20:00','08:00','20:00','08:00','20:00','08:00','20:00','09:00','17:00','09:00','17:00','Extension 1234',1,'MAIN',0,1);
 
 INSERT INTO Printers (PrinterID, Description, Path) VALUES (1,'Browser printing','LOCAL'),(2,'Pharmacy label printer','PTS_LABELS');
