@@ -13,7 +13,7 @@ cd "$ROOT"
 dotnet build PTS.slnx -v q -nologo >"$RUN/build.log" || { cat "$RUN/build.log"; exit 1; }
 scripts/db.sh
 scripts/stubs.sh
-export PATH="$ROOT/stubs/vbnc:$PATH" MONO_IOMAP=all ELMAH_LOG_DIR="$RUN"
+export PATH="$ROOT/stubs/vbnc:$PATH" MONO_IOMAP=all ELMAH_LOG_DIR="$RUN" AD_DIRECTORY_FILE="${AD_DIRECTORY_FILE:-$ROOT/stubs/System.DirectoryServices.AccountManagement/directory.tsv}"
 pkill -f "fastcgi-mono-server4.*$ROOT/003_PTS" || true
 nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:$FCGI_PORT >"$RUN/fastcgi.log" 2>&1 &
 cat >"$RUN/nginx/nginx.conf" <<CONF
