@@ -1,7 +1,9 @@
 -- Starting data for an empty PTS database: settings, one administrator (user name admin,
 -- password Admin#2026), the job-role template users TEMPLATE<jobRoleId>, one dispensary, two
--- wards, one prescription type with its scanning sequence, the base activities and notes, and the
--- homepage tabs. No licence keys.
+-- wards, a prescription type and a regimen type with their scanning sequences, one regimen, the
+-- base activities and notes, and the homepage tabs. No licence keys. The patient look-up makes up
+-- patients (DEMO); its queries read the PAS stand-in (stubs/PAS/pas.sql) when PASDSNS is set to
+-- Driver={MariaDB Unicode};Server=127.0.0.1;Port=3306;Database=JAC;User=pas;Password=pas
 SET NAMES utf8mb4;
 
 INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
@@ -23,9 +25,9 @@ INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
 ('PASDSNS','Patient administration system','DEMO','NONE, DEMO, HL7,host;port,... or ODBC connection strings'),
 ('NATIDF','National ID format','{PATIENTID}',NULL),
 ('LOCALIDF','Local ID format','{PATIENTID}',NULL),
-('NATIDQRY','National ID query','',NULL),
-('LOCALIDQRY','Local ID query','',NULL),
-('NAMEQRY','Name query','',NULL),
+('NATIDQRY','National ID query','SELECT b.nhs_no AS NationalID, h.lnkphn AS LocalID, b.forenames AS Forename, b.surname AS FamilyName, b.dob AS DOB, CASE b.sex WHEN ''M'' THEN 1 WHEN ''F'' THEN 2 ELSE 0 END AS Gender, CASE b.title WHEN ''MS'' THEN 1 WHEN ''MISS'' THEN 2 WHEN ''MRS'' THEN 3 WHEN ''MR'' THEN 4 WHEN ''DR'' THEN 8 ELSE 0 END AS Title, b.address AS Address, b.mobile AS Mobile, b.email AS EMail, IFNULL(w.code, '''') AS WardID FROM JAC.patient_basic b JOIN JAC.patient_hospital_no h ON h.lnkpid = b.lnkpid LEFT JOIN JAC_Super.x_active_inpatients a ON a.lnkpid = b.lnkpid LEFT JOIN JAC.ward w ON w.lnklrb = a.lnklrb WHERE b.nhs_no = {PATIENTID} ORDER BY h.lnkphn',NULL),
+('LOCALIDQRY','Local ID query','SELECT b.nhs_no AS NationalID, h.lnkphn AS LocalID, b.forenames AS Forename, b.surname AS FamilyName, b.dob AS DOB, CASE b.sex WHEN ''M'' THEN 1 WHEN ''F'' THEN 2 ELSE 0 END AS Gender, CASE b.title WHEN ''MS'' THEN 1 WHEN ''MISS'' THEN 2 WHEN ''MRS'' THEN 3 WHEN ''MR'' THEN 4 WHEN ''DR'' THEN 8 ELSE 0 END AS Title, b.address AS Address, b.mobile AS Mobile, b.email AS EMail, IFNULL(w.code, '''') AS WardID FROM JAC.patient_basic b JOIN JAC.patient_hospital_no h ON h.lnkpid = b.lnkpid LEFT JOIN JAC_Super.x_active_inpatients a ON a.lnkpid = b.lnkpid LEFT JOIN JAC.ward w ON w.lnklrb = a.lnklrb WHERE h.lnkphn = {PATIENTID}',NULL),
+('NAMEQRY','Name query','SELECT b.nhs_no AS NationalID, h.lnkphn AS LocalID, b.forenames AS Forename, b.surname AS FamilyName, b.dob AS DOB, CASE b.sex WHEN ''M'' THEN 1 WHEN ''F'' THEN 2 ELSE 0 END AS Gender, b.address AS Address, b.mobile AS Mobile, b.email AS EMail FROM JAC.patient_basic b JOIN JAC.patient_hospital_no h ON h.lnkpid = b.lnkpid WHERE b.forenames = {FORENAME} AND b.surname = {FAMILYNAME} AND b.dob = {DOB} ORDER BY h.lnkphn',NULL),
 ('GETADDAPI','Address look-up key','',NULL),
 ('REPORTSLST','Report service','http://127.0.0.1:8085/ReportServer/reportservice2010.asmx',NULL),
 ('REPORTSURL','Prescription reports','http://127.0.0.1:8085/ReportServer?/PTS/',NULL),
@@ -46,7 +48,7 @@ INSERT INTO AppSettings (AppSettingID, Name, Value, Description) VALUES
 ('SMSUSER','Text message user','pts',NULL),
 ('SMSPASS','Text message password','pts',NULL),
 ('SMSAPIID','Text message key','PTS',NULL),
-('HL7RCVRS','HL7 receivers','127.0.0.1;2576;PTSRECEIVER',NULL),
+('HL7RCVRS','HL7 receivers','127.0.0.1;2575;PTSRECEIVER',NULL),
 ('MEDURL','Renrario address','http://127.0.0.1:8088',NULL),
 ('MEDID','Renrario client','pts',NULL),
 ('MEDSEC','Renrario secret','pts-secret',NULL),
@@ -70,7 +72,7 @@ INSERT INTO JobRoleActivities (JobRole_JobRoleID, Activity_ActivityID) VALUES (1
 INSERT INTO Dispensaries (DispensaryID, Description, ClearBookedInBy, DuplicateCheckDuration, UseQRCodes, TicketNumberFormat, TicketNumberResetDuration, TicketNumberStart, TicketNumbersSpanTypes, MinimumWait, AvgWaitLastHourOnly, ShowResponsiblePharmacist, CollectionStatusIncomplete, CollectionStatusReady, CollectionStatusFlagged,
   MondayOpeningTime, MondayClosingTime, TuesdayOpeningTime, TuesdayClosingTime, WednesdayOpeningTime, WednesdayClosingTime, ThursdayOpeningTime, ThursdayClosingTime, FridayOpeningTime, FridayClosingTime, SaturdayOpeningTime, SaturdayClosingTime, SundayOpeningTime, SundayClosingTime,
   ContactInformation, ShowOnLogin, EPrescribingID, UsingCDKeyHandovers, BalanceCheckInterval) VALUES
-(1,'Main Pharmacy',1,120,0,'A',0,1,0,20,1,1,'In progress','Ready for collection','Come to Counter',
+(1,'Main Pharmacy',1,120,0,'A#',0,1,0,20,1,1,'In progress','Ready for collection','Come to Counter',
  '08:00','20:00','08:00','20:00','08:00','20:00','08:00','20:00','08:00','20:00','09:00','17:00','09:00','17:00','Extension 1234',1,'MAIN',0,1);
 
 INSERT INTO Printers (PrinterID, Description, Path) VALUES (1,'Browser printing','LOCAL'),(2,'Pharmacy label printer','PTS_LABELS');
@@ -84,16 +86,20 @@ INSERT INTO PrescriptionTypes (PrescriptionTypeID, Description, Abbreviation, It
   ShowNationalID, ShowLocalID, ShowVisitNumber, ShowTitle, ShowForename, ShowFamilyname, ShowGender, ShowDOB, ShowMobile, ShowEMail, ShowAddress, ShowDrugs, DrugSourceList, DrugStockType, ShowDoseUnits, ShowDoseFrequency, ShowRequestedDateTime, ShowCostCentres,
   AmberMethod, AmberNumber, Active, SendHL7StatusChangeMessages, SendHL7ActivityChangeMessages, RestartDays, Colour, PublicStatusCheckSecurityField, EPrescribeStartType, PrintLabelStatus, ReprintLabelPrinter, ShowOnHomepageStats, RecalculateTargetCompletionTimeOnStart,
   isRegimen, requiresPassword, dispensaryCloseNotesDelay, RenrarioIntegration, ExcludeFromGroupCollection, ApplicableSchedules, RepeatFrequency) VALUES
-(1,'Discharge prescription','TTO','Items',120,240,0,0,0,1,1,1,0, 1,1,0,1,1,1,1,1,1,1,1,1,0,2,1,1,1,0, 0,75,1,0,0,7,'3366ff','DOB',1,NULL,0,1,0, 0,0,0,0,0,2047,0);
-INSERT INTO DispensaryPrescriptionTypes (Dispensary_DispensaryID, PrescriptionType_PrescriptionTypeID) VALUES (1,1);
-INSERT INTO PrescriptionTypeScanningSequences (PrescriptionTypeScanningSequenceId, PrescriptionTypeId, Sequence, ActivityId, IsOptional, ePrescribeCutOff) VALUES (1,1,1,1,0,0),(2,1,2,4,0,0),(3,1,3,5,0,0);
-INSERT INTO PrescriptionTypeRolePermissions (PrescriptionTypeRolePermissionID, PrescriptionTypeID, JobRoleID, Permission) VALUES (1,1,1,2),(2,1,2,2),(3,1,3,1);
+(1,'Discharge prescription','TTO','Items',120,240,0,0,0,1,1,1,0, 1,1,0,1,1,1,1,1,1,1,1,1,0,2,1,1,1,0, 0,75,1,0,0,7,'3366ff','DOB',1,NULL,0,1,0, 0,0,0,0,0,2047,0),
+(2,'Chemotherapy regimen','REG','Items',120,240,0,0,0,1,1,1,0, 1,1,0,1,1,1,1,1,1,1,1,0,0,2,1,1,1,0, 0,75,1,0,0,7,'cc6600','DOB',1,NULL,0,1,0, 1,0,0,0,0,2047,0);
+INSERT INTO DispensaryPrescriptionTypes (Dispensary_DispensaryID, PrescriptionType_PrescriptionTypeID) VALUES (1,1),(1,2);
+INSERT INTO PrescriptionTypeScanningSequences (PrescriptionTypeScanningSequenceId, PrescriptionTypeId, Sequence, ActivityId, IsOptional, ePrescribeCutOff) VALUES (1,1,1,1,0,0),(2,1,2,4,0,0),(3,1,3,5,0,0),(4,2,1,1,0,0),(5,2,2,4,0,0),(6,2,3,5,0,0);
+INSERT INTO PrescriptionTypeRolePermissions (PrescriptionTypeRolePermissionID, PrescriptionTypeID, JobRoleID, Permission) VALUES (1,1,1,2),(2,1,2,2),(3,1,3,1),(4,2,1,2),(5,2,2,2),(6,2,3,1);
 
 INSERT INTO Drugs (DrugID, Description, Discontinued, ControlledDrug, DoseUnits, MinDoses, Strength, RequiresWitness) VALUES
 ('D001','Paracetamol 500mg tablets',0,1,'tablets',1,'500mg',0),
 ('D002','Amoxicillin 250mg capsules',0,1,'capsules',1,'250mg',0),
 ('D003','Morphine sulfate 10mg/5ml oral solution',0,4,'ml',1,'10mg/5ml',1);
 INSERT INTO DispensaryDrugs (DispensaryDrugID, DispensaryID, DrugID) VALUES (1,1,'D001'),(2,1,'D002'),(3,1,'D003');
+-- A regimen: its items are booked in as batches of the discharge type, dated from the dispensary's opening times.
+INSERT INTO Regimens (RegimenID, Description) VALUES (1,'Weekly pain relief');
+INSERT INTO RegimenItems (RegimenItemID, RegimenID, PrescriptionTypeID, DrugID, Schedule, Doses, WeeklyRepititions, RepetitionType) VALUES (1,1,1,'D001',0,2,3,1),(2,1,1,'D002',1,1,1,1);
 
 -- System notes carry the SystemNotes member name as their text; NoteType 6 is System.
 INSERT INTO Notes (NoteID, Text, AbbreviatedText, NoteType, NoteMinPrescriptionDisplayStatus, DisplayOnLabel, DisplayOnTicket, FlagPatient, Icon, IconColour, SendPatientTextMessage, SendPatientEMailMessage, SendWardTextMessage, SendWardEMailMessage, SendDispensaryTextMessage, SendDispensaryEMailMessage, SuspendDuration, ErrorActivityID, HideOnResumption, ShowWhere) VALUES
@@ -128,14 +134,17 @@ INSERT INTO Notes (NoteID, Text, AbbreviatedText, NoteType, NoteMinPrescriptionD
 (29,'Patient to be contacted','Contact patient',2,8,1,0,2,'fa-comment','428bca',1,1,0,0,0,0,0,NULL,0,15),
 (30,'Wrong drug selected','Error',3,0,0,0,0,'fa-exclamation-triangle','cc0000',0,0,0,0,0,0,0,4,0,15),
 (31,'Ready for collection','Collection',7,0,0,0,1,'fa-hand-paper-o','009933',0,0,0,0,0,0,0,NULL,0,15),
-(32,'Delivered to the ward','Delivery',8,0,0,0,0,'fa-truck','009933',0,0,0,0,0,0,0,NULL,0,15);
+(32,'Delivered to the ward','Delivery',8,0,0,0,0,'fa-truck','009933',0,0,0,0,0,0,0,NULL,0,15),
+(33,'Handed to the patient','Handed over',2,0,0,0,0,'fa-check','009933',0,0,0,0,0,0,0,NULL,0,15),
+(34,'Signed for by the ward','Signed for',2,0,0,0,0,'fa-check','009933',0,0,0,0,0,0,0,NULL,0,15);
 INSERT INTO NoteRolePermissions (NoteID, JobRoleID, Permission)
 SELECT n.NoteID, r.JobRoleID, IF(r.JobRoleID = 3, 1, 2) FROM Notes n CROSS JOIN JobRoles r WHERE n.NoteID >= 27;
-INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALUES (1,31,3),(1,32,4);
+INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALUES (1,33,3),(1,34,4);
 
 INSERT INTO HomepageTabs (HomepageTabID, Description, TabStyle, ReportList, RefreshSeconds, DisplayPrescriptionStatsOnGroupHeader, DisplayItemStatsOnGroupHeader, DisplayAverageWaitOnColStatusGroupHeader, ShowProgressBar, ShowRelatedBatches, ShowPrescriptionIds) VALUES
 (1,'Prescriptions',0,NULL,60,1,1,1,1,0,0),
-(2,'Activities',11,NULL,60,0,0,0,0,0,0);
+(2,'Activities',11,NULL,60,0,0,0,0,0,0),
+(3,'Report centre',35,NULL,0,0,0,0,0,0,0);
 
 -- Users: the administrator and one template user per job role.
 INSERT INTO AspNetUsers (Id, Name, ProfRegNo, ReceiveDispensaryNotifications, DefaultBookinPrinterID, DefaultBookinPrescriptionTypeID, DefaultBookinWardID, JobRoleID, EPrescribingID, PasswordDate, IsTemplate, TemplateUsedOnCreation, PTSActiveDirectoryToJobRoleMapID,
@@ -159,11 +168,11 @@ INSERT INTO seedclaims VALUES
 ('ACTIVITIES','ADMIN','NONE','NONE'),('BAGS','ADMIN','NONE','NONE'),('DISPENSARIES','ADMIN','NONE','NONE'),('DRUGS','ADMIN','NONE','NONE'),('USERS','ADMIN','NONE','NONE'),
 ('JOBROLES','ADMIN','NONE','NONE'),('NOTES','ADMIN','NONE','NONE'),('TYPES','ADMIN','NONE','NONE'),('REGIMENS','ADMIN','NONE','NONE'),('COSTCENTRES','ADMIN','NONE','NONE'),
 ('CDREASONSFORAMENDMENT','ADMIN','NONE','NONE'),('WARDS','ADMIN','NONE','NONE'),('WARDGROUPS','ADMIN','NONE','NONE'),('USERVIEWS','ADMIN','NONE','NONE'),
-('PRINTERS','ADMIN','NONE','NONE'),('BARCODESHEETS','ADMIN','NONE','NONE'),('MISC','ADMIN','NONE','NONE'),('WARDSTOCKLIST','ADMIN','VIEW','VIEW'),('CDCREATEUSER','2','0','0'),
-('CDKEYHANDOVER','2','2','2'),('CDBALANCE','2','2','2'),('CDRECEIVEWARDSTOCK','2','2','2'),('CDRECEIVEPATIENTSTOCK','2','2','2'),('CDRECEIVESUPPLIERSTOCK','2','2','0'),
-('CDRECEIVEFROMWARD','2','2','0'),('CDRECEIVEPATIENTSTOCKFROMWARD','2','2','0'),('CDAMENDWARDSTOCK','2','2','0'),('CDAMENDPATIENTSTOCK','2','2','0'),
-('CDADMINISTERWARDSTOCK','2','2','2'),('CDADMINISTERPATIENTSTOCK','2','2','2'),('CDREMOVEWARDSTOCK','2','2','0'),('CDREMOVEPATIENTSTOCK','2','2','0'),
-('CDDESTROYWARDSTOCK','2','2','0'),('CDDESTROYPATIENTSTOCK','2','2','0'),('ISGENERIC','False','False','False'),('ERROR','True','True','False'),('BAG','True','True','False');
+('PRINTERS','ADMIN','NONE','NONE'),('BARCODESHEETS','ADMIN','NONE','NONE'),('MISC','ADMIN','NONE','NONE'),('WARDSTOCKLIST','ADMIN','VIEW','VIEW'),('CDCREATEUSER','BOTH','NONE','NONE'),
+('CDKEYHANDOVER','BOTH','BOTH','BOTH'),('CDBALANCE','BOTH','BOTH','BOTH'),('CDRECEIVEWARDSTOCK','BOTH','BOTH','BOTH'),('CDRECEIVEPATIENTSTOCK','BOTH','BOTH','BOTH'),('CDRECEIVESUPPLIERSTOCK','BOTH','BOTH','NONE'),
+('CDRECEIVEFROMWARD','BOTH','BOTH','NONE'),('CDRECEIVEPATIENTSTOCKFROMWARD','BOTH','BOTH','NONE'),('CDAMENDWARDSTOCK','BOTH','BOTH','NONE'),('CDAMENDPATIENTSTOCK','BOTH','BOTH','NONE'),
+('CDADMINISTERWARDSTOCK','BOTH','BOTH','BOTH'),('CDADMINISTERPATIENTSTOCK','BOTH','BOTH','BOTH'),('CDREMOVEWARDSTOCK','BOTH','BOTH','NONE'),('CDREMOVEPATIENTSTOCK','BOTH','BOTH','NONE'),
+('CDDESTROYWARDSTOCK','BOTH','BOTH','NONE'),('CDDESTROYPATIENTSTOCK','BOTH','BOTH','NONE'),('ISGENERIC','False','False','False'),('ERROR','True','True','False'),('BAG','True','True','False');
 INSERT INTO AspNetUserClaims (UserId, ClaimType, ClaimValue)
 SELECT u.Id, c.ClaimType, CASE u.JobRoleID WHEN 1 THEN c.AdminValue WHEN 2 THEN c.StaffValue ELSE c.WardValue END FROM AspNetUsers u CROSS JOIN seedclaims c;
 DROP TEMPORARY TABLE seedclaims;
@@ -173,4 +182,5 @@ SELECT Id, 1, 1, 1, 1 FROM AspNetUsers WHERE JobRoleID IN (1,2);
 INSERT INTO UserWards (PTSUserId, WardID, IsDefault)
 SELECT Id, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0 FROM AspNetUsers;
 INSERT INTO UserViews (PTSUserID, HomepageTabID, IsDefault, TabIndex)
-SELECT Id, 1, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0, 2 FROM AspNetUsers WHERE JobRoleID IN (1,2);
+SELECT Id, 1, 1, 1 FROM AspNetUsers UNION ALL SELECT Id, 2, 0, 2 FROM AspNetUsers WHERE JobRoleID IN (1,2)
+UNION ALL SELECT Id, 3, 0, 3 FROM AspNetUsers WHERE JobRoleID IN (1,2);
