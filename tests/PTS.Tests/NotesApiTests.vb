@@ -80,8 +80,8 @@ Public Class NotesApiTests
         Call New EventsController().ChangePrescriptionStatus(id, Status.Complete, DatabaseFixture.AdminId, Date.Now, Nothing)
         Dim api = NotesApiTests.Api()
         Dim ids = Function(notes As List(Of Note)) notes.Select(Function(n) n.NoteID)
-        Assert.Equal({31}, ids(api.GetPrescriptionStatusChangeNotes(1, PrescriptionTypeNote.SendTriggers.Collection)))
-        Assert.Equal({31}, ids(api.GetStatusChangeNotesForWardOrWardGroup(1, TargetTypes.Ward, PrescriptionTypeNote.SendTriggers.Collection, "admin")))
+        Assert.Equal({33}, ids(api.GetPrescriptionStatusChangeNotes(1, PrescriptionTypeNote.SendTriggers.Collection)))
+        Assert.Equal({33}, ids(api.GetStatusChangeNotesForWardOrWardGroup(1, TargetTypes.Ward, PrescriptionTypeNote.SendTriggers.Collection, "admin")))
         Assert.Contains(29, ids(api.GetNotesByType(Note.NoteTypes.Other, Status.Cancelled, DatabaseFixture.AdminId)))
         Assert.DoesNotContain(29, ids(api.GetNotesByType(Note.NoteTypes.Other, Status.Delivered, DatabaseFixture.AdminId)))
     End Sub
