@@ -14,7 +14,7 @@ dotnet build PTS.slnx -v q -nologo >"$RUN/build.log" || { cat "$RUN/build.log"; 
 scripts/db.sh
 scripts/stubs.sh
 export PATH="$ROOT/stubs/vbnc:$PATH" MONO_IOMAP=all ELMAH_LOG_DIR="$RUN" AD_DIRECTORY_FILE="${AD_DIRECTORY_FILE:-$ROOT/stubs/System.DirectoryServices.AccountManagement/directory.tsv}"
-pkill -f "fastcgi-mono-server4.*$ROOT/003_PTS" || true
+pkill -f "fastcgi-mono-server4.*$ROOT/003_PTS" && while pgrep -f "fastcgi-mono-server4.*$ROOT/003_PTS" >/dev/null; do sleep 0.5; done || true
 nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:$FCGI_PORT >"$RUN/fastcgi.log" 2>&1 &
 cat >"$RUN/nginx/nginx.conf" <<CONF
 pid $RUN/nginx/nginx.pid;
