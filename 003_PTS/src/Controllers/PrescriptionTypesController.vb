@@ -10,6 +10,11 @@ Namespace Controllers
 Public Class PrescriptionTypesController
     Inherits System.Web.Mvc.Controller
 
+    ' GET: /PrescriptionTypes
+    Function Index() As ActionResult
+        Return View()
+    End Function
+
     ' GET: /Admin/PrescriptionTypes/Create
     Function Create() As ActionResult
         Using db As New ApplicationDbContext
@@ -122,7 +127,7 @@ Public Class PrescriptionTypesController
             Else
                 ' Setup the DropList
                 Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
+                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.WardStockListNoStockCheck
                                         Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                 ViewBag.mydrugSourceList = listOfSourceList
@@ -175,7 +180,7 @@ Public Class PrescriptionTypesController
             Else
                 ' Setup the DropList
                 Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
+                Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.WardStockListNoStockCheck
                                         Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                 ViewBag.mydrugSourceList = listOfSourceList
@@ -277,7 +282,7 @@ Public Class PrescriptionTypesController
                 Else
                     ' Setup the DropList
                     Dim listOfSourceListCol As IEnumerable(Of PrescriptionType.DrugSourceLists) = [Enum].GetValues(GetType(PrescriptionType.DrugSourceLists)).Cast(Of PrescriptionType.DrugSourceLists)()
-                    Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.DispensaryStockList
+                    Dim listOfSourceList = (From e As PrescriptionType.DrugSourceLists In listOfSourceListCol Where e <> PrescriptionType.DrugSourceLists.WardStockList And e <> PrescriptionType.DrugSourceLists.WardStockListNoStockCheck
                                             Select New SelectListItem With {.Value = CInt(e).ToString(), .Text = GetDisplayName(e)}).OrderBy(Function(f) f.Text)
 
                     ViewBag.mydrugSourceList = listOfSourceList
