@@ -127,8 +127,10 @@ Public Class HomeTests
 
     <Fact>
     Public Sub CollectionNeedsTheNotesItPromptsFor()
-        Using db As New ApplicationDbContext
-            db.Database.ExecuteSqlCommand("UPDATE Notes SET Text = 'Handed to ^' WHERE NoteID = 33")
+        Dim original As String
+        Using db As New ApplicationDbContext ' the seeded collection note, made to prompt for a text
+            original = db.Database.SqlQuery(Of String)("SELECT Text FROM Notes WHERE NoteID = 33").First()
+            db.Database.ExecuteSqlCommand("UPDATE Notes SET Text = CONCAT(Text, ' ^') WHERE NoteID = 33")
         End Using
         Try
             Dim id = NewPrescription(Prescription.PrescriptionStatus.WaitingForCollection)
@@ -140,14 +142,14 @@ Public Class HomeTests
             Dim refused = Home().ChangePrescriptionStatus(id, Prescription.PrescriptionStatus.Collected, Date.Now, Admin)
             Assert.False(Field(refused, "success"))
             Assert.Equal(Prescription.PrescriptionStatus.WaitingForCollection, Stored(id).Status)
-            note.noteFreeText = "the patient"
+            note.noteFreeText = "at the desk"
             Assert.True(Field(Home().ChangePrescriptionStatus(id, Prescription.PrescriptionStatus.Collected, Date.Now, Admin, New List(Of PTSAPINote) From {note}), "success"))
             Dim p = Stored(id)
             Assert.Equal(Prescription.PrescriptionStatus.WaitingForDelivery, p.Status) ' collected, and the type records delivery
-            Assert.Contains(p.PrescriptionNotes, Function(n) n.NoteID = 33 AndAlso n.Text.Contains("the patient"))
+            Assert.Contains(p.PrescriptionNotes, Function(n) n.NoteID = 33 AndAlso n.Text.Contains("at the desk"))
         Finally
             Using db As New ApplicationDbContext
-                db.Database.ExecuteSqlCommand("UPDATE Notes SET Text = 'Handed to the patient' WHERE NoteID = 33")
+                db.Database.ExecuteSqlCommand("UPDATE Notes SET Text = @p0 WHERE NoteID = 33", original)
             End Using
         End Try
     End Sub
