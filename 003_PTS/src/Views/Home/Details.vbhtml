@@ -114,7 +114,7 @@ End Code
                             @<option value="@b.BagID">@Html.Raw(b.Description)</option>
                         Next
                     </select>
-                    <span class="input-group-btn"><button class="btn btn-default" data-action="bag">Add to bag</button>
+                    <span class="input-group-btn"><button class="btn btn-default" data-action="bag" @(If(ViewBag.bags Is Nothing OrElse ViewBag.bags.Count = 0, "disabled", ""))>Add to bag</button>
                         @If Model.BagId.HasValue Then
                             @<button class="btn btn-default" data-action="unbag">Remove from bag</button>
                         End If
