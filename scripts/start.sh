@@ -40,5 +40,5 @@ http {
 CONF
 [ -f "$RUN/nginx/nginx.pid" ] && nginx -c "$RUN/nginx/nginx.conf" -s stop 2>/dev/null || true
 nginx -c "$RUN/nginx/nginx.conf"
-for i in $(seq 1 120); do curl -s -o /dev/null "http://127.0.0.1:$PORT/Account/Login" && break; sleep 1; done
+for i in $(seq 1 120); do curl -sf -o /dev/null "http://127.0.0.1:$PORT/Account/Login" && break; sleep 1; done
 echo "PTS is running at http://127.0.0.1:$PORT/ (user admin, password Admin#2026)"

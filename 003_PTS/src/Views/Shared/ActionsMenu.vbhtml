@@ -7,8 +7,7 @@
                  ({"USERVIEWS", "HomepageTabs", "Homepage tabs"}), ({"JOBROLES", "JobRoles", "Job roles"}), ({"NOTES", "Notes", "Notes"}), ({"TYPES", "PrescriptionTypes", "Prescription types"}),
                  ({"REGIMENS", "Regimens", "Regimens"}), ({"WARDS", "Wards", "Wards"}), ({"WARDGROUPS", "WardGroups", "Ward groups"}), ({"BAGS", "Bags", "Bags"}), ({"USERS", "Users", "Users"}),
                  ({"CDREASONSFORAMENDMENT", "CDReasons", "CD reasons for amendment"}), ({"PRINTERS", "Printers", "Printers"}), ({"BARCODESHEETS", "BarcodeSheet", "Barcode sheets"}),
-                 ({"REPORT", "SearchAndReports", "Search and reports"}), ({"ACTIVITYREPORTS", "ActivityReports", "Activity reports"}), ({"CDREPORTS", "CDReports", "CD reports"}),
-                 ({"BOOKIN", "PatientImport", "Patient import"}), ({"WARDSTOCKLIST", "WardStock", Model.CDRegisterDescription})}
+                 ({"REPORT", "SearchAndReports", "Search and reports"}), ({"BOOKIN", "PatientImport", "Patient import"})}
     Dim noteLists = {New With {.Ok = Model.cancelOK, .Name = "Cancel", .List = Model.cancelList}, New With {.Ok = Model.suspendOK, .Name = "Suspend", .List = Model.suspendList},
                      New With {.Ok = Model.errorOK, .Name = "Error", .List = Model.errorList}, New With {.Ok = Model.notesOK, .Name = "Note", .List = Model.otherList},
                      New With {.Ok = Model.collectOK And Model.usingCollection, .Name = "Collect", .List = Model.collectList}, New With {.Ok = Model.deliverOK And Model.usingDelivery, .Name = "Deliver", .List = Model.deliverList}}
@@ -71,5 +70,14 @@ End Code
         @For Each a In admin.Where(Function(x) has(x(0)))
             @<a class="btn btn-link btn-xs" href="/@a(1)">@a(2)</a>
         Next
+        @If Model.wardstocklicenceOK Then
+            @<h5>@Model.CDRegisterDescription</h5>
+            For Each w In Model.wardstockwards
+                @<a class="btn btn-link btn-xs" href="@Url.Action("PrintStockList", "WardStock", New With {.WardOrDispensaryID = w.WardID, .isDispensary = False})">@w.Description</a>
+            Next
+            For Each d In Model.wardstockdispensaries
+                @<a class="btn btn-link btn-xs" href="@Url.Action("PrintStockList", "WardStock", New With {.WardOrDispensaryID = d.DispensaryID, .isDispensary = True})">@d.Description</a>
+            Next
+        End If
     </div>
 </div>
