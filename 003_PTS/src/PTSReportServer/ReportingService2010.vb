@@ -1,6 +1,5 @@
 ' The parts of the ReportingService2010 SOAP proxy that Reference.vb and Reference.2.vb name but lack:
-' the proxy class (ListChildren only), the missing *CompletedEventArgs and the data types they carry.
-Imports System.ComponentModel
+' the proxy class (ListChildren only), the *CompletedEventArgs its delegates name (nothing raises them) and the data types.
 Imports System.Web.Services
 Imports System.Web.Services.Description
 Imports System.Web.Services.Protocols
@@ -63,270 +62,54 @@ Namespace PTSReportServer
     Public Class Subscription : End Class
     Public Class Task : End Class
 
-    ''' <summary>Completed-call arguments whose slot 0 is the call's return value; further out values are not carried.</summary>
-    Public Class ReportServerCompletedEventArgs(Of T)
-        Inherits AsyncCompletedEventArgs
-        Private results() As Object
-        Friend Sub New(results() As Object, exception As Exception, cancelled As Boolean, userState As Object)
-            MyBase.New(exception, cancelled, userState)
-            Me.results = results
-        End Sub
-        Public ReadOnly Property Result As T
-            Get
-                RaiseExceptionIfNecessary()
-                Return CType(results(0), T)
-            End Get
-        End Property
-    End Class
-
-    Partial Public Class CreateCatalogItemCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class CreateDataDrivenSubscriptionCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class CreateDataSourceCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class CreateFolderCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class CreateScheduleCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class CreateSubscriptionCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class FindItemsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GenerateModelCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetDataDrivenSubscriptionPropertiesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetDataSourceContentsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of DataSourceDefinition)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetExtensionSettingsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ExtensionParameter())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetItemDataSourcePromptsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of DataSourcePrompt())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetItemDataSourcesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of DataSource())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetItemDefinitionCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Byte())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetItemParametersCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ItemParameter())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetItemReferencesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ItemReferenceData())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetItemTypeCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetModelItemPermissionsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetModelItemPoliciesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Policy())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetPoliciesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Policy())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetPropertiesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of [Property]())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetRolePropertiesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Task())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetSchedulePropertiesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Schedule)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetSubscriptionPropertiesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class GetUserModelCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Byte())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListChildrenCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListDatabaseCredentialRetrievalOptionsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListDependentItemsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListItemHistoryCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ItemHistorySnapshot())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListItemTypesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListModelDrillthroughReportsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ModelDrillthroughReport())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListModelItemChildrenCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ModelItem())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListModelItemTypesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListModelPerspectivesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ModelCatalogItem())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListMySubscriptionsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Subscription())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListParameterTypesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListParentsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListRolesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Role())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListScheduleStatesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of String())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListScheduledItemsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of CatalogItem())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListSchedulesCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Schedule())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListSubscriptionsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Subscription())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListSubscriptionsUsingDataSourceCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Subscription())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ListTasksCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Task())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class PrepareQueryCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of DataSetDefinition)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class RegenerateModelCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Warning())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class SetItemDefinitionCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Warning())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class TestConnectForDataSourceDefinitionCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Boolean)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class TestConnectForItemDataSourceCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of Boolean)
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
-    Partial Public Class ValidateExtensionSettingsCompletedEventArgs : Inherits ReportServerCompletedEventArgs(Of ExtensionParameter())
-        Friend Sub New(r As Object(), e As Exception, c As Boolean, s As Object)
-            MyBase.New(r, e, c, s)
-        End Sub
-    End Class
+    Partial Public Class CreateCatalogItemCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class CreateDataDrivenSubscriptionCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class CreateDataSourceCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class CreateFolderCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class CreateScheduleCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class CreateSubscriptionCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class FindItemsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GenerateModelCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetDataDrivenSubscriptionPropertiesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetDataSourceContentsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetExtensionSettingsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetItemDataSourcePromptsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetItemDataSourcesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetItemDefinitionCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetItemParametersCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetItemReferencesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetItemTypeCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetModelItemPermissionsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetModelItemPoliciesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetPoliciesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetPropertiesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetRolePropertiesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetSchedulePropertiesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetSubscriptionPropertiesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class GetUserModelCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListChildrenCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListDatabaseCredentialRetrievalOptionsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListDependentItemsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListItemHistoryCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListItemTypesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListModelDrillthroughReportsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListModelItemChildrenCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListModelItemTypesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListModelPerspectivesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListMySubscriptionsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListParameterTypesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListParentsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListRolesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListScheduleStatesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListScheduledItemsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListSchedulesCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListSubscriptionsCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListSubscriptionsUsingDataSourceCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ListTasksCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class PrepareQueryCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class RegenerateModelCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class SetItemDefinitionCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class TestConnectForDataSourceDefinitionCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class TestConnectForItemDataSourceCompletedEventArgs : Inherits EventArgs : End Class
+    Partial Public Class ValidateExtensionSettingsCompletedEventArgs : Inherits EventArgs : End Class
 End Namespace
