@@ -15,7 +15,11 @@ scripts/db.sh
 scripts/stubs.sh
 export PATH="$ROOT/stubs/vbnc:$PATH" MONO_IOMAP=all ELMAH_LOG_DIR="$RUN" AD_DIRECTORY_FILE="${AD_DIRECTORY_FILE:-$ROOT/stubs/System.DirectoryServices.AccountManagement/directory.tsv}"
 pkill -f "fastcgi-mono-server4.*$ROOT/003_PTS" && while pgrep -f "fastcgi-mono-server4.*$ROOT/003_PTS" >/dev/null; do sleep 0.5; done || true
-nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:$FCGI_PORT >"$RUN/fastcgi.log" 2>&1 &
+# The old host's closed connections hold the port for a while after it stops: try again until it binds.
+for i in $(seq 1 90); do
+  nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:$FCGI_PORT >"$RUN/fastcgi.log" 2>&1 &
+  sleep 1; kill -0 $! 2>/dev/null && break
+done
 cat >"$RUN/nginx/nginx.conf" <<CONF
 pid $RUN/nginx/nginx.pid;
 error_log $RUN/nginx/error.log;
@@ -33,6 +37,7 @@ http {
       include /etc/nginx/fastcgi_params;
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_param PATH_INFO "";
+      fastcgi_param HTTP_HOST \$host:\$server_port;
       fastcgi_read_timeout 600;
     }
   }
