@@ -39,11 +39,13 @@ http {
       fastcgi_param PATH_INFO "";
       fastcgi_param HTTP_HOST \$host:\$server_port;
       fastcgi_read_timeout 600;
+      fastcgi_buffering off;
     }
   }
 }
 CONF
 [ -f "$RUN/nginx/nginx.pid" ] && nginx -c "$RUN/nginx/nginx.conf" -s stop 2>/dev/null || true
+while [ -f "$RUN/nginx/nginx.pid" ] && kill -0 "$(cat "$RUN/nginx/nginx.pid" 2>/dev/null)" 2>/dev/null; do sleep 0.2; done
 nginx -c "$RUN/nginx/nginx.conf"
 for i in $(seq 1 120); do curl -sf -o /dev/null "http://127.0.0.1:$PORT/Account/Login" && break; sleep 1; done
 echo "PTS is running at http://127.0.0.1:$PORT/ (user admin, password Admin#2026)"

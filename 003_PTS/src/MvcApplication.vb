@@ -17,6 +17,36 @@ Public Class MvcApplication
     Sub New()
         RegisterMixedAuth()
     End Sub
+
+    ''' <summary>
+    ''' Mono's System.Web starts the asynchronous EndRequest handlers without waiting for them and hands the
+    ''' application to the next request at once; the OWIN host's handler then resets its state in the middle of
+    ''' that request (no signed-in user, no SignalR). Here each such handler is run to its end before the next.
+    ''' </summary>
+    Public Overrides Sub Init()
+        MyBase.Init()
+        Dim key = GetType(HttpApplication).GetField("EndRequestEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim handlers = If(key Is Nothing, Nothing, TryCast(Events(key.GetValue(Nothing)), EventHandler))
+        If handlers Is Nothing Then Return
+        For Each handler As EventHandler In handlers.GetInvocationList()
+            RemoveHandler EndRequest, handler
+            Dim invoker = handler.Target
+            Dim beginHandler = TryCast(invoker?.GetType().GetField("begin")?.GetValue(invoker), BeginEventHandler)
+            If beginHandler Is Nothing Then
+                AddHandler EndRequest, handler
+                Continue For
+            End If
+            Dim endHandler = CType(invoker.GetType().GetField("end").GetValue(invoker), EndEventHandler)
+            Dim data = invoker.GetType().GetField("data").GetValue(invoker)
+            AddHandler EndRequest, Sub(sender, e)
+                                       Using finished As New Threading.ManualResetEventSlim()
+                                           Dim result = beginHandler(sender, e, Sub(r) finished.Set(), data)
+                                           If Not result.CompletedSynchronously Then finished.Wait()
+                                           endHandler(result)
+                                       End Using
+                                   End Sub
+        Next
+    End Sub
     Protected Sub Application_Start()
         AreaRegistration.RegisterAllAreas()
         GlobalConfiguration.Configure(AddressOf WebApiConfig.Register)

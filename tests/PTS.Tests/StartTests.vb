@@ -1,3 +1,4 @@
+Imports System.Web
 Imports System.Web.Mvc
 Imports System.Web.Routing
 
@@ -22,6 +23,25 @@ Public Class StartTests
         Dim filters As New GlobalFilterCollection
         FilterConfig.RegisterGlobalFilters(filters)
         Assert.Contains(filters, Function(f) TypeOf f.Instance Is HandleErrorAttribute)
+    End Sub
+
+    <Fact>
+    Public Sub SignedOutRequestsAreRefusedUnlessTheActionAllowsAnonymous()
+        Dim filters As New GlobalFilterCollection
+        FilterConfig.RegisterGlobalFilters(filters)
+        DatabaseFixture.SignIn(DatabaseFixture.AdminId)
+        HttpContext.Current.User = New System.Security.Principal.GenericPrincipal(New System.Security.Principal.GenericIdentity(""), {})
+        Dim refused = Function(controllerType As Type, action As String)
+                          Dim context As New ControllerContext(New HttpContextWrapper(HttpContext.Current), New RouteData(), Activator.CreateInstance(controllerType))
+                          Dim authorization As New AuthorizationContext(context, New ReflectedControllerDescriptor(controllerType).FindAction(context, action))
+                          For Each filter In filters.Select(Function(f) f.Instance).OfType(Of IAuthorizationFilter)()
+                              filter.OnAuthorization(authorization)
+                          Next
+                          Return TypeOf authorization.Result Is HttpUnauthorizedResult
+                      End Function
+        Assert.True(refused(GetType(HomeController), "LoadPrescription"))
+        Assert.True(refused(GetType(AccountController), "DeleteADUser"))
+        Assert.False(refused(GetType(AccountController), "Login"))
     End Sub
 
     <Fact>
