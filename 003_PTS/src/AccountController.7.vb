@@ -129,9 +129,24 @@ Partial Public Class AccountController
         End Select
     End Function
 
+    ' GET: /Account/SendCode
+    ' Offers the two-factor providers valid for the user who has passed the password step.
     <AllowAnonymous>
-    Public Function SendCode(returnUrl As String, rememberMe As Boolean) As ActionResult
-        Return RedirectToAction("VerifyCode", New With {.provider = "Email", returnUrl, rememberMe})
+    Public Async Function SendCode(returnUrl As String, rememberMe As Boolean) As Task(Of ActionResult)
+        Dim userId = Await SignInManager.GetVerifiedUserIdAsync()
+        If userId Is Nothing Then Return View("Error")
+        Dim providers = Await UserManager.GetValidTwoFactorProvidersAsync(userId)
+        Return View(New SendCodeViewModel With {.Providers = providers.Select(Function(p) New SelectListItem With {.Text = p, .Value = p}).ToList(), .ReturnUrl = returnUrl, .RememberMe = rememberMe})
+    End Function
+
+    ' POST: /Account/SendCode
+    ' Sends the code through the chosen provider, then asks for it.
+    <HttpPost>
+    <AllowAnonymous>
+    <ValidateAntiForgeryToken>
+    Public Async Function SendCode(model As SendCodeViewModel) As Task(Of ActionResult)
+        If Not Await SignInManager.SendTwoFactorCodeAsync(model.SelectedProvider) Then Return View("Error")
+        Return RedirectToAction("VerifyCode", New With {.provider = model.SelectedProvider, model.ReturnUrl, model.RememberMe})
     End Function
 
     <AllowAnonymous>

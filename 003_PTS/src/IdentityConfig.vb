@@ -20,6 +20,21 @@ Public Class EmailService
     End Function
 End Class
 
+''' <summary>
+''' Sends Identity's text messages (two-factor codes) through the site's text message settings.
+''' </summary>
+Public Class SmsService
+    Implements IIdentityMessageService
+
+    Public Function SendAsync(message As IdentityMessage) As Task Implements IIdentityMessageService.SendAsync
+        Dim errorText As String = ""
+        If Messaging.SendText(message.Destination, message.Body, errorText) <> PrescriptionNote.NoteMessageStatus.Sent Then
+            Throw New InvalidOperationException("The text message to " & message.Destination & " could not be sent: " & errorText)
+        End If
+        Return Task.FromResult(0)
+    End Function
+End Class
+
 Public Class ApplicationUserManager
     Inherits UserManager(Of PTSUser)
 
@@ -36,7 +51,11 @@ Public Class ApplicationUserManager
         manager.UserLockoutEnabledByDefault = True
         manager.DefaultAccountLockoutTimeSpan = TimeSpan.FromMinutes(5)
         manager.MaxFailedAccessAttemptsBeforeLockout = 5
+        ' A two-factor code goes by e-mail or by text, to a confirmed address or number.
+        manager.RegisterTwoFactorProvider("Email Code", New EmailTokenProvider(Of PTSUser) With {.Subject = "Security code", .BodyFormat = "Your security code is {0}"})
+        manager.RegisterTwoFactorProvider("Phone Code", New PhoneNumberTokenProvider(Of PTSUser) With {.MessageFormat = "Your security code is {0}"})
         manager.EmailService = New EmailService()
+        manager.SmsService = New SmsService()
         If options.DataProtectionProvider IsNot Nothing Then
             manager.UserTokenProvider = New DataProtectorTokenProvider(Of PTSUser)(options.DataProtectionProvider.Create("ASP.NET Identity"))
         End If

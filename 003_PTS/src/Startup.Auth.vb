@@ -24,6 +24,9 @@ Partial Public Class Startup
                     validateInterval:=TimeSpan.FromMinutes(30),
                     regenerateIdentity:=Function(manager, user) user.GenerateUserIdentityAsync(manager))}})
         app.UseExternalSignInCookie(DefaultAuthenticationTypes.ExternalCookie)
+        ' The user between password and two-factor code, and a browser remembered after its code.
+        app.UseTwoFactorSignInCookie(DefaultAuthenticationTypes.TwoFactorCookie, TimeSpan.FromMinutes(5))
+        app.UseTwoFactorRememberBrowserCookie(DefaultAuthenticationTypes.TwoFactorRememberBrowserCookie)
         app.UseMixedAuth()
     End Sub
 
