@@ -53,7 +53,7 @@ Partial Public Class AccountController
             For i As Integer = db.UserAudits.Count(Function(l) l.PTSUserID = user.Id) - 1 To 0 Step -1
                 ' The count is taken once before the loop, and removals stay unsaved until
                 ' SaveChanges, so each query still sees the same audit rows.
-                Dim audit As UserAudit = db.UserAudits.Where(Function(l) l.PTSUserID = user.Id).ElementAtOrDefault(i)
+                Dim audit As UserAudit = db.UserAudits.Where(Function(l) l.PTSUserID = user.Id).ToList().ElementAtOrDefault(i)
                 db.UserAudits.Remove(audit)
             Next
 
