@@ -11,6 +11,7 @@ Imports PTS.My.Resources
 Imports System.Data.Entity
 Imports System.Web.Mvc
 Imports System.Web
+Imports System.DirectoryServices.AccountManagement
 
 Partial Public Class AccountController
     Inherits Controller
@@ -24,6 +25,9 @@ Partial Public Class AccountController
         If ModelState.IsValid Then
             If db.Users.Where(Function(u) u.Email = model.Email).Count > 0 Then
                 ModelState.AddModelError("", DisplayResources.DuplicateEMail.Replace("{0}", model.Email))
+            ElseIf Not IsNothing(model.WindowsLogon) AndAlso IsNothing(UserPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain), model.WindowsLogon)) Then
+                ' A Windows logon the directory does not know is refused before anything is saved.
+                ModelState.AddModelError("", model.WindowsLogon & " " & DisplayResources.CannotBeFound)
             Else
                 'The following Code is to check whether it is running in Active Directory Mode
                 If db.GetAppSetting("SECMODE") = "W" And IsNothing(model.WindowsLogon) Then
@@ -66,9 +70,7 @@ Partial Public Class AccountController
                 If result.Succeeded Then
                     If Not IsNothing(model.WindowsLogon) Then
                         Dim sid As SecurityIdentifier
-                        Dim userName As NTAccount
-                        userName = New NTAccount(model.WindowsLogon)
-                        sid = DirectCast(userName.Translate(GetType(SecurityIdentifier)), SecurityIdentifier)
+                        sid = UserPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain), model.WindowsLogon).Sid
                         Dim stringSid As String
                         stringSid = sid.ToString
 

@@ -12,6 +12,7 @@ Imports System.Net.Http.Formatting
 Imports System.Web.Http.Description
 Imports Swashbuckle.Swagger
 Imports Elmah
+Imports System.DirectoryServices.AccountManagement
 
 Partial Public Class AccountController
     Inherits System.Web.Mvc.Controller
@@ -185,10 +186,10 @@ Retry:
                     Dim msg As String
                     msg = My.Resources.DisplayResources.AutomaticLogon
                     msg = msg.Replace("{0}", user.Name)
-                    ' ProviderKey is read as a Windows SID and translated to its DOMAIN\name
-                    ' account. If that throws, the outer Catch sends the user to Login, and no
+                    ' ProviderKey is a Windows SID, looked up in the directory for its account
+                    ' name. If that throws, the outer Catch sends the user to Login, and no
                     ' audit entry is written because UserAudit is still Nothing here.
-                    msg = msg.Replace("{1}", New System.Security.Principal.SecurityIdentifier(CStr(loginInfo.Login.ProviderKey)).Translate(GetType(System.Security.Principal.NTAccount)).ToString())
+                    msg = msg.Replace("{1}", UserPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain), CStr(loginInfo.Login.ProviderKey)).SamAccountName)
                     ' The backslash in DOMAIN\name is stored as the entity &#92;. The TempData
                     ' message must therefore be written out without further HTML encoding to
                     ' display correctly.

@@ -48,9 +48,9 @@ Partial Public Class AccountController
                     ' userName is Nothing and "{0}" is removed.
                     Dim userName As String = (From u In db.Users From l In u.Logins Where l.ProviderKey = info.Login.ProviderKey Select u.Name).FirstOrDefault
                     authString = authString.Replace("{0}", userName)
-                    ' ProviderKey must be a SID string, or the SecurityIdentifier constructor
-                    ' throws; Translate also throws if the SID maps to no account.
-                    authString = authString.Replace("{1}", New System.Security.Principal.SecurityIdentifier(info.Login.ProviderKey).Translate(GetType(System.Security.Principal.NTAccount)).ToString)
+                    ' ProviderKey is a SID, looked up in the directory for its account name;
+                    ' this throws if the SID maps to no account.
+                    authString = authString.Replace("{1}", UserPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain), info.Login.ProviderKey).SamAccountName)
                     authString = authString.Replace("\", "&#92;")
                     TempData("WindowsLogon") = authString
                     Return RedirectToLocal(returnUrl)

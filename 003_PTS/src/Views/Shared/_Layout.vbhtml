@@ -31,6 +31,9 @@
         @<div id="actionsMenu" class="collapse container-fluid" data-controller="@ViewContext.RouteData.Values("controller")"></div>
     End If
     <div class="container-fluid body-content">
+        @If TempData("WindowsLogon") IsNot Nothing Then
+            @<div class="alert alert-info">@Html.Raw(TempData("WindowsLogon"))</div>
+        End If
         @RenderBody()
     </div>
     @Scripts.Render("~/bundles/pts")
