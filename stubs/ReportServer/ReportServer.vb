@@ -1,4 +1,4 @@
-' Stand-in for SQL Server Reporting Services: ReportService2010 SOAP ListChildren and URL access rendering (HTML, PDF, PNG, IMAGE) of the reports in Reports/<folder>/<name>.txt.
+' Stand-in for SQL Server Reporting Services: ReportService2010 SOAP ListChildren and URL access rendering (HTML, PDF, PNG, IMAGE) of the reports in Reports/<folder>/<name>.txt and the linked reports <name>.link.
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.IO
@@ -110,6 +110,8 @@ Module ReportServer
             If n.Contains(":") Then switches(n) = v Else pars.Add(New KeyValuePair(Of String, String)(n, v))
         Next
         Dim file = Local(item) & ".txt"
+        ' A linked report (<name>.link: the path of the report it renders) is rendered from that report's definition.
+        If IO.File.Exists(Local(item) & ".link") Then file = Local(IO.File.ReadAllText(Local(item) & ".link").Trim) & ".txt"
         If Not IO.File.Exists(file) Then
             If Directory.Exists(Local(item)) Then
                 note = "folder " & item

@@ -73,6 +73,10 @@ Public Class ReportsTests
         Return DirectCast(list.Model, List(Of PTSReportServer.CatalogItem)).Select(Function(r) r.Name).ToArray
     End Function
 
+    Private Shared Function Found(search As JsonResult) As String()
+        Return DirectCast(search.Data, IEnumerable(Of KeyValuePair(Of String, String))).Select(Function(p) p.Key).ToArray
+    End Function
+
     Private Shared Function ReportView(userId As String) As Integer
         Using db As New ApplicationDbContext
             Return db.UserViews.Single(Function(v) v.PTSUserID = userId And v.HomepageTabID = 3).UserViewID
@@ -89,8 +93,8 @@ Public Class ReportsTests
         Assert.Equal(Held("PTS"), Names(c.LoadReportList("")))
         ' By description ("... by ward ...") or by name, ignoring case.
         Assert.Equal({"Outstanding Prescriptions", "PrescriptionsByWard"}, Names(c.LoadReportList("ward")))
-        Dim found = DirectCast(c.ReportSearch("balance").Data, IEnumerable(Of KeyValuePair(Of String, String)))
-        Assert.Contains(New KeyValuePair(Of String, String)("CDBalances", "CDBalances"), found)
+        ' The search offers this folder's reports only (ActivitiesByWard and CDBalances match too).
+        Assert.Equal({"Outstanding Prescriptions", "PrescriptionsByWard"}, Found(c.ReportSearch("ward")))
         Dim src = c.GetReportSrc(ReportView(DatabaseFixture.AdminId))
         Assert.StartsWith(fx.Url & "?/PTS/{REPORT}&", src)
         Dim page = New WebClient().DownloadString(src.Replace("{REPORT}", Uri.EscapeDataString("TurnaroundTimes")))
@@ -133,20 +137,30 @@ Public Class ReportsTests
         End Using
     End Sub
 
-    <Theory, InlineData(GetType(ActivityReportsController), "PTSActivity"), InlineData(GetType(CDReportsController), "PTSCD")>
-    Public Sub ActivityAndCDReportsListAndOpenTheirFolderViewThroughTheReportAddressAndSaveNoTab(type As Type, folder As String)
+    <Theory, InlineData(GetType(ActivityReportsController), "PTSActivity", HomepageTab.TabStyles.TempActivityReport), InlineData(GetType(CDReportsController), "PTSCD", HomepageTab.TabStyles.TempCDReport)>
+    Public Sub ActivityAndCDReportsListSearchAndOpenTheirFolderAndSaveATabThatShowsThemAsImages(type As Type, folder As String, style As HomepageTab.TabStyles)
         DatabaseFixture.SignIn(DatabaseFixture.AdminId)
         Dim c As Object = DatabaseFixture.Prepare(DirectCast(Activator.CreateInstance(type), Controller)), id = ReportView(DatabaseFixture.AdminId)
         Assert.Equal(Held(folder), Names(c.LoadReportList("")))
-        Assert.Contains(New KeyValuePair(Of String, String)(Held(folder)(0), Held(folder)(0)), DirectCast(c.ReportSearch(Held(folder)(0)).Data, IEnumerable(Of KeyValuePair(Of String, String))))
+        ' Every report of every folder holds an "a": only this folder's are offered.
+        Assert.Equal(Held(folder), Found(c.ReportSearch("a")))
         Dim src As String = c.GetReportSrc(id)
         Assert.StartsWith(fx.Url & "?/" & folder & "/{REPORT}&", src)
         Assert.Contains("/" & folder & "/" & Held(folder)(0), New WebClient().DownloadString(src.Replace("{REPORT}", Held(folder)(0))))
         Dim viewer As PartialViewResult = c.ReportViewer(id, "A,B")
-        Assert.StartsWith(fx.Url & "?/PTS/{REPORT}?rc:Toolbar=false&rs:Embed=true&", CStr(viewer.ViewBag.reportsrc))
+        Assert.StartsWith(fx.Url & "?/" & folder & "/{REPORT}?rc:Toolbar=false&rs:Embed=true&", CStr(viewer.ViewBag.reportsrc))
+        Assert.Contains("/" & folder & "/" & Held(folder)(0), New WebClient().DownloadString(CStr(viewer.ViewBag.reportsrc).Replace("{REPORT}", Held(folder)(0)).Replace(" ", "%20")))
         Assert.Equal("A,B", viewer.ViewBag.reportList)
         Assert.Equal("~/Views/Shared/ChooseSaveAsTabOptions.vbhtml", c.GetSaveAsTabChooser().ViewName)
-        Assert.Equal(-1, c.SaveAsTab("ReportsTests none", 90, "A").Data)
+        Dim tabId = CInt(c.SaveAsTab("ReportsTests " & folder, 90, Held(folder)(0)).Data), viewId As Integer
+        Using db As New ApplicationDbContext
+            Dim t = db.GetHomepageTab(tabId), source = db.GetHomepageTab(3)
+            Assert.Equal({style.ToString, Held(folder)(0), source.HomepageTabFilters.Count.ToString, source.HomepageTabSorts.Count.ToString}, {t.TabStyle.ToString, t.ReportList, t.HomepageTabFilters.Count.ToString, t.HomepageTabSorts.Count.ToString})
+            viewId = db.UserViews.Single(Function(v) v.HomepageTabID = tabId).UserViewID
+        End Using
+        Dim home = DatabaseFixture.Prepare(New HomeController())
+        Assert.StartsWith("<img src='home/GetSSRSPNG?homepagetabid=" & tabId & "&reportname=" & Held(folder)(0) & "&", DirectCast(home.LoadReports(viewId), ContentResult).Content)
+        Assert.Equal("image/png", DirectCast(home.GetSSRSPNG(tabId.ToString, Held(folder)(0), DatabaseFixture.AdminId), FileContentResult).ContentType)
     End Sub
 
     <Fact>

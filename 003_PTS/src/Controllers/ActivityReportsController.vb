@@ -10,7 +10,7 @@ Public Class ActivityReportsController
     Function ReportSearch(q As String) As JsonResult
         ' An empty query skips the search and returns Nothing rather than an empty JSON list.
         If q <> "" Then
-            Dim reports As IEnumerable(Of KeyValuePair(Of String, String)) = SearchReportsForUser(User.Identity.GetUserId(), q)
+            Dim reports As IEnumerable(Of KeyValuePair(Of String, String)) = SearchReportsForUser(User.Identity.GetUserId(), q, ReportType.Activity)
             Return Json(reports, JsonRequestBehavior.AllowGet)
         Else
             Return Nothing
@@ -54,7 +54,7 @@ Public Class ActivityReportsController
     Function ReportViewer(userViewId As Integer, reportList As String) As PartialViewResult
         Using db = New ApplicationDbContext()
             Dim UserView = db.GetUserView(User.Identity.GetUserId, userViewId)
-            Dim reportSrc = db.GetAppSetting("REPORTSURL")
+            Dim reportSrc = db.GetAppSetting("ACTRPTSURL")
             Dim ReportMaxValue As String
             ReportMaxValue = db.GetAppSetting("REPORTMAX")
             ' The 2016 setting uses rs:Embed=true, while any other value renders with
@@ -77,8 +77,28 @@ Public Class ActivityReportsController
     End Function
     <HttpPost>
     Function SaveAsTab(Description As String, RefreshSeconds As Integer, ReportList As String) As JsonResult
-
-        Return Json(-1, JsonRequestBehavior.AllowGet)
+        Try
+            Using db As New ApplicationDbContext()
+                ' As SearchAndReports.SaveAsTab: the user's first Activities view gives the filters and sorts.
+                Dim UserView = db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Activities}, -1).FirstOrDefault()
+                Dim t = New HomepageTab With {.Description = Description, .RefreshSeconds = RefreshSeconds, .ReportList = ReportList, .TabStyle = HomepageTab.TabStyles.TempActivityReport,
+                                              .DisplayItemStatsOnGroupHeader = True, .DisplayPrescriptionStatsOnGroupHeader = True, .ShowProgressBar = HomepageTab.ProgressBarTypes.Items, .ShowRelatedBatches = False,
+                                              .HomepageTabFilters = UserView.HomepageTab.HomepageTabFilters.Select(Function(f) New HomepageTabFilter With {.FieldToFilter = f.FieldToFilter, .FilterGroup = f.FilterGroup, .TableToFilter = f.TableToFilter, .Values = f.Values}).ToList,
+                                              .HomepageTabSorts = UserView.HomepageTab.HomepageTabSorts.Select(Function(s) New HomepageTabSort With {.FieldToSort = s.FieldToSort, .IsGrouping = s.IsGrouping, .SortDirection = s.SortDirection, .SortIndex = s.SortIndex, .TableToSort = s.TableToSort}).ToList}
+                db.HomepageTabs.Add(t)
+                db.SaveChanges()
+                Dim userId = User.Identity.GetUserId
+                db.UserViews.Add(New UserView With {.HomepageTabID = t.HomepageTabID, .IsDefault = False, .PTSUserID = userId, .TabIndex = db.UserViews.Where(Function(u) u.PTSUserID = userId).Count() + 1})
+                db.SaveChanges()
+                Return Json(t.HomepageTabID, JsonRequestBehavior.AllowGet)
+            End Using
+        Catch ex As Exception
+            Try
+                Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+            Catch ex1 As Exception
+            End Try
+            Return Json(-1, JsonRequestBehavior.AllowGet)
+        End Try
     End Function
 
 

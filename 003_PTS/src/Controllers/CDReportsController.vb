@@ -14,7 +14,7 @@ Public Class CDReportsController
     Function ReportSearch(q As String) As JsonResult
         ' A null or empty q returns no result.
         If Not q = "" Then
-            Dim reports = PTSShared.SearchReportsForUser(User.Identity.GetUserId, q)
+            Dim reports = PTSShared.SearchReportsForUser(User.Identity.GetUserId, q, ReportType.CDRegister)
             Return Json(reports, JsonRequestBehavior.AllowGet)
         End If
         Return Nothing
@@ -57,7 +57,7 @@ Public Class CDReportsController
 
     Function ReportViewer(userViewId As Integer, reportList As String) As PartialViewResult
         Using db As New ApplicationDbContext
-            Dim reportsrc = db.GetAppSetting("REPORTSURL")
+            Dim reportsrc = db.GetAppSetting("CDRPTSURL")
             Dim reportmax = db.GetAppSetting("REPORTMAX")
             Dim v = db.GetUserView(User.Identity.GetUserId, userViewId)
             ' A REPORTSVER of "2016" adds rs:Embed=true. Any other value uses rs:Command=Render
@@ -85,7 +85,28 @@ Public Class CDReportsController
     Public Function SaveAsTab(Description As String,
                               RefreshSeconds As Integer,
                               ReportList As String) As JsonResult
-        Return Json(-1, JsonRequestBehavior.AllowGet)
+        Try
+            Using db As New ApplicationDbContext()
+                ' As SearchAndReports.SaveAsTab: the user's first Activities view gives the filters and sorts.
+                Dim UserView = db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Activities}, -1).FirstOrDefault()
+                Dim t = New HomepageTab With {.Description = Description, .RefreshSeconds = RefreshSeconds, .ReportList = ReportList, .TabStyle = HomepageTab.TabStyles.TempCDReport,
+                                              .DisplayItemStatsOnGroupHeader = True, .DisplayPrescriptionStatsOnGroupHeader = True, .ShowProgressBar = HomepageTab.ProgressBarTypes.Items, .ShowRelatedBatches = False,
+                                              .HomepageTabFilters = UserView.HomepageTab.HomepageTabFilters.Select(Function(f) New HomepageTabFilter With {.FieldToFilter = f.FieldToFilter, .FilterGroup = f.FilterGroup, .TableToFilter = f.TableToFilter, .Values = f.Values}).ToList,
+                                              .HomepageTabSorts = UserView.HomepageTab.HomepageTabSorts.Select(Function(s) New HomepageTabSort With {.FieldToSort = s.FieldToSort, .IsGrouping = s.IsGrouping, .SortDirection = s.SortDirection, .SortIndex = s.SortIndex, .TableToSort = s.TableToSort}).ToList}
+                db.HomepageTabs.Add(t)
+                db.SaveChanges()
+                Dim userId = User.Identity.GetUserId
+                db.UserViews.Add(New UserView With {.HomepageTabID = t.HomepageTabID, .IsDefault = False, .PTSUserID = userId, .TabIndex = db.UserViews.Where(Function(u) u.PTSUserID = userId).Count() + 1})
+                db.SaveChanges()
+                Return Json(t.HomepageTabID, JsonRequestBehavior.AllowGet)
+            End Using
+        Catch ex As Exception
+            Try
+                Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+            Catch ex1 As Exception
+            End Try
+            Return Json(-1, JsonRequestBehavior.AllowGet)
+        End Try
     End Function
 
 End Class

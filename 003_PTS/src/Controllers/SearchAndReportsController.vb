@@ -19,7 +19,7 @@ Public Class SearchAndReportsController
     ' GET: SearchAndReports
     Function ReportSearch(q As String) As JsonResult
         If q <> "" Then
-            Dim reports As IEnumerable(Of KeyValuePair(Of String, String)) = SearchReportsForUser(User.Identity.GetUserId(), q)
+            Dim reports As IEnumerable(Of KeyValuePair(Of String, String)) = SearchReportsForUser(User.Identity.GetUserId(), q, ReportType.Prescription)
             Return Json(reports, JsonRequestBehavior.AllowGet)
         Else
             Return Nothing

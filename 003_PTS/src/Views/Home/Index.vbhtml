@@ -6,7 +6,7 @@
     Dim widgets = {({"SHOWCOMPLETEDCOUNT", "LoadRxCompletedToday"}), ({"SHOWAVGWAITLASTHOUR", "LoadRxAverageWaitsLastHour"}), ({"SHOWAVGWAITTODAY", "LoadRXAverageWaitsToday"}),
                    ({"SHOWACTIVITYRADAR", "LoadRXActivityRadar"}), ({"SHOWRESPONSIBLE", "LoadResponsiblePharmacists"})}
     Dim kind = Function(v As UserView) If(v.HomepageTab.TabStyle = HomepageTab.TabStyles.pStyleEventsList, "events",
-                                         If(v.HomepageTab.TabStyle = HomepageTab.TabStyles.Report OrElse v.HomepageTab.TabStyle = HomepageTab.TabStyles.TempReport, "reports", "prescriptions"))
+                                         If({HomepageTab.TabStyles.Report, HomepageTab.TabStyles.TempReport, HomepageTab.TabStyles.ReportCenter, HomepageTab.TabStyles.TempActivityReport, HomepageTab.TabStyles.TempCDReport}.Contains(v.HomepageTab.TabStyle), "reports", "prescriptions"))
 End Code
 <div id="homePage" data-user="@User.Identity.GetUserId()" data-barcode="@User.Identity.GetUserName()">
     <div id="statusMessage"></div>
