@@ -213,8 +213,14 @@ Public Class Admin1Tests
         c = Signed(New JobRolesController())
         Assert.Equal({id.ToString()}, Keys(c.JobrolesSearch("admin1 porter")))
         Assert.Contains(Model(Of IEnumerable(Of Activity))(c.GetActivitiesChooser(id)), Function(a) a.ActivityID = 4)
-        c.AddActivitiesToJobrole(id, "4,5")
-        c.RemoveActivityFromJobRole(id, 5)
+        ' The list shows every activity; only the role's own offer Remove.
+        Dim removable = Function(html As String) Text.RegularExpressions.Regex.Matches(html, """activityId"":(\d+)").Cast(Of Text.RegularExpressions.Match).Select(Function(m) CInt(m.Groups(1).Value)).OrderBy(Function(a) a)
+        Dim added = DatabaseFixture.Render(c, c.AddActivitiesToJobrole(id, "4,5"))
+        Assert.Equal({4, 5}, removable(added))
+        Assert.Equal(5, Text.RegularExpressions.Regex.Matches(added, "<tr").Count)
+        Dim removed = DatabaseFixture.Render(c, c.RemoveActivityFromJobRole(id, 5))
+        Assert.Equal({4}, removable(removed))
+        Assert.Contains("<td>Check</td><td class=""small"">not this role's</td>", removed)
         Using db As New ApplicationDbContext
             Assert.Equal({4}, db.GetJobRole(id).Activities.Select(Function(a) a.ActivityID).OrderBy(Function(a) a))
             Dim template = db.GetUserDetails("TEMPLATE" & id)

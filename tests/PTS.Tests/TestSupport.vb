@@ -85,6 +85,37 @@ Public Class DatabaseFixture
         End If
         Return controller
     End Function
+
+    ''' <summary>
+    ''' The HTML of a partial view result as the site renders it: the .vbhtml of the controller's views folder compiled
+    ''' as the site's views are (Razor, the Views/Web.config namespaces, Mono's VB compiler through stubs/vbnc).
+    ''' </summary>
+    Public Shared Function Render(controller As Controller, result As PartialViewResult) As String
+        Dim file = Path.Combine(Root, "003_PTS", "src", "Views", controller.RouteData.Values("controller"), result.ViewName & ".vbhtml")
+        Dim host As New Mvc.Razor.MvcWebPageRazorHost("~/Views/" & result.ViewName & ".vbhtml", file) With {.DefaultNamespace = "ASP", .DefaultClassName = "View", .DefaultBaseClass = "System.Web.Mvc.WebViewPage"}
+        For Each n In {"System.Web.Mvc", "System.Web.Mvc.Html", "PTS", "PTSModels", "System.Linq", "System.Collections.Generic"}
+            host.NamespaceImports.Add(n)
+        Next
+        Dim code As Razor.GeneratorResults
+        Using reader As New StreamReader(file)
+            code = New Razor.RazorTemplateEngine(host).GenerateCode(reader)
+        End Using
+        If Not Environment.GetEnvironmentVariable("PATH").StartsWith(Path.Combine(Root, "stubs", "vbnc")) Then Environment.SetEnvironmentVariable("PATH", Path.Combine(Root, "stubs", "vbnc") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Dim refs = AppDomain.CurrentDomain.GetAssemblies().Where(Function(a) Not a.IsDynamic AndAlso a.Location <> "").Select(Function(a) a.Location).Distinct.ToArray
+        Dim compiled = New Microsoft.VisualBasic.VBCodeProvider().CompileAssemblyFromDom(New CodeDom.Compiler.CompilerParameters(refs) With {.CompilerOptions = "/optioninfer+ /optionstrict-"}, code.GeneratedCode)
+        If compiled.Errors.HasErrors Then Throw New InvalidOperationException(String.Join(Environment.NewLine, compiled.Errors.Cast(Of CodeDom.Compiler.CompilerError)))
+        Dim page = DirectCast(Activator.CreateInstance(compiled.CompiledAssembly.GetType("ASP.View")), WebViewPage)
+        Using writer As New StringWriter()
+            page.VirtualPath = host.VirtualPath
+            page.ViewContext = New ViewContext(controller.ControllerContext, New RazorView(controller.ControllerContext, host.VirtualPath, Nothing, False, Nothing), result.ViewData, result.TempData, writer)
+            page.ViewData = result.ViewData
+            page.InitHelpers()
+            page.PushContext(New WebPages.WebPageContext(controller.HttpContext, Nothing, Nothing), writer)
+            page.Execute()
+            page.PopContext()
+            Return writer.ToString()
+        End Using
+    End Function
 End Class
 
 ''' <summary>
