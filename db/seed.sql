@@ -93,13 +93,13 @@ INSERT INTO PrescriptionTypeScanningSequences (PrescriptionTypeScanningSequenceI
 INSERT INTO PrescriptionTypeRolePermissions (PrescriptionTypeRolePermissionID, PrescriptionTypeID, JobRoleID, Permission) VALUES (1,1,1,2),(2,1,2,2),(3,1,3,1),(4,2,1,2),(5,2,2,2),(6,2,3,1);
 
 INSERT INTO Drugs (DrugID, Description, Discontinued, ControlledDrug, DoseUnits, MinDoses, Strength, RequiresWitness) VALUES
-('D001','Paracetamol 500mg tablets',0,1,'tablets',1,'500mg',0),
-('D002','Amoxicillin 250mg capsules',0,1,'capsules',1,'250mg',0),
-('D003','Morphine sulfate 10mg/5ml oral solution',0,4,'ml',1,'10mg/5ml',1);
-INSERT INTO DispensaryDrugs (DispensaryDrugID, DispensaryID, DrugID) VALUES (1,1,'D001'),(2,1,'D002'),(3,1,'D003');
+('1001','Paracetamol 500mg tablets',0,1,'tablets',1,'500mg',0),
+('1002','Amoxicillin 250mg capsules',0,1,'capsules',1,'250mg',0),
+('1003','Morphine sulfate 10mg/5ml oral solution',0,4,'ml',1,'10mg/5ml',1);
+INSERT INTO DispensaryDrugs (DispensaryDrugID, DispensaryID, DrugID) VALUES (1,1,'1001'),(2,1,'1002'),(3,1,'1003');
 -- A regimen: its items are booked in as batches of the discharge type, dated from the dispensary's opening times.
 INSERT INTO Regimens (RegimenID, Description) VALUES (1,'Weekly pain relief');
-INSERT INTO RegimenItems (RegimenItemID, RegimenID, PrescriptionTypeID, DrugID, Schedule, Doses, WeeklyRepititions, RepetitionType) VALUES (1,1,1,'D001',0,2,3,1),(2,1,1,'D002',1,1,1,1);
+INSERT INTO RegimenItems (RegimenItemID, RegimenID, PrescriptionTypeID, DrugID, Schedule, Doses, WeeklyRepititions, RepetitionType) VALUES (1,1,1,'1001',0,2,3,1),(2,1,1,'1002',1,1,1,1);
 
 -- System notes carry the SystemNotes member name as their text; NoteType 6 is System.
 INSERT INTO Notes (NoteID, Text, AbbreviatedText, NoteType, NoteMinPrescriptionDisplayStatus, DisplayOnLabel, DisplayOnTicket, FlagPatient, Icon, IconColour, SendPatientTextMessage, SendPatientEMailMessage, SendWardTextMessage, SendWardEMailMessage, SendDispensaryTextMessage, SendDispensaryEMailMessage, SuspendDuration, ErrorActivityID, HideOnResumption, ShowWhere) VALUES

@@ -313,10 +313,62 @@ DemoSupplierList:
     End Function
 
     ''' <summary>
-    ''' Always returns False; neither argument is read.
+    ''' Writes one delimited line of a patient import into the PAS tables the ODBC look-up reads, through the first
+    ''' PASDSNS connection. The line holds, in this order, the columns GetActiveInpatientsOnWard reads: national ID,
+    ''' forename, family name, local ID. The patient holding that local ID is updated; otherwise a new patient is
+    ''' added with it. IDs are stored as the look-up cleans them (no spaces, upper case). Returns True when a row
+    ''' was written; False for NONE, DEMO and HL7, for a line without a local ID, or on an error.
     ''' </summary>
     Public Shared Function ImportOrUpdatePatient(ByVal PatientDetails As String, ByVal delimiter As String) As Boolean
         Dim result As Boolean = False
+        Dim fields() As String = Split(If(PatientDetails, ""), delimiter).Select(Function(f) f.Trim).ToArray
+
+        Using db As New PTSModels.ApplicationDbContext
+            Dim PASdsns() As String = db.GetAppSetting("PASDSNS").Split(",")
+            If PASdsns(0) = "NONE" OrElse PASdsns(0) = "DEMO" OrElse PASdsns(0) = "HL7" OrElse fields.Length < 4 Then Return result
+            Dim nationalId As String = fields(0).Replace(" ", "").ToUpper()
+            Dim localId As String = fields(3).Replace(" ", "").ToUpper()
+            If localId = "" Then Return result
+
+            Dim PASConnection As New Odbc.OdbcConnection(PASdsns(0))
+            Dim PASCommand As New Odbc.OdbcCommand("SELECT lnkpid FROM JAC.patient_hospital_no WHERE lnkphn = ?", PASConnection)
+            Try
+                PASCommand.Connection.Open()
+                PASCommand.Parameters.AddWithValue("@lnkphn", localId)
+                Dim lnkpid As Object = PASCommand.ExecuteScalar()
+                PASCommand.Parameters.Clear()
+                If IsNothing(lnkpid) Then
+                    ' A new patient takes the next free link number and the local ID as its hospital number.
+                    PASCommand.CommandText = "SELECT COALESCE(MAX(lnkpid), 0) + 1 FROM JAC.patient_basic"
+                    lnkpid = PASCommand.ExecuteScalar()
+                    PASCommand.CommandText = "INSERT INTO JAC.patient_basic (lnkpid, nhs_no, forenames, surname) VALUES (?, ?, ?, ?)"
+                    PASCommand.Parameters.AddWithValue("@lnkpid", lnkpid)
+                    PASCommand.Parameters.AddWithValue("@nhsno", nationalId)
+                    PASCommand.Parameters.AddWithValue("@forenames", fields(1))
+                    PASCommand.Parameters.AddWithValue("@surname", fields(2))
+                    PASCommand.ExecuteNonQuery()
+                    PASCommand.CommandText = "INSERT INTO JAC.patient_hospital_no (lnkphn, lnkpid) VALUES (?, ?)"
+                    PASCommand.Parameters.Clear()
+                    PASCommand.Parameters.AddWithValue("@lnkphn", localId)
+                    PASCommand.Parameters.AddWithValue("@lnkpid", lnkpid)
+                Else
+                    PASCommand.CommandText = "UPDATE JAC.patient_basic SET nhs_no = ?, forenames = ?, surname = ? WHERE lnkpid = ?"
+                    PASCommand.Parameters.AddWithValue("@nhsno", nationalId)
+                    PASCommand.Parameters.AddWithValue("@forenames", fields(1))
+                    PASCommand.Parameters.AddWithValue("@surname", fields(2))
+                    PASCommand.Parameters.AddWithValue("@lnkpid", lnkpid)
+                End If
+                result = PASCommand.ExecuteNonQuery() > 0
+            Catch ex As Exception
+                result = False
+            Finally
+                Try
+                    If PASCommand.Connection.State <> ConnectionState.Closed Then PASCommand.Connection.Close()
+                Catch ex As Exception
+
+                End Try
+            End Try
+        End Using
 
         Return result
     End Function

@@ -212,6 +212,8 @@ Partial Public Class EventsController
                     simpleprescription = db.GetSimplePrescriptionDetails(prescription, "", True, "", False, True)
                 End If
             End Using
+            'close the previous events and queue the next step in a background thread
+            ThreadPool.QueueUserWorkItem(Sub() ProcessPreviousEvents(newevent.EventID, newevent.PrescriptionID, newevent.ActivityID, userId, started))
             'check for last event in sequence and if instant, if labelstyle is barcode print labels now
             If Not IsNothing(prescription) Then
                 Dim lastactivity =

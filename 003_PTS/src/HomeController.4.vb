@@ -82,7 +82,7 @@ Partial Public Class HomeController
                             .DrugID = RegimenItemViewModel.DrugID,
                             .PatientID = newpresc.Patients(0).PatientID})
 
-                    Dim APIResponse = prescriptionAPI.PostPrescription(newpresc)
+                    Dim APIResponse = prescriptionAPI.PostPrescription(newpresc, ignoreDuplicateCheck:=True)
                     If APIResponse.WasError Then
                         Return New HttpStatusCodeResult(HttpStatusCode.BadRequest)
                     Else

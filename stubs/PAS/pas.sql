@@ -1,6 +1,7 @@
 -- Stand-in for the hospital PAS database that PTSPatientLookup reads over ODBC. The fixed SQL names
 -- JAC.<table> and JAC_Super.<table>; in MariaDB those are the databases JAC and JAC_Super. The ODBC
--- connection (user pas, password pas, driver MariaDB Unicode) reads them only.
+-- connection (user pas, password pas, driver MariaDB Unicode) reads them, and writes the patients the
+-- patient import brings (patient_basic, patient_hospital_no).
 DROP DATABASE IF EXISTS JAC;
 DROP DATABASE IF EXISTS JAC_Super;
 CREATE DATABASE JAC CHARACTER SET utf8mb4;
@@ -31,3 +32,7 @@ GRANT SELECT ON JAC.* TO 'pas'@'localhost';
 GRANT SELECT ON JAC.* TO 'pas'@'127.0.0.1';
 GRANT SELECT ON JAC_Super.* TO 'pas'@'localhost';
 GRANT SELECT ON JAC_Super.* TO 'pas'@'127.0.0.1';
+GRANT INSERT, UPDATE ON JAC.patient_basic TO 'pas'@'localhost';
+GRANT INSERT, UPDATE ON JAC.patient_basic TO 'pas'@'127.0.0.1';
+GRANT INSERT, UPDATE ON JAC.patient_hospital_no TO 'pas'@'localhost';
+GRANT INSERT, UPDATE ON JAC.patient_hospital_no TO 'pas'@'127.0.0.1';

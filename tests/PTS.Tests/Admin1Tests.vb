@@ -83,7 +83,7 @@ Public Class Admin1Tests
         Assert.True(Succeeded(c.Edit(New CDReasonForAmendment With {.CDReasonForAmendmentID = id, .Description = "Admin1 broken ampoule", .Type = CDReasonForAmendment.AmendmentType.Destuction, .ApplicableRegisters = CDReasonForAmendment.ApplicableRegister.Both})))
         Assert.Equal({id.ToString()}, Keys(c.CDReasonsSearch("admin1 broken")))
         Using db As New ApplicationDbContext
-            db.Database.ExecuteSqlCommand("INSERT INTO WardStockItems (WardStockItemID, Type, WardID, DrugID, NoOfStockDoses, NoOfPatientDoses, NoOfTTODoses, CanBeOrdered) VALUES (9901, 0, 1, 'D003', 0, 0, 0, 0)")
+            db.Database.ExecuteSqlCommand("INSERT INTO WardStockItems (WardStockItemID, Type, WardID, DrugID, NoOfStockDoses, NoOfPatientDoses, NoOfTTODoses, CanBeOrdered) VALUES (9901, 0, 1, '1003', 0, 0, 0, 0)")
             db.Database.ExecuteSqlCommand("INSERT INTO WardStockTransactions (WardStockItemID, TransactionDate, TransactionType, InstigatorID, CDReasonForAmendmentID, RunningTotal) VALUES (9901, NOW(), 0, @p0, @p1, 0)", DatabaseFixture.AdminId, id)
         End Using
         Assert.False(DirectCast(c.Edit(id), PartialViewResult).ViewBag.canDelete)
@@ -101,10 +101,10 @@ Public Class Admin1Tests
         Assert.True(Succeeded(c.Edit(New Regimen With {.RegimenID = id, .Description = "Admin1 methotrexate"})))
         Assert.Equal({id.ToString()}, Keys(c.RegimensSearch("admin1 metho")))
         Assert.Contains(CType(DirectCast(c.CreateRegimenItem(id), PartialViewResult).ViewBag.PrescriptionTypes, List(Of PrescriptionType)), Function(p) p.PrescriptionTypeID = 1)
-        Dim items = Model(Of List(Of RegimenItem))(c.AddRegimenItemToRegimen(New RegimenItem With {.RegimenID = id, .PrescriptionTypeID = 1, .DrugID = "D001", .Doses = 2, .WeeklyRepititions = 4}))
+        Dim items = Model(Of List(Of RegimenItem))(c.AddRegimenItemToRegimen(New RegimenItem With {.RegimenID = id, .PrescriptionTypeID = 1, .DrugID = "1001", .Doses = 2, .WeeklyRepititions = 4}))
         Assert.Equal("Paracetamol 500mg tablets", items.Single().Drug.Description)
         Assert.Empty(Model(Of List(Of RegimenItem))(c.RemoveRegimenItemFromRegimen(id, items.Single().RegimenItemID)))
-        c.AddRegimenItemToRegimen(New RegimenItem With {.RegimenID = id, .PrescriptionTypeID = 1, .DrugID = "D002", .Doses = 1, .WeeklyRepititions = 1})
+        c.AddRegimenItemToRegimen(New RegimenItem With {.RegimenID = id, .PrescriptionTypeID = 1, .DrugID = "1002", .Doses = 1, .WeeklyRepititions = 1})
         Assert.True(Succeeded(c.DeleteConfirmed(id)))
         Using db As New ApplicationDbContext
             Assert.Null(db.GetRegimen(id))
@@ -121,7 +121,7 @@ Public Class Admin1Tests
         Assert.Equal({"ADM1"}, Keys(c.DrugsSearch("admin1 cetirizine")))
         Assert.Equal({"05000000000950"}, Model(Of List(Of GTIN))(c.AddGTINToDrug("ADM1", "05000000000950")).Select(Function(g) g.GTINID))
         Assert.Equal(400, DirectCast(c.AddGTINToDrug("ADM1", "05000000000950"), HttpStatusCodeResult).StatusCode)
-        Assert.Equal({"Admin1 cetirizine 10mg tablets", "Paracetamol 500mg tablets"}, Model(Of List(Of DrugFilter))(c.GetDrugFiltersFromIds("ADM1,D001", "1")).Select(Function(f) f.DrugDescription))
+        Assert.Equal({"Admin1 cetirizine 10mg tablets", "Paracetamol 500mg tablets"}, Model(Of List(Of DrugFilter))(c.GetDrugFiltersFromIds("ADM1,1001", "1")).Select(Function(f) f.DrugDescription))
         Assert.Empty(Model(Of List(Of GTIN))(c.RemoveGTINFromDrug("ADM1", "05000000000950")))
         Assert.True(Succeeded(c.DeleteConfirmed("ADM1")))
         Using db As New ApplicationDbContext
@@ -281,9 +281,9 @@ Public Class Admin1Tests
         refused(Signed(New PrescriptionTypesController(), Staff).AddActivityToSequence(1, 2, 4, False, False))
         refused(Signed(New JobRolesController(), Staff).Create(2))
         refused(Signed(New JobRolesController(), Staff).ResetRoles(2, True, True, {3}))
-        refused(Signed(New DrugsController(), Staff).DeleteConfirmed("D001"))
+        refused(Signed(New DrugsController(), Staff).DeleteConfirmed("1001"))
         Using db As New ApplicationDbContext
-            Assert.NotNull(db.GetDrug("D001"))
+            Assert.NotNull(db.GetDrug("1001"))
             Assert.NotNull(db.GetNote(27))
             Assert.Equal(3, db.PrescriptionTypeScanningSequences.Count(Function(s) s.PrescriptionTypeId = 1))
             Assert.DoesNotContain(db.GetActivity(1).JobRoles, Function(r) r.JobRoleID = 3)

@@ -31,7 +31,7 @@ Public Class Admin2Tests
             Assert.True(db.WardDispensaries.Single(Function(d) d.WardID = ward.WardID).isAutomatedDefault)
         End Using
         Assert.True(Succeeded(Make(New WardsController).Edit(New Ward With {.WardID = ward.WardID, .Description = "Ward T2", .IsOpen = True})))
-        Make(New WardsController).AddDrugsToWard(ward.WardID, "D001,D002", True)
+        Make(New WardsController).AddDrugsToWard(ward.WardID, "1001,1002", True)
         Assert.Equal(1, DirectCast(Assert.IsType(Of PartialViewResult)(Make(New WardsController).FilterDrugsList(ward.WardID, "amox")).Model, List(Of WardDrug)).Count)
         Assert.True(Succeeded(Make(New WardsController).DeleteConfirmed(ward.WardID)))
         Using db As New ApplicationDbContext

@@ -19,7 +19,7 @@ Public Class BookingInTests
             .RequestedDateTime = Date.Now, .StartedDateTime = Date.Now, .RequiredByDateTime = Date.Now.AddHours(2), .DeliveredByDateTime = Date.Now.AddHours(4), .Patients = patients.ToList}
     End Function
 
-    Private Shared Function Looked(localId As String, Optional drug As String = "D001") As PatientViewModel
+    Private Shared Function Looked(localId As String, Optional drug As String = "1001") As PatientViewModel
         Dim p As PatientViewModel
         Using New SettingsScope(StandIns.Odbc)
             p = CType(BookingIn().patientIdLookup(localId, PTSPatientLookup.PatientLookup.PatientIdTypes.Local, 1, 1).Data, BookingInViewModel).Patients(0)
@@ -51,8 +51,8 @@ Public Class BookingInTests
         Using db As New ApplicationDbContext
             Dim saved = db.Prescriptions.Include("Patients.Drugs").Include("Events").Single(Function(x) x.Patients.Any(Function(a) a.LocalID = "H100004"))
             Assert.Equal(0, saved.TicketNumber)
-            Assert.Equal("D001", saved.Patients.Single.Drugs.Single.DrugID)
-            Assert.Equal(1, saved.Events.Single.ActivityID)
+            Assert.Equal("1001", saved.Patients.Single.Drugs.Single.DrugID)
+            Assert.Equal(1, saved.Events.Single(Function(e) Not e.IsWaiting).ActivityID)
         End Using
         Assert.Equal(PatientViewModel.Duplicates.DuplicateSameType, Looked("H100004", Nothing).Duplicate)
     End Sub
@@ -87,7 +87,7 @@ Public Class BookingInTests
         f.selectedRegimenID = 1
         Dim m = Assert.IsType(Of BookingInViewModel)(Assert.IsType(Of PartialViewResult)(BookingIn().RegimenChanged(f)).Model)
         ' Sunday 12:00 is open, so the first batch keeps its time; the others take their weekday's opening time.
-        Assert.Equal({"13 12:00 D001", "14 08:00 D002", "20 09:00 D001", "27 09:00 D001"}, m.Batches.Select(Function(b) b.Requested.ToString("dd HH:mm ") & b.DrugID))
+        Assert.Equal({"13 12:00 1001", "14 08:00 1002", "20 09:00 1001", "27 09:00 1001"}, m.Batches.Select(Function(b) b.Requested.ToString("dd HH:mm ") & b.DrugID))
         m.isRegimin = True
         Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(m))
         Using db As New ApplicationDbContext
@@ -104,7 +104,7 @@ Public Class BookingInTests
         Assert.Equal("Index", Assert.IsType(Of PartialViewResult)(BookingIn().DispensaryChanged(Form(1))).ViewName)
         Dim patient = CType(BookingIn().AddPatient(1, 1, Guid.NewGuid.ToString).Model, PatientViewModel)
         Assert.True(patient.ShowNationalID AndAlso patient.Drugs IsNot Nothing)
-        Assert.Equal("D002", CType(BookingIn().AddDrug("D002", Guid.NewGuid.ToString, "Patients[0]", PrescriptionType.DrugEntry.SingleDrug, 1).Model, PatientDrugViewModel).DrugID)
+        Assert.Equal("1002", CType(BookingIn().AddDrug("1002", Guid.NewGuid.ToString, "Patients[0]", PrescriptionType.DrugEntry.SingleDrug, 1).Model, PatientDrugViewModel).DrugID)
         Assert.Equal(28, CType(BookingIn().AddNote(28, "").Model, NoteViewModel).NoteId)
         Assert.Equal("NotesList", BookingIn().ReloadNotes(PrescriptionTypeNote.SendTriggers.Creation, "", 1).ViewName)
         Assert.Equal(CInt(BookingInViewModel.BarcodeTypes.None), BookingIn().ReloadPrintButton(PrescriptionTypeNote.SendTriggers.Creation, 1, 1))
@@ -114,17 +114,43 @@ Public Class BookingInTests
 
     Private Class Upload
         Inherits HttpPostedFileBase
-        Private ReadOnly data As Byte() = Text.Encoding.UTF8.GetBytes("LocalID" & vbTab & "FamilyName" & vbLf & "H1" & vbTab & "Ash")
-        Public Overrides ReadOnly Property ContentLength As Integer = data.Length
-        Public Overrides ReadOnly Property InputStream As IO.Stream = New IO.MemoryStream(data)
+        Private ReadOnly data As Byte()
+        Sub New(content As String)
+            data = Text.Encoding.UTF8.GetBytes(content)
+        End Sub
+        Public Overrides ReadOnly Property ContentLength As Integer
+            Get
+                Return data.Length
+            End Get
+        End Property
+        Public Overrides ReadOnly Property InputStream As IO.Stream
+            Get
+                Return New IO.MemoryStream(data)
+            End Get
+        End Property
     End Class
 
+    ''' <summary>
+    ''' The import writes each line after the header to the PAS in ODBC mode, where the booking-in look-up then finds it;
+    ''' in DEMO mode it writes nothing.
+    ''' </summary>
     <Fact>
-    Public Sub PatientImportReadsTheFileLineByLine()
+    Public Sub PatientImportWritesEachLineForTheLookUp()
         DatabaseFixture.SignIn(DatabaseFixture.AdminId)
         Dim controller = DatabaseFixture.Prepare(New PatientImportController())
-        controller.Index(New Upload)
-        Assert.Contains("Successfully imported 0 / 2 records", CStr(controller.ViewBag.Result))
+        Dim line = Function(fields As String()) String.Join(vbTab, fields)
+        Dim file = String.Join(vbCrLf, line({"NationalID", "Forename", "FamilyName", "LocalID"}), line({"943 476 5811", "Gina", "Grey", "h400001"}), line({"", "Harry", "Hill", "H400002"}))
+        controller.Index(New Upload(file))
+        Assert.Contains("Successfully imported 0 / 3 records", CStr(controller.ViewBag.Result))
+        Using New SettingsScope(StandIns.Odbc)
+            controller.Index(New Upload(file))
+            Assert.Contains("Successfully imported 2 / 3 records", CStr(controller.ViewBag.Result))
+            ' A line for a known local ID updates that patient; a line without one writes nothing.
+            Assert.True(PTSPatientLookup.PatientLookup.ImportOrUpdatePatient(line({"9434765829", "Harriet", "Hill", "H400002"}), vbTab))
+            Assert.False(PTSPatientLookup.PatientLookup.ImportOrUpdatePatient(line({"9434765837", "Ida", "Ince"}), vbTab))
+        End Using
+        Dim gina = Looked("H400001", Nothing), harriet = Looked("H400002", Nothing)
+        Assert.Equal({"Gina", "Grey", "9434765811", "Harriet", "Hill", "9434765829"}, {gina.Forename, gina.FamilyName, gina.NationalID, harriet.Forename, harriet.FamilyName, harriet.NationalID})
         controller.Index(Nothing)
         Assert.Contains("No File Selected!", CStr(controller.ViewBag.Result))
     End Sub

@@ -15,14 +15,19 @@ Public Class EventsApiTests
     End Sub
 
     ''' <summary>A scan of a prescription; the activity id also names the bag, ward or dispensary.</summary>
-    Friend Shared Function Scan(id As Integer, activityId As Integer, Optional user As String = "admin") As PTSAPIEvent
-        Return New PTSAPIEvent With {.userBarcode = user, .targetId = id, .targetType = TargetTypes.Prescription, .activityId = activityId, .dateRecorded = Date.Now}
+    Friend Shared Function Scan(id As Integer, activityId As Integer, Optional user As String = "admin", Optional at As Date? = Nothing) As PTSAPIEvent
+        Return New PTSAPIEvent With {.userBarcode = user, .targetId = id, .targetType = TargetTypes.Prescription, .activityId = activityId, .dateRecorded = If(at, Date.Now)}
     End Function
 
     Friend Shared Function Stored(id As Integer) As Prescription
         Using db As New ApplicationDbContext
             Return db.GetPrescriptionDetails(id)
         End Using
+    End Function
+
+    ''' <summary>Waits for a Start scan's work on the thread pool, which ends with the next step queued.</summary>
+    Friend Shared Function Queued(id As Integer) As Boolean
+        Return Threading.SpinWait.SpinUntil(Function() Stored(id).Events.Any(Function(e) e.IsWaiting), 20000)
     End Function
 
     ''' <summary>A ward nurse of Ward B only, with the ward template's claims and no registration number.</summary>
@@ -59,18 +64,43 @@ Public Class EventsApiTests
         Assert.Equal(DisplayResources.AppTitle, response.ResponseText)
     End Sub
 
+    ''' <summary>
+    ''' Each scan closes the scanner's previous events on the thread pool, queues the next step after an instant one,
+    ''' and completes the prescription when its last step ends. The scanner is a user of their own, whose scans alone
+    ''' are their previous events.
+    ''' </summary>
     <Fact>
     Public Sub ScansStartABookedInPrescriptionAndFollowTheSequence()
-        Dim id = NewId()
+        Dim id = NewId(), other = NewId()
+        Using db As New ApplicationDbContext
+            Dim user As New PTSUser With {.UserName = "scanner", .Name = "Scanner", .JobRoleID = 2, .SecurityStamp = "scanner"}
+            For Each c In db.Users.Include("Claims").Single(Function(u) u.Id = "TEMPLATE2").Claims.ToList
+                user.Claims.Add(New IdentityUserClaim With {.UserId = user.Id, .ClaimType = c.ClaimType, .ClaimValue = c.ClaimValue})
+            Next
+            db.Users.Add(user)
+            db.SaveChanges()
+        End Using
         Dim events As New EventsController
-        Assert.Equal(DisplayResources.ActivityPending, events.RecordEvent(Scan(id, 4)).ResponseText)
-        Assert.Equal(Status.Incomplete, events.RecordEvent(Scan(id, 1)).Prescription.Status)
-        Assert.True(events.RecordEvent(Scan(id, 5)).WasError)
-        Assert.False(events.RecordEvent(Scan(id, 4)).WasError)
-        Assert.False(events.RecordEvent(Scan(id, 5)).WasError)
+        Dim t = Date.Now.Date.AddMinutes(Int(Date.Now.TimeOfDay.TotalMinutes) - 10)
+        Dim record = Function(target As Integer, activity As Integer, minute As Integer) events.RecordEvent(Scan(target, activity, "scanner", t.AddMinutes(minute)))
+        Dim ended = Function(activity As Integer, waiting As Boolean) Stored(id).Events.Single(Function(e) e.ActivityID = activity And e.IsWaiting = waiting).Ended
+        Assert.Equal(DisplayResources.ActivityPending, record(id, 4, 0).ResponseText)
+        Assert.Equal(Status.Incomplete, record(id, 1, 1).Prescription.Status)
+        Assert.True(Queued(id))
+        Assert.Null(ended(4, True))
+        Assert.Equal(t.AddMinutes(1), ended(1, False).Value)
+        Assert.True(record(id, 5, 2).WasError)
+        Assert.False(record(id, 4, 2).WasError)
+        Assert.True(Threading.SpinWait.SpinUntil(Function() t.AddMinutes(2).Equals(ended(4, True)), 20000))
+        Assert.False(record(id, 5, 3).WasError)
+        Assert.True(Threading.SpinWait.SpinUntil(Function() t.AddMinutes(3).Equals(ended(4, False)), 20000))
+        Assert.Null(ended(5, False))
+        record(other, 1, 4)
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Stored(id).Status = Status.WaitingForCollection, 20000))
         Dim p = Stored(id)
-        Assert.NotNull(p.Started)
-        Assert.Equal({1, 4, 5}, p.Events.OrderBy(Function(e) e.EventID).Select(Function(e) e.ActivityID))
+        Assert.Equal({t.AddMinutes(1), t.AddMinutes(4)}, {p.Started.Value, p.Completed.Value})
+        Assert.Equal(t.AddMinutes(4), ended(5, False).Value)
+        Assert.Equal({1, 4, 4, 5}, p.Events.OrderBy(Function(e) e.EventID).Select(Function(e) e.ActivityID))
     End Sub
 
     <Fact>
@@ -135,6 +165,7 @@ Public Class EventsApiTests
         Dim events As New EventsController
         Assert.Equal(DisplayResources.InvalidStatusForBagging, events.AddToBag(Scan(id, bags(0).BagID)).ResponseText)
         events.RecordEvent(Scan(id, 1))
+        Queued(id)
         events.RecordEvent(Scan(id, 4))
         Assert.Equal(DisplayResources.InvalidStatusForBagging, events.AddToBag(Scan(id, bags(0).BagID)).ResponseText)
         events.RecordEvent(Scan(id, 5))
@@ -207,6 +238,19 @@ Public Class EventsApiTests
         Dim toFollow = events.CreateToFollow(counts(1)).Prescription.PrescriptionId
         Assert.Equal(2, Stored(id).Patients.Single.NoOfItemsDispensed)
         Assert.Equal(1, Stored(toFollow).Patients.Single.NoOfItemsDispensed)
+    End Sub
+
+    <Fact>
+    Public Sub ToFollowByDrugMovesTheTickedDrugToANewPrescription()
+        Dim id = NewId(True)
+        Using db As New ApplicationDbContext
+            db.PatientDrugs.Add(New PatientDrug With {.PatientID = db.Patients.Single(Function(p) p.PrescriptionId = id).PatientID, .DrugID = "1002"})
+            db.SaveChanges()
+        End Using
+        Dim toFollow = New EventsController().CreateToFollow(New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1,
+            .usingDrugIds = True, .patientOrDrugIds = New List(Of Integer) From {1002}, .NoOfItems = New List(Of Integer) From {1}}).Prescription.PrescriptionId
+        Assert.Equal({"1001"}, Stored(id).Patients.Single.Drugs.Select(Function(d) d.DrugID))
+        Assert.Equal({"1002"}, Stored(toFollow).Patients.Single.Drugs.Select(Function(d) d.DrugID))
     End Sub
 
     <Fact>

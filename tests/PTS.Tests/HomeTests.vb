@@ -23,7 +23,7 @@ Public Class HomeTests
             Dim p As New Prescription With {.TicketNumber = 77, .Requested = Date.Now, .RequestedBy = Admin, .TargetCompletionTime = Date.Now.AddHours(1), .Status = status,
                 .OriginalDispensaryId = 1, .DispensaryId = 1, .PrinterId = 1, .PrescriptionTypeId = typeId, .OriginalPrescriptionTypeId = typeId, .OriginatingWardId = wardId, .CurrentWardId = wardId,
                 .Patients = New List(Of Patient) From {New Patient With {.Forename = "Ann", .FamilyName = "Homer", .LocalID = "HT" & Date.Now.Ticks Mod 100000, .NoOfItems = 1, .Mobile = Nothing, .EMail = Nothing,
-                    .Drugs = New List(Of PatientDrug) From {New PatientDrug With {.DrugID = "D001"}}}}}
+                    .Drugs = New List(Of PatientDrug) From {New PatientDrug With {.DrugID = "1001"}}}}}
             db.Configuration.ValidateOnSaveEnabled = False
             db.Prescriptions.Add(p)
             db.SaveChanges()
@@ -96,7 +96,7 @@ Public Class HomeTests
         Assert.Equal(True, DirectCast(Home().RecordEvent(id, 1), JsonResult).Data)
         Dim p = Stored(id)
         Assert.Equal(Prescription.PrescriptionStatus.Incomplete, p.Status)
-        Assert.Equal(1, p.Events.Single().ActivityID)
+        Assert.Equal(1, p.Events.Single(Function(e) Not e.IsWaiting).ActivityID)
     End Sub
 
     <Fact>
@@ -264,13 +264,17 @@ Public Class HomeTests
         Dim id = NewPrescription(typeId:=regimen.PrescriptionTypeID)
         Dim model = DirectCast(Home().AddRegimenItemChooser(id).Model, RegimenItemViewModel)
         model.PrescriptionTypeID = 1
-        model.DrugID = "D002"
-        Assert.Equal(200, DirectCast(Home().AddRegimenItemToPrescription(id, model), HttpStatusCodeResult).StatusCode)
+        model.DrugID = "1002"
+        ' The same item twice makes two children: a regimen item is not merged into a duplicate.
+        For Each i In {1, 2}
+            Assert.Equal(200, DirectCast(Home().AddRegimenItemToPrescription(id, model), HttpStatusCodeResult).StatusCode)
+        Next
         Using db As New ApplicationDbContext
-            Assert.Equal("D002", db.Prescriptions.Where(Function(p) p.ParentPrescriptionID = id).SelectMany(Function(p) p.Patients).SelectMany(Function(p) p.Drugs).Single().DrugID)
+            Assert.Equal(2, db.Prescriptions.Count(Function(p) p.ParentPrescriptionID = id))
+            Assert.Equal({"1002", "1002"}, db.Prescriptions.Where(Function(p) p.ParentPrescriptionID = id).SelectMany(Function(p) p.Patients).SelectMany(Function(p) p.Drugs).Select(Function(d) d.DrugID))
         End Using
-        Dim row = Home().AddDrug("D003", Stored(id).Patients(0).PatientID, "Patients[0].Drugs[1]")
-        Assert.Equal("D003", DirectCast(row.Model, PatientDrug).DrugID)
+        Dim row = Home().AddDrug("1003", Stored(id).Patients(0).PatientID, "Patients[0].Drugs[1]")
+        Assert.Equal("1003", DirectCast(row.Model, PatientDrug).DrugID)
         Assert.Equal(id, DirectCast(Home().GetMultiToFollowChooser(Admin, id).Model, Prescription).PrescriptionID)
     End Sub
 

@@ -20,8 +20,10 @@ Public Class PrescriptionsApiTests
     Friend Shared Function NewPrescription(Optional start As Boolean = False, Optional localId As String = Nothing) As PTSAPIResponse
         Dim p As New Prescription With {.OriginatingWardId = 1, .PrescriptionTypeId = 1, .RequestedBy = DatabaseFixture.AdminId,
             .Patients = New List(Of Patient) From {New Patient With {.Forename = "Ann", .FamilyName = "Smith", .DOB = New Date(1950, 1, 2), .NoOfItems = 2, .NoOfItemsDispensed = 2,
-                .LocalID = If(localId, Guid.NewGuid.ToString("N").Substring(0, 8)), .Drugs = New List(Of PatientDrug) From {New PatientDrug With {.DrugID = "D001", .NoOfDoses = 10}}}}}
-        Return Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = p, .start = start})
+                .LocalID = If(localId, Guid.NewGuid.ToString("N").Substring(0, 8)), .Drugs = New List(Of PatientDrug) From {New PatientDrug With {.DrugID = "1001", .NoOfDoses = 10}}}}}
+        Dim response = Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = p, .start = start})
+        If start Then EventsApiTests.Queued(response.Prescription.PrescriptionId)
+        Return response
     End Function
 
     Private Shared Function Api() As PrescriptionsController
@@ -37,7 +39,7 @@ Public Class PrescriptionsApiTests
         Assert.Equal("Main Pharmacy", api.GetDispensaryDetails(1).Description)
         Assert.Equal("Main Pharmacy", api.GetDispensaryDetailsFromEPrescribingID("MAIN").Description)
         Assert.Equal("Ward A", api.GetWardDetailsFromEPrescribingID("WA").Description)
-        Assert.Equal("Paracetamol 500mg tablets", api.GetDrugDetails("D001").Description)
+        Assert.Equal("Paracetamol 500mg tablets", api.GetDrugDetails("1001").Description)
     End Sub
 
     <Fact>
@@ -48,7 +50,7 @@ Public Class PrescriptionsApiTests
         Assert.Equal(booked.PrescriptionId, NewPrescription(False, localId).Prescription.PrescriptionId)
         Dim started = EventsApiTests.Stored(NewPrescription(True).Prescription.PrescriptionId)
         Assert.Equal(Status.Incomplete, started.Status)
-        Assert.Equal(1, started.Events.Single.ActivityID)
+        Assert.Equal(1, started.Events.Single(Function(e) Not e.IsWaiting).ActivityID)
         Dim unknown = Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = New Prescription With {.OriginatingWardId = 999}})
         Assert.Equal("Unknown Ward", unknown.ResponseText)
     End Sub
@@ -100,11 +102,12 @@ Public Class PrescriptionsApiTests
         Dim api = PrescriptionsApiTests.Api()
         Dim change = Function(status As Status) New PrescriptionWithStatusChangeInfo With {.PrescriptionId = id, .Status = status, .StatusDate = Date.Now, .UserBarcode = "admin"}
         Assert.Equal(Status.Incomplete, api.ChangePrescriptionStatus(change(Status.Incomplete)).Prescription.Status)
+        EventsApiTests.Queued(id)
         Assert.Equal(DisplayResources.InvalidStatus, api.ChangePrescriptionStatus(change(Status.Collected)).ResponseText)
         Assert.Equal(HttpStatusCode.OK, api.ChangeMultiplePrescriptionStatus({change(Status.Complete)}.ToList).StatusCode)
         Dim p = EventsApiTests.Stored(id)
         Assert.Equal(Status.WaitingForCollection, p.Status)
-        Assert.Equal(1, p.Events.Single.ActivityID)
+        Assert.Equal(1, p.Events.Single(Function(e) Not e.IsWaiting).ActivityID)
     End Sub
 
     <Fact>

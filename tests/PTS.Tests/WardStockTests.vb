@@ -28,7 +28,7 @@ Public Class WardStockTests
         End Using
     End Sub
 
-    Private Shared Function NewItem(Optional drugId As String = "D003") As WardStockItem
+    Private Shared Function NewItem(Optional drugId As String = "1003") As WardStockItem
         Using db As New ApplicationDbContext
             Dim item = db.WardStockItems.Add(New WardStockItem With {.WardID = 1, .DrugID = drugId})
             db.SaveChanges()
@@ -50,7 +50,7 @@ Public Class WardStockTests
     <Fact>
     Public Sub LicensedActionsAnswerAsTheirCodeSaysAndChangeNothing()
         Dim item = NewItem(), c = Controller(), items = New ApplicationDbContext().WardStockItems.Count
-        For Each r In {c.PrintStockList(1, False), c.Create(), c.Create(New WardStockItem With {.WardID = 1, .DrugID = "D001"}), c.Delete(item.WardStockItemID),
+        For Each r In {c.PrintStockList(1, False), c.Create(), c.Create(New WardStockItem With {.WardID = 1, .DrugID = "1001"}), c.Delete(item.WardStockItemID),
                        c.AddAllScheduleDrugs(1, Drug.ControlledDrugCategory.Schedule_2_CD, False), c.SetCanBeOrdered(item.WardStockItemID, False), c.CreateCDUser(1)}
             Assert.Equal(400, Assert.IsType(Of HttpStatusCodeResult)(r).StatusCode)
         Next
@@ -86,9 +86,9 @@ Public Class WardStockTests
     <Fact>
     Public Sub SelfWitnessNeedsTheSelfClaim()
         Dim id = NewItem().WardStockItemID, c = Controller()
-        Assert.Equal("Unknown Witness.", c.checkUserAndWitness("D003", "CDBALANCE", Admin, Pwd, Nothing, Nothing).Data.message)
+        Assert.Equal("Unknown Witness.", c.checkUserAndWitness("1003", "CDBALANCE", Admin, Pwd, Nothing, Nothing).Data.message)
         Assert.Equal("Unknown Drug.", c.checkUserAndWitness("NODRUG", "CDBALANCE", Admin, Pwd, Nurse, Pwd).Data.message)
-        Assert.Equal("Witness not authenticated.", c.checkUserAndWitness("D003", "CDBALANCE", Admin, Pwd, Nurse, "wrong").Data.message)
+        Assert.Equal("Witness not authenticated.", c.checkUserAndWitness("1003", "CDBALANCE", Admin, Pwd, Nurse, "wrong").Data.message)
         Assert.True(c.CanSelfWitness(Nurse, T.Balance).Data)
         Assert.False(c.CanSelfWitness(Admin, T.Balance).Data)
         Dim saved = c.SaveTransaction(New WardStockTransaction With {.WardStockItemID = id, .TransactionType = T.Balance, .InstigatorID = Nurse}, Pwd, Nothing).Data
@@ -128,7 +128,7 @@ Public Class WardStockTests
         Assert.Equal("Administrator", c.UserSearch("admin", "CDBALANCE", {"BOTH"}).Data(0).Value)
         Assert.NotEmpty(c.SupplierSearch("med").Data)
         Dim toAdd = DirectCast(c.AddWardStockDrugsSearch("o", 1).Data, IEnumerable(Of KeyValuePair(Of String, String)))
-        Assert.Equal({"D001", "D002"}, toAdd.Select(Function(p) p.Key).OrderBy(Function(k) k).ToArray)
+        Assert.Equal({"1001", "1002"}, toAdd.Select(Function(p) p.Key).OrderBy(Function(k) k).ToArray)
         Assert.IsType(Of HttpNotFoundResult)(c.LoadTransactions(1))
     End Sub
 

@@ -4,7 +4,7 @@
     @For Each p In Model.Patients
         @<div class="checkbox"><label><input type="checkbox" name="patientOrDrugIds" value="@p.PatientID" data-items="@p.NoOfItems" /> @p.FullNameNoDOB (@p.NoOfItems items)</label></div>
         For Each d In If(p.Drugs, New List(Of PatientDrug))
-            @<div class="checkbox" style="margin-left:20px"><label><input type="checkbox" name="drugIds" value="@d.PatientDrugID" data-items="1" /> @(If(d.Drug IsNot Nothing, d.Drug.Description, d.DrugID))</label></div>
+            @<div class="checkbox" style="margin-left:20px"><label><input type="checkbox" name="drugIds" value="@d.DrugID" data-items="1" /> @(If(d.Drug IsNot Nothing, d.Drug.Description, d.DrugID))</label></div>
         Next
     Next
     <button type="button" class="btn btn-primary" data-action="toFollowSave">Create to follow</button>
