@@ -288,9 +288,6 @@ Public Class PrescriptionType
         Collected = 8
         <Display(ResourceType:=GetType(My.Resources.DisplayResources), Name:="ToFollowCreated")>
         ToFollowCreation = 16
-        At_Patient_Status_Change = 32
-        At_Prescription_Status_Change = 64
-        BYPASS_OVERRIDE = 128
         OnTransferringWard = 256
     End Enum
 

@@ -460,7 +460,7 @@ Partial Public Class EventsController
                         If Not IsNothing(prescription.PrescriptionNotes) Then
                             ' For suspended or cancelled prescriptions, the newest suspended,
                             ' cancelled, started or recalled note decides the text.
-                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Cancellation Or pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
+                            Dim noteResult = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Cancellation Or pn.Note.NoteType = Note.NoteTypes.ErrorWithSuspension Or pn.Note.NoteType = Note.NoteTypes.ErrorWithCancellation).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault
                             If Not IsNothing(noteResult) Then
                                 Select Case noteResult.FlagPatient
                                     Case Note.PatientFlagTypes.None

@@ -66,7 +66,7 @@ Partial Public Class EventsController
                             tempdrugNote = prescription.PrescriptionNotes
                             ' With no later event, the next Dispensary or Doctor hold note
                             ' recorded after this one ends the suspension.
-                            staticDatetime = (From P In tempdrugNote Where P.Note.NoteType = Note.NoteTypes.Suspension Or P.Note.NoteType = Note.NoteTypes.Suspension Where P.DateRecorded > Prn.DateRecorded Select P.DateRecorded).FirstOrDefault
+                            staticDatetime = (From P In tempdrugNote Where P.Note.NoteType = Note.NoteTypes.Suspension Or P.Note.NoteType = Note.NoteTypes.ErrorWithSuspension Where P.DateRecorded > Prn.DateRecorded Select P.DateRecorded).FirstOrDefault
                             If staticDatetime > Prn.DateRecorded Then
                                 interval = DateDiff(DateInterval.Minute, Prn.DateRecorded, staticDatetime)
                                 If interval > Prn.Note.SuspendDuration Then

@@ -260,7 +260,7 @@ Partial Public Class EventsController
                         End If
                     Else
                         'we need to finish the final event
-                        If prescription.Status = Prescription.PrescriptionStatus.WaitingForDelivery Then
+                        If prescription.Status = Prescription.PrescriptionStatus.Incomplete Then
                             'get the last step
                             Dim baggingActivityId = prescription.PrescriptionType.PrescriptionTypeScanningSequences.OrderBy(Function(a) a.Sequence).Select(Function(a) a.ActivityId).LastOrDefault
                             Dim lastEvent = prescription.Events.OrderBy(Function(b) b.EventID).Select(Function(b) b.ActivityID).LastOrDefault

@@ -85,14 +85,14 @@ Partial Public Class HomeController
                 ' status is. Only noteslist uses the real status. The cancel list also takes
                 ' CancelUndo notes.
                 cancellist = db.GetNotesByType(PTSModels.Note.NoteTypes.Cancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
-                cancellist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Cancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
+                cancellist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.ErrorWithCancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
                 suspendlist = db.GetNotesByType(PTSModels.Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
-                suspendlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
+                suspendlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.ErrorWithSuspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
                 ' The error list combines Error notes with both CancelUndo and SuspendUndo
                 ' notes, so undo notes appear in more than one list.
                 errorlist = db.GetNotesByType(PTSModels.Note.NoteTypes.ErrorOnly, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)
-                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Cancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
-                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
+                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.ErrorWithCancellation, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
+                errorlist.AddRange(db.GetNotesByType(PTSModels.Note.NoteTypes.ErrorWithSuspension, PTSModels.Prescription.PrescriptionStatus.Cancelled, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details))
 
                 'get the list of dispensary notes:
                 noteslist = db.GetNotesByType(PTSModels.Note.NoteTypes.Other, thePrescription.Status, UserDetails.JobRoleID, PTSModels.PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, PTSModels.Note.MenuShown.Details)

@@ -138,10 +138,10 @@ Partial Public Class HomeController
                 Select Case sendTrigger
                     Case PrescriptionTypeNote.SendTriggers.AnyBulkAction
                         Select Case currentPrescription.Status
-                            Case Prescription.PrescriptionStatus.Pending, Prescription.PrescriptionStatus.Pending
+                            Case Prescription.PrescriptionStatus.Incomplete, Prescription.PrescriptionStatus.Pending
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.WhenOnHold))
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start))
-                            Case Prescription.PrescriptionStatus.Pending
+                            Case Prescription.PrescriptionStatus.Suspended
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start))
                         End Select
                         notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, sendTrigger))

@@ -345,7 +345,7 @@ Partial Public Class HomeController
                         End If
                     Case Prescription.PrescriptionStatus.WaitingForCollection, Prescription.PrescriptionStatus.Incomplete
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
+                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Collection Or pn.Note.NoteType = Note.NoteTypes.Delivery).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
                             If Not IsNothing(PatientFlagNote) Then
                                 Select Case PatientFlagNote.FlagPatient
                                     Case Note.PatientFlagTypes.None

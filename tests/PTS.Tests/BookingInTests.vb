@@ -112,6 +112,66 @@ Public Class BookingInTests
         Assert.Equal("Amoxicillin 250mg capsules", CType(BookingIn().DrugSearch("amox", 1, 1).Data, IEnumerable(Of KeyValuePair(Of String, String))).Single.Value)
     End Sub
 
+    <Fact>
+    Public Sub SwitchingStartReloadsTheTypesStartNotesAndABarcodeByQrSettingAndLabelStatus()
+        Using db As New ApplicationDbContext
+            db.PrescriptionTypeNotes.Add(New PrescriptionTypeNote With {.PrescriptionTypeID = 1, .NoteID = 29, .SendTrigger = PrescriptionTypeNote.SendTriggers.Creation})
+            db.PrescriptionTypeNotes.Add(New PrescriptionTypeNote With {.PrescriptionTypeID = 1, .NoteID = 28, .SendTrigger = PrescriptionTypeNote.SendTriggers.Start})
+            db.PrescriptionTypes.Find(1).PrintLabels = 1
+            db.PrescriptionTypes.Find(1).PrintLabelStatus = PrescriptionType.LabelPrintStatus.Incomplete
+            db.SaveChanges()
+        End Using
+        Dim notes = Function(t As PrescriptionTypeNote.SendTriggers) CType(BookingIn().ReloadNotes(t, "", 1).Model, List(Of NoteViewModel)).Select(Function(n) n.NoteId)
+        Dim barcode = Function(t As PrescriptionTypeNote.SendTriggers) CType(BookingIn().ReloadPrintButton(t, 1, 1), BookingInViewModel.BarcodeTypes)
+        Try
+            Assert.Equal({29, 28}, notes(PrescriptionTypeNote.SendTriggers.Start))
+            Assert.Equal({29}, notes(PrescriptionTypeNote.SendTriggers.Creation))
+            ' Labels printed when started: none for booking in alone, the dispensary's kind when started.
+            Assert.Equal(BookingInViewModel.BarcodeTypes.None, barcode(PrescriptionTypeNote.SendTriggers.Creation))
+            Assert.Equal(BookingInViewModel.BarcodeTypes.Normal, barcode(PrescriptionTypeNote.SendTriggers.Start))
+            Using db As New ApplicationDbContext
+                db.Dispensaries.Find(1).UseQRCodes = True
+                db.PrescriptionTypes.Find(1).PrintLabelStatus = PrescriptionType.LabelPrintStatus.Pending
+                db.SaveChanges()
+            End Using
+            Assert.Equal(BookingInViewModel.BarcodeTypes.QR, barcode(PrescriptionTypeNote.SendTriggers.Creation))
+        Finally
+            Using db As New ApplicationDbContext
+                db.PrescriptionTypeNotes.RemoveRange(db.PrescriptionTypeNotes.Where(Function(n) n.PrescriptionTypeID = 1 AndAlso n.NoteID < 30))
+                db.Dispensaries.Find(1).UseQRCodes = False
+                db.PrescriptionTypes.Find(1).PrintLabels = 0
+                db.PrescriptionTypes.Find(1).PrintLabelStatus = Nothing
+                db.SaveChanges()
+            End Using
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EachStartTypeOpensTheFormWithItsOwnStartChoiceWhicheverWayItIsReached()
+        Dim open As Boolean
+        Using db As New ApplicationDbContext
+            open = db.Dispensaries.Find(1).IsOpen
+        End Using
+        Dim bookInAndStart = BookingInViewModel.StartTypes.BookinAndStart, bookIn = BookingInViewModel.StartTypes.Bookin
+        Try
+            For Each c In {(PrescriptionType.EPrescribeStartTypes.Never, bookIn), (PrescriptionType.EPrescribeStartTypes.Always, bookInAndStart),
+                           (PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen, If(open, bookInAndStart, bookIn))}
+                Using db As New ApplicationDbContext
+                    db.PrescriptionTypes.Find(1).EPrescribeStartType = c.Item1
+                    db.SaveChanges()
+                End Using
+                For Each view In {BookingIn().Index(), BookingIn().PrescriptionTypeChanged(Form(1)), BookingIn().DispensaryChanged(Form(1))}
+                    Assert.Equal(c.Item2, CType(Assert.IsType(Of PartialViewResult)(view).Model, BookingInViewModel).StartType)
+                Next
+            Next
+        Finally
+            Using db As New ApplicationDbContext
+                db.PrescriptionTypes.Find(1).EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
+                db.SaveChanges()
+            End Using
+        End Try
+    End Sub
+
     Private Class Upload
         Inherits HttpPostedFileBase
         Private ReadOnly data As Byte() = Text.Encoding.UTF8.GetBytes("LocalID" & vbTab & "FamilyName" & vbLf & "H1" & vbTab & "Ash")

@@ -67,7 +67,7 @@ Public Class HomeTests
         Assert.Equal(id, DirectCast(view.Model, Prescription).PrescriptionID)
         Assert.True(controller.ViewBag.canedit)
         Assert.Equal({"Ward A", "Ward B"}, DirectCast(controller.ViewBag.currentwards, SelectList).Select(Function(i) i.Text))
-        Assert.Contains(DirectCast(controller.ViewBag.cancellist, List(Of Note)), Function(n) n.NoteID = 27)
+        Assert.Single(DirectCast(controller.ViewBag.cancellist, List(Of Note)).Where(Function(n) n.NoteID = 27))
         Assert.Equal(400, DirectCast(Home().Details(999999), HttpStatusCodeResult).StatusCode)
         Assert.False(Home(Nurse()).Details(id) Is Nothing)
     End Sub

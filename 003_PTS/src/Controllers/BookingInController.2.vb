@@ -285,7 +285,7 @@ Partial Public Class BookingInController
                 Case PrescriptionType.EPrescribeStartTypes.Always
                     viewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
 
-                Case PrescriptionType.EPrescribeStartTypes.Never
+                Case PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
                     If Not IsNothing(dispensary) Then
                         If dispensary.IsOpen Then
                             viewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart

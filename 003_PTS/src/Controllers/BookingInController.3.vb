@@ -255,7 +255,7 @@ Namespace Controllers
                             If Not IsNothing(BookingInViewModel.Notes) Then
                                 For Each bookedNote In BookingInViewModel.Notes
                                     Dim SuspendType As Note = db.GetNote(bookedNote.NoteId)
-                                    If SuspendType.NoteType = Note.NoteTypes.Other Or SuspendType.NoteType = Note.NoteTypes.Other Then
+                                    If SuspendType.NoteType = Note.NoteTypes.Suspension Or SuspendType.NoteType = Note.NoteTypes.ErrorWithSuspension Then
                                         If Not bookedNote.Text.Contains("[CHANGEREQUIREDDATE]") Then
                                             .TargetCompletionTime = DateAdd(DateInterval.Minute, SuspendType.SuspendDuration, .TargetCompletionTime)
                                         End If
@@ -965,7 +965,7 @@ StupidModelStateErrorDance:
                 If BookingInViewModel.StartType = 1 Then
                     '## Only add notes if we are in requested mode and not pending
                     ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Cancellation, Prescription.PrescriptionStatus.Pending, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
-                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
+                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Pending, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
                 End If
 
                 ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(userDetails.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, temp), "PrescriptionTypeID", "Description", BookingInViewModel.PrescriptionTypeId)

@@ -100,8 +100,8 @@ Partial Public Class BookingInController
         ' For DispAuthorized types the Prescribing notes are replaced by DispensingAuthorised ones
         ' and a suspend list is added. Other types get no Suspendlist.
         If pt.EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.Always Then
-            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
-            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Pending, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Incomplete, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Incomplete, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
         End If
         Return PartialView("~/Views/Shared/RegimenItemViewmodelList.vbhtml", ExistingBatches)
     End Function
@@ -152,11 +152,11 @@ Partial Public Class BookingInController
         Select Case sendTrigger
             Case PrescriptionTypeNote.SendTriggers.Creation
                 notes = db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
-            Case PrescriptionTypeNote.SendTriggers.Creation
+            Case PrescriptionTypeNote.SendTriggers.Start
                 ' Sent shows the Initial notes followed by the Sent notes. Any other trigger
                 ' leaves notes as Nothing, so an empty list is rendered.
                 notes = db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
-                notes.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation))
+                notes.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pt.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Start))
         End Select
         ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, ptsUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
         Dim allowContinueDelete As Boolean = False
@@ -217,7 +217,7 @@ Partial Public Class BookingInController
                 If d.UseQRCodes Then
                     buttonVisibility = BookingInViewModel.BarcodeTypes.QR
                 Else
-                    buttonVisibility = BookingInViewModel.BarcodeTypes.QR
+                    buttonVisibility = BookingInViewModel.BarcodeTypes.Normal
                 End If
             End If
 
@@ -225,7 +225,7 @@ Partial Public Class BookingInController
             ' hides it only for the Initial trigger, so it shows once the booking is Sent. With
             ' neither flag, or a null status (GetValueOrDefault gives no flags), it is always
             ' None.
-            If Not pt.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Incomplete) Then
+            If Not pt.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
                 If pt.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Incomplete) Then
                     If sendTrigger = PrescriptionTypeNote.SendTriggers.Creation Then
                         buttonVisibility = BookingInViewModel.BarcodeTypes.None

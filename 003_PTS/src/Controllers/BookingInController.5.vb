@@ -352,8 +352,8 @@ Partial Public Class BookingInController
             End If
 
             'Adjust for print on states
-            If Not prescType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.BYPASS_OVERRIDE) Then
-                If prescType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
+            If Not prescType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
+                If prescType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Incomplete) Then
                     If Not BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart Then _
                         BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                 Else

@@ -140,27 +140,27 @@ Partial Public Class BookingInController
                 Select Case pres.EPrescribeStartType
                     ' Any start type value not listed here leaves StartType as it was posted.
                     Case PrescriptionType.EPrescribeStartTypes.Always
-                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
+                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
                     Case PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
                         ' WhenOpen queues immediately when the dispensary is closed or missing.
                         If Not IsNothing(selDisp) Then
                             If selDisp.IsOpen(Date.MinValue) Then
-                                BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
-                            Else
                                 BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
+                            Else
+                                BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
                             End If
                         Else
-                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
+                            BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
                         End If
                     Case PrescriptionType.EPrescribeStartTypes.Never
-                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart
+                        BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin
                 End Select
 
                 ' An EPrescribe start replaces the Active-status notes list with Suspended-status
                 ' lists filtered by the user's job role. Suspendlist is only set here.
-                If BookingInViewModel.StartType = BookingInViewModel.StartTypes.Bookin Then
+                If BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart Then
                     ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, PTSModels.Prescription.PrescriptionStatus.Suspended, usr.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
-                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Other, PTSModels.Prescription.PrescriptionStatus.Suspended, usr.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, PTSModels.Prescription.PrescriptionStatus.Suspended, usr.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
                 End If
 
                 ' Select Case True runs only the first case whose flag is set. With
@@ -170,9 +170,9 @@ Partial Public Class BookingInController
                 ' always off. For example, PrintLabels 2 with only the patient flag and a QueueNow
                 ' start gives Off.
                 Select Case True
-                    Case pres.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.At_Prescription_Status_Change)
-                    Case pres.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.At_Patient_Status_Change)
-                        If BookingInViewModel.StartType <> BookingInViewModel.StartTypes.Bookin Then
+                    Case pres.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Pending)
+                    Case pres.PrintLabelStatus.GetValueOrDefault().HasFlag(PrescriptionType.LabelPrintStatus.Incomplete)
+                        If BookingInViewModel.StartType <> BookingInViewModel.StartTypes.BookinAndStart Then
                             BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
                         End If
                     Case Else

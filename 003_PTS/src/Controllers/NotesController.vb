@@ -186,7 +186,7 @@ Public Class NotesController
             End If
             If ModelState.IsValid Then
                 'Make sure we are not blocking anything
-                If note.NoteType = Note.NoteTypes.Other Or note.NoteType = Note.NoteTypes.Other Then
+                If note.NoteType = Note.NoteTypes.Cancellation Or note.NoteType = Note.NoteTypes.Other Then
                     note.SuspendDuration = 0
                     note.ErrorActivityID = Nothing
                     note.ErrorActivity = Nothing
@@ -200,7 +200,7 @@ Public Class NotesController
                     If note.ErrorActivityID = 0 Then
                         ModelState.AddModelError("ErrorActivityID", My.Resources.DisplayResources.MustChooseErrorActivity)
                     End If
-                ElseIf note.NoteType = Note.NoteTypes.Other Then
+                ElseIf note.NoteType = Note.NoteTypes.ErrorWithSuspension Then
                     If IsNothing(note.ErrorActivityID) Then
                         note.ErrorActivityID = 0
                     End If

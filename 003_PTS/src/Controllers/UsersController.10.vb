@@ -92,9 +92,9 @@ Namespace Controllers
                 ViewBag.ErrorNotes = New MultiSelectList(noteList.
                                                     Where(Function(e) e.NoteType = Note.NoteTypes.ErrorOnly Or e.NoteType = Note.NoteTypes.Cancellation Or e.NoteType = Note.NoteTypes.Suspension), "NoteID", "AbbreviatedText")
                 ViewBag.SuspendNotes = New MultiSelectList(noteList.
-                                                      Where(Function(s) s.NoteType = Note.NoteTypes.Suspension Or s.NoteType = Note.NoteTypes.Other), "NoteID", "AbbreviatedText")
+                                                      Where(Function(s) s.NoteType = Note.NoteTypes.Suspension Or s.NoteType = Note.NoteTypes.ErrorWithSuspension), "NoteID", "AbbreviatedText")
                 ViewBag.CancelNotes = New MultiSelectList(noteList.
-                                                     Where(Function(c) c.NoteType = Note.NoteTypes.Cancellation Or c.NoteType = Note.NoteTypes.Other), "NoteID", "AbbreviatedText")
+                                                     Where(Function(c) c.NoteType = Note.NoteTypes.Cancellation Or c.NoteType = Note.NoteTypes.ErrorWithCancellation), "NoteID", "AbbreviatedText")
                 ViewBag.SystemNotes = New MultiSelectList(noteList.
                                                      Where(Function(s) s.NoteType = Note.NoteTypes.System), "NoteID", "AbbreviatedText")
                 ViewBag.OtherNotes = New MultiSelectList(noteList.

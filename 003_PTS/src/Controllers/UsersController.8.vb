@@ -120,19 +120,19 @@ Partial Public Class UsersController
 
             ' error notes
             Dim errorNotes = New MultiSelectList((From n As Note In context.GetNotesForUser(userId, True)
-                                                  Where n.NoteType = PTSModels.Note.NoteTypes.ErrorOnly Or n.NoteType = PTSModels.Note.NoteTypes.ErrorOnly Or n.NoteType = PTSModels.Note.NoteTypes.Other
+                                                  Where n.NoteType = PTSModels.Note.NoteTypes.ErrorOnly Or n.NoteType = PTSModels.Note.NoteTypes.ErrorWithCancellation Or n.NoteType = PTSModels.Note.NoteTypes.ErrorWithSuspension
                                                   Order By n.AbbreviatedText), "NoteID", "AbbreviatedText")
             ViewBag.ErrorNotes = errorNotes
 
             ' suspend notes
             Dim suspendNotes = New MultiSelectList((From n As Note In context.GetNotesForUser(userId, True)
-                                                    Where n.NoteType = PTSModels.Note.NoteTypes.Other Or n.NoteType = PTSModels.Note.NoteTypes.Suspension
+                                                    Where n.NoteType = PTSModels.Note.NoteTypes.ErrorWithSuspension Or n.NoteType = PTSModels.Note.NoteTypes.Suspension
                                                     Order By n.AbbreviatedText), "NoteID", "AbbreviatedText")
             ViewBag.SuspendNotes = suspendNotes
 
             ' cancel notes
             Dim cancelNotes = New MultiSelectList((From n As Note In context.GetNotesForUser(userId, True)
-                                                   Where n.NoteType = PTSModels.Note.NoteTypes.ErrorOnly Or n.NoteType = PTSModels.Note.NoteTypes.Other
+                                                   Where n.NoteType = PTSModels.Note.NoteTypes.ErrorWithCancellation Or n.NoteType = PTSModels.Note.NoteTypes.Cancellation
                                                    Order By n.AbbreviatedText), "NoteID", "AbbreviatedText")
             ViewBag.CancelNotes = cancelNotes
 

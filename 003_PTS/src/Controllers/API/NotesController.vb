@@ -333,7 +333,7 @@ Namespace Controllers.API
                                 'Check Prescription is in correct state and correct status
                                 Select Case nt
                                     Case Note.NoteTypes.Cancellation,
-                                        Note.NoteTypes.Cancellation
+                                        Note.NoteTypes.ErrorWithCancellation
 
                                         'Can assume when checking to cancel a drug that had been cancelled or completed prior to this note that all events have
                                         ' been lodged prior to this note, otherwise the cancel would not have been possible.
@@ -353,7 +353,7 @@ Namespace Controllers.API
                                                     punch = p.PrescriptionNotes.Select(Function(n) n).OrderByDescending(Function(a) a.DateRecorded).Take(1).FirstOrDefault()
 
                                                     If Not IsNothing(punch) Then
-                                                        If punch.Note.NoteType = Note.NoteTypes.Suspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
+                                                        If punch.Note.NoteType = Note.NoteTypes.ErrorWithSuspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
                                                             If Not IsNothing(p.Events) Then
                                                                 If Not IsNothing(p.Events.Where(Function(e) e.Started > punch.DateRecorded).FirstOrDefault()) Then
                                                                     p.Status = Prescription.PrescriptionStatus.Incomplete
@@ -386,14 +386,14 @@ Namespace Controllers.API
                                         db.Entry(p).State = EntityState.Modified
 
                                     Case Note.NoteTypes.Suspension,
-                                        Note.NoteTypes.Suspension
+                                        Note.NoteTypes.ErrorWithSuspension
                                         Dim d As Date = prNote.DateRecorded
 
                                         p = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
 
                                         If sd > 0 And Not p.FixedCompletionTime Then
                                             Dim evTime As [Event] = If(Not IsNothing(p.Events), p.Events.Where(Function(ev) ev.Started > d).FirstOrDefault, Nothing)
-                                            Dim pnTime As PrescriptionNote = If(Not IsNothing(p.PrescriptionNotes), p.PrescriptionNotes.Where(Function(pn) pn.DateRecorded > d And (pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Suspension)).FirstOrDefault, Nothing)
+                                            Dim pnTime As PrescriptionNote = If(Not IsNothing(p.PrescriptionNotes), p.PrescriptionNotes.Where(Function(pn) pn.DateRecorded > d And (pn.Note.NoteType = Note.NoteTypes.ErrorWithSuspension Or pn.Note.NoteType = Note.NoteTypes.Suspension)).FirstOrDefault, Nothing)
                                             If IsNothing(evTime) And IsNothing(pnTime) Then
                                                 'Do Nothing as the suspensions that need to be reversed have already completed
                                                 sd = sd
@@ -418,9 +418,9 @@ Namespace Controllers.API
 
 
                                             If Not IsNothing(punch) Then
-                                                If punch.Note.NoteType = Note.NoteTypes.Cancellation Or punch.Note.NoteType = Note.NoteTypes.Cancellation Then
+                                                If punch.Note.NoteType = Note.NoteTypes.Cancellation Or punch.Note.NoteType = Note.NoteTypes.ErrorWithCancellation Then
                                                     p.Status = Prescription.PrescriptionStatus.Cancelled
-                                                ElseIf punch.Note.NoteType = Note.NoteTypes.Suspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
+                                                ElseIf punch.Note.NoteType = Note.NoteTypes.ErrorWithSuspension Or punch.Note.NoteType = Note.NoteTypes.Suspension Then
                                                     If Not IsNothing(p.Events) Then
                                                         If Not IsNothing(p.Events.Where(Function(e) e.Started > punch.DateRecorded).FirstOrDefault()) Then
                                                             p.Status = Prescription.PrescriptionStatus.Incomplete
@@ -1147,7 +1147,7 @@ Namespace Controllers.API
                         End If
 
                         If pr.Note.NoteType = Note.NoteTypes.Cancellation Or
-                            pr.Note.NoteType = Note.NoteTypes.Cancellation Then
+                            pr.Note.NoteType = Note.NoteTypes.ErrorWithCancellation Then
                             'Cancel the Prescription
                             Dim el As New EventsController
                             Dim UserBarcode As String = db.GetBarcodeForUser(pr.RecordedByID)
@@ -1159,7 +1159,7 @@ Namespace Controllers.API
                                 .targetType = TargetTypes.Prescription,
                                 .userBarcode = UserBarcode
                             })
-                        ElseIf pr.Note.NoteType = Note.NoteTypes.Suspension Or
+                        ElseIf pr.Note.NoteType = Note.NoteTypes.ErrorWithSuspension Or
                             pr.Note.NoteType = Note.NoteTypes.Suspension Then
                             'Suspend the Prescription
                             If pr.Prescription.Status = Prescription.PrescriptionStatus.Pending Or
