@@ -1444,3 +1444,349 @@ ALTER TABLE `Scanners` ADD CONSTRAINT Scanner_TypeConstraint_From_Device_To_Scan
 -- Entity Framework's canonical date functions that MySQL's provider leaves as calls to database functions of these names.
 CREATE FUNCTION TruncateTime(d DATETIME) RETURNS DATETIME DETERMINISTIC RETURN DATE(d);
 CREATE FUNCTION AddMinutes(d DATETIME, n INT) RETURNS DATETIME DETERMINISTIC RETURN d + INTERVAL n MINUTE;
+
+
+-- The program's stored procedures, for MariaDB. The program calls them in SQL Server's form ("Name @a, @b", "@count OUT"),
+-- which stubs/MySqlCollationFix turns into CALL; arguments a call leaves out arrive as NULL.
+DELIMITER $$
+
+-- Whether a date falls in a homepage tab filter's dates: a date, or {TODAY}, {THISWEEK}, {THISMONTH}, {THISYEAR}, {NOW}
+-- with an interval (":-30" days, weeks of six days, months, years, minutes), then an optional end; a lone {TODAY} is that
+-- day (a negative interval runs to today), the other tokens run to the end of their own period; all but NOW whole days.
+CREATE FUNCTION HomepageTabFilterDate(d DATETIME, vals TEXT) RETURNS BOOLEAN NOT DETERMINISTIC NO SQL
+BEGIN
+  DECLARE v1 TEXT DEFAULT TRIM(SUBSTRING_INDEX(vals, ',', 1));
+  DECLARE v2 TEXT DEFAULT IF(LOCATE(',', vals) > 0, TRIM(SUBSTRING_INDEX(SUBSTRING_INDEX(vals, ',', 2), ',', -1)), NULL);
+  DECLARE t1 TEXT DEFAULT IF(LOCATE('{', v1) > 0, REPLACE(REPLACE(SUBSTRING_INDEX(v1, ':', 1), '{', ''), '}', ''), '');
+  DECLARE n INT DEFAULT IF(LOCATE(':', v1) > 0, CAST(REPLACE(SUBSTRING_INDEX(v1, ':', -1), '}', '') AS SIGNED), 0);
+  DECLARE month1 DATE DEFAULT CURDATE() - INTERVAL DAYOFMONTH(CURDATE()) - 1 DAY;
+  DECLARE dFrom, dTo DATETIME;
+  IF d IS NULL THEN RETURN FALSE; END IF;
+  CASE t1
+    WHEN '' THEN SET dFrom = CAST(v1 AS DATETIME);
+    WHEN 'TODAY' THEN SET dFrom = CURDATE() + INTERVAL n DAY, v2 = IF(v2 IS NULL AND n < 0, '{TODAY}', v2);
+    WHEN 'THISWEEK' THEN SET dFrom = CURDATE() - INTERVAL DAYOFWEEK(CURDATE()) - 2 DAY + INTERVAL 6 * n DAY, v2 = IFNULL(v2, '{THISWEEK}');
+    WHEN 'THISMONTH' THEN SET dFrom = month1 + INTERVAL n MONTH, v2 = IFNULL(v2, '{THISMONTH}');
+    WHEN 'THISYEAR' THEN SET dFrom = MAKEDATE(YEAR(CURDATE()) + n, 1), v2 = IFNULL(v2, '{THISYEAR}');
+    WHEN 'NOW' THEN SET dFrom = NOW() + INTERVAL n MINUTE, v2 = IFNULL(v2, '{NOW}');
+    ELSE RETURN FALSE;
+  END CASE;
+  IF v2 IS NULL THEN RETURN DATE(d) = DATE(dFrom); END IF;
+  SET n = IF(LOCATE(':', v2) > 0, CAST(REPLACE(SUBSTRING_INDEX(v2, ':', -1), '}', '') AS SIGNED), 0);
+  CASE IF(LOCATE('{', v2) > 0, REPLACE(REPLACE(SUBSTRING_INDEX(v2, ':', 1), '{', ''), '}', ''), '')
+    WHEN 'TODAY' THEN SET dTo = CURDATE() + INTERVAL n DAY;
+    WHEN 'THISWEEK' THEN SET dTo = dFrom + INTERVAL 6 * (n + 1) DAY;
+    WHEN 'THISMONTH' THEN SET dTo = month1 + INTERVAL n + 1 MONTH - INTERVAL 1 DAY;
+    WHEN 'THISYEAR' THEN SET dTo = MAKEDATE(YEAR(CURDATE()) + n + 1, 1) - INTERVAL 1 DAY;
+    WHEN 'NOW' THEN SET dTo = NOW() + INTERVAL n MINUTE;
+    ELSE SET dTo = CAST(v2 AS DATETIME);
+  END CASE;
+  RETURN IFNULL(IF(t1 = 'NOW', d BETWEEN dFrom AND dTo, d BETWEEN DATE(dFrom) AND DATE(dTo) + INTERVAL 86399 SECOND), FALSE);
+END$$
+
+-- Whether a number passes a homepage tab filter's "operator,number" (such as "<,60"); a number alone means at least that.
+CREATE FUNCTION HomepageTabFilterCompare(x DOUBLE, vals TEXT) RETURNS BOOLEAN DETERMINISTIC NO SQL
+RETURN IFNULL(CASE TRIM(SUBSTRING_INDEX(vals, ',', 1))
+  WHEN '<' THEN x < CAST(SUBSTRING_INDEX(vals, ',', -1) AS DOUBLE)
+  WHEN '<=' THEN x <= CAST(SUBSTRING_INDEX(vals, ',', -1) AS DOUBLE)
+  WHEN '>' THEN x > CAST(SUBSTRING_INDEX(vals, ',', -1) AS DOUBLE)
+  WHEN '=' THEN x = CAST(SUBSTRING_INDEX(vals, ',', -1) AS DOUBLE)
+  ELSE x >= CAST(SUBSTRING_INDEX(vals, ',', -1) AS DOUBLE) END, FALSE)$$
+
+-- A homepage tab's filters in the temporary table HomepageTabFilterValues, their values read for the user: lists without
+-- spaces, {DEFAULT} and [DEFAULTWARDORDISP] as the user's default ward or dispensary, {CURRENT} as the user, and the
+-- note types that each kind of recorded note stands for.
+CREATE PROCEDURE HomepageTabFilterValues(IN tab INT, IN forUser VARCHAR(128))
+BEGIN
+  DECLARE defaultWard TEXT DEFAULT IFNULL((SELECT MIN(WardID) FROM UserWards WHERE PTSUserId = forUser AND IsDefault), 0);
+  DECLARE defaultDispensary TEXT DEFAULT IFNULL((SELECT MIN(DispensaryID) FROM UserDispensaries WHERE PTSUserId = forUser AND isDefault), 0);
+  DROP TEMPORARY TABLE IF EXISTS HomepageTabFilterValues;
+  CREATE TEMPORARY TABLE HomepageTabFilterValues AS
+  SELECT FilterGroup, FieldToFilter AS Field, Exclude, `Values` AS Raw, REPLACE(`Values`, ' ', '') AS List,
+    REPLACE(REPLACE(UPPER(REPLACE(`Values`, ' ', '')), '{DEFAULT}', defaultWard), '[DEFAULTWARDORDISP]', defaultWard) AS Wards,
+    REPLACE(REPLACE(UPPER(REPLACE(`Values`, ' ', '')), '{DEFAULT}', defaultDispensary), '[DEFAULTWARDORDISP]', defaultDispensary) AS Dispensaries,
+    REPLACE(REPLACE(`Values`, ' ', ''), '{CURRENT}', forUser) AS Users,
+    CASE REPLACE(REPLACE(FieldToFilter, 'RecordedDate', ''), 'Recorded', '')
+      WHEN 'Error' THEN '3,4,5' WHEN 'Cancellation' THEN '0,5' WHEN 'Suspension' THEN '1,4' WHEN 'SystemNote' THEN '6'
+      WHEN 'OtherNote' THEN '2' WHEN 'CollectionNote' THEN '7' WHEN 'DeliveryNote' THEN '8' END AS NoteTypes
+  FROM HomepageTabFilters WHERE HomepageTabID = tab;
+END$$
+
+-- The prescriptions of a homepage tab that the user sees, in the temporary table HomepageTabRows with the columns the lists
+-- read. Dispensary staff see their dispensaries' prescriptions, others their wards'. A tab's filter groups are alternatives;
+-- a row belongs to a group when it passes each of the group's filters (one of its values; Exclude turns it round).
+CREATE PROCEDURE HomepageTabPrescriptions(IN tab INT, IN forUser VARCHAR(128))
+BEGIN
+  DECLARE staff BOOLEAN DEFAULT EXISTS (SELECT 1 FROM AspNetUserClaims WHERE UserId = forUser AND ClaimType = 'DISPENSARYSTAFF' AND ClaimValue = 'True');
+  DECLARE grouped VARCHAR(50) DEFAULT IFNULL((SELECT CASE UPPER(FieldToSort) WHEN 'DISPENSARYID' THEN 'DispensaryDescription'
+      WHEN 'CURRENTWARDID' THEN 'WardDescription' WHEN 'PRESCRIPTIONTYPEID' THEN 'TypeDescription' WHEN 'STATUS' THEN 'Status'
+      WHEN 'BAGID' THEN 'BagDescription' WHEN 'ACTIVITYID' THEN 'LastActivity' WHEN 'STARTEDBY' THEN 'StartedByDescription'
+      WHEN 'COMPLETEDBY' THEN 'CompletedByDescription' WHEN 'COLLECTEDBY' THEN 'CollectedByDescription'
+      WHEN 'DELIVEREDBY' THEN 'DeliveredByDescription' WHEN 'CANCELLEDBY' THEN 'CancelledByDescription' ELSE '' END
+    FROM HomepageTabSorts WHERE HomepageTabID = tab AND IsGrouping ORDER BY SortIndex LIMIT 1), '');
+  CALL HomepageTabFilterValues(tab, forUser);
+  DROP TEMPORARY TABLE IF EXISTS HomepageTabRows;
+  CREATE TEMPORARY TABLE HomepageTabRows AS
+  SELECT x.*,
+    CASE pt.AmberMethod WHEN 0 THEN IF(x.PercentageOfTarget >= 100, 'red', IF(x.PercentageOfTarget > pt.AmberNumber, 'amber', 'green'))
+      WHEN 1 THEN IF(IFNULL(x.Completed, NOW()) > x.TargetCompletionTime, 'red', IF(IFNULL(x.Completed, NOW()) > x.TargetCompletionTime - INTERVAL pt.AmberNumber MINUTE, 'amber', 'green'))
+      ELSE 'green' END AS RAGStatus,
+    CASE pt.AmberMethod WHEN 0 THEN IF(x.PercentageOfDeliveryTarget >= 100, 'red', IF(x.PercentageOfDeliveryTarget > pt.AmberNumber, 'amber', 'green'))
+      WHEN 1 THEN IF(x.DeliveryTarget IS NULL, 'green', IF(IFNULL(x.Delivered, NOW()) > x.DeliveryTarget, 'red', IF(IFNULL(x.Delivered, NOW()) > x.DeliveryTarget - INTERVAL pt.AmberNumber MINUTE, 'amber', 'green')))
+      ELSE 'green' END AS DeliveryRAGStatus,
+    CASE grouped WHEN 'DispensaryDescription' THEN x.DispensaryDescription WHEN 'WardDescription' THEN x.WardDescription
+      WHEN 'TypeDescription' THEN x.TypeDescription WHEN 'BagDescription' THEN x.BagDescription WHEN 'LastActivity' THEN x.ActivityText
+      WHEN 'Status' THEN ELT(x.Status + 1, 'Pending', 'Incomplete', 'Suspended', 'Complete', 'Waiting For Collection', 'Collected', 'Waiting For Delivery', 'Delivered', 'Cancelled')
+      WHEN 'StartedByDescription' THEN CONCAT('Started by ', x.StartedByDescription) WHEN 'CompletedByDescription' THEN CONCAT('Completed by ', x.CompletedByDescription)
+      WHEN 'CollectedByDescription' THEN CONCAT('Collected by ', x.CollectedByDescription) WHEN 'DeliveredByDescription' THEN CONCAT('Delivered by ', x.DeliveredByDescription)
+      WHEN 'CancelledByDescription' THEN CONCAT('Cancelled by ', x.CancelledByDescription) ELSE '' END AS GroupHeader
+  FROM (
+    SELECT p.PrescriptionID AS PrescriptionId, p.ParentPrescriptionID, p.PrescriptionTypeId AS TypeId, pt.Description AS TypeDescription, pt.Colour AS TypeColour,
+      pt.Abbreviation AS TypeCode, p.CurrentWardId AS WardId, w.Description AS WardDescription, p.OriginatingWardId, p.DispensaryId, d.Description AS DispensaryDescription,
+      IFNULL((SELECT GROUP_CONCAT(CONCAT_WS(' ', ELT(a.Title + 1, NULL, 'Ms', 'Miss', 'Mrs', 'Mr', 'Mx', 'Master', NULL, 'Dr'), a.Forename, a.FamilyName, DATE_FORMAT(a.DOB, '%d/%m/%Y'))
+        ORDER BY a.PatientID SEPARATOR ',') FROM Patients a WHERE a.PrescriptionId = p.PrescriptionID), '') AS PatientDescription,
+      IFNULL((SELECT IFNULL(a.LocalID, a.NationalID) FROM Patients a WHERE a.PrescriptionId = p.PrescriptionID ORDER BY a.PatientID LIMIT 1), '') AS PatientId,
+      IFNULL((SELECT Value FROM AppSettings WHERE AppSettingID = 'LOCALID'), '') AS PatientIdDesc,
+      IFNULL((SELECT a.Address FROM Patients a WHERE a.PrescriptionId = p.PrescriptionID ORDER BY a.PatientID LIMIT 1), '') AS PatientAddress,
+      (SELECT a.FamilyName FROM Patients a WHERE a.PrescriptionId = p.PrescriptionID ORDER BY a.PatientID LIMIT 1) AS FamilyName,
+      CAST(IFNULL((SELECT SUM(a.NoOfItems) FROM Patients a WHERE a.PrescriptionId = p.PrescriptionID), 0) AS INT) AS NoOfItems,
+      CAST(IF(m.Expired = 0, IF(m.Taken > 0, 100, 0), LEAST(100, GREATEST(0, m.Taken / m.Expired * 100))) AS DOUBLE) AS PercentageOfTarget,
+      CAST(IF(p.TargetDeliveryTime IS NULL, 0, IF(m.DeliveryExpired = 0, IF(m.DeliveryTaken > 0, 100, 0), LEAST(100, GREATEST(0, m.DeliveryTaken / m.DeliveryExpired * 100)))) AS DOUBLE) AS PercentageOfDeliveryTarget,
+      p.TargetCompletionTime, IFNULL(p.TargetDeliveryTime, p.TargetCompletionTime) AS TargetDeliveryTime, p.TargetDeliveryTime AS DeliveryTarget, p.Status,
+      IF(e.EventID IS NULL, '', CONCAT(IF(e.IsWaiting, 'Waiting for ', ''), ea.Description, ' recorded at ', DATE_FORMAT(e.Started, '%H:%i'))) AS LastActivity,
+      IF(e.EventID IS NULL, '', CONCAT(IF(e.IsWaiting, 'Waiting for ', ''), ea.Description)) AS ActivityText, e.ActivityID AS ActivityId, e.IsWaiting AS ActivityWaiting,
+      ea.Colour AS LastActivityColour, e.Started AS LastActivityStart,
+      (SELECT MAX(Started) FROM Events WHERE PrescriptionID = p.PrescriptionID AND NOT IsWaiting) AS LastNonWaitingActivityStart,
+      grouped AS GroupingProperty, p.PrinterId, p.Requested, p.Started, p.Completed, p.Collected, p.Delivered, p.Cancelled,
+      IF(p.Status = 2, (SELECT MAX(n.DateRecorded) FROM PrescriptionNotes n JOIN Notes nt ON nt.NoteID = n.NoteID WHERE n.PrescriptionID = p.PrescriptionID AND nt.NoteType IN (1, 4)), NULL) AS Suspended,
+      p.RepeatDate, p.Bagged, p.BagId, IFNULL(b.Description, '') AS BagDescription,
+      IFNULL((SELECT GROUP_CONCAT(DISTINCT CONCAT('<i data-toggle=''tooltip'' class=''fa ', n.Icon, ''' style=''color:#', IFNULL(n.IconColour, ''), '''></i>&nbsp;') SEPARATOR '')
+        FROM PrescriptionNotes n WHERE n.PrescriptionID = p.PrescriptionID AND n.Icon <> ''), '') AS NoteIcons,
+      IF(IFNULL(p.TicketNumber, 0) = 0, '', IF(LOCATE('#', d.TicketNumberFormat) > 0, REPLACE(d.TicketNumberFormat, '#', p.TicketNumber), CONCAT(d.TicketNumberFormat, p.TicketNumber))) AS TicketNumber,
+      p.TicketNumber AS TicketNumberValue, pt.RecordCollection AS RequiresCollection, pt.RecordDelivery AS RequiresDelivery,
+      p.RequestedBy, p.StartedBy, p.CompletedBy, p.CollectedBy, p.DeliveredBy, p.CancelledBy,
+      IF(staff, IFNULL((SELECT Name FROM AspNetUsers WHERE Id = p.RequestedBy), ''), '') AS RequestedByDescription,
+      IF(staff, IFNULL((SELECT Name FROM AspNetUsers WHERE Id = p.StartedBy), ''), '') AS StartedByDescription,
+      IF(staff, IFNULL((SELECT Name FROM AspNetUsers WHERE Id = p.CompletedBy), ''), '') AS CompletedByDescription,
+      IF(staff, IFNULL((SELECT Name FROM AspNetUsers WHERE Id = p.CollectedBy), ''), '') AS CollectedByDescription,
+      IF(staff, IFNULL((SELECT Name FROM AspNetUsers WHERE Id = p.DeliveredBy), ''), '') AS DeliveredByDescription,
+      IF(staff, IFNULL((SELECT Name FROM AspNetUsers WHERE Id = p.CancelledBy), ''), '') AS CancelledByDescription,
+      IF(staff, IFNULL((SELECT Name FROM AspNetUsers WHERE Id = p.BaggedBy), ''), '') AS BaggedByDescription,
+      IF(m.Flagged, d.CollectionStatusFlagged, IF(p.Status IN (3, 4), d.CollectionStatusReady, d.CollectionStatusIncomplete)) AS CollectionStatusText,
+      m.Flagged, pt.ShowDoseUnits AS ShowDoses, p.RepeatDate IS NOT NULL AS IsRedispense, FALSE AS IsFitNote,
+      IF(EXISTS (SELECT 1 FROM PrescriptionAttachments WHERE PrescriptionID = p.PrescriptionID), '<i class=''fa fa-paperclip''></i>', '') AS AttachmentsIcon
+    FROM Prescriptions p
+    JOIN (SELECT q.PrescriptionID,
+        IF(q.Status = 0 AND q.ParentPrescriptionID IS NOT NULL, TIMESTAMPDIFF(MINUTE, q.Created, q.Requested), TIMESTAMPDIFF(MINUTE, IFNULL(q.Started, q.Requested), q.TargetCompletionTime)) AS Expired,
+        TIMESTAMPDIFF(MINUTE, IF(q.Status = 0 AND q.ParentPrescriptionID IS NOT NULL, q.Created, IFNULL(q.Started, q.Requested)), IFNULL(q.Completed, NOW())) AS Taken,
+        TIMESTAMPDIFF(MINUTE, IFNULL(q.Started, q.Requested), q.TargetDeliveryTime) AS DeliveryExpired,
+        TIMESTAMPDIFF(MINUTE, IFNULL(q.Started, q.Requested), IFNULL(q.Delivered, NOW())) AS DeliveryTaken,
+        EXISTS (SELECT 1 FROM PrescriptionNotes WHERE PrescriptionID = q.PrescriptionID AND FlagPatient <> 0) AS Flagged
+      FROM Prescriptions q) m ON m.PrescriptionID = p.PrescriptionID
+    JOIN PrescriptionTypes pt ON pt.PrescriptionTypeID = p.PrescriptionTypeId
+    JOIN Wards w ON w.WardID = p.CurrentWardId
+    JOIN Dispensaries d ON d.DispensaryID = p.DispensaryId
+    LEFT JOIN Bags b ON b.BagID = p.BagId
+    LEFT JOIN Events e ON e.EventID = (SELECT EventID FROM Events WHERE PrescriptionID = p.PrescriptionID ORDER BY Started DESC, EventID DESC LIMIT 1)
+    LEFT JOIN Activities ea ON ea.ActivityID = e.ActivityID
+    WHERE forUser LIKE 'TEMPLATE%' OR IF(staff, p.DispensaryId IN (SELECT DispensaryID FROM UserDispensaries WHERE PTSUserId = forUser),
+      p.CurrentWardId IN (SELECT WardID FROM UserWards WHERE PTSUserId = forUser))) x
+  JOIN PrescriptionTypes pt ON pt.PrescriptionTypeID = x.TypeId;
+
+  DELETE FROM HomepageTabRows WHERE EXISTS (SELECT 1 FROM HomepageTabFilters WHERE HomepageTabID = tab) AND NOT EXISTS (SELECT 1 FROM HomepageTabFilters g WHERE g.HomepageTabID = tab AND NOT EXISTS (
+    SELECT 1 FROM HomepageTabFilterValues f WHERE f.FilterGroup = g.FilterGroup AND SIGN(IFNULL(CASE
+      WHEN f.Field = 'Status' THEN FIND_IN_SET(HomepageTabRows.Status, f.List)
+      WHEN f.Field = 'RAGStatus' THEN FIND_IN_SET(HomepageTabRows.RAGStatus, LOWER(f.List))
+      WHEN f.Field = 'PrescriptionId' THEN FIND_IN_SET(HomepageTabRows.PrescriptionId, f.List)
+      WHEN f.Field = 'TicketNumber' THEN FIND_IN_SET(HomepageTabRows.TicketNumberValue, f.List) OR FIND_IN_SET(HomepageTabRows.TicketNumber, f.List)
+      WHEN f.Field = 'BagId' THEN FIND_IN_SET(HomepageTabRows.BagId, f.List)
+      WHEN f.Field = 'PrinterId' THEN FIND_IN_SET(HomepageTabRows.PrinterId, f.List)
+      WHEN f.Field = 'PrescriptionTypeId' THEN FIND_IN_SET(HomepageTabRows.TypeId, f.List)
+      WHEN f.Field = 'OriginatingWardId' THEN FIND_IN_SET(HomepageTabRows.OriginatingWardId, f.Wards)
+      WHEN f.Field IN ('CurrentWardId', 'WardId') THEN FIND_IN_SET(HomepageTabRows.WardId, f.Wards)
+      WHEN f.Field = 'CurrentWardGroupId' THEN EXISTS (SELECT 1 FROM WardGroupWards WHERE Ward_WardID = HomepageTabRows.WardId AND FIND_IN_SET(WardGroup_WardGroupID, f.List))
+      WHEN f.Field = 'DispensaryId' THEN FIND_IN_SET(HomepageTabRows.DispensaryId, f.Dispensaries)
+      WHEN f.Field = 'PTSUserId' THEN FIND_IN_SET(HomepageTabRows.RequestedBy, f.Users)
+      WHEN f.Field = 'StartedBy' THEN FIND_IN_SET(HomepageTabRows.StartedBy, f.Users)
+      WHEN f.Field = 'CompletedBy' THEN FIND_IN_SET(HomepageTabRows.CompletedBy, f.Users)
+      WHEN f.Field = 'CollectedBy' THEN FIND_IN_SET(HomepageTabRows.CollectedBy, f.Users)
+      WHEN f.Field = 'DeliveredBy' THEN FIND_IN_SET(HomepageTabRows.DeliveredBy, f.Users)
+      WHEN f.Field = 'CancelledBy' THEN FIND_IN_SET(HomepageTabRows.CancelledBy, f.Users)
+      WHEN f.Field = 'ActivityId' THEN FIND_IN_SET(CONCAT(HomepageTabRows.ActivityId, IF(HomepageTabRows.ActivityWaiting, ':1', '')), REPLACE(CONCAT(f.List, ','), ':0,', ','))
+      WHEN f.Field IN ('NoteId', 'ErrorId', 'SuspensionId', 'CancellationId', 'SystemNoteId', 'CollectionId', 'DeliveryId') THEN
+        EXISTS (SELECT 1 FROM PrescriptionNotes WHERE PrescriptionID = HomepageTabRows.PrescriptionId AND FIND_IN_SET(NoteID, f.List))
+      WHEN f.Field LIKE '%RecordedDate' THEN EXISTS (SELECT 1 FROM PrescriptionNotes n JOIN Notes nt ON nt.NoteID = n.NoteID
+        WHERE n.PrescriptionID = HomepageTabRows.PrescriptionId AND FIND_IN_SET(nt.NoteType, f.NoteTypes) AND HomepageTabFilterDate(n.DateRecorded, f.List))
+      WHEN f.Field LIKE '%Recorded' THEN (f.List = '1') = EXISTS (SELECT 1 FROM PrescriptionNotes n JOIN Notes nt ON nt.NoteID = n.NoteID
+        WHERE n.PrescriptionID = HomepageTabRows.PrescriptionId AND FIND_IN_SET(nt.NoteType, f.NoteTypes))
+      WHEN f.Field = 'NoteText' THEN EXISTS (SELECT 1 FROM PrescriptionNotes WHERE PrescriptionID = HomepageTabRows.PrescriptionId AND Text LIKE CONCAT('%', f.Raw, '%'))
+      WHEN f.Field = 'Requested' THEN HomepageTabFilterDate(HomepageTabRows.Requested, f.List)
+      WHEN f.Field = 'Started' THEN HomepageTabFilterDate(HomepageTabRows.Started, f.List)
+      WHEN f.Field = 'Completed' THEN HomepageTabFilterDate(HomepageTabRows.Completed, f.List)
+      WHEN f.Field = 'Collected' THEN HomepageTabFilterDate(HomepageTabRows.Collected, f.List)
+      WHEN f.Field = 'Delivered' THEN HomepageTabFilterDate(HomepageTabRows.Delivered, f.List)
+      WHEN f.Field = 'Cancelled' THEN HomepageTabFilterDate(HomepageTabRows.Cancelled, f.List)
+      WHEN f.Field = 'Bagged' THEN HomepageTabFilterDate(HomepageTabRows.Bagged, f.List)
+      WHEN f.Field = 'TargetCompletionTime' THEN HomepageTabFilterDate(HomepageTabRows.TargetCompletionTime, f.List)
+      WHEN f.Field = 'TargetDeliveryTime' THEN HomepageTabFilterDate(HomepageTabRows.DeliveryTarget, f.List)
+      WHEN f.Field = 'RepeatDate' THEN HomepageTabFilterDate(HomepageTabRows.RepeatDate, f.List)
+      WHEN f.Field = 'PercentOfTarget' THEN HomepageTabFilterCompare(HomepageTabRows.PercentageOfTarget, f.List)
+      WHEN f.Field = 'PercentOfDeliveryTarget' THEN HomepageTabFilterCompare(HomepageTabRows.PercentageOfDeliveryTarget, f.List)
+      WHEN f.Field = 'DurationReqestedToStart' THEN HomepageTabFilterCompare(TIMESTAMPDIFF(MINUTE, HomepageTabRows.Requested, HomepageTabRows.Started), f.List)
+      WHEN f.Field = 'DurationStartToCompletion' THEN HomepageTabFilterCompare(TIMESTAMPDIFF(MINUTE, HomepageTabRows.Started, HomepageTabRows.Completed), f.List)
+      WHEN f.Field = 'DurationCompletionToCollection' THEN HomepageTabFilterCompare(TIMESTAMPDIFF(MINUTE, HomepageTabRows.Completed, HomepageTabRows.Collected), f.List)
+      WHEN f.Field = 'DurationCollectionToDelivery' THEN HomepageTabFilterCompare(TIMESTAMPDIFF(MINUTE, HomepageTabRows.Collected, HomepageTabRows.Delivered), f.List)
+      WHEN f.Field = 'SuspendDuration' THEN HomepageTabFilterCompare(TIMESTAMPDIFF(MINUTE, HomepageTabRows.Suspended, NOW()), f.List)
+      WHEN f.Field IN ('PatientID', 'PatientLocalId', 'PatientNationalId') THEN EXISTS (SELECT 1 FROM Patients WHERE PrescriptionId = HomepageTabRows.PrescriptionId
+        AND (f.Field <> 'PatientNationalId' AND FIND_IN_SET(LocalID, f.List) OR f.Field <> 'PatientLocalId' AND FIND_IN_SET(NationalID, f.List)))
+      WHEN f.Field = 'PatientName' THEN EXISTS (SELECT 1 FROM Patients WHERE PrescriptionId = HomepageTabRows.PrescriptionId AND CONCAT_WS(' ', Forename, FamilyName) LIKE CONCAT('%', f.Raw, '%'))
+      WHEN f.Field = 'PatientFamilyName' THEN EXISTS (SELECT 1 FROM Patients WHERE PrescriptionId = HomepageTabRows.PrescriptionId AND FamilyName LIKE CONCAT('%', f.Raw, '%'))
+      WHEN f.Field = 'DrugId' THEN EXISTS (SELECT 1 FROM Patients a JOIN PatientDrugs pd ON pd.PatientID = a.PatientID WHERE a.PrescriptionId = HomepageTabRows.PrescriptionId AND FIND_IN_SET(pd.DrugID, f.List))
+    ELSE -1 END, 0)) NOT IN (-1, IF(f.Exclude, 0, 1))));
+END$$
+
+-- A homepage tab's prescriptions for the user, ordered by the tab's sorts (after its first grouping the rows carry its
+-- name as GroupingProperty), at most topn of them, the page asked for; or with CountOnly only their number, in total.
+CREATE PROCEDURE GetPrescriptionsForHomepageTab(IN tab INT, IN forUser VARCHAR(128), IN countOnly BOOLEAN, IN topn INT, IN forceUpdate BOOLEAN,
+  IN pageNo INT, IN pageSize INT, IN isReport BOOLEAN, OUT total INT)
+BEGIN
+  CALL HomepageTabPrescriptions(tab, forUser);
+  SET total = LEAST((SELECT COUNT(*) FROM HomepageTabRows), IFNULL(topn, 1000));
+  IF NOT IFNULL(countOnly, FALSE) THEN
+    SET @pts_rows = CONCAT('SELECT * FROM HomepageTabRows ORDER BY ', IFNULL((SELECT CONCAT(GROUP_CONCAT(CONCAT('`', c.Col, '` ', IF(c.SortDirection = 'ASC', 'ASC', 'DESC'))
+        ORDER BY c.SortIndex SEPARATOR ', '), ', ') FROM (SELECT SortIndex, SortDirection, CASE UPPER(FieldToSort)
+        WHEN 'ACTIVITYID' THEN 'ActivityText' WHEN 'TICKETNUMBER' THEN 'TicketNumberValue' WHEN 'REQUESTED' THEN 'Requested' WHEN 'STARTED' THEN 'Started'
+        WHEN 'COMPLETED' THEN 'Completed' WHEN 'COLLECTED' THEN 'Collected' WHEN 'DELIVERED' THEN 'Delivered' WHEN 'CANCELLED' THEN 'Cancelled'
+        WHEN 'BAGGED' THEN 'Bagged' WHEN 'TARGETCOMPLETIONTIME' THEN 'TargetCompletionTime' WHEN 'TARGETDELIVERYTIME' THEN 'DeliveryTarget'
+        WHEN 'REPEATDATE' THEN 'RepeatDate' WHEN 'BAGID' THEN 'BagDescription' WHEN 'DISPENSARYID' THEN 'DispensaryDescription' WHEN 'PRINTERID' THEN 'PrinterId'
+        WHEN 'CURRENTWARDID' THEN 'WardDescription' WHEN 'PRESCRIPTIONTYPEID' THEN 'TypeDescription' WHEN 'PTSUSERID' THEN 'RequestedByDescription'
+        WHEN 'PERCENTOFTARGET' THEN 'PercentageOfTarget' WHEN 'PERCENTOFDELIVERYTARGET' THEN 'PercentageOfDeliveryTarget' WHEN 'STATUS' THEN 'Status'
+        WHEN 'RAGSTATUS' THEN 'RAGStatus' WHEN 'STARTEDBY' THEN 'StartedByDescription' WHEN 'COMPLETEDBY' THEN 'CompletedByDescription'
+        WHEN 'COLLECTEDBY' THEN 'CollectedByDescription' WHEN 'DELIVEREDBY' THEN 'DeliveredByDescription' WHEN 'CANCELLEDBY' THEN 'CancelledByDescription'
+        WHEN 'PATIENTFAMILYNAME' THEN 'FamilyName' END AS Col FROM HomepageTabSorts WHERE HomepageTabID = tab) c WHERE c.Col IS NOT NULL), ''),
+      'Requested, PrescriptionId LIMIT ?, ?');
+    PREPARE pts_rows FROM @pts_rows;
+    EXECUTE pts_rows USING (GREATEST(IFNULL(pageNo, 1), 1) - 1) * IFNULL(pageSize, 50), GREATEST(0, LEAST(IFNULL(pageSize, 50), total - (GREATEST(IFNULL(pageNo, 1), 1) - 1) * IFNULL(pageSize, 50)));
+    DEALLOCATE PREPARE pts_rows;
+  END IF;
+  DROP TEMPORARY TABLE HomepageTabRows;
+END$$
+
+-- The average wait (start to completion) of the prescriptions of a tab's group started today and completed (in the last
+-- hour when lastHourOnly).
+CREATE PROCEDURE GetAverageWaitForHomepageTabHeader(IN tab INT, IN groupText VARCHAR(500), IN lastHourOnly BOOLEAN, IN forUser VARCHAR(128))
+BEGIN
+  CALL HomepageTabPrescriptions(tab, forUser);
+  SELECT SEC_TO_TIME(IFNULL(ROUND(AVG(TIMESTAMPDIFF(SECOND, Started, Completed))), 0)) AS AverageWait FROM HomepageTabRows
+  WHERE GroupHeader = IFNULL(groupText, '') AND Started >= CURDATE() AND Completed IS NOT NULL AND (NOT lastHourOnly OR Completed > NOW() - INTERVAL 1 HOUR);
+  DROP TEMPORARY TABLE HomepageTabRows;
+END$$
+
+-- The run sheet of a tab's prescriptions waiting for delivery, by ward and patient.
+CREATE PROCEDURE GetDeliveryManifest(IN tab INT, IN forUser VARCHAR(128))
+BEGIN
+  CALL HomepageTabPrescriptions(tab, forUser);
+  SELECT TicketNumber AS Ticket, PrescriptionId AS Prescription, PatientDescription AS Patient, PatientAddress AS Address, WardDescription AS Ward,
+    TypeDescription AS Type, NoOfItems AS Items, DATE_FORMAT(Collected, '%d/%m/%Y %H:%i') AS Collected
+  FROM HomepageTabRows WHERE Status = 6 ORDER BY WardDescription, PatientDescription, PrescriptionId;
+  DROP TEMPORARY TABLE HomepageTabRows;
+END$$
+
+-- The activities recorded by each user on a tab's events (of the user's dispensaries, or wards, prescriptions; or by the
+-- user's dispensaries' staff) with their count and time; or with CountOnly the number of events, in total.
+CREATE PROCEDURE GetEventsForHomepageTab(IN tab INT, IN forUser VARCHAR(128), IN countOnly BOOLEAN, IN topn INT, OUT total INT)
+BEGIN
+  DECLARE staff BOOLEAN DEFAULT EXISTS (SELECT 1 FROM AspNetUserClaims WHERE UserId = forUser AND ClaimType = 'DISPENSARYSTAFF' AND ClaimValue = 'True');
+  CALL HomepageTabFilterValues(tab, forUser);
+  DROP TEMPORARY TABLE IF EXISTS HomepageTabEvents;
+  CREATE TEMPORARY TABLE HomepageTabEvents AS
+  SELECT e.EventID, e.ActivityID, e.Started, e.Ended, e.PTSUserID, u.Name AS PTSUserName, u.JobRoleID, p.DispensaryId, p.CurrentWardId, p.PrescriptionTypeId, p.Status
+  FROM Events e JOIN AspNetUsers u ON u.Id = e.PTSUserID LEFT JOIN Prescriptions p ON p.PrescriptionID = e.PrescriptionID
+  WHERE forUser LIKE 'TEMPLATE%' OR IF(staff, p.DispensaryId IN (SELECT DispensaryID FROM UserDispensaries WHERE PTSUserId = forUser)
+      OR p.PrescriptionID IS NULL AND EXISTS (SELECT 1 FROM UserDispensaries a JOIN UserDispensaries b ON b.DispensaryID = a.DispensaryID WHERE a.PTSUserId = forUser AND b.PTSUserId = e.PTSUserID),
+    p.CurrentWardId IN (SELECT WardID FROM UserWards WHERE PTSUserId = forUser));
+  DELETE FROM HomepageTabEvents WHERE EXISTS (SELECT 1 FROM HomepageTabFilters WHERE HomepageTabID = tab) AND NOT EXISTS (SELECT 1 FROM HomepageTabFilters g WHERE g.HomepageTabID = tab AND NOT EXISTS (
+    SELECT 1 FROM HomepageTabFilterValues f WHERE f.FilterGroup = g.FilterGroup AND SIGN(IFNULL(CASE
+      WHEN f.Field = 'ActivityId' THEN FIND_IN_SET(HomepageTabEvents.ActivityID, REPLACE(REPLACE(f.List, ':1', ''), ':0', ''))
+      WHEN f.Field = 'Started' THEN HomepageTabFilterDate(HomepageTabEvents.Started, f.List)
+      WHEN f.Field = 'PTSUserId' THEN FIND_IN_SET(HomepageTabEvents.PTSUserID, f.Users)
+      WHEN f.Field = 'PTSUserDispensaryId' THEN EXISTS (SELECT 1 FROM UserDispensaries WHERE PTSUserId = HomepageTabEvents.PTSUserID AND FIND_IN_SET(DispensaryID, f.Dispensaries))
+      WHEN f.Field IN ('PTSUserJobRoleId', 'JobRoleIdUI') THEN FIND_IN_SET(HomepageTabEvents.JobRoleID, f.List)
+      WHEN f.Field = 'DispensaryId' THEN FIND_IN_SET(HomepageTabEvents.DispensaryId, f.Dispensaries)
+      WHEN f.Field IN ('CurrentWardId', 'WardId') THEN FIND_IN_SET(HomepageTabEvents.CurrentWardId, f.Wards)
+      WHEN f.Field = 'PrescriptionTypeId' THEN FIND_IN_SET(HomepageTabEvents.PrescriptionTypeId, f.List)
+      WHEN f.Field = 'Status' THEN FIND_IN_SET(HomepageTabEvents.Status, f.List)
+    ELSE -1 END, 0)) NOT IN (-1, IF(f.Exclude, 0, 1))));
+  SET total = (SELECT COUNT(*) FROM HomepageTabEvents);
+  IF NOT IFNULL(countOnly, FALSE) THEN
+    SELECT PTSUserName, CAST(COUNT(*) AS INT) AS NoOfActivities,
+      CONCAT(LPAD(SUM(TIMESTAMPDIFF(SECOND, Started, IFNULL(Ended, Started))) DIV 3600, 2, '0'), ':', LPAD(SUM(TIMESTAMPDIFF(SECOND, Started, IFNULL(Ended, Started))) MOD 3600 DIV 60, 2, '0')) AS TotalHHMMDuration
+    FROM HomepageTabEvents GROUP BY PTSUserID, PTSUserName ORDER BY PTSUserName;
+  END IF;
+  DROP TEMPORARY TABLE HomepageTabEvents;
+END$$
+
+-- A tab's ward stock (CD register) transactions of the user's wards and dispensaries, latest first; or with CountOnly
+-- their number, in total.
+CREATE PROCEDURE GetTransactionsForHomepageTab(IN tab INT, IN forUser VARCHAR(128), IN countOnly BOOLEAN, OUT total INT)
+BEGIN
+  DECLARE staff BOOLEAN DEFAULT EXISTS (SELECT 1 FROM AspNetUserClaims WHERE UserId = forUser AND ClaimType = 'DISPENSARYSTAFF' AND ClaimValue = 'True');
+  CALL HomepageTabFilterValues(tab, forUser);
+  DROP TEMPORARY TABLE IF EXISTS HomepageTabTransactions;
+  CREATE TEMPORARY TABLE HomepageTabTransactions AS
+  SELECT t.WardStockTransactionID AS TransactionID, t.TransactionType AS Type, CAST(NULL AS CHAR) AS TypeDescription, CAST(NULL AS CHAR) AS GroupedTypeDescription,
+    CAST(NULL AS CHAR) AS GroupedTypeColour, t.RequisitionNumber, t.TransactionDate, t.InstigatorID, ins.Name AS InstigatorName, t.WitnessID, wit.Name AS WitnessName,
+    i.DrugID, dr.Description AS DrugDescription, i.WardID, w.Description AS WardDescription, i.DispensaryID, d.Description AS DispensaryDescription,
+    IFNULL(IFNULL(t.NoOfStockDoses, t.NoOfPatientDoses), IFNULL(t.NoOfTTODoses, 0)) AS NoOfDoses, dr.DoseUnits AS DoseUnitDescription, t.PatientName,
+    t.WardID AS ToWardID, tw.Description AS ToWardDescription, r.Description AS ReasonForAmendmentDescription, t.PatientID, t.Supplier, t.PrescriptionID
+  FROM WardStockTransactions t JOIN WardStockItems i ON i.WardStockItemID = t.WardStockItemID JOIN Drugs dr ON dr.DrugID = i.DrugID
+    LEFT JOIN Wards w ON w.WardID = i.WardID LEFT JOIN Dispensaries d ON d.DispensaryID = i.DispensaryID LEFT JOIN Wards tw ON tw.WardID = t.WardID
+    LEFT JOIN AspNetUsers ins ON ins.Id = t.InstigatorID LEFT JOIN AspNetUsers wit ON wit.Id = t.WitnessID
+    LEFT JOIN CDReasonsForAmendment r ON r.CDReasonForAmendmentID = t.CDReasonForAmendmentID
+  WHERE forUser LIKE 'TEMPLATE%' OR i.DispensaryID IN (SELECT DispensaryID FROM UserDispensaries WHERE PTSUserId = forUser)
+    OR IF(staff, i.WardID IN (SELECT wd.WardID FROM WardDispensaries wd JOIN UserDispensaries ud ON ud.DispensaryID = wd.DispensaryID WHERE ud.PTSUserId = forUser),
+      i.WardID IN (SELECT WardID FROM UserWards WHERE PTSUserId = forUser));
+  DELETE FROM HomepageTabTransactions WHERE EXISTS (SELECT 1 FROM HomepageTabFilters WHERE HomepageTabID = tab) AND NOT EXISTS (SELECT 1 FROM HomepageTabFilters g WHERE g.HomepageTabID = tab AND NOT EXISTS (
+    SELECT 1 FROM HomepageTabFilterValues f WHERE f.FilterGroup = g.FilterGroup AND SIGN(IFNULL(CASE
+      WHEN f.Field = 'TransactionDate' THEN HomepageTabFilterDate(HomepageTabTransactions.TransactionDate, f.List)
+      WHEN f.Field = 'RequisitionNumber' THEN FIND_IN_SET(HomepageTabTransactions.RequisitionNumber, f.List)
+      WHEN f.Field = 'PatientId' THEN FIND_IN_SET(HomepageTabTransactions.PatientID, f.List)
+      WHEN f.Field = 'PatientName' THEN HomepageTabTransactions.PatientName LIKE CONCAT('%', f.Raw, '%')
+      WHEN f.Field = 'Supplier' THEN HomepageTabTransactions.Supplier LIKE CONCAT('%', f.Raw, '%')
+      WHEN f.Field = 'PrescriptionID' THEN FIND_IN_SET(HomepageTabTransactions.PrescriptionID, f.List)
+      WHEN f.Field = 'TransactionType' THEN FIND_IN_SET(HomepageTabTransactions.Type, f.List)
+      WHEN f.Field = 'InstigatorID' THEN FIND_IN_SET(HomepageTabTransactions.InstigatorID, f.Users)
+      WHEN f.Field = 'WitnessID' THEN FIND_IN_SET(HomepageTabTransactions.WitnessID, f.Users)
+      WHEN f.Field = 'WardId' THEN FIND_IN_SET(HomepageTabTransactions.WardID, f.Wards)
+      WHEN f.Field = 'DispensaryId' THEN FIND_IN_SET(HomepageTabTransactions.DispensaryID, f.Dispensaries)
+      WHEN f.Field = 'DrugId' THEN FIND_IN_SET(HomepageTabTransactions.DrugID, f.List)
+    ELSE -1 END, 0)) NOT IN (-1, IF(f.Exclude, 0, 1))));
+  SET total = (SELECT COUNT(*) FROM HomepageTabTransactions);
+  IF NOT IFNULL(countOnly, FALSE) THEN
+    SELECT * FROM HomepageTabTransactions ORDER BY TransactionDate DESC, TransactionID DESC;
+  END IF;
+  DROP TEMPORARY TABLE HomepageTabTransactions;
+END$$
+
+-- What the user's dispensaries' prescriptions wait for: per activity, the prescriptions whose open event waits for it
+-- and their items; red when one of them is past its target completion.
+CREATE PROCEDURE GetItemsWaitingMessage(IN forUser VARCHAR(128))
+BEGIN
+  SELECT a.Description AS activity, CAST(COUNT(DISTINCT p.PrescriptionID) AS INT) AS NoOfPres,
+    CAST(IFNULL(SUM((SELECT SUM(NoOfItems) FROM Patients WHERE PrescriptionId = p.PrescriptionID)), 0) AS INT) AS NoOfItems,
+    IF(MAX(NOW() > p.TargetCompletionTime), 'red', 'green') AS RAG
+  FROM Events e JOIN Activities a ON a.ActivityID = e.ActivityID JOIN Prescriptions p ON p.PrescriptionID = e.PrescriptionID
+  WHERE e.IsWaiting AND e.Ended IS NULL AND p.Status IN (0, 1) AND p.DispensaryId IN (SELECT DispensaryID FROM UserDispensaries WHERE PTSUserId = forUser)
+  GROUP BY a.ActivityID, a.Description, a.ChartOrder ORDER BY a.ChartOrder, a.Description;
+END$$
+
+-- Archives the events of finished prescriptions (completed or later; one prescription, or all with 0): the events still
+-- open end when the prescription was finished.
+CREATE PROCEDURE ArchiveEvents(IN prescription INT)
+BEGIN
+  UPDATE Events e JOIN Prescriptions p ON p.PrescriptionID = e.PrescriptionID
+  SET e.Ended = GREATEST(e.Started, IFNULL(IFNULL(p.Completed, p.Cancelled), NOW()))
+  WHERE e.Ended IS NULL AND p.Status >= 3 AND (IFNULL(prescription, 0) = 0 OR p.PrescriptionID = prescription);
+END$$
+
+DELIMITER ;

@@ -53,6 +53,23 @@ Public Class EventsApiTests
     End Function
 
     <Fact>
+    Public Sub ArchivingEndsTheOpenEventsOfFinishedPrescriptionsOnly()
+        Dim done = NewId(), open = NewId()
+        Using db As New ApplicationDbContext
+            For Each id In {done, open}
+                db.Events.Add(New [Event] With {.PrescriptionID = id, .ActivityID = 4, .IsWaiting = True, .Started = Date.Now.AddMinutes(-5), .PTSUserID = DatabaseFixture.AdminId})
+            Next
+            db.Prescriptions.Find(done).Status = Status.Complete
+            db.Prescriptions.Find(done).Completed = Date.Now
+            db.Configuration.ValidateOnSaveEnabled = False
+            db.SaveChanges()
+            Assert.True(db.ArchiveEvents(0))
+        End Using
+        Assert.Equal(Stored(done).Completed, Stored(done).Events.Single.Ended)
+        Assert.Null(Stored(open).Events.Single.Ended)
+    End Sub
+
+    <Fact>
     Public Sub GetConnectionAnswersWithTheApplicationTitle()
         Dim response = New EventsController().GetConnection()
         Assert.False(response.WasError)
@@ -145,8 +162,9 @@ Public Class EventsApiTests
         events.AddToBag(Scan(id, bags(0).BagID))
         Assert.False(events.RemoveMultiplePrescriptionsFromBag({Scan(id, bags(0).BagID)}.ToList).Single.WasError)
         Assert.Null(Stored(id).BagId)
-        ' An unknown bag is made by SQL Server's SQL, which MariaDB refuses.
-        Assert.True(events.AddToBag(Scan(id, 999999)).WasError)
+        ' An unknown bag is made for the prescription's ward.
+        Assert.Equal(DisplayResources.AddedToBag, events.AddToBag(Scan(id, 999999)).ResponseText)
+        Assert.Equal(999999, Stored(id).BagId)
         RemoveBagsAndPharmacists()
     End Sub
 
@@ -210,9 +228,11 @@ Public Class EventsApiTests
     End Sub
 
     <Fact>
-    Public Sub TabListsFromSqlServerStoredProceduresAnswerNothing()
-        Assert.Null(New EventsController().GetEvents(2, DatabaseFixture.AdminId))
-        Assert.Null(New PrescriptionsController().GetPrescriptions(1, DatabaseFixture.AdminId))
+    Public Sub TabListsAnswerTheirEventsAndPrescriptions()
+        NewId(True)
+        Assert.Contains(New EventsController().GetEvents(2, DatabaseFixture.AdminId), Function(e) e.PTSUserName = "Administrator" AndAlso e.NoOfActivities > 0)
+        Assert.Null(New EventsController().GetEvents(1, DatabaseFixture.AdminId))
+        Assert.NotEmpty(New PrescriptionsController().GetPrescriptions(1, DatabaseFixture.AdminId))
     End Sub
 
 End Class

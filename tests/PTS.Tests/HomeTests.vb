@@ -42,6 +42,45 @@ Public Class HomeTests
         Return data.GetType().GetProperty(name).GetValue(data)
     End Function
 
+    ''' <summary>A view for the user of a new tab of the style given, with its filters and sorts.</summary>
+    Private Shared Function NewTab(style As HomepageTab.TabStyles, filters As HomepageTabFilter(), Optional sorts As HomepageTabSort() = Nothing, Optional userId As String = Admin) As UserView
+        Using db As New ApplicationDbContext
+            Dim tab = db.HomepageTabs.Add(New HomepageTab With {.Description = "Test tab", .TabStyle = style, .HomepageTabFilters = filters.ToList, .HomepageTabSorts = If(sorts, {}).ToList})
+            Dim view = db.UserViews.Add(New UserView With {.PTSUserID = userId, .HomepageTab = tab, .TabIndex = 9})
+            db.SaveChanges()
+            Return view
+        End Using
+    End Function
+
+    ''' <summary>Takes the test tabs off their users, whose home pages list their views.</summary>
+    Private Shared Sub RemoveTabs()
+        Using db As New ApplicationDbContext
+            db.UserViews.RemoveRange(db.UserViews.Where(Function(v) v.HomepageTab.Description = "Test tab"))
+            db.SaveChanges()
+        End Using
+    End Sub
+
+    Private Shared Function F(field As String, values As String, Optional group As Integer = 1, Optional exclude As Boolean = False) As HomepageTabFilter
+        Return New HomepageTabFilter With {.TableToFilter = "Prescriptions", .FieldToFilter = field, .Values = values, .FilterGroup = group, .Exclude = exclude}
+    End Function
+
+    ''' <summary>The prescriptions api/prescriptions/GetPrescriptions lists for the user's view.</summary>
+    Private Shared Function Listed(view As UserView, Optional userId As String = Admin) As List(Of SimplePrescriptionAPI)
+        DatabaseFixture.SignIn(userId)
+        Return New PTS.Controllers.API.PrescriptionsController().GetPrescriptions(view.UserViewID, userId).ToList
+    End Function
+
+    Private Shared Sub SetFilters(view As UserView, ParamArray filters As HomepageTabFilter())
+        Using db As New ApplicationDbContext
+            db.HomepageTabFilters.RemoveRange(db.HomepageTabFilters.Where(Function(x) x.HomepageTabID = view.HomepageTabID))
+            For Each x In filters
+                x.HomepageTabID = view.HomepageTabID
+                db.HomepageTabFilters.Add(x)
+            Next
+            db.SaveChanges()
+        End Using
+    End Sub
+
     ''' <summary>A ward nurse: not dispensary staff, on ward 1 only, without the cancel claim, who may only view attachments.</summary>
     Private Shared Function Nurse() As String
         Using db As New ApplicationDbContext
@@ -214,12 +253,82 @@ Public Class HomeTests
     <Fact>
     Public Sub TabsShowTheirHeaderCountEventsAndPrescriptions()
         Dim id = NewPrescription()
+        Home().RecordEvent(id, 1)
         Assert.Contains("PRESCRIPTIONS", Home().LoadHeader(1).ToUpper)
-        Assert.Equal("EventSearchResultsList", DirectCast(Home().LoadEvents(5), PartialViewResult).ViewName)
-        Assert.IsType(Of HttpNotFoundResult)(Home().LoadPrescriptions(1, Nothing)) ' the tab's stored procedure is SQL Server's
-        Home().GetTabCount(1)
-        Assert.False(Field(Home().IsPrescriptionOnHomepageTab(1, id), "isonhomepagetab"))
+        Dim events = DirectCast(Home().LoadEvents(5), PartialViewResult)
+        Assert.Equal("EventSearchResultsList", events.ViewName)
+        Assert.True(DirectCast(events.Model, IEnumerable(Of EventSearchResult)).Single(Function(e) e.PTSUserName = "Administrator").NoOfActivities > 0)
+        Dim pages = CInt(Assert.IsType(Of PartialViewResult)(Home().LoadPrescriptions(1, Nothing)).ViewBag.pagecount)
+        Dim all = Enumerable.Range(1, pages).SelectMany(Function(page) DirectCast(DirectCast(Home().LoadPrescriptions(1, Nothing, page), PartialViewResult).Model, IEnumerable(Of SimplePrescriptionAPI))).ToList
+        Assert.Equal("Incomplete", all.Single(Function(p) p.PrescriptionId = id).GroupHeader)
+        Assert.Equal(all.Count, Home().GetTabCount(1))
         Assert.Equal(id, DirectCast(Home().LoadPrescription(id, HomepageTab.TabStyles.Standard, True).Model, SimplePrescriptionAPI).PrescriptionId)
+    End Sub
+
+    <Fact>
+    Public Sub TabFiltersGroupsSortsAndPagesChooseTheRows()
+        Dim a = NewPrescription(), b = NewPrescription(Prescription.PrescriptionStatus.Incomplete, wardId:=2), c = NewPrescription(Prescription.PrescriptionStatus.Complete)
+        Dim view = NewTab(HomepageTab.TabStyles.PrescriptionsFromScanning, {F("Status", "0, 1"), F("CurrentWardId", "2", exclude:=True)},
+                          {New HomepageTabSort With {.FieldToSort = "CurrentWardId", .SortIndex = 1, .SortDirection = "DESC", .IsGrouping = True}})
+        Dim ids = Function(v As UserView, u As String) Listed(v, u).Select(Function(p) p.PrescriptionId).ToList
+        Assert.Contains(a, ids(view, Admin))
+        Assert.DoesNotContain(b, ids(view, Admin))
+        Assert.DoesNotContain(c, ids(view, Admin))
+        ' A second filter group is an alternative; the first group's rows stay.
+        SetFilters(view, F("Status", "0,1"), F("CurrentWardId", "2", exclude:=True), F("PrescriptionId", c & "," & b, 2), F("Status", "3", 2))
+        Assert.Equal({a, c}, ids(view, Admin).Where(Function(i) {a, b, c}.Contains(i)).OrderBy(Function(i) i).ToArray)
+        ' The user's default ward and today's requests, or waiting for an activity; rows grouped by ward, Ward B first.
+        SetFilters(view, F("CurrentWardId", "{DEFAULT}"), F("Requested", "{TODAY}"), F("ActivityId", "4:1", 2), F("PrescriptionId", b.ToString, 2))
+        Assert.DoesNotContain(b, ids(view, Admin))
+        Using db As New ApplicationDbContext
+            db.Events.Add(New [Event] With {.PrescriptionID = b, .ActivityID = 4, .IsWaiting = True, .Started = Date.Now, .PTSUserID = Admin})
+            db.SaveChanges()
+        End Using
+        Dim rows = Listed(view)
+        Assert.Equal({a, c}, rows.Where(Function(p) p.WardId = 1).Select(Function(p) p.PrescriptionId).Where(Function(i) {a, c}.Contains(i)).ToArray)
+        Assert.Equal({"Ward B", "Ward A"}, rows.Select(Function(p) p.GroupHeader).Distinct.ToArray)
+        Assert.Equal(b, rows.First.PrescriptionId)
+        Assert.Equal("WardDescription", rows.First.GroupingProperty)
+        SetFilters(view, F("Requested", "{TODAY:-10},{TODAY:-5}"))
+        Assert.Empty(Listed(view))
+        Assert.Equal(0, Home().GetTabCount(view.UserViewID))
+        ' Pages of the tab's order; a ward nurse sees only her ward's prescriptions.
+        SetFilters(view, F("PrescriptionId", $"{a},{b},{c}"))
+        Assert.Equal(3, Home().GetTabCount(view.UserViewID))
+        Using db As New ApplicationDbContext
+            Assert.Equal(a, db.GetPrescriptionsForHomepageTab(view.HomepageTabID, Admin, view.HomepageTab.TabStyle, False, 2, 1).Single.PrescriptionId)
+        End Using
+        Dim nurseView = NewTab(HomepageTab.TabStyles.PrescriptionsFromScanning, {F("PrescriptionId", $"{a},{b},{c}")}, userId:=Nurse())
+        Assert.Equal({a, c}, Listed(nurseView, nurseView.PTSUserID).Select(Function(p) p.PrescriptionId).OrderBy(Function(i) i).ToArray)
+        RemoveTabs()
+    End Sub
+
+    <Fact>
+    Public Sub GroupHeadersShowTheAverageWaitAndTheRunSheetListsDeliveries()
+        Dim quick = NewPrescription(Prescription.PrescriptionStatus.Complete), slow = NewPrescription(Prescription.PrescriptionStatus.Complete)
+        Dim delivery = NewPrescription(Prescription.PrescriptionStatus.WaitingForDelivery)
+        Using db As New ApplicationDbContext
+            For Each w In {New With {.Id = quick, .Mins = 10}, New With {.Id = slow, .Mins = 30}}
+                Dim p = db.Prescriptions.Find(w.Id)
+                p.Completed = Date.Now.AddMinutes(-5)
+                p.Started = p.Completed.Value.AddMinutes(-w.Mins)
+            Next
+            db.Configuration.ValidateOnSaveEnabled = False
+            db.SaveChanges()
+        End Using
+        Dim view = NewTab(HomepageTab.TabStyles.NonAalerts, {F("PrescriptionId", $"{quick},{slow},{delivery}")},
+                          {New HomepageTabSort With {.FieldToSort = "Status", .SortIndex = 1, .SortDirection = "ASC", .IsGrouping = True}})
+        Dim header = Listed(view).First(Function(p) p.TypeDescription = "*Header1*" AndAlso p.PatientDescription = "Complete")
+        Assert.EndsWith("|00:20:00", header.LastActivity)
+        Dim sheet = DirectCast(Assert.IsType(Of ViewResult)(Home().PrintDeliveryManifest(view.UserViewID)).Model, DataSet).Tables(0)
+        Assert.Equal({delivery}, sheet.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Prescription"))).ToArray)
+        ' The dispensary display's message says what the prescriptions wait for.
+        Using db As New ApplicationDbContext
+            db.Events.Add(New [Event] With {.PrescriptionID = NewPrescription(Prescription.PrescriptionStatus.Incomplete), .ActivityID = 4, .IsWaiting = True, .Started = Date.Now, .PTSUserID = Admin})
+            db.SaveChanges()
+        End Using
+        Assert.Contains("Waiting for dispense: ", Field(Home().GetMessage(Admin, StatusScreenMessage.MessageTypes.Staff, 1, 3), "messagetext"))
+        RemoveTabs()
     End Sub
 
     <Fact>

@@ -29,6 +29,21 @@ Public Class PrescriptionsApiTests
     End Function
 
     <Fact>
+    Public Sub SuccessivePrescriptionsOfADispensaryGetSuccessiveTicketNumbers()
+        Using db As New ApplicationDbContext
+            db.Database.ExecuteSqlCommand("UPDATE PrescriptionTypes SET PrintTickets = 1 WHERE PrescriptionTypeID = 1")
+        End Using
+        Try
+            Dim first = EventsApiTests.Stored(NewPrescription().Prescription.PrescriptionId).TicketNumber
+            Assert.Equal(first + 1, EventsApiTests.Stored(NewPrescription().Prescription.PrescriptionId).TicketNumber)
+        Finally
+            Using db As New ApplicationDbContext
+                db.Database.ExecuteSqlCommand("UPDATE PrescriptionTypes SET PrintTickets = 0 WHERE PrescriptionTypeID = 1")
+            End Using
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub HelloWorldAndTheReferenceDataAnswer()
         Dim api = PrescriptionsApiTests.Api()
         Assert.StartsWith("Version:", api.HelloWorld().ResponseText)

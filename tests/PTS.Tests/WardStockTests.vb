@@ -129,7 +129,28 @@ Public Class WardStockTests
         Assert.NotEmpty(c.SupplierSearch("med").Data)
         Dim toAdd = DirectCast(c.AddWardStockDrugsSearch("o", 1).Data, IEnumerable(Of KeyValuePair(Of String, String)))
         Assert.Equal({"D001", "D002"}, toAdd.Select(Function(p) p.Key).OrderBy(Function(k) k).ToArray)
-        Assert.IsType(Of HttpNotFoundResult)(c.LoadTransactions(1))
+    End Sub
+
+    <Fact>
+    Public Sub ATabListsTheTransactionsItsFiltersChoose()
+        Dim id = NewItem().WardStockItemID, c = Controller()
+        Assert.True(Save(c, id, T.ReceiveWardStock, 4, requisition:="TAB1").success)
+        Assert.True(Save(c, id, T.AdministerWardStock, -1, patient:="654321").success)
+        Dim view As UserView
+        Using db As New ApplicationDbContext
+            Dim tab = db.HomepageTabs.Add(New HomepageTab With {.Description = "CD receipts", .TabStyle = HomepageTab.TabStyles.TempCDReport, .HomepageTabFilters = New List(Of HomepageTabFilter) From {
+                New HomepageTabFilter With {.TableToFilter = "WardStockTransactions", .FieldToFilter = "TransactionType", .Values = CInt(T.ReceiveWardStock).ToString, .FilterGroup = 1}}})
+            view = db.UserViews.Add(New UserView With {.PTSUserID = Admin, .HomepageTab = tab})
+            db.SaveChanges()
+        End Using
+        Dim rows = DirectCast(Assert.IsType(Of PartialViewResult)(c.LoadTransactions(view.UserViewID)).Model, List(Of TransactionSearchResult))
+        Assert.Contains(rows, Function(r) r.RequisitionNumber = "TAB1" AndAlso r.NoOfDoses = 4 AndAlso r.WardDescription = "Ward A" AndAlso r.InstigatorName = "Administrator")
+        Assert.All(rows, Sub(r) Assert.Equal(T.ReceiveWardStock, r.Type))
+        Using db As New ApplicationDbContext
+            Assert.Equal(rows.Count, db.GetPrescriptionCountForUserView(view.UserViewID, Admin))
+            db.UserViews.Remove(db.UserViews.Find(view.UserViewID))
+            db.SaveChanges()
+        End Using
     End Sub
 
 End Class

@@ -8,8 +8,13 @@ End If
 ElseIf Not Model.Any Then
     @<p class="text-muted">No prescriptions to show.</p>
 Else
+    Dim headed = Model.Any(Function(x) x.TypeDescription = "*Header1*"), lastGroup = ""
     @<div class="list-group">
         @For Each p In Model
+            If Not headed AndAlso p.GroupHeader <> "" AndAlso p.GroupHeader <> lastGroup Then
+                lastGroup = p.GroupHeader
+                @<div class="list-group-item active"><strong>@p.GroupHeader</strong></div>
+            End If
             @Html.Partial("~/Views/Shared/DisplayTemplates/SimplePrescriptionAPI.vbhtml", p)
         Next
     </div>

@@ -2,7 +2,11 @@
 @* One prescription on a homepage tab; LoadPrescription returns it alone to refresh the row. *@
 @If Model.TypeDescription IsNot Nothing AndAlso Model.TypeDescription.StartsWith("*") Then
     If Model.TypeDescription = "*Header1*" Then
-        @<div class="list-group-item active"><strong>@Model.PatientDescription</strong></div>
+        @<div class="list-group-item active"><strong>@Model.PatientDescription</strong>
+            @If Model.LastActivity.Contains("|") Then
+                @<span class="pull-right">Average wait @Model.LastActivity.Split("|"c).Last</span>
+            End If
+        </div>
     End If
 Else
     @<div class="list-group-item prescription" id="prescription@(Model.PrescriptionId)" data-status="@CInt(Model.Status)" style="border-left: 6px solid #@Model.TypeColour">
