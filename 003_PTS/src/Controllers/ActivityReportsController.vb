@@ -77,28 +77,8 @@ Public Class ActivityReportsController
     End Function
     <HttpPost>
     Function SaveAsTab(Description As String, RefreshSeconds As Integer, ReportList As String) As JsonResult
-        Try
-            Using db As New ApplicationDbContext()
-                ' As SearchAndReports.SaveAsTab: the user's first Activities view gives the filters and sorts.
-                Dim UserView = db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Activities}, -1).FirstOrDefault()
-                Dim t = New HomepageTab With {.Description = Description, .RefreshSeconds = RefreshSeconds, .ReportList = ReportList, .TabStyle = HomepageTab.TabStyles.TempActivityReport,
-                                              .DisplayItemStatsOnGroupHeader = True, .DisplayPrescriptionStatsOnGroupHeader = True, .ShowProgressBar = HomepageTab.ProgressBarTypes.Items, .ShowRelatedBatches = False,
-                                              .HomepageTabFilters = UserView.HomepageTab.HomepageTabFilters.Select(Function(f) New HomepageTabFilter With {.FieldToFilter = f.FieldToFilter, .FilterGroup = f.FilterGroup, .TableToFilter = f.TableToFilter, .Values = f.Values}).ToList,
-                                              .HomepageTabSorts = UserView.HomepageTab.HomepageTabSorts.Select(Function(s) New HomepageTabSort With {.FieldToSort = s.FieldToSort, .IsGrouping = s.IsGrouping, .SortDirection = s.SortDirection, .SortIndex = s.SortIndex, .TableToSort = s.TableToSort}).ToList}
-                db.HomepageTabs.Add(t)
-                db.SaveChanges()
-                Dim userId = User.Identity.GetUserId
-                db.UserViews.Add(New UserView With {.HomepageTabID = t.HomepageTabID, .IsDefault = False, .PTSUserID = userId, .TabIndex = db.UserViews.Where(Function(u) u.PTSUserID = userId).Count() + 1})
-                db.SaveChanges()
-                Return Json(t.HomepageTabID, JsonRequestBehavior.AllowGet)
-            End Using
-        Catch ex As Exception
-            Try
-                Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
-            Catch ex1 As Exception
-            End Try
-            Return Json(-1, JsonRequestBehavior.AllowGet)
-        End Try
+        ' Saved as SearchAndReports saves prescription reports, with this kind of report's tab style.
+        Return New SearchAndReportsController With {.ControllerContext = ControllerContext}.SaveAsTab(Description, RefreshSeconds, ReportList, HomepageTab.TabStyles.TempActivityReport)
     End Function
 
 

@@ -72,7 +72,7 @@ Public Class SearchAndReportsController
         End Using
     End Function
     <HttpPost>
-    Function SaveAsTab(Description As String, RefreshSeconds As Integer, ReportList As String) As JsonResult
+    Function SaveAsTab(Description As String, RefreshSeconds As Integer, ReportList As String, Optional TabStyle As HomepageTab.TabStyles = HomepageTab.TabStyles.ReportCenter) As JsonResult
         Try
             Using db As New ApplicationDbContext()
                 ' Filters and sorts come from the user's first Activities view. With no such view,
@@ -84,7 +84,7 @@ Public Class SearchAndReportsController
                                               .HomepageTabSorts = New List(Of HomepageTabSort), _
                                               .RefreshSeconds = RefreshSeconds, _
                                               .ReportList = ReportList, _
-                                              .TabStyle = HomepageTab.TabStyles.ReportCenter, _
+                                              .TabStyle = TabStyle, _
                                               .DisplayItemStatsOnGroupHeader = True, _
                                               .DisplayPrescriptionStatsOnGroupHeader = True, _
                                               .ShowProgressBar = HomepageTab.ProgressBarTypes.Items, _
