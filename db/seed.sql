@@ -142,10 +142,10 @@ SELECT n.NoteID, r.JobRoleID, IF(r.JobRoleID = 3, 1, 2) FROM Notes n CROSS JOIN 
 INSERT INTO PrescriptionTypeNotes (PrescriptionTypeID, NoteID, SendTrigger) VALUES (1,33,3),(1,34,4);
 
 INSERT INTO HomepageTabs (HomepageTabID, Description, TabStyle, ReportList, RefreshSeconds, DisplayPrescriptionStatsOnGroupHeader, DisplayItemStatsOnGroupHeader, DisplayAverageWaitOnColStatusGroupHeader, ShowProgressBar, ShowRelatedBatches, ShowPrescriptionIds) VALUES
-(1,'Prescriptions',17,NULL,60,1,1,1,1,0,0),
-(2,'Activities',11,NULL,60,0,0,0,0,0,0),
-(3,'Report centre',35,NULL,0,0,0,0,0,0,0);
--- The prescriptions tab lists 50 a page (PrescriptionsFromScanning), grouped by status.
+(1,'Prescriptions',0,NULL,60,1,1,1,1,0,0),
+(2,'Activities',9,NULL,60,0,0,0,0,0,0),
+(3,'Report centre',6,'TurnaroundTimes,ItemsDispensed',0,0,0,0,0,0,0);
+-- Styles: 0 Standard (the prescriptions list, grouped by status), 9 activity (its events), 6 Report (its reports' images).
 INSERT INTO HomepageTabSorts (HomepageTabID, TableToSort, FieldToSort, SortIndex, SortDirection, IsGrouping) VALUES (1,'Prescriptions','Status',1,'ASC',1);
 
 -- Users: the administrator and one template user per job role.

@@ -88,33 +88,6 @@ Public Class HomepageTab
         <Display(Name:="TabStylesMobileApp", ResourceType:=GetType(My.Resources.DisplayResources))> MobileApp = 8
         <Display(Name:="TabStylesActivityReport", ResourceType:=GetType(My.Resources.DisplayResources))> TempActivityReport = 9 'temp location for develpment
         <Display(Name:="TabStylesCDReport", ResourceType:=GetType(My.Resources.DisplayResources))> TempCDReport = 10 'temp location for develpment
-        pStyleEventsList
-        TabView
-        BatchTable
-        NodeLoading
-        Batches
-        RegimenGroups
-        PrescriptionsFromScanning
-        ElectronicPrescriptionsFromScanning
-        AucklandMetro
-        NonAalerts
-        NonAalertsStaffAllocate
-        MyPrescriptions
-        MyTasks
-        Messages
-        Announcements
-        Search
-        GroupReport
-        SearchActivity
-        Prescriptions
-        PrescriptionsAndUpdate
-        Reports
-        SearchAndReports
-        SearchAndReportsAndUpdate
-        MultipleReports
-        Activities
-        ReportCenter
-        NURSE
     End Enum
 
     ''' <summary>

@@ -39,7 +39,7 @@ Partial Public Class EventsController
                 'get the homepage tab
                 Dim tabType = db.GetHomepageTab(HomepageTabID).TabStyle
                 Select Case tabType
-                    Case TabStyles.pStyleEventsList
+                    Case TabStyles.TempActivityReport
                         Return db.GetEventsForHomepageTab(HomepageTabID, userId)
                     Case Else
                         Return Nothing

@@ -233,7 +233,7 @@ Partial Public Class HomeController
             Using db As New ApplicationDbContext
                 tab = db.GetUserView(User.Identity.GetUserId(), userViewID)
                 Dim prescriptionIds As List(Of Integer) = New List(Of Integer)
-                prescription = p.GetPrescriptions(userViewID, User.Identity.GetUserId(), page, forceUpdate, If(tab.HomepageTab.TabStyle = HomepageTab.TabStyles.TabView, prescriptionIds, Nothing))
+                prescription = p.GetPrescriptions(userViewID, User.Identity.GetUserId(), page, forceUpdate, If(tab.HomepageTab.TabStyle = HomepageTab.TabStyles.DispensaryDisplay, prescriptionIds, Nothing))
                 If Not IsNothing(prescriptionIds) AndAlso prescriptionIds.Count > 0 Then ViewBag.prescriptionIds = String.Join(",", prescriptionIds)
                 ViewBag.HomePageTab = tab.HomepageTab
                 ViewBag.TabStyle = tab.HomepageTab.TabStyle
@@ -248,19 +248,19 @@ Partial Public Class HomeController
                     ViewBag.showGroupCheckboxes = False
                 End If
 
-                If (tab.HomepageTab.TabStyle = HomepageTab.TabStyles.BatchTable) Then
+                If (tab.HomepageTab.TabStyle = HomepageTab.TabStyles.DeliveryDisplay) Then
                     ViewBag.showGroupCheckboxes = False
                 End If
 
                 If Not IsNothing(prescription) Then
-                    If tab.HomepageTab.TabStyle = HomepageTab.TabStyles.BatchTable Then
+                    If tab.HomepageTab.TabStyle = HomepageTab.TabStyles.DeliveryDisplay Then
                         ViewBag.printerlist = db.GetPrintersForUser(User.Identity.GetUserId(), -1, -1)
 
                     End If
                     ViewBag.page = page
                     ViewBag.pagecount = Math.Ceiling(db.GetPrescriptionCountForUserView(tab.UserViewID, User.Identity.GetUserId(), False) / 50)
                     Return PartialView(tab.HomepageTab.TabStyle.ToString, prescription)
-                ElseIf tab.HomepageTab.TabStyle = HomepageTab.TabStyles.NodeLoading Then
+                ElseIf tab.HomepageTab.TabStyle = HomepageTab.TabStyles.OnScreenScanner Then
                     Return PartialView(tab.HomepageTab.TabStyle.ToString, prescription)
                 Else
                     Return HttpNotFound()

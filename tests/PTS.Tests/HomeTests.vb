@@ -266,9 +266,21 @@ Public Class HomeTests
     End Sub
 
     <Fact>
+    Public Sub ANewTabGivenToAUserListsThePrescriptionsOfTheUsersDefaultDispensary()
+        Dim id = NewPrescription()
+        Dim tabId As Integer = DirectCast(Admin2Tests.Make(New PTS.Controllers.HomepageTabsController).AddHomepageTab(""), JsonResult).Data.homepageTabId
+        Dim user As PTSUser = DirectCast(Admin2Tests.Make(New PTS.Controllers.UsersController).Create(2, "1", "1", "Tabs#2026n"), PartialViewResult).Model
+        Admin2Tests.Make(New PTS.Controllers.UsersController).AddUserViewToUser(user.Id, tabId)
+        Dim viewId = New ApplicationDbContext().UserViews.Single(Function(v) v.PTSUserID = user.Id And v.HomepageTabID = tabId).UserViewID
+        Dim listed = Assert.IsType(Of PartialViewResult)(Home(user.Id).LoadPrescriptions(viewId, Nothing))
+        Assert.Equal("Standard", listed.ViewName)
+        Assert.Contains(DirectCast(listed.Model, IEnumerable(Of SimplePrescriptionAPI)), Function(p) p.PrescriptionId = id)
+    End Sub
+
+    <Fact>
     Public Sub TabFiltersGroupsSortsAndPagesChooseTheRows()
         Dim a = NewPrescription(), b = NewPrescription(Prescription.PrescriptionStatus.Incomplete, wardId:=2), c = NewPrescription(Prescription.PrescriptionStatus.Complete)
-        Dim view = NewTab(HomepageTab.TabStyles.PrescriptionsFromScanning, {F("Status", "0, 1"), F("CurrentWardId", "2", exclude:=True)},
+        Dim view = NewTab(HomepageTab.TabStyles.MobileApp, {F("Status", "0, 1"), F("CurrentWardId", "2", exclude:=True)},
                           {New HomepageTabSort With {.FieldToSort = "CurrentWardId", .SortIndex = 1, .SortDirection = "DESC", .IsGrouping = True}})
         Dim ids = Function(v As UserView, u As String) Listed(v, u).Select(Function(p) p.PrescriptionId).ToList
         Assert.Contains(a, ids(view, Admin))
@@ -298,7 +310,7 @@ Public Class HomeTests
         Using db As New ApplicationDbContext
             Assert.Equal(a, db.GetPrescriptionsForHomepageTab(view.HomepageTabID, Admin, view.HomepageTab.TabStyle, False, 2, 1).Single.PrescriptionId)
         End Using
-        Dim nurseView = NewTab(HomepageTab.TabStyles.PrescriptionsFromScanning, {F("PrescriptionId", $"{a},{b},{c}")}, userId:=Nurse())
+        Dim nurseView = NewTab(HomepageTab.TabStyles.MobileApp, {F("PrescriptionId", $"{a},{b},{c}")}, userId:=Nurse())
         Assert.Equal({a, c}, Listed(nurseView, nurseView.PTSUserID).Select(Function(p) p.PrescriptionId).OrderBy(Function(i) i).ToArray)
         RemoveTabs()
     End Sub
@@ -316,7 +328,7 @@ Public Class HomeTests
             db.Configuration.ValidateOnSaveEnabled = False
             db.SaveChanges()
         End Using
-        Dim view = NewTab(HomepageTab.TabStyles.NonAalerts, {F("PrescriptionId", $"{quick},{slow},{delivery}")},
+        Dim view = NewTab(HomepageTab.TabStyles.DispensaryDisplay, {F("PrescriptionId", $"{quick},{slow},{delivery}")},
                           {New HomepageTabSort With {.FieldToSort = "Status", .SortIndex = 1, .SortDirection = "ASC", .IsGrouping = True}})
         Dim header = Listed(view).First(Function(p) p.TypeDescription = "*Header1*" AndAlso p.PatientDescription = "Complete")
         Assert.EndsWith("|00:20:00", header.LastActivity)

@@ -123,7 +123,7 @@ Public Class ReportsTests
         Dim id = CInt(DatabaseFixture.Prepare(New SearchAndReportsController()).SaveAsTab("ReportsTests tab", 90, "TurnaroundTimes,ItemsDispensed").Data)
         Using db As New ApplicationDbContext
             Dim t = db.GetHomepageTab(id), source = db.GetHomepageTab(3)
-            Assert.Equal({HomepageTab.TabStyles.ReportCenter.ToString, "TurnaroundTimes,ItemsDispensed", "90"}, {t.TabStyle.ToString, t.ReportList, t.RefreshSeconds.ToString})
+            Assert.Equal({HomepageTab.TabStyles.TempReport.ToString, "TurnaroundTimes,ItemsDispensed", "90"}, {t.TabStyle.ToString, t.ReportList, t.RefreshSeconds.ToString})
             Assert.Equal(source.HomepageTabFilters.Select(Function(f) f.TableToFilter & f.FieldToFilter & f.Values & f.FilterGroup).OrderBy(Function(s) s), t.HomepageTabFilters.Select(Function(f) f.TableToFilter & f.FieldToFilter & f.Values & f.FilterGroup).OrderBy(Function(s) s))
             Assert.Equal(source.HomepageTabSorts.Select(Function(s) s.TableToSort & s.FieldToSort & s.SortIndex & s.SortDirection), t.HomepageTabSorts.Select(Function(s) s.TableToSort & s.FieldToSort & s.SortIndex & s.SortDirection))
             Dim views = db.UserViews.Where(Function(v) v.PTSUserID = "TEMPLATE2").OrderBy(Function(v) v.TabIndex).ToList
@@ -169,7 +169,7 @@ Public Class ReportsTests
         Dim viewId As Integer
         Using db As New ApplicationDbContext
             db.Configuration.ValidateOnSaveEnabled = False
-            Dim t = db.HomepageTabs.Add(New HomepageTab With {.Description = "ReportsTests home", .TabStyle = HomepageTab.TabStyles.ReportCenter, .ReportList = "TurnaroundTimes,ItemsDispensed"})
+            Dim t = db.HomepageTabs.Add(New HomepageTab With {.Description = "ReportsTests home", .TabStyle = HomepageTab.TabStyles.TempReport, .ReportList = "TurnaroundTimes,ItemsDispensed"})
             db.SaveChanges()
             Dim v = db.UserViews.Add(New UserView With {.HomepageTabID = t.HomepageTabID, .PTSUserID = DatabaseFixture.AdminId, .TabIndex = 9})
             db.SaveChanges()

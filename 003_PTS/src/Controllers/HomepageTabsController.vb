@@ -48,7 +48,7 @@ Public Class HomepageTabsController
                                                     .ShowPrescriptionIds = True,
                                                     .ShowProgressBar = HomepageTab.ProgressBarTypes.ActivityProgress,
                                                     .ShowRelatedBatches = False,
-                                                    .TabStyle = HomepageTab.TabStyles.NURSE}
+                                                    .TabStyle = HomepageTab.TabStyles.Standard}
                 newTab.HomepageTabFilters = New List(Of PTSModels.HomepageTabFilter)
                 ' The new tab is not saved yet, so its key still holds its default. Adding the
                 ' filter to the tab's collection is what links the two on save.

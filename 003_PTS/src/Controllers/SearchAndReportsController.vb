@@ -12,7 +12,7 @@ Public Class SearchAndReportsController
     Function Index() As ActionResult
         Using db As New ApplicationDbContext
             ViewBag.CDLicence = CBool(db.GetAppSetting("CDLICKEY"))
-            Return View(db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Activities}))
+            Return View(db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Report}))
         End Using
     End Function
 
@@ -72,12 +72,12 @@ Public Class SearchAndReportsController
         End Using
     End Function
     <HttpPost>
-    Function SaveAsTab(Description As String, RefreshSeconds As Integer, ReportList As String, Optional TabStyle As HomepageTab.TabStyles = HomepageTab.TabStyles.ReportCenter) As JsonResult
+    Function SaveAsTab(Description As String, RefreshSeconds As Integer, ReportList As String, Optional TabStyle As HomepageTab.TabStyles = HomepageTab.TabStyles.TempReport) As JsonResult
         Try
             Using db As New ApplicationDbContext()
                 ' Filters and sorts come from the user's first Activities view. With no such view,
                 ' UserView is Nothing, the copy below throws, and the call returns -1.
-                Dim UserView = db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Activities}, -1).FirstOrDefault()
+                Dim UserView = db.GetUserViews(User.Identity.GetUserId, {HomepageTab.TabStyles.Report}, -1).FirstOrDefault()
                 ' Create a new HomepageTab Record for the Default activity table
                 Dim t = New HomepageTab With {.Description = Description, _
                                               .HomepageTabFilters = New List(Of HomepageTabFilter), _

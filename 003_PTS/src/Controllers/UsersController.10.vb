@@ -107,7 +107,7 @@ Namespace Controllers
                 ' If no tab has this ID, FirstOrDefault returns the default TabStyle value instead
                 ' of throwing.
                 Dim tabStyle = db.HomepageTabs.Where(Function(f) f.HomepageTabID = tabId).Select(Function(f) f.TabStyle).FirstOrDefault
-                If tabStyle = PTSModels.HomepageTab.TabStyles.Search Or tabStyle = PTSModels.HomepageTab.TabStyles.GroupReport Or tabStyle = PTSModels.HomepageTab.TabStyles.SearchActivity Then
+                If tabStyle = PTSModels.HomepageTab.TabStyles.TempReport Or tabStyle = PTSModels.HomepageTab.TabStyles.TempCDReport Or tabStyle = PTSModels.HomepageTab.TabStyles.TempActivityReport Then
                     ViewBag.isSearchAndReports = True
                 Else
                     ViewBag.isSearchAndReports = False

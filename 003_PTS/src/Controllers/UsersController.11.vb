@@ -137,14 +137,14 @@ Partial Public Class UsersController
 
                     db.Entry(homepagetab).State = EntityState.Modified
 
-                    If homepagetab.TabStyle = HomepageTab.TabStyles.PrescriptionsAndUpdate Or homepagetab.TabStyle = HomepageTab.TabStyles.SearchAndReports Or
-                            homepagetab.TabStyle = HomepageTab.TabStyles.SearchAndReportsAndUpdate Or homepagetab.TabStyle = HomepageTab.TabStyles.MultipleReports Then
+                    If homepagetab.TabStyle = HomepageTab.TabStyles.MobileApp Or homepagetab.TabStyle = HomepageTab.TabStyles.TempReport Or
+                            homepagetab.TabStyle = HomepageTab.TabStyles.OnScreenScanner Or homepagetab.TabStyle = HomepageTab.TabStyles.Report Then
                         homepagetab.RefreshSeconds = 60000
-                    ElseIf homepagetab.TabStyle = HomepageTab.TabStyles.Prescriptions Or homepagetab.TabStyle = HomepageTab.TabStyles.Reports Or homepagetab.TabStyle = HomepageTab.TabStyles.Search Then
+                    ElseIf homepagetab.TabStyle = HomepageTab.TabStyles.Standard Or homepagetab.TabStyle = HomepageTab.TabStyles.TempCDReport Or homepagetab.TabStyle = HomepageTab.TabStyles.TempActivityReport Then
                         homepagetab.RefreshSeconds = 60
                     End If
 
-                    If homepagetab.TabStyle <> HomepageTab.TabStyles.MultipleReports Then
+                    If homepagetab.TabStyle <> HomepageTab.TabStyles.Report Then
                         homepagetab.ReportList = ""
                     End If
 

@@ -85,9 +85,9 @@ Partial Public Class UsersController
             user = db.GetUserDetails(userId, False)
             ' remove home modules!
             userviews = user.UserViews.Where(Function(h)
-                                                 Return (h.HomepageTab.TabStyle <> HomepageTab.TabStyles.MyTasks And
-                                                h.HomepageTab.TabStyle <> HomepageTab.TabStyles.Messages And
-                                                h.HomepageTab.TabStyle <> HomepageTab.TabStyles.Announcements)
+                                                 Return (h.HomepageTab.TabStyle <> HomepageTab.TabStyles.TempActivityReport And
+                                                h.HomepageTab.TabStyle <> HomepageTab.TabStyles.TempCDReport And
+                                                h.HomepageTab.TabStyle <> HomepageTab.TabStyles.TempReport)
                                              End Function).OrderBy(Function(h) h.HomepageTab.HomepageTabID).ToList()
 
             Return PartialView("UserViewList", userviews)

@@ -29,9 +29,9 @@ Namespace Controllers.API
                     Dim dispensaryStaff As Boolean = db.GetUserClaimValue(db.GetUserDetails(userId), "DISPENSARYSTAFF")
 
                     Select Case userView.HomepageTab.TabStyle
-                        Case HomepageTab.TabStyles.Batches, HomepageTab.TabStyles.RegimenGroups, HomepageTab.TabStyles.PrescriptionsFromScanning
+                        Case HomepageTab.TabStyles.Standard, HomepageTab.TabStyles.DeliveryDisplay, HomepageTab.TabStyles.MobileApp
                             'Note: TabStyles.RegimenGroups are based on Regimens so in this case (like TabStyles.Batches) there is no 'paging' client-side and all records will display on the home screen. This may change in the future but currently only Dispensing on MMR respects the PageSize
-                            Dim prescriptions As List(Of SimplePrescriptionAPI) = db.GetPrescriptionsForHomepageTab(userView.HomepageTabID, userId, userView.HomepageTab.TabStyle, forceUpdate, page, IIf(userView.HomepageTab.TabStyle = HomepageTab.TabStyles.PrescriptionsFromScanning, 50, 1000))
+                            Dim prescriptions As List(Of SimplePrescriptionAPI) = db.GetPrescriptionsForHomepageTab(userView.HomepageTabID, userId, userView.HomepageTab.TabStyle, forceUpdate, page, IIf(userView.HomepageTab.TabStyle = HomepageTab.TabStyles.MobileApp, 50, 1000))
 
                             If userView.HomepageTab.ShowRelatedBatches Then
                                 If prescriptions.Where(Function(p) Not IsNothing(p.ParentPrescriptionID)).Count > 0 Then
@@ -72,7 +72,7 @@ Namespace Controllers.API
                             'Update: Now on mobile prescription list screen (as of version 2.3.4 of mobile) there is a Load more button which will load in a view for each page so if we have a pagedlist of select the building layout type of 'Calling Screen' this will always mean that the page index will always be 1 as the results from the ToPagedList extension method extract that page from the set of results that pass through the method.
                             'Because stored procedures now return FULL list of results to the server method the ToPagedList extension method needs to be set to page 1 of the total bulk of results in order to extract ALL results from the original query (rather than the original page 1 of the list only)
 
-                            If userView.HomepageTab.TabStyle = HomepageTab.TabStyles.PrescriptionsFromScanning Then
+                            If userView.HomepageTab.TabStyle = HomepageTab.TabStyles.MobileApp Then
 
                                 Dim pagedResults As IPagedList(Of SimplePrescriptionAPI) = prescriptions.ToPagedList(1, 50)
                                 Return pagedResults
@@ -80,9 +80,9 @@ Namespace Controllers.API
                                 Dim pagedResults As IPagedList(Of SimplePrescriptionAPI) = prescriptions.ToPagedList(1, 1000)
                                 Return pagedResults
                             End If
-                        Case HomepageTab.TabStyles.AucklandMetro
+                        Case HomepageTab.TabStyles.OnScreenScanner
                             Return Nothing
-                        Case HomepageTab.TabStyles.NonAalerts, HomepageTab.TabStyles.NonAalertsStaffAllocate
+                        Case HomepageTab.TabStyles.DispensaryDisplay, HomepageTab.TabStyles.ExternalDisplay
                             Dim nonAALerts As List(Of SimplePrescriptionAPI) = db.GetPrescriptionsForHomepageTab(userView.HomepageTabID, userId, userView.HomepageTab.TabStyle, forceUpdate, 1, 1000)
                             Dim prescriptions As New List(Of SimplePrescriptionAPI)
                             Dim batches As New List(Of SimplePrescriptionAPI)
@@ -145,9 +145,9 @@ Namespace Controllers.API
                             End If
 
                             Return Nothing
-                        Case HomepageTab.TabStyles.MyPrescriptions
+                        Case HomepageTab.TabStyles.TempReport
                             Return db.GetPrescriptionsForHomepageTab(userView.HomepageTabID, userId, userView.HomepageTab.TabStyle, forceUpdate, 1, 50).ToPagedList(1, 1000)
-                        Case HomepageTab.TabStyles.ElectronicPrescriptionsFromScanning
+                        Case HomepageTab.TabStyles.Report
 
                             Dim latestPrescriptions As New List(Of SimplePrescriptionAPI)
                             Dim prescriptions As List(Of SimplePrescriptionAPI) = db.GetPrescriptionsForHomepageTab(userView.HomepageTabID, userId, userView.HomepageTab.TabStyle, forceUpdate, 1, 10000).ToList

@@ -5,8 +5,9 @@
     Dim identity = CType(User.Identity, System.Security.Claims.ClaimsIdentity)
     Dim widgets = {({"SHOWCOMPLETEDCOUNT", "LoadRxCompletedToday"}), ({"SHOWAVGWAITLASTHOUR", "LoadRxAverageWaitsLastHour"}), ({"SHOWAVGWAITTODAY", "LoadRXAverageWaitsToday"}),
                    ({"SHOWACTIVITYRADAR", "LoadRXActivityRadar"}), ({"SHOWRESPONSIBLE", "LoadResponsiblePharmacists"})}
-    Dim kind = Function(v As UserView) If(v.HomepageTab.TabStyle = HomepageTab.TabStyles.pStyleEventsList, "events",
-                                         If({HomepageTab.TabStyles.Report, HomepageTab.TabStyles.TempReport, HomepageTab.TabStyles.ReportCenter, HomepageTab.TabStyles.TempActivityReport, HomepageTab.TabStyles.TempCDReport}.Contains(v.HomepageTab.TabStyle), "reports", "prescriptions"))
+    ' Activity tabs list their events unless saved from the activity reports with their chosen reports.
+    Dim kind = Function(v As UserView) If(v.HomepageTab.TabStyle = HomepageTab.TabStyles.TempActivityReport AndAlso String.IsNullOrEmpty(v.HomepageTab.ReportList), "events",
+                                         If({HomepageTab.TabStyles.Report, HomepageTab.TabStyles.TempReport, HomepageTab.TabStyles.TempActivityReport, HomepageTab.TabStyles.TempCDReport}.Contains(v.HomepageTab.TabStyle), "reports", "prescriptions"))
 End Code
 <div id="homePage" data-user="@User.Identity.GetUserId()" data-barcode="@User.Identity.GetUserName()">
     <div id="statusMessage"></div>
