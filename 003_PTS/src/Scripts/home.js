@@ -34,7 +34,7 @@ pts.home = {
     loadTab: function (link, page) {
         var id = $(link).data('userview'), kind = $(link).data('kind'), body = $('#body' + id);
         $('#header' + id).load('/Home/LoadHeader?userViewID=' + id);
-        var url = { events: '/Home/LoadEvents', reports: '/Home/LoadReports' }[kind] || '/Home/LoadPrescriptions';
+        var url = { events: '/Home/LoadEvents', reports: '/Home/LoadReports', transactions: '/WardStock/LoadTransactions' }[kind] || '/Home/LoadPrescriptions';
         body.load(url + '?' + $.param({ userViewID: id, page: page || 1 }), function (response, status) {
             if (status === 'error') body.html('<p class="text-muted">No prescriptions to show.</p>');
         });

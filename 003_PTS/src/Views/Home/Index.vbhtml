@@ -5,9 +5,9 @@
     Dim identity = CType(User.Identity, System.Security.Claims.ClaimsIdentity)
     Dim widgets = {({"SHOWCOMPLETEDCOUNT", "LoadRxCompletedToday"}), ({"SHOWAVGWAITLASTHOUR", "LoadRxAverageWaitsLastHour"}), ({"SHOWAVGWAITTODAY", "LoadRXAverageWaitsToday"}),
                    ({"SHOWACTIVITYRADAR", "LoadRXActivityRadar"}), ({"SHOWRESPONSIBLE", "LoadResponsiblePharmacists"})}
-    ' Activity tabs list their events unless saved from the activity reports with their chosen reports.
-    Dim kind = Function(v As UserView) If(v.HomepageTab.TabStyle = HomepageTab.TabStyles.TempActivityReport AndAlso String.IsNullOrEmpty(v.HomepageTab.ReportList), "events",
-                                         If({HomepageTab.TabStyles.Report, HomepageTab.TabStyles.TempReport, HomepageTab.TabStyles.TempActivityReport, HomepageTab.TabStyles.TempCDReport}.Contains(v.HomepageTab.TabStyle), "reports", "prescriptions"))
+    ' A report tab holding chosen reports shows their images; without, it lists what its style reads.
+    Dim kind = Function(v As UserView) If(Not String.IsNullOrEmpty(v.HomepageTab.ReportList) AndAlso {HomepageTab.TabStyles.Report, HomepageTab.TabStyles.TempReport, HomepageTab.TabStyles.TempActivityReport, HomepageTab.TabStyles.TempCDReport}.Contains(v.HomepageTab.TabStyle), "reports",
+                                         If(v.HomepageTab.TabStyle = HomepageTab.TabStyles.TempActivityReport, "events", If(v.HomepageTab.TabStyle = HomepageTab.TabStyles.TempCDReport, "transactions", "prescriptions")))
 End Code
 <div id="homePage" data-user="@User.Identity.GetUserId()" data-barcode="@User.Identity.GetUserName()">
     <div id="statusMessage"></div>

@@ -1,6 +1,6 @@
 @ModelType List(Of TransactionSearchResult)
 @If ViewBag.Filters <> "" Then
-    @<p class="text-muted">@ViewBag.Filters</p>
+    @<p class="text-muted">@Html.Raw(ViewBag.Filters)</p>
 End If
 <table class="table table-condensed table-striped">
     <thead><tr><th>Date</th><th>Transaction</th><th>Drug</th><th>Doses</th><th>Ward / dispensary</th><th>Patient</th><th>Requisition</th><th>By</th><th>Witness</th><th>Reason</th></tr></thead>
