@@ -330,11 +330,11 @@ Partial Public Class EventsController
                                 End If
                             Next
                         End If
-                    Case Prescription.PrescriptionStatus.Pending
-                        ' Started notes are sent only for a placeholder (NULL) prescription or
-                        ' when the request supplied notes. A plain move back to Pending from a
+                    Case Prescription.PrescriptionStatus.Incomplete
+                        ' Started notes are sent only for a placeholder (Pending) prescription or
+                        ' when the request supplied notes. A plain move back to Incomplete from a
                         ' later status sends none.
-                        If prescription.Status = Prescription.PrescriptionStatus.NULL Or (Not IsNothing(sendTriggerNotes) AndAlso sendTriggerNotes.Count > 0) Then
+                        If prescription.Status = Prescription.PrescriptionStatus.Pending Or (Not IsNothing(sendTriggerNotes) AndAlso sendTriggerNotes.Count > 0) Then
                             'Send Started notes
                             Dim notes As List(Of Note) = Nothing
                             Dim user As PTSUser = Nothing
@@ -342,7 +342,7 @@ Partial Public Class EventsController
                             user = db.GetUserDetails(userId, False)
                             ' Started and StartedBy are set once only. On that first start,
                             ' the prescription type decides whether the target time is
-                            ' recalculated. On any later move to Pending,
+                            ' recalculated. On any later move to Incomplete,
                             ' RecalculateTargetCompletionTime keeps its default of True.
                             If IsNothing(prescription.Started) Then
                                 prescription.Started = statusDate
@@ -372,7 +372,7 @@ Partial Public Class EventsController
                                 End If
                             Next
                         End If
-                        ' Moving to Pending clears completion, collection, delivery and bag
+                        ' Moving to Incomplete clears completion, collection, delivery and bag
                         ' data but keeps Started.
                         prescription.Completed = Nothing
                         prescription.Collected = Nothing
@@ -386,29 +386,14 @@ Partial Public Class EventsController
                         prescription.Bagged = Nothing
                         prescription.BaggedBy = Nothing
 
-                        prescription.Status = Prescription.PrescriptionStatus.Pending
+                        prescription.Status = Prescription.PrescriptionStatus.Incomplete
                         responseText = ""
                         If RecalculateTargetCompletionTime Then
                             calcPrescriptionTargetCompletionTime(prescription, statusDate, SuspendDuration)
                         End If
 
-                    Case Prescription.PrescriptionStatus.Incomplete
-                        ' Started, or restarted: it keeps the first start time and user and is no
-                        ' longer completed, collected or delivered.
-                        If IsNothing(prescription.Started) Then
-                            prescription.Started = statusDate
-                            prescription.StartedBy = userId
-                        End If
-                        prescription.Completed = Nothing
-                        prescription.Collected = Nothing
-                        prescription.Delivered = Nothing
-                        prescription.CompletedBy = Nothing
-                        prescription.CollectedBy = Nothing
-                        prescription.DeliveredBy = Nothing
-                        prescription.Status = Prescription.PrescriptionStatus.Incomplete
-                        responseText = My.Resources.DisplayResources.Started
-                    Case Prescription.PrescriptionStatus.NULL
-                        ' NULL is the placeholder state. It clears Started as well, and it
+                    Case Prescription.PrescriptionStatus.Pending
+                        ' Pending is the placeholder state. It clears Started as well, and it
                         ' does not recalculate the target completion time.
                         prescription.Started = Nothing
                         prescription.Completed = Nothing
@@ -424,7 +409,7 @@ Partial Public Class EventsController
                         prescription.Bagged = Nothing
                         prescription.BaggedBy = Nothing
 
-                        prescription.Status = Prescription.PrescriptionStatus.NULL
+                        prescription.Status = Prescription.PrescriptionStatus.Pending
                         responseText = My.Resources.DisplayResources.Pending
                 End Select
                 ' The response is built after the switch, so it carries the final status and
@@ -432,7 +417,7 @@ Partial Public Class EventsController
                 ' CurrentWard, so these must be loaded.
                 returnValue = New PTSAPIResponse With {.Prescription = New SimplePrescriptionAPI With {.DispensaryId = prescription.DispensaryId, .DispensaryDescription = prescription.Dispensary.Description, .PrescriptionId = prescription.PrescriptionID, .TypeId = prescription.PrescriptionTypeId, .TypeDescription = prescription.PrescriptionType.Description, .WardId = prescription.CurrentWardId, .WardDescription = prescription.CurrentWard.Description, .TicketNumber = prescription.formattedTicketNumber, .Status = prescription.Status}, .ResponseScannerText = responseText, .ResponseText = responseText, .WasError = False}
                 Select Case prescription.Status
-                    Case Prescription.PrescriptionStatus.NULL, Prescription.PrescriptionStatus.Pending
+                    Case Prescription.PrescriptionStatus.Pending, Prescription.PrescriptionStatus.Incomplete
                         If Not IsNothing(prescription.PrescriptionNotes) Then
                             ' The newest collection-status note, by highest
                             ' PrescriptionNoteID, decides the text. Case Else leaves
@@ -523,7 +508,7 @@ Partial Public Class EventsController
                     ThreadPool.QueueUserWorkItem(Sub() Renrario(renrarioPrescription))
                 End If
 
-                ' Dashboards are notified only when responseText is not empty. Pending, and
+                ' Dashboards are notified only when responseText is not empty. Incomplete, and
                 ' direct requests for WaitingForCollection or WaitingForDelivery, leave it
                 ' empty, so they push no update.
                 If responseText <> "" Then HomepageHub.StatusChanged(returnValue)
@@ -537,9 +522,9 @@ Partial Public Class EventsController
                             LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Collected
                         Case Prescription.PrescriptionStatus.Complete
                             LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Complete
+                        Case Prescription.PrescriptionStatus.Incomplete
+                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Incomplete
                         Case Prescription.PrescriptionStatus.Pending
-                            LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Pending
-                        Case Prescription.PrescriptionStatus.NULL
                             LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Pending
                         Case Else
                             LabelPrintStatusValue = Nothing
@@ -547,7 +532,7 @@ Partial Public Class EventsController
                     If Not IsNothing(LabelPrintStatusValue) Then
                         ' This loop runs at most twice. The first pass prints for the
                         ' requested status. A second pass happens only when the prescription
-                        ' ended up Pending, its type prints at placeholder, and no label has
+                        ' ended up Incomplete, its type prints at Pending, and no label has
                         ' been printed yet. Any pass that gets as far as a print attempt
                         ' leaves the loop through an Exit While, whether or not it printed.
                         While True
@@ -599,8 +584,8 @@ Partial Public Class EventsController
                                                 End Select
                                                 ' LabelPrinted is set before printing, so it stays
                                                 ' set even if PrintLabels throws. Because of this, a
-                                                ' first-pass Pending print also suppresses the
-                                                ' placeholder pass.
+                                                ' first-pass Incomplete print also suppresses the
+                                                ' Pending pass.
                                                 prescription.LabelPrinted = Date.Now
                                                 LabelController.PrintLabels(labelType, prescription.PrescriptionID, String.Join(",", labelIds), printerId, prescription.Dispensary.UseQRCodes)
                                             End If
@@ -614,7 +599,7 @@ Partial Public Class EventsController
                             End If
 
                             'Check if repeat labels needs to be printed
-                            If prescription.Status = Prescription.PrescriptionStatus.Pending And prescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) AndAlso IsNothing(prescription.LabelPrinted) Then
+                            If prescription.Status = Prescription.PrescriptionStatus.Incomplete And prescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) AndAlso IsNothing(prescription.LabelPrinted) Then
                                 LabelPrintStatusValue = PrescriptionType.LabelPrintStatus.Pending
                                 'Loop back to the start and print the labels
                             Else
