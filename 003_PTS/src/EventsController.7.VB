@@ -45,7 +45,7 @@ Partial Public Class EventsController
                                  .WasError = True
                              }
 
-                Case Prescription.PrescriptionStatus.Pending
+                Case Prescription.PrescriptionStatus.WaitingForCollection
                     'Yes new activity i.e. start, can be recorded
                     If activity.ActivityID = 1 Then
                         result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = "Event can be recorded", .WasError = False}
@@ -67,7 +67,7 @@ Partial Public Class EventsController
                                  }
                     End If
 
-                Case Prescription.PrescriptionStatus.Incomplete, Prescription.PrescriptionStatus.Incomplete
+                Case Prescription.PrescriptionStatus.Incomplete, Prescription.PrescriptionStatus.Pending
                     'Could if waiting for current activity or if not a waiting activity
                     Dim lastactivity = prescription.Events.OrderBy(Function(e) e.Started).LastOrDefault
                     Dim completedactivities = New List(Of Integer)
@@ -104,7 +104,7 @@ Partial Public Class EventsController
                                 resultsetup = True
                             End If
                         ElseIf CheckGoalActivitySequencestep = CurrentActivitySequencestep Then
-                            If prescription.Status = Prescription.PrescriptionStatus.Incomplete Then
+                            If prescription.Status = Prescription.PrescriptionStatus.Pending Then
                                 resultsetup = True
                             Else
                                 'if we are delayed i.e. waiting -only allowed to stay on the same one if the activity is optional
