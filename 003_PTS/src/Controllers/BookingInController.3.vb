@@ -239,7 +239,7 @@ Namespace Controllers
                             If BookingInViewModel.StartType = 1 Then
                                 .Started = BookingInViewModel.StartedDateTime
                                 .StartedBy = BookingInViewModel.UserId
-                                .Status = Prescription.PrescriptionStatus.Pending
+                                .Status = Prescription.PrescriptionStatus.Incomplete
                                 allnew = True
                             Else
                                 .Status = Prescription.PrescriptionStatus.Pending
@@ -343,7 +343,7 @@ Namespace Controllers
                         If BookingInViewModel.StartType = 1 Then
                             .Started = BookingInViewModel.StartedDateTime
                             .StartedBy = BookingInViewModel.UserId
-                            .Status = Prescription.PrescriptionStatus.Pending
+                            .Status = Prescription.PrescriptionStatus.Incomplete
                             allnew = True
                         Else
                             .Status = Prescription.PrescriptionStatus.Pending
@@ -689,7 +689,7 @@ Namespace Controllers
                                         End Try
 
 
-                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.Pending
+                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.Incomplete
                                         If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
                                             hasNotes = PrescriptionType.LabelPrintStatus.Pending
                                         End If
@@ -707,7 +707,7 @@ Namespace Controllers
                                         End If
 
                                         '## Now check if the presc is open and print out open labels too ##
-                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
+                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Incomplete And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
                                             labels.Add(result.Prescription.PrescriptionId)
                                             cands.Add(IIf(result.Prescription.TicketNumber <> "", True, False))
                                             chtns.Add(IIf(result.Prescription.Notes.Count > 1 OrElse result.Prescription.Notes.Where(Function(n) n.Text.Contains("[IDQR]")).Count > 0, True, False))
@@ -748,7 +748,7 @@ Namespace Controllers
                                         End Try
 
 
-                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.Pending
+                                        Dim hasNotes As PrescriptionType.LabelPrintStatus = PrescriptionType.LabelPrintStatus.Incomplete
                                         If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending Then
                                             hasNotes = PrescriptionType.LabelPrintStatus.Pending
                                         End If
@@ -765,7 +765,7 @@ Namespace Controllers
                                         End If
 
                                         '## Now check if the presc is open and print out open labels too ##
-                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Pending And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
+                                        If result.Prescription.Status = PTSModels.Prescription.PrescriptionStatus.Incomplete And pt.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.Pending) Then
                                             labels.Add(result.Prescription.PrescriptionId)
                                             cands.Add(IIf(result.Prescription.TicketNumber <> "", True, False))
                                             chtns.Add(IIf(result.Prescription.Notes.Count > 1 OrElse result.Prescription.Notes.Where(Function(n) n.Text.Contains("[IDQR]")).Count > 0, True, False))
@@ -964,8 +964,8 @@ StupidModelStateErrorDance:
                 '#### Populate notes object ####
                 If BookingInViewModel.StartType = 1 Then
                     '## Only add notes if we are in requested mode and not pending
-                    ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Cancellation, Prescription.PrescriptionStatus.Pending, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
-                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Pending, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
+                    ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Incomplete, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
+                    ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Incomplete, userDetails.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Details)
                 End If
 
                 ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(userDetails.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, temp), "PrescriptionTypeID", "Description", BookingInViewModel.PrescriptionTypeId)
