@@ -281,16 +281,16 @@ Partial Public Class BookingInController
         End If
 
         'Get system notes allowed on New Order page
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.System, Prescription.PrescriptionStatus.Pending, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
 
         ' A Send start replaces the NotStarted system notes with InProgress ones and adds the
         ' cancel-type notes as the suspend list.
         If BookingInViewModel.StartType = BookingInViewModel.StartTypes.BookinAndStart Then
 
             'Get suspend notes list
-            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.System, Prescription.PrescriptionStatus.Incomplete, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+            ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Incomplete, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
 
-            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Cancellation, Prescription.PrescriptionStatus.Incomplete, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
+            ViewBag.Suspendlist = db.GetNotesByType(Note.NoteTypes.Suspension, Prescription.PrescriptionStatus.Incomplete, CurrentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.Bookin)
 
         End If
 
