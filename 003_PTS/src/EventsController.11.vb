@@ -40,7 +40,7 @@ Partial Public Class EventsController
             If Not IsNothing(oldPrescription) Then
                 ' Prescriptions in any of these end states cannot be split. The status number is
                 ' appended to the text.
-                If oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Complete Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.WaitingForDelivery Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Then
+                If oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Complete Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.WaitingForDelivery Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.WaitingForCollection Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Cancelled Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Collected Or oldPrescription.Status = PTSModels.Prescription.PrescriptionStatus.Delivered Then
                     Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.InvalidPrescriptionScanner & "|" & CStr(oldPrescription.Status), .ResponseText = DisplayResources.InvalidPrescription & " - " & oldPrescription.Status, .WasError = True}
                 ElseIf Not IsNothing(oldPrescription.BagId) Then
                     ' A prescription that is already in a bag cannot be split.
