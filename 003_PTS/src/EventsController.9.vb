@@ -61,7 +61,7 @@ Partial Public Class EventsController
 
                 Else
                     'get list of prescriptions
-                    ps = _context.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.Incomplete, theUser.Id)
+                    ps = _context.GetPrescriptionsOfStatusForWardOrWardGroup(id, targetType, Prescription.PrescriptionStatus.WaitingForDelivery, theUser.Id)
                 End If
 
             End If
@@ -316,7 +316,7 @@ Partial Public Class EventsController
                             statusHasChanged = True
                         End If
                     Case Prescription.PrescriptionStatus.Delivered
-                        If thePrescription.Status <> Prescription.PrescriptionStatus.Incomplete Then
+                        If thePrescription.Status <> Prescription.PrescriptionStatus.WaitingForDelivery Then
                             If thePrescription.Status = Prescription.PrescriptionStatus.WaitingForCollection And BypassRequiredNotes = True Then
                                 statusHasChanged = False
                             Else

@@ -231,13 +231,15 @@ Public Class EventsApiTests
     End Sub
 
     <Fact>
-    Public Sub WardStatusChangeCompletesTheStartedPrescriptionsOfTheWard()
-        Dim started = NewId(True)
-        Dim booked = NewId()
-        Dim response = New EventsController().ChangeWardOrWardGroupPrescriptionsStatus(1, EventsController.TargetTypes.Ward, Status.Complete, "admin", Date.Now, Nothing, True)
+    Public Sub WardDeliveryDeliversThePrescriptionsTheUserTookForDelivery()
+        Dim taken = NewId(True), started = NewId(True)
+        Using db As New ApplicationDbContext
+            db.Database.ExecuteSqlCommand("UPDATE Prescriptions SET Status = @p0, CollectedBy = @p1 WHERE PrescriptionID = @p2", CInt(Status.WaitingForDelivery), DatabaseFixture.AdminId, taken)
+        End Using
+        Dim response = New EventsController().ChangeWardOrWardGroupPrescriptionsStatus(1, EventsController.TargetTypes.Ward, Status.Delivered, "admin", Date.Now, Nothing, True)
         Assert.False(response.WasError)
-        Assert.Equal(Status.WaitingForCollection, Stored(started).Status)
-        Assert.Equal(Status.Pending, Stored(booked).Status)
+        Assert.Equal(Status.Delivered, Stored(taken).Status)
+        Assert.Equal(Status.Incomplete, Stored(started).Status)
     End Sub
 
     <Fact>
