@@ -70,7 +70,7 @@ Partial Public Class EventsController
                                                                                         .PrescriptionID = prescription.PrescriptionID,
                                                                                         .TypeOfChange = PrescriptionChangeAudit.ChangeTypes.Amendment,
                                                                                         .UserID = userDetails.Id})
-                    If prescription.Status = Prescription.PrescriptionStatus.Complete Or prescription.Status = Prescription.PrescriptionStatus.Cancelled Or prescription.Status = Prescription.PrescriptionStatus.WaitingForDelivery Then
+                    If prescription.Status = Prescription.PrescriptionStatus.WaitingForCollection Or prescription.Status = Prescription.PrescriptionStatus.Cancelled Or prescription.Status = Prescription.PrescriptionStatus.WaitingForDelivery Then
                         ChangePrescriptionStatus(prescription, Prescription.PrescriptionStatus.Pending, recordedEvent.dateRecorded.Value, userDetails.Id, 0, Nothing, False, False, False)
                     End If
                     db.SaveChanges()
@@ -272,7 +272,7 @@ Partial Public Class EventsController
                                         db.Entry(ev).State = Entity.EntityState.Modified
                                     End If
                                 Next
-                                ChangePrescriptionStatus(prescription, Prescription.PrescriptionStatus.WaitingForDelivery,
+                                ChangePrescriptionStatus(prescription, Prescription.PrescriptionStatus.Complete,
                         recordedEvent.dateRecorded.Value, user.Id, 0, Nothing, False, False, False)
                             End If
                         End If
