@@ -25,7 +25,7 @@ Partial Public Class EventsController
             If recordedEvent.targetType = PTSModels.TargetTypes.Prescription Then
                 If ChangeResponse.WasError Then
                     If CreateNote = True Then
-                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSBAGOK)
+                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDISPENSARYERROR)
                         ' On error the response text is stored as it is, under the EchoBagPatient
                         ' system note.
                         NoteList.Add(New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText, .targetId = recordedEvent.targetId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
@@ -42,7 +42,7 @@ Partial Public Class EventsController
                 Dim subList As List(Of PTSModels.Prescription) = db.GetPrescriptionsInBag(recordedEvent.targetId, True)
                 If ChangeResponse.WasError Then
                     If CreateNote = True Then
-                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSBAGOK)
+                        aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDISPENSARYERROR)
                         For Each pres As Prescription In subList
                             NoteList.Add(New PTSModels.PTSAPINote With {.dateRecorded = recordedEvent.dateRecorded, .NoteId = aNoteToPost.NoteID, .Text = ChangeResponse.ResponseText, .targetId = pres.PrescriptionId, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = recordedEvent.userBarcode})
                         Next
@@ -303,13 +303,13 @@ Partial Public Class EventsController
                 ' Only the Dispensary status uses the shorter template. Every other status also
                 ' fills {2}, which is the WardIfMissing text with the user's dispensary or ward
                 ' list in place of its own {0}.
-                If status = Prescription.PrescriptionStatus.Pending Then
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDWARDERROR)
+                If status = Prescription.PrescriptionStatus.Collected Then
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCOLLECTIONERROR)
                     ' The user name is recorded in the barcode field, because this path has no
                     ' scanned barcode.
                     noteToPost = New PTSModels.PTSAPINote With {.dateRecorded = Date.Now(), .NoteId = aNoteToPost.NoteID, .Text = aNoteToPost.AbbreviatedText.Replace("{0}", usr.Name).Replace("{1}", Prescription.CurrentWard.Description), .targetId = Prescription.PrescriptionID, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = usr.UserName}
                 Else
-                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSCHANGEDWARDERROR)
+                    aNoteToPost = db.GetSystemNote(PTSModels.ApplicationDbContext.SystemNotes.SYSDELIVERYERROR)
                     noteToPost = New PTSModels.PTSAPINote With {.dateRecorded = Date.Now(), .NoteId = aNoteToPost.NoteID, .Text = aNoteToPost.AbbreviatedText.Replace("{0}", usr.Name).Replace("{1}", Prescription.CurrentWard.Description).Replace("{2}", My.Resources.DisplayResources.WardIfMissing.Replace("{0}", usr.DispOrWardList)), .targetId = Prescription.PrescriptionID, .targetType = PTSModels.TargetTypes.Prescription, .userBarcode = usr.UserName}
                 End If
 
