@@ -374,7 +374,7 @@ Namespace Controllers.API
 
                                         ElseIf dRecorded > p.Completed Then
                                             If Not IsNothing(p.Completed) Then
-                                                p.Status = Prescription.PrescriptionStatus.WaitingForCollection
+                                                p.Status = Prescription.PrescriptionStatus.Complete
                                             End If
                                             If Not IsNothing(p.Collected) Then
                                                 p.Status = Prescription.PrescriptionStatus.Collected
@@ -437,7 +437,7 @@ Namespace Controllers.API
                                                         p.Status = Prescription.PrescriptionStatus.Pending
                                                     End If
                                                     If Not IsNothing(p.Completed) Then
-                                                        p.Status = Prescription.PrescriptionStatus.WaitingForCollection
+                                                        p.Status = Prescription.PrescriptionStatus.Complete
                                                     End If
                                                     If Not IsNothing(p.Collected) Then
                                                         p.Status = Prescription.PrescriptionStatus.Collected
@@ -453,7 +453,7 @@ Namespace Controllers.API
                                                     p.Status = Prescription.PrescriptionStatus.Pending
                                                 End If
                                                 If Not IsNothing(p.Completed) Then
-                                                    p.Status = Prescription.PrescriptionStatus.WaitingForCollection
+                                                    p.Status = Prescription.PrescriptionStatus.Complete
                                                 End If
                                                 If Not IsNothing(p.Collected) Then
                                                     p.Status = Prescription.PrescriptionStatus.Collected
@@ -469,7 +469,7 @@ Namespace Controllers.API
                                                 p.Status = Prescription.PrescriptionStatus.Pending
                                             End If
                                             If Not IsNothing(p.Completed) Then
-                                                p.Status = Prescription.PrescriptionStatus.WaitingForCollection
+                                                p.Status = Prescription.PrescriptionStatus.Complete
                                             End If
                                             If Not IsNothing(p.Collected) Then
                                                 p.Status = Prescription.PrescriptionStatus.Collected
