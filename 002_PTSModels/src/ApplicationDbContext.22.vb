@@ -25,7 +25,7 @@ Partial Public Class ApplicationDbContext
                                                 .DetailText = a.PTSUser.Name,
                                                 .Started = a.Started,
                                                 .Ended = a.Ended,
-                                                .TimelineEventType = TimelineEvent.TimelineEventTypes.Activity,
+                                                .TimelineEventType = TimelineEvent.TimelineEventTypes.WaitingForActivity,
                                                 .RelatedObjectId = a.EventID}).ToList
         ' Events keep their own DateCompleted as Ended, so the suspension pass below never changes
         ' them.
