@@ -120,7 +120,7 @@ Partial Public Class HomeController
                         If Not IsNothing(batchList) AndAlso batchList.Count > 0 Then
 
                             For Each b As Prescription In batchList
-                                If b.Status = Prescription.PrescriptionStatus.Collected Or b.Status = Prescription.PrescriptionStatus.WaitingForCollection Or b.Status = Prescription.PrescriptionStatus.WaitingForCollection Or b.Status = Prescription.PrescriptionStatus.WaitingForCollection Then
+                                If b.Status = Prescription.PrescriptionStatus.Incomplete Or b.Status = Prescription.PrescriptionStatus.Pending Or b.Status = Prescription.PrescriptionStatus.Suspended Or b.Status = Prescription.PrescriptionStatus.WaitingForCollection Then
                                     If b.CurrentWardId <> prescription.CurrentWardId Then b.CurrentWardId = prescription.CurrentWardId
                                 End If
                                 For Each pat As Patient In b.Patients
