@@ -138,7 +138,7 @@ Partial Public Class HomeController
                 Select Case sendTrigger
                     Case PrescriptionTypeNote.SendTriggers.AnyBulkAction
                         Select Case currentPrescription.Status
-                            Case Prescription.PrescriptionStatus.Incomplete, Prescription.PrescriptionStatus.Pending
+                            Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Pending
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.WhenOnHold))
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start))
                             Case Prescription.PrescriptionStatus.Suspended
@@ -190,7 +190,7 @@ Partial Public Class HomeController
                                                     })
             For Each prescriptionId In prescriptionIds
                 Try
-                    If status = Prescription.PrescriptionStatus.Pending Then
+                    If status = Prescription.PrescriptionStatus.Incomplete Then
                         Dim apies = New PTSAPIEvent With {.activityId = 1, .dateRecorded = statusDate, .quantity = 1, .targetId = prescriptionId, .targetType = TargetTypes.Prescription, .userBarcode = User.Identity.GetUserName()}
                         eventAPI.RecordEvent(apies)
                         eventAPI.ChangePrescriptionStatus(prescriptionId, status, userId, statusDate, sendTriggerNotes, False, False, True, False, 0)
