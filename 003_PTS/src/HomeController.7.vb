@@ -322,9 +322,9 @@ Partial Public Class HomeController
             Dim returnPrescription As PTSAPIResponse = resp
             With prescription
                 Select Case .Status
-                    Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Complete
+                    Case Prescription.PrescriptionStatus.Pending, Prescription.PrescriptionStatus.Incomplete
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
+                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Collection).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
                             If Not IsNothing(PatientFlagNote) Then
                                 Select Case PatientFlagNote.FlagPatient
                                     Case Note.PatientFlagTypes.None
@@ -343,9 +343,9 @@ Partial Public Class HomeController
                         Else
                             returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
                         End If
-                    Case Prescription.PrescriptionStatus.WaitingForCollection, Prescription.PrescriptionStatus.Incomplete
+                    Case Prescription.PrescriptionStatus.Suspended, Prescription.PrescriptionStatus.Cancelled
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other Or pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Collection Or pn.Note.NoteType = Note.NoteTypes.Delivery).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
+                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Collection Or pn.Note.NoteType = Note.NoteTypes.Suspension Or pn.Note.NoteType = Note.NoteTypes.Cancellation Or pn.Note.NoteType = Note.NoteTypes.Delivery).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
                             If Not IsNothing(PatientFlagNote) Then
                                 Select Case PatientFlagNote.FlagPatient
                                     Case Note.PatientFlagTypes.None
@@ -364,9 +364,9 @@ Partial Public Class HomeController
                         Else
                             returnPrescription.Prescription.CollectionStatusText = prescription.Dispensary.CollectionStatusIncomplete
                         End If
-                    Case Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Suspended, Prescription.PrescriptionStatus.Pending, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.WaitingForDelivery
+                    Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Delivered, Prescription.PrescriptionStatus.WaitingForCollection, Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.WaitingForDelivery
                         If Not IsNothing(prescription.PrescriptionNotes) Then
-                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Other).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
+                            Dim PatientFlagNote = prescription.PrescriptionNotes.Where(Function(pn) pn.Note.NoteType = Note.NoteTypes.Collection).OrderByDescending(Function(a) a.PrescriptionNoteID).FirstOrDefault()
                             If Not IsNothing(PatientFlagNote) Then
                                 Select Case PatientFlagNote.FlagPatient
                                     Case Note.PatientFlagTypes.None
