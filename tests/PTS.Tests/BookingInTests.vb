@@ -172,6 +172,66 @@ Public Class BookingInTests
         End Try
     End Sub
 
+    ''' <summary>Type 1 printing one label at the given status (Nothing: none), and a new patient of its own for each booking.</summary>
+    Private Shared Function PrintingAt(status As PrescriptionType.LabelPrintStatus?) As PatientViewModel
+        Using db As New ApplicationDbContext
+            db.PrescriptionTypes.Find(1).PrintLabels = If(status.HasValue, 1, 0)
+            db.PrescriptionTypes.Find(1).PrintLabelStatus = status
+            db.SaveChanges()
+        End Using
+        Return New PatientViewModel With {.LocalID = "L" & Guid.NewGuid.ToString("N").Substring(0, 8), .Forename = "Lena", .FamilyName = "Label",
+            .Drugs = New List(Of PatientDrugViewModel) From {New PatientDrugViewModel With {.DrugID = "1001", .NoOfDoses = 1, .NoOfDosesDispensed = 1}}}
+    End Function
+
+    ''' <summary>The labels are sent to the label printer (LabelPrinted is set as they go); drawing them needs the web host's views.</summary>
+    <Fact>
+    Public Sub AStartedBookingPrintsTheLabelsOfATypePrintingWhenStarted()
+        Dim p = PrintingAt(PrescriptionType.LabelPrintStatus.Incomplete)
+        Try
+            Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(Form(1, p)))
+            Using db As New ApplicationDbContext
+                Dim saved = db.Prescriptions.Single(Function(x) x.Patients.Any(Function(a) a.LocalID = p.LocalID))
+                Assert.Equal(Prescription.PrescriptionStatus.Incomplete, saved.Status)
+                Assert.NotNull(saved.LabelPrinted)
+            End Using
+        Finally
+            PrintingAt(Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub APendingBookingAsksTheBrowserForEachLabelOnce()
+        Dim f = Form(1, PrintingAt(PrescriptionType.LabelPrintStatus.Pending))
+        f.StartType = BookingInViewModel.StartTypes.Bookin
+        f.PrinterId = 1
+        Try
+            Dim printing = CStr(Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(f)).RouteValues("printingPrescriptionId"))
+            Assert.Matches("^[0-9]+$", printing)
+        Finally
+            PrintingAt(Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChangingTheTypeOffersTheNoteListsOfOpeningThePage()
+        Dim ids = Function(list As Object) CType(list, List(Of Note)).Select(Function(n) n.NoteID)
+        Using db As New ApplicationDbContext
+            db.PrescriptionTypes.Find(1).EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.Always
+            db.SaveChanges()
+        End Using
+        Try
+            Dim opened = Assert.IsType(Of PartialViewResult)(BookingIn().Index()), changed = Assert.IsType(Of PartialViewResult)(BookingIn().PrescriptionTypeChanged(Form(1)))
+            Assert.NotEmpty(ids(opened.ViewBag.Suspendlist))
+            Assert.Equal(ids(opened.ViewBag.NotesList), ids(changed.ViewBag.NotesList))
+            Assert.Equal(ids(opened.ViewBag.Suspendlist), ids(changed.ViewBag.Suspendlist))
+        Finally
+            Using db As New ApplicationDbContext
+                db.PrescriptionTypes.Find(1).EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
+                db.SaveChanges()
+            End Using
+        End Try
+    End Sub
+
     Private Class Upload
         Inherits HttpPostedFileBase
         Private ReadOnly data As Byte()

@@ -261,6 +261,21 @@ Public Class EventsApiTests
     End Sub
 
     <Fact>
+    Public Sub DispensedCountIsRefusedForACancelledPrescriptionAndChangedForAPendingOne()
+        Dim pending = NewId(), cancelled = NewId()
+        Using db As New ApplicationDbContext
+            db.PatientDrugs.RemoveRange(db.PatientDrugs.Where(Function(d) d.Patient.PrescriptionId = pending Or d.Patient.PrescriptionId = cancelled))
+            db.SaveChanges()
+        End Using
+        Dim events As New EventsController
+        events.RecordCancellation(Scan(cancelled, 0))
+        Dim counts = Function(id As Integer) New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1, .NoOfItems = New List(Of Integer) From {2}}
+        Assert.True(events.ChangeNoOfItemsDispensed(counts(cancelled)).WasError)
+        Assert.False(events.ChangeNoOfItemsDispensed(counts(pending)).WasError)
+        Assert.Equal(2, Stored(pending).Patients.Single.NoOfItemsDispensed)
+    End Sub
+
+    <Fact>
     Public Sub ToFollowByDrugMovesTheTickedDrugToANewPrescription()
         Dim id = NewId(True)
         Using db As New ApplicationDbContext
