@@ -231,13 +231,15 @@ Public Class EventsApiTests
     End Sub
 
     <Fact>
-    Public Sub WardStatusChangeCompletesTheStartedPrescriptionsOfTheWard()
-        Dim started = NewId(True)
-        Dim booked = NewId()
-        Dim response = New EventsController().ChangeWardOrWardGroupPrescriptionsStatus(1, EventsController.TargetTypes.Ward, Status.Complete, "admin", Date.Now, Nothing, True)
+    Public Sub WardDeliveryDeliversThePrescriptionsTheUserTookForDelivery()
+        Dim taken = NewId(True), started = NewId(True)
+        Using db As New ApplicationDbContext
+            db.Database.ExecuteSqlCommand("UPDATE Prescriptions SET Status = @p0, CollectedBy = @p1 WHERE PrescriptionID = @p2", CInt(Status.WaitingForDelivery), DatabaseFixture.AdminId, taken)
+        End Using
+        Dim response = New EventsController().ChangeWardOrWardGroupPrescriptionsStatus(1, EventsController.TargetTypes.Ward, Status.Delivered, "admin", Date.Now, Nothing, True)
         Assert.False(response.WasError)
-        Assert.Equal(Status.WaitingForCollection, Stored(started).Status)
-        Assert.Equal(Status.Pending, Stored(booked).Status)
+        Assert.Equal(Status.Delivered, Stored(taken).Status)
+        Assert.Equal(Status.Incomplete, Stored(started).Status)
     End Sub
 
     <Fact>
@@ -256,6 +258,21 @@ Public Class EventsApiTests
         Dim toFollow = events.CreateToFollow(counts(1)).Prescription.PrescriptionId
         Assert.Equal(2, Stored(id).Patients.Single.NoOfItemsDispensed)
         Assert.Equal(1, Stored(toFollow).Patients.Single.NoOfItemsDispensed)
+    End Sub
+
+    <Fact>
+    Public Sub DispensedCountIsRefusedForACancelledPrescriptionAndChangedForAPendingOne()
+        Dim pending = NewId(), cancelled = NewId()
+        Using db As New ApplicationDbContext
+            db.PatientDrugs.RemoveRange(db.PatientDrugs.Where(Function(d) d.Patient.PrescriptionId = pending Or d.Patient.PrescriptionId = cancelled))
+            db.SaveChanges()
+        End Using
+        Dim events As New EventsController
+        events.RecordCancellation(Scan(cancelled, 0))
+        Dim counts = Function(id As Integer) New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1, .NoOfItems = New List(Of Integer) From {2}}
+        Assert.True(events.ChangeNoOfItemsDispensed(counts(cancelled)).WasError)
+        Assert.False(events.ChangeNoOfItemsDispensed(counts(pending)).WasError)
+        Assert.Equal(2, Stored(pending).Patients.Single.NoOfItemsDispensed)
     End Sub
 
     <Fact>
