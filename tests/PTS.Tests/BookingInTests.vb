@@ -147,7 +147,8 @@ Public Class BookingInTests
     End Sub
 
     <Fact>
-    Public Sub EachStartTypeOpensTheFormWithItsOwnStartChoiceWhicheverWayItIsReached()
+    Public Sub EachStartTypeOpensTheFormWithItsOwnStartChoiceWhicheverWayItIsReachedAndChangingTheTypeKeepsTheNoteLists()
+        Dim ids = Function(list As Object) CType(list, List(Of Note)).Select(Function(n) n.NoteID)
         Dim open As Boolean
         Using db As New ApplicationDbContext
             open = db.Dispensaries.Find(1).IsOpen
@@ -160,9 +161,16 @@ Public Class BookingInTests
                     db.PrescriptionTypes.Find(1).EPrescribeStartType = c.Item1
                     db.SaveChanges()
                 End Using
-                For Each view In {BookingIn().Index(), BookingIn().PrescriptionTypeChanged(Form(1)), BookingIn().DispensaryChanged(Form(1))}
-                    Assert.Equal(c.Item2, CType(Assert.IsType(Of PartialViewResult)(view).Model, BookingInViewModel).StartType)
+                Dim views = {BookingIn().Index(), BookingIn().PrescriptionTypeChanged(Form(1)), BookingIn().DispensaryChanged(Form(1))}.Select(Function(v) Assert.IsType(Of PartialViewResult)(v)).ToList
+                For Each view In views
+                    Assert.Equal(c.Item2, CType(view.Model, BookingInViewModel).StartType)
                 Next
+                ' Changing the type offers the note lists that opening the page does.
+                If c.Item1 = PrescriptionType.EPrescribeStartTypes.Always Then
+                    Assert.NotEmpty(ids(views(0).ViewBag.Suspendlist))
+                    Assert.Equal(ids(views(0).ViewBag.NotesList), ids(views(1).ViewBag.NotesList))
+                    Assert.Equal(ids(views(0).ViewBag.Suspendlist), ids(views(1).ViewBag.Suspendlist))
+                End If
             Next
         Finally
             Using db As New ApplicationDbContext
@@ -209,26 +217,6 @@ Public Class BookingInTests
             Assert.Matches("^[0-9]+$", printing)
         Finally
             PrintingAt(Nothing)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub ChangingTheTypeOffersTheNoteListsOfOpeningThePage()
-        Dim ids = Function(list As Object) CType(list, List(Of Note)).Select(Function(n) n.NoteID)
-        Using db As New ApplicationDbContext
-            db.PrescriptionTypes.Find(1).EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.Always
-            db.SaveChanges()
-        End Using
-        Try
-            Dim opened = Assert.IsType(Of PartialViewResult)(BookingIn().Index()), changed = Assert.IsType(Of PartialViewResult)(BookingIn().PrescriptionTypeChanged(Form(1)))
-            Assert.NotEmpty(ids(opened.ViewBag.Suspendlist))
-            Assert.Equal(ids(opened.ViewBag.NotesList), ids(changed.ViewBag.NotesList))
-            Assert.Equal(ids(opened.ViewBag.Suspendlist), ids(changed.ViewBag.Suspendlist))
-        Finally
-            Using db As New ApplicationDbContext
-                db.PrescriptionTypes.Find(1).EPrescribeStartType = PrescriptionType.EPrescribeStartTypes.IfDispensaryIsOpen
-                db.SaveChanges()
-            End Using
         End Try
     End Sub
 
