@@ -876,7 +876,7 @@ HL7Lookup:
                                         Case "MS"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.MS
                                         Case "DR"
-                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Dr
+                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Other
 
                                         Case "MSTR"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.Master
@@ -1034,7 +1034,7 @@ HL7Lookup:
                                         Case "MS"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.MS
                                         Case "DR"
-                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Dr
+                                            thatpatient.Title = PTSModels.PatientViewModel.Titles.Other
 
                                         Case "MSTR"
                                             thatpatient.Title = PTSModels.PatientViewModel.Titles.Master

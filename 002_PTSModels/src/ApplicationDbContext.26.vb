@@ -12,7 +12,7 @@ Partial Public Class ApplicationDbContext
                 If pt.RecordCollection Then
                     pt.PrescriptionTypeNotes.Where(Function(p) p.RecordCollected).Select(Function(p) p.Note).ToList
                 Else
-                    pt.PrescriptionTypeNotes.Where(Function(p) p.SendTrigger = PrescriptionTypeNote.SendTriggers.Assessed).Select(Function(p) p.Note).ToList
+                    pt.PrescriptionTypeNotes.Where(Function(p) p.SendTrigger = PrescriptionTypeNote.SendTriggers.Completion).Select(Function(p) p.Note).ToList
                 End If
             Case Else
                 pt.PrescriptionTypeNotes.Where(Function(p) p.SendTrigger = sendTrigger).Select(Function(p) p.Note).ToList

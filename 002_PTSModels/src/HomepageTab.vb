@@ -71,7 +71,6 @@ Public Class HomepageTab
         <Display(Name:="RAG solid background")> RAGSolid = 0
         <Display(Name:="Activity progress bar")> ActivityProgress = 2
         <Display(Name:="Activity solid background")> ActivitySolid = 3
-        Items
     End Enum
 
     Public Enum TabStyles

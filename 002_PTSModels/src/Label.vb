@@ -54,40 +54,6 @@ Public Class Label
         ViewPrescriptionDetails
         StoresLabel
         A4Requisition
-        Workload
-        Pharmacy
-        Nurse
-        NurseTicket
-        RadiopharmacyLabel
-        RadiopharmacyPrintOnDemand
-        Problem
-        SingleOrderComment
-        SingleOrderCommentDescription
-        WardPrescription
-        WardPrescriptionDescription
-        SplitPrescription
-        CompactPrescription
-        PrescriptionItems
-        PrescriptionInfo
-        CIVAS
-        Fragmin
-        Cytotec282
-        MedicationWarning
-        Dispensary
-        BagLabel
-        BottleLabel
-        SmallDotsLabel
-        Basu
-        CCS
-        NCSS
-        PTS
-        Chemo
-        Vertical
-        Share
-        ItemButtCodesA4
-        ChartLabels07mmx36mm
-        ChartLabels07mmx23mmavery6578
-        None_SimpleLabel
     End Enum
 
 End Class

@@ -328,7 +328,6 @@ Public Class Note
   ''' </summary>
   <Flags()>
   Enum MenuShown
-    All = 0
     Bookin = 1
     Details = 2
     ActionsMenu = 4
@@ -358,7 +357,6 @@ Public Class Note
     Delivery = 8
     <Display(ResourceType:=GetType(My.Resources.DisplayResources), Name:="NoteTypeSystem")>
     System = 6
-    Action = 9
   End Enum
 
   ''' <summary>

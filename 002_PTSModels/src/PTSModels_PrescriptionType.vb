@@ -82,12 +82,6 @@ Public Class PrescriptionTypeNote
         RenrarioCancelled
         <Display(Name:="Nothing to Dispense")>
         NothingToDispense
-        Assessed
-        AnyBulkAction
-        CatchAll
-        RecordCheck
-        WhenOnHold
-        atStageChange
     End Enum
 
 

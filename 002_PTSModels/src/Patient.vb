@@ -14,7 +14,6 @@ Public Class Patient
         <Display(Name:="Mx")> Mx
         <Display(Name:="Master")> Master
         <Display(Name:="Other")> Other
-        <Display(Name:="Dr")> Dr
     End Enum
     Public Enum Genders
         <Display(Name:="Unknown")> Unknown = 0

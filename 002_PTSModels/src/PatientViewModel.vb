@@ -210,7 +210,6 @@ Public Class PatientViewModel
         Mx
         Master
         Other
-        Dr
     End Enum
 
 #End Region

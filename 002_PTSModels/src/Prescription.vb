@@ -372,7 +372,6 @@ Public Class Prescription
      Delivered
      <Display(Name:="StatusCancelled", ResourceType:=GetType(My.Resources.DisplayResources))>
      Cancelled
-     NULL
    End Enum
 
  End Class

@@ -288,7 +288,6 @@ Public Class PrescriptionType
         Collected = 8
         <Display(ResourceType:=GetType(My.Resources.DisplayResources), Name:="ToFollowCreated")>
         ToFollowCreation = 16
-        OnTransferringWard = 256
     End Enum
 
     ''' <summary>
@@ -353,8 +352,6 @@ Public Class PrescriptionType
         WardDrugList = 3
         <Display(Name:="CD Register - Don't check Disp. Stock")>
         WardStockListNoStockCheck = 4
-        Unlicensed
-        SHS
     End Enum
 
     ''' <summary>
@@ -369,30 +366,6 @@ Public Class PrescriptionType
         Stores = 2
         <Display(Name:="Requisition Form (A4)")>
         ReqForm = 3
-        Patient
-        Samples
-        Laterality
-        Split
-        Compact
-        PerItem
-        Radiopharmacy
-        PrintOnDemand
-        Problem
-        Bag
-        Bottle
-        SmallDot
-        Basu
-        CCS
-        NCSS
-        PTS
-        Multiple_Item_Labels
-        Simple_Label
-        Single_Patient_Label
-        Single_Patient_Label_wQR
-        chemoTherapy
-        normalLandscape
-        share
-        vertical
     End Enum
     ''' <summary>
     ''' Overridable so Entity Framework proxies can lazy-load these. The first four stay Nothing

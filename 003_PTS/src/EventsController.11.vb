@@ -433,9 +433,9 @@ Partial Public Class EventsController
             ' Label printing never fails the request. Errors here are logged to Elmah and the
             ' response is still returned.
             Try
-                ' Only types whose PrintLabelStatus includes OnTransferringWard print here. No
+                ' Only types whose PrintLabelStatus includes ToFollowCreation print here. No
                 ' value counts as no flags.
-                If newPrescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.OnTransferringWard) Then
+                If newPrescription.PrescriptionType.PrintLabelStatus.GetValueOrDefault.HasFlag(PrescriptionType.LabelPrintStatus.ToFollowCreation) Then
                     Dim printerId As Integer = 0
                     Dim printerNumbers As New List(Of Integer)
                     ' Types set to the selected printer, or a printer whose path is "LOCAL", use
@@ -469,14 +469,14 @@ Partial Public Class EventsController
 
                                 ' Label styles not listed here print as Standard.
                                 Select Case newPrescription.PrescriptionType.LabelStyle
-                                    Case PrescriptionType.LabelStyles.chemoTherapy
-                                        LabelTypeToPrint = Label.LabelTypes.Chemo
-                                    Case PrescriptionType.LabelStyles.normalLandscape
+                                    Case PrescriptionType.LabelStyles.CDForm
+                                        LabelTypeToPrint = Label.LabelTypes.CDOrder
+                                    Case PrescriptionType.LabelStyles.Normal
                                         LabelTypeToPrint = Label.LabelTypes.PrescriptionLabel
-                                    Case PrescriptionType.LabelStyles.vertical
-                                        LabelTypeToPrint = Label.LabelTypes.Vertical
-                                    Case PrescriptionType.LabelStyles.share
-                                        LabelTypeToPrint = Label.LabelTypes.Share
+                                    Case PrescriptionType.LabelStyles.ReqForm
+                                        LabelTypeToPrint = Label.LabelTypes.A4Requisition
+                                    Case PrescriptionType.LabelStyles.Stores
+                                        LabelTypeToPrint = Label.LabelTypes.StoresLabel
                                     Case Else
                                         LabelTypeToPrint = Label.LabelTypes.PrescriptionLabel
                                 End Select

@@ -570,17 +570,17 @@ Partial Public Class EventsController
                                             End If
                                             If labelIds.Count > 0 Then
                                                 Select Case prescription.PrescriptionType.LabelStyle
-                                                    Case PrescriptionType.LabelStyles.CCS
-                                                        labelType = Label.LabelTypes.CCS
-                                                    Case PrescriptionType.LabelStyles.PTS
-                                                        labelType = Label.LabelTypes.PTS
-                                                    Case PrescriptionType.LabelStyles.NCSS
-                                                        labelType = Label.LabelTypes.NCSS
-                                                    Case PrescriptionType.LabelStyles.Basu
-                                                        labelType = Label.LabelTypes.Basu
-                                                    ' Unrecognised label styles print as PTS.
+                                                    Case PrescriptionType.LabelStyles.CDForm
+                                                        labelType = Label.LabelTypes.CDOrder
+                                                    Case PrescriptionType.LabelStyles.Normal
+                                                        labelType = Label.LabelTypes.PrescriptionLabel
+                                                    Case PrescriptionType.LabelStyles.ReqForm
+                                                        labelType = Label.LabelTypes.A4Requisition
+                                                    Case PrescriptionType.LabelStyles.Stores
+                                                        labelType = Label.LabelTypes.StoresLabel
+                                                    ' Unrecognised label styles print as Normal labels.
                                                     Case Else
-                                                        labelType = Label.LabelTypes.PTS
+                                                        labelType = Label.LabelTypes.PrescriptionLabel
                                                 End Select
                                                 ' LabelPrinted is set before printing, so it stays
                                                 ' set even if PrintLabels throws. Because of this, a

@@ -31,7 +31,7 @@ Partial Public Class EventsController
             ' Dispensed, ready, delivered and returned prescriptions can be bagged without looking
             ' at the scan history.
             Select Case prescription.Status
-                Case Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.NULL, Prescription.PrescriptionStatus.SUSPENDED, Prescription.PrescriptionStatus.Cancelled
+                Case Prescription.PrescriptionStatus.Collected, Prescription.PrescriptionStatus.Pending, Prescription.PrescriptionStatus.SUSPENDED, Prescription.PrescriptionStatus.Cancelled
                     ptsResponse = New PTSAPIResponse With {
                                 .Prescription = Nothing,
                                 .ResponseScannerText = My.Resources.DisplayResources.InvalidStatusForBaggingScanner,

@@ -239,16 +239,16 @@ Partial Public Class EventsController
                         End If
                         If labelnumbers.Count > 0 Then
                             Select Case prescription.PrescriptionType.LabelStyle
-                                Case PrescriptionType.LabelStyles.Multiple_Item_Labels
-                                    labeltype = Label.LabelTypes.ItemButtCodesA4
-                                Case PrescriptionType.LabelStyles.Single_Patient_Label
-                                    labeltype = Label.LabelTypes.ChartLabels07mmx36mm
-                                Case PrescriptionType.LabelStyles.Single_Patient_Label_wQR
-                                    labeltype = Label.LabelTypes.ChartLabels07mmx23mmavery6578
-                                Case PrescriptionType.LabelStyles.Simple_Label
-                                    labeltype = Label.LabelTypes.None_SimpleLabel
+                                Case PrescriptionType.LabelStyles.Stores
+                                    labeltype = Label.LabelTypes.StoresLabel
+                                Case PrescriptionType.LabelStyles.Normal
+                                    labeltype = Label.LabelTypes.PrescriptionLabel
+                                Case PrescriptionType.LabelStyles.CDForm
+                                    labeltype = Label.LabelTypes.CDOrder
+                                Case PrescriptionType.LabelStyles.ReqForm
+                                    labeltype = Label.LabelTypes.A4Requisition
                                 Case Else
-                                    labeltype = Label.LabelTypes.ChartLabels07mmx36mm
+                                    labeltype = Label.LabelTypes.PrescriptionLabel
 
                             End Select
                             labelcontroller.PrintLabels(labeltype, prescription.PrescriptionID, String.Join(",", labelnumbers), printerToUse, prescription.Dispensary.UseQRCodes)

@@ -101,7 +101,7 @@ Partial Public Class HomeController
                         End If
 
                         Try
-                            Dim notes As List(Of PTSModels.Note) = db.getNotesForPrescriptionTypeSendTrigger(foundPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.RecordCheck)
+                            Dim notes As List(Of PTSModels.Note) = db.getNotesForPrescriptionTypeSendTrigger(foundPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.NothingToDispense)
 
                             Dim dispensedCount As Integer = foundPrescription.Patients.Select(Function(a) a).Sum(Function(b) b.NoOfItemsDispensed)
 

@@ -136,10 +136,10 @@ Partial Public Class HomeController
             For Each prescriptionId In prescriptionIds
                 Dim currentPrescription As Prescription = _Context.GetPrescriptionDetails(prescriptionId, "", False)
                 Select Case sendTrigger
-                    Case PrescriptionTypeNote.SendTriggers.AnyBulkAction
+                    Case PrescriptionTypeNote.SendTriggers.Completion
                         Select Case currentPrescription.Status
                             Case Prescription.PrescriptionStatus.Complete, Prescription.PrescriptionStatus.Pending
-                                notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.WhenOnHold))
+                                notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Creation))
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start))
                             Case Prescription.PrescriptionStatus.Suspended
                                 notes.AddRange(_Context.getNotesForPrescriptionTypeSendTrigger(currentPrescription.PrescriptionTypeId, PrescriptionTypeNote.SendTriggers.Start))

@@ -106,12 +106,12 @@ Partial Public Class HomeController
                     Prescription = db.GetPrescriptionDetails(prescriptionId, "", False)
 
                     Select Case Prescription.PrescriptionType.LabelStyle
-                        Case PrescriptionType.LabelStyles.Bottle
-                            labelStyle = PTSModels.Label.LabelTypes.BottleLabel
-                        Case PrescriptionType.LabelStyles.Bag
-                            labelStyle = PTSModels.Label.LabelTypes.BagLabel
-                        Case PrescriptionType.LabelStyles.SmallDot
-                            labelStyle = PTSModels.Label.LabelTypes.SmallDotsLabel
+                        Case PrescriptionType.LabelStyles.CDForm
+                            labelStyle = PTSModels.Label.LabelTypes.CDOrder
+                        Case PrescriptionType.LabelStyles.ReqForm
+                            labelStyle = PTSModels.Label.LabelTypes.A4Requisition
+                        Case PrescriptionType.LabelStyles.Stores
+                            labelStyle = PTSModels.Label.LabelTypes.StoresLabel
                         Case Else
                             labelStyle = Nothing
                     End Select

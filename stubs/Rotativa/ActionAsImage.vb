@@ -29,7 +29,7 @@ Namespace Rotativa
         ''' <summary>The image bytes of the action's page.</summary>
         Public Function BuildFile(context As ControllerContext) As Byte()
             Dim req = context.HttpContext.Request
-            Dim root As String = req.Url.GetLeftPart(UriPartial.Authority) & req.ApplicationPath.TrimEnd("/"c) & "/"
+            Dim root As String = req.Url.GetLeftPart(UriPartial.Authority) & System.Web.HttpRuntime.AppDomainAppVirtualPath.TrimEnd("/"c) & "/"
             Dim html As String = RenderHtml(context)
             ' Relative links (images, styles) resolve against the site, as when the page is browsed.
             Dim head As Integer = html.IndexOf("<head>", StringComparison.OrdinalIgnoreCase)

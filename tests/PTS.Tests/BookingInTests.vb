@@ -180,27 +180,39 @@ Public Class BookingInTests
         End Try
     End Sub
 
-    ''' <summary>Type 1 printing one label at the given status (Nothing: none), and a new patient of its own for each booking.</summary>
+    ''' <summary>
+    ''' Type 1 printing two labels and a ticket at the given status (Nothing: none, and its address label again), and a new
+    ''' patient of its own for each booking.
+    ''' </summary>
     Private Shared Function PrintingAt(status As PrescriptionType.LabelPrintStatus?) As PatientViewModel
         Using db As New ApplicationDbContext
-            db.PrescriptionTypes.Find(1).PrintLabels = If(status.HasValue, 1, 0)
-            db.PrescriptionTypes.Find(1).PrintLabelStatus = status
+            Dim t = db.PrescriptionTypes.Find(1)
+            t.PrintLabels = If(status.HasValue, 2, 0)
+            t.PrintTickets = If(status.HasValue, 1, 0)
+            t.ShowAddress = Not status.HasValue
+            t.PrintLabelStatus = status
             db.SaveChanges()
         End Using
         Return New PatientViewModel With {.LocalID = "L" & Guid.NewGuid.ToString("N").Substring(0, 8), .Forename = "Lena", .FamilyName = "Label",
             .Drugs = New List(Of PatientDrugViewModel) From {New PatientDrugViewModel With {.DrugID = "1001", .NoOfDoses = 1, .NoOfDosesDispensed = 1}}}
     End Function
 
-    ''' <summary>The labels are sent to the label printer (LabelPrinted is set as they go); drawing them needs the web host's views.</summary>
+    ''' <summary>Each label and the ticket is a job of the label printer's queue, showing the type, ticket, patient and ward.</summary>
     <Fact>
-    Public Sub AStartedBookingPrintsTheLabelsOfATypePrintingWhenStarted()
+    Public Sub AStartedBookingPrintsTheLabelsAndTicketOfATypePrintingWhenStarted()
         Dim p = PrintingAt(PrescriptionType.LabelPrintStatus.Incomplete)
+        Dim before = LabelTests.Jobs()
+        SiteViews.Rendered.Clear()
         Try
             Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(Form(1, p)))
             Using db As New ApplicationDbContext
-                Dim saved = db.Prescriptions.Single(Function(x) x.Patients.Any(Function(a) a.LocalID = p.LocalID))
+                Dim saved = db.Prescriptions.Include("CurrentWard").Single(Function(x) x.Patients.Any(Function(a) a.LocalID = p.LocalID))
                 Assert.Equal(Prescription.PrescriptionStatus.Incomplete, saved.Status)
                 Assert.NotNull(saved.LabelPrinted)
+                Assert.Equal(3, LabelTests.JobsSince(before, 3).Length)
+                Assert.Equal(3, SiteViews.Rendered.Count)
+                Assert.All(SiteViews.Rendered, Sub(label) Assert.All({"Discharge prescription " & saved.formattedTicketNumber, "Lena Label", saved.CurrentWard.Description}, Sub(part) Assert.Contains(part, label)))
+                Assert.Single(SiteViews.Rendered, Function(label) label.Contains(PTS.My.Resources.DisplayResources.TicketNo & " " & saved.formattedTicketNumber))
             End Using
         Finally
             PrintingAt(Nothing)

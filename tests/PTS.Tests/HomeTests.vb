@@ -129,6 +129,31 @@ Public Class HomeTests
         Assert.Equal("Unknown Prescription", Field(Home().Details(New Prescription With {.PrescriptionID = 999999}), "errors"))
     End Sub
 
+    ''' <summary>The type's notes at "Nothing to Dispense" are recorded, once, when the details are saved with nothing dispensed.</summary>
+    <Fact>
+    Public Sub SavingDetailsWithNothingDispensedRecordsTheTypesNothingToDispenseNotes()
+        Dim id = NewPrescription()
+        Dim edited As Prescription
+        Using db As New ApplicationDbContext
+            edited = db.Prescriptions.AsNoTracking().Include("Patients.Drugs").First(Function(p) p.PrescriptionID = id)
+            db.PrescriptionTypeNotes.Add(New PrescriptionTypeNote With {.PrescriptionTypeID = 1, .NoteID = 34, .SendTrigger = PrescriptionTypeNote.SendTriggers.NothingToDispense})
+            db.SaveChanges()
+        End Using
+        Try
+            edited.Patients(0).Drugs(0).NoOfDosesDispensed = 0
+            Assert.True(Field(Home().Details(edited), "success"))
+            ' A second save records it no second time.
+            Assert.True(Field(Home().Details(edited), "success"))
+            Using db As New ApplicationDbContext
+                Assert.Equal(1, db.PrescriptionNotes.Count(Function(n) n.PrescriptionID = id And n.NoteID = 34))
+            End Using
+        Finally
+            Using db As New ApplicationDbContext
+                db.Database.ExecuteSqlCommand("DELETE FROM PrescriptionTypeNotes WHERE SendTrigger = @p0", PrescriptionTypeNote.SendTriggers.NothingToDispense)
+            End Using
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RecordingAnActivityStartsThePrescription()
         Dim id = NewPrescription()

@@ -5,7 +5,7 @@ Imports PTS.Controllers
 
 ''' <summary>
 ''' Labels: the label page, barcode images, the label PDF and printing to the CUPS queue of stubs/Printer
-''' (print-on-demand labels from the report server stand-in, HTML through HTMLPrinter).
+''' (CD form labels from the report server stand-in, HTML through HTMLPrinter).
 ''' </summary>
 <Collection("Database")>
 Public Class LabelTests
@@ -31,15 +31,20 @@ Public Class LabelTests
         End Using
     End Function
 
-    ''' <summary>The job files the queue's folder gets after the time given, waiting up to 30 s for that many.</summary>
-    Private Shared Function JobsSince(since As Date, count As Integer) As String()
-        Dim jobs As String() = {}
+    ''' <summary>The job files in the queue's folder.</summary>
+    Friend Shared Function Jobs() As String()
+        Return Directory.GetFiles(Queue)
+    End Function
+
+    ''' <summary>The job files the queue's folder gets beside those given, waiting up to 30 s for that many.</summary>
+    Friend Shared Function JobsSince(before As String(), count As Integer) As String()
+        Dim found As String() = {}
         For i = 1 To 60
-            jobs = Directory.GetFiles(Queue).Where(Function(f) File.GetLastWriteTimeUtc(f) >= since).ToArray()
-            If jobs.Length >= count Then Exit For
+            found = Jobs().Except(before).ToArray()
+            If found.Length >= count Then Exit For
             Threading.Thread.Sleep(500)
         Next
-        Return jobs
+        Return found
     End Function
 
     Private Shared Function Decode(result As ActionResult) As ZXing.Result
@@ -57,7 +62,7 @@ Public Class LabelTests
         Assert.Equal("PTS_LABELS", lbl.Printer.Path)
         Assert.Equal("Demo Hospital Pharmacy", controller.ViewBag.Company)
         Dim pres = NewPrescription(PrescriptionType.LabelStyles.Normal)
-        lbl = DirectCast(Labels().Index(New Label With {.LabelType = Label.LabelTypes.Pharmacy, .DataId = CStr(pres), .PrinterID = 2}), ViewResult).Model
+        lbl = DirectCast(Labels().Index(New Label With {.LabelType = Label.LabelTypes.PrescriptionLabel, .DataId = CStr(pres), .PrinterID = 2}), ViewResult).Model
         Assert.Equal("Smith", Assert.IsAssignableFrom(Of Prescription)(lbl.AdditionalData).Patients.Single().FamilyName)
         Dim local = Assert.IsType(Of RedirectToRouteResult)(Labels().LocalPrint(Label.LabelTypes.Bag, "3", 1, True, 7))
         Assert.Equal("Index", local.RouteValues("action"))
@@ -86,10 +91,10 @@ Public Class LabelTests
     End Sub
 
     <Fact>
-    Public Sub PrintOnDemandLabelsArePrintedFromTheReportServerToThePrinterQueue()
-        Dim pres = NewPrescription(PrescriptionType.LabelStyles.PrintOnDemand)
-        Dim since = Date.UtcNow.AddSeconds(-1)
-        Dim result = Labels().PrintLabels(Label.LabelTypes.Pharmacy, CStr(pres), "", 2, False)
+    Public Sub CDFormLabelsArePrintedFromTheReportServerToThePrinterQueue()
+        Dim pres = NewPrescription(PrescriptionType.LabelStyles.CDForm)
+        Dim since = Jobs()
+        Dim result = Labels().PrintLabels(Label.LabelTypes.PrescriptionLabel, CStr(pres), "", 2, False)
         Assert.True(result.Data.success)
         Dim job = JobsSince(since, 1)
         Assert.Single(job)
@@ -102,7 +107,7 @@ Public Class LabelTests
             db.Printers.Add(New Printer With {.Description = "Gone", .Path = "NO_SUCH_QUEUE"})
             db.SaveChanges()
             Dim printerId = db.Printers.First(Function(p) p.Path = "NO_SUCH_QUEUE").PrinterID
-            Dim result = Labels().PrintLabels(Label.LabelTypes.Pharmacy, CStr(NewPrescription(PrescriptionType.LabelStyles.PrintOnDemand, printerId)), "", printerId, False)
+            Dim result = Labels().PrintLabels(Label.LabelTypes.PrescriptionLabel, CStr(NewPrescription(PrescriptionType.LabelStyles.CDForm, printerId)), "", printerId, False)
             Assert.False(result.Data.success)
             Assert.Contains("lp", CStr(result.Data.error))
         End Using
@@ -115,7 +120,7 @@ Public Class LabelTests
         Dim controller = Labels()
         controller.ControllerContext = New ControllerContext(New AppContext(), controller.ControllerContext.RouteData, controller)
         controller.Url = New UrlHelper(controller.ControllerContext.RequestContext)
-        Dim pdf = Assert.IsType(Of FileContentResult)(controller.GetLabelSrc(5, Label.LabelTypes.Pharmacy))
+        Dim pdf = Assert.IsType(Of FileContentResult)(controller.GetLabelSrc(5, Label.LabelTypes.PrescriptionLabel))
         Assert.Equal("application/pdf", pdf.ContentType)
         Assert.Equal("%PDF", System.Text.Encoding.ASCII.GetString(pdf.FileContents, 0, 4))
     End Sub
@@ -125,7 +130,7 @@ Public Class LabelTests
         Dim err As String = ""
         Assert.False(HTMLPrinter.Print("<html></html>", Nothing, err))
         Assert.Equal("Printer not specified", err)
-        Dim since = Date.UtcNow.AddSeconds(-1)
+        Dim since = Jobs()
         Dim html = "<html><head><style>.label{width:287px;height:144px}</style></head><body><div class='label'>Ward A</div><div class='label'>Ward B</div>"
         Assert.True(HTMLPrinter.Print(html, New Printer With {.Path = "PTS_LABELS"}, err), err)
         Assert.Equal(2, JobsSince(since, 2).Length)

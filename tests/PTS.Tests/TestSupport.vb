@@ -37,8 +37,11 @@ Public Class DatabaseFixture
         ConfigurationManager.RefreshSection("connectionStrings")
         AppDomain.CurrentDomain.SetData(".appPath", bin)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        ' The site folder's Content/Labels, where the label images are drawn for printing.
+        Directory.CreateDirectory(Path.Combine(bin, "Content", "Labels"))
         Dim builder As New MySqlConnectionStringBuilder(Text.RegularExpressions.Regex.Match(config, "connectionString=""([^""]*)""").Groups(1).Value) With {.Database = ""}
         Data.Entity.Database.SetInitializer(Of ApplicationDbContext)(Nothing)
+        ViewEngines.Engines.Insert(0, New SiteViews())
         Using c As New MySqlConnection(builder.ConnectionString)
             c.Open()
             Call New MySqlCommand($"DROP DATABASE IF EXISTS `{name}`; CREATE DATABASE `{name}` CHARACTER SET utf8mb4; USE `{name}`;", c).ExecuteNonQuery()
@@ -87,35 +90,77 @@ Public Class DatabaseFixture
     End Function
 
     ''' <summary>
-    ''' The HTML of a partial view result as the site renders it: the .vbhtml of the controller's views folder compiled
-    ''' as the site's views are (Razor, the Views/Web.config namespaces, Mono's VB compiler through stubs/vbnc).
+    ''' The HTML of a partial view result as the site renders it (SiteViews).
     ''' </summary>
     Public Shared Function Render(controller As Controller, result As PartialViewResult) As String
-        Dim file = Path.Combine(Root, "003_PTS", "src", "Views", controller.RouteData.Values("controller"), result.ViewName & ".vbhtml")
-        Dim host As New Mvc.Razor.MvcWebPageRazorHost("~/Views/" & result.ViewName & ".vbhtml", file) With {.DefaultNamespace = "ASP", .DefaultClassName = "View", .DefaultBaseClass = "System.Web.Mvc.WebViewPage"}
-        For Each n In {"System.Web.Mvc", "System.Web.Mvc.Html", "PTS", "PTSModels", "System.Linq", "System.Collections.Generic"}
-            host.NamespaceImports.Add(n)
-        Next
-        Dim code As Razor.GeneratorResults
-        Using reader As New StreamReader(file)
-            code = New Razor.RazorTemplateEngine(host).GenerateCode(reader)
-        End Using
-        If Not Environment.GetEnvironmentVariable("PATH").StartsWith(Path.Combine(Root, "stubs", "vbnc")) Then Environment.SetEnvironmentVariable("PATH", Path.Combine(Root, "stubs", "vbnc") & ":" & Environment.GetEnvironmentVariable("PATH"))
-        Dim refs = AppDomain.CurrentDomain.GetAssemblies().Where(Function(a) Not a.IsDynamic AndAlso a.Location <> "").Select(Function(a) a.Location).Distinct.ToArray
-        Dim compiled = New Microsoft.VisualBasic.VBCodeProvider().CompileAssemblyFromDom(New CodeDom.Compiler.CompilerParameters(refs) With {.CompilerOptions = "/optioninfer+ /optionstrict-"}, code.GeneratedCode)
-        If compiled.Errors.HasErrors Then Throw New InvalidOperationException(String.Join(Environment.NewLine, compiled.Errors.Cast(Of CodeDom.Compiler.CompilerError)))
-        Dim page = DirectCast(Activator.CreateInstance(compiled.CompiledAssembly.GetType("ASP.View")), WebViewPage)
+        Dim view = New SiteViews().FindPartialView(controller.ControllerContext, result.ViewName, False).View
         Using writer As New StringWriter()
-            page.VirtualPath = host.VirtualPath
-            page.ViewContext = New ViewContext(controller.ControllerContext, New RazorView(controller.ControllerContext, host.VirtualPath, Nothing, False, Nothing), result.ViewData, result.TempData, writer)
-            page.ViewData = result.ViewData
-            page.InitHelpers()
-            page.PushContext(New WebPages.WebPageContext(controller.HttpContext, Nothing, Nothing), writer)
-            page.Execute()
-            page.PopContext()
+            view.Render(New ViewContext(controller.ControllerContext, view, result.ViewData, result.TempData, writer), writer)
             Return writer.ToString()
         End Using
     End Function
+End Class
+
+''' <summary>
+''' The site's views outside the web host: the .vbhtml of the controller's views folder compiled as the site's views are
+''' (Razor, the Views/Web.config namespaces, Mono's VB compiler through stubs/vbnc). The fixture registers it first, so
+''' what renders a view itself (the label images) draws it; Rendered holds each page written.
+''' </summary>
+Public Class SiteViews
+    Implements IViewEngine, IView
+    Public Shared ReadOnly Rendered As New List(Of String)
+    Private Shared ReadOnly Compiled As New Dictionary(Of String, Type)
+    Private ReadOnly file As String
+
+    Public Sub New(Optional file As String = Nothing)
+        Me.file = file
+    End Sub
+
+    Public Function FindPartialView(context As ControllerContext, viewName As String, useCache As Boolean) As ViewEngineResult Implements IViewEngine.FindPartialView
+        Dim f = Path.Combine(DatabaseFixture.Root, "003_PTS", "src", "Views", context.RouteData.Values("controller"), viewName & ".vbhtml")
+        Return If(IO.File.Exists(f), New ViewEngineResult(New SiteViews(f), Me), New ViewEngineResult({f}))
+    End Function
+
+    Public Function FindView(context As ControllerContext, viewName As String, masterName As String, useCache As Boolean) As ViewEngineResult Implements IViewEngine.FindView
+        Return FindPartialView(context, viewName, useCache)
+    End Function
+
+    Public Sub ReleaseView(context As ControllerContext, view As IView) Implements IViewEngine.ReleaseView
+    End Sub
+
+    Public Sub Render(context As ViewContext, writer As TextWriter) Implements IView.Render
+        Dim host As New Mvc.Razor.MvcWebPageRazorHost("~/Views/" & Path.GetFileName(file), file) With {.DefaultNamespace = "ASP", .DefaultClassName = "View", .DefaultBaseClass = "System.Web.Mvc.WebViewPage"}
+        SyncLock Compiled
+            If Not Compiled.ContainsKey(file) Then
+                For Each n In {"System.Web.Mvc", "System.Web.Mvc.Html", "PTS", "PTSModels", "System.Linq", "System.Collections.Generic"}
+                    host.NamespaceImports.Add(n)
+                Next
+                Dim code As Razor.GeneratorResults
+                Using reader As New StreamReader(file)
+                    code = New Razor.RazorTemplateEngine(host).GenerateCode(reader)
+                End Using
+                If Not Environment.GetEnvironmentVariable("PATH").StartsWith(Path.Combine(DatabaseFixture.Root, "stubs", "vbnc")) Then Environment.SetEnvironmentVariable("PATH", Path.Combine(DatabaseFixture.Root, "stubs", "vbnc") & ":" & Environment.GetEnvironmentVariable("PATH"))
+                Dim refs = AppDomain.CurrentDomain.GetAssemblies().Where(Function(a) Not a.IsDynamic AndAlso a.Location <> "").Select(Function(a) a.Location).Distinct.ToArray
+                Dim result = New Microsoft.VisualBasic.VBCodeProvider().CompileAssemblyFromDom(New CodeDom.Compiler.CompilerParameters(refs) With {.CompilerOptions = "/optioninfer+ /optionstrict-"}, code.GeneratedCode)
+                If result.Errors.HasErrors Then Throw New InvalidOperationException(String.Join(Environment.NewLine, result.Errors.Cast(Of CodeDom.Compiler.CompilerError)))
+                Compiled(file) = result.CompiledAssembly.GetType("ASP.View")
+            End If
+        End SyncLock
+        Dim page = DirectCast(Activator.CreateInstance(Compiled(file)), WebViewPage)
+        Using html As New StringWriter()
+            page.VirtualPath = host.VirtualPath
+            page.ViewContext = New ViewContext(context, New RazorView(context, host.VirtualPath, Nothing, False, Nothing), context.ViewData, context.TempData, html)
+            page.ViewData = context.ViewData
+            page.InitHelpers()
+            page.PushContext(New WebPages.WebPageContext(context.HttpContext, Nothing, Nothing), html)
+            page.Execute()
+            page.PopContext()
+            SyncLock Rendered
+                Rendered.Add(html.ToString())
+            End SyncLock
+            writer.Write(html.ToString())
+        End Using
+    End Sub
 End Class
 
 ''' <summary>

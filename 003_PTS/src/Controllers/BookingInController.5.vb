@@ -380,11 +380,11 @@ Partial Public Class BookingInController
 
                 End If
             Else
-                If prescType.LabelStyle = PrescriptionType.LabelStyles.Patient Or prescType.LabelStyle = PrescriptionType.LabelStyles.Samples Or prevProcedureTypeId = "" OrElse IsNothing(prevProcedureTypeId) Then
+                If prescType.LabelStyle = PrescriptionType.LabelStyles.Normal Or prescType.LabelStyle = PrescriptionType.LabelStyles.Stores Or prevProcedureTypeId = "" OrElse IsNothing(prevProcedureTypeId) Then
                     If prevProcedureTypeId = "" OrElse IsNothing(prevProcedureTypeId) Then
                         ' Only Laterality labels look up the default printer for the current user;
                         ' other styles pass an empty user.
-                        If prescType.LabelStyle = PrescriptionType.LabelStyles.Laterality Then
+                        If prescType.LabelStyle = PrescriptionType.LabelStyles.CDForm Then
                             BookingInViewModel.PrinterId = PTSShared.GetAutomatedDefaultPrinterId(BookingInViewModel.DispensaryId, prescType.PrescriptionTypeID, CurrentUser.Id, prescType.LabelStyle)
                         Else
                             BookingInViewModel.PrinterId = PTSShared.GetAutomatedDefaultPrinterId(BookingInViewModel.DispensaryId, prescType.PrescriptionTypeID, "", prescType.LabelStyle)

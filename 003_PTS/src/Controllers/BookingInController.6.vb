@@ -177,7 +177,7 @@ Partial Public Class BookingInController
             ViewBag.Users = New SelectList(userList, "value", "text", BookingInViewModel.UserId)
         End If
 
-        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.NULL, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.ActionsMenu)
+        ViewBag.NotesList = db.GetNotesByType(Note.NoteTypes.Other, Prescription.PrescriptionStatus.Pending, currentUser.JobRoleID, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, Note.MenuShown.ActionsMenu)
         Try
             ' The posted prescription type is preselected only when the list contains a regimen
             ' type. If the check throws, the list is shown with nothing selected.

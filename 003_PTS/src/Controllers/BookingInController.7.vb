@@ -224,7 +224,7 @@ Partial Public Class BookingInController
 
                 ' Notes tied to the type at booking-in and at stage change are both shown.
                 Dim ntesc As List(Of PTSModels.Note) = db.getNotesForPrescriptionTypeSendTrigger(pres.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Creation)
-                ntesc.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pres.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.atStageChange))
+                ntesc.AddRange(db.getNotesForPrescriptionTypeSendTrigger(pres.PrescriptionTypeID, PrescriptionTypeNote.SendTriggers.Start))
 
 
                 Dim canDelete As Boolean = False

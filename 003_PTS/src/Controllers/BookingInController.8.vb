@@ -78,7 +78,7 @@ Partial Public Class BookingInController
                 ' For unlicensed, SHS or ward-based lists, and only when a prescription type was
                 ' given, the search is not limited to the dispensary; passing 0 removes that
                 ' filter.
-                If (dList = PrescriptionType.DrugSourceLists.Unlicensed Or dList = PrescriptionType.DrugSourceLists.SHS Or
+                If (dList = PrescriptionType.DrugSourceLists.WardStockList Or dList = PrescriptionType.DrugSourceLists.WardStockListNoStockCheck Or
                     dList = PrescriptionType.DrugSourceLists.WardDrugList) And prescriptiontypeid > 0 Then
                     dispensaryid = 0
                 End If

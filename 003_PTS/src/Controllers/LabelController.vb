@@ -61,28 +61,28 @@ Namespace Controllers
                     Case Label.LabelTypes.Activity
                         'Add Activity information as additional data..
                         label.AdditionalData = ctx.GetActivity(CInt(label.DataId))
-                    Case Label.LabelTypes.Workload
+                    Case Label.LabelTypes.Address
                         'Add Prescription information as additional data
                         label.AdditionalData = ctx.GetPrescriptionDetails(label.DataId)
                     Case Label.LabelTypes.Bag
                         'Add Bag information as additional data
                         label.AdditionalData = ctx.GetBag(label.DataId)
-                    Case Label.LabelTypes.RadiopharmacyLabel, Label.LabelTypes.RadiopharmacyPrintOnDemand
+                    Case Label.LabelTypes.A4Requisition, Label.LabelTypes.CDOrder
                         'Add Prescription information as additional data
                         label.AdditionalData = ctx.GetPrescriptionDetails(label.DataId)
-                    Case Label.LabelTypes.Dispensary
+                    Case Label.LabelTypes.ChangeDispensary
                         'Add Dispensary information as additional data
                         label.AdditionalData = ctx.GetDispensary(label.DataId)
                     Case Label.LabelTypes.WardCollection
                         'Add Ward information as additional data
                         label.AdditionalData = ctx.GetWard(label.DataId)
-                    Case Label.LabelTypes.WardPrescription
+                    Case Label.LabelTypes.CreatePrescription
                         'Add PrescriptionType and WardId information as additional data
                         label.AdditionalData = ctx.GetPrescriptionType(label.DataId)
                         ' WardPrescription uses two ids: DataId selects the prescription type and
                         ' AdditionalDataId selects the ward.
                         ViewBag.Ward = ctx.GetWard(label.AdditionalDataId)
-                    Case Label.LabelTypes.WardPrescriptionDescription
+                    Case Label.LabelTypes.PrescriptionType
                         'Add Prescription information as additional data
                         label.AdditionalData = ctx.GetPrescriptionType(label.DataId)
                     Case Label.LabelTypes.PTSUser
@@ -98,28 +98,28 @@ Namespace Controllers
                     Case Label.LabelTypes.Note
                         'Add Note information as additional data
                         label.AdditionalData = ctx.GetNote(CInt(label.DataId))
-                    Case Label.LabelTypes.SingleOrderComment
+                    Case Label.LabelTypes.NoteList
                         label.AdditionalData = ctx.GetPrescriptionDetails(label.DataId)
-                    Case Label.LabelTypes.SingleOrderCommentDescription
+                    Case Label.LabelTypes.Text
                         label.AdditionalData = ctx.GetPrescriptionType(label.DataId)
-                    Case Label.LabelTypes.Pharmacy, Label.LabelTypes.Problem
+                    Case Label.LabelTypes.PrescriptionLabel, Label.LabelTypes.StoresLabel
                         label.AdditionalData = ctx.GetPrescriptionDetails(label.DataId)
-                    Case Label.LabelTypes.Nurse
+                    Case Label.LabelTypes.PrescriptionTicket
                         label.AdditionalData = ctx.GetPrescriptionDetails(label.DataId)
-                    Case Label.LabelTypes.NurseTicket
+                    Case Label.LabelTypes.DeliveryUserQR
                         label.AdditionalData = ctx.GetUserDetails(label.DataId)
 
-                    Case Label.LabelTypes.CIVAS
+                    Case Label.LabelTypes.CloseDispensary
                         label.AdditionalData = ctx.GetDispensary(label.DataId)
-                    Case Label.LabelTypes.MedicationWarning
+                    Case Label.LabelTypes.SummaryLabel
                         label.AdditionalData = ctx.GetPrescriptionDetails(label.DataId)
-                    Case Label.LabelTypes.Cytotec282
+                    Case Label.LabelTypes.WardDelivery
                         label.AdditionalData = ctx.GetWard(label.DataId)
-                    Case Label.LabelTypes.Fragmin
+                    Case Label.LabelTypes.ChangeWard
                         label.AdditionalData = ctx.GetWard(label.DataId)
                     Case Label.LabelTypes.WardGroupCollection
                         label.AdditionalData = ctx.GetWardGroup(label.DataId)
-                    Case Label.LabelTypes.PrescriptionInfo
+                    Case Label.LabelTypes.OpenBookingInScreen
                         label.AdditionalData = ctx.GetDispensary(label.DataId)
                 End Select
                 Return View(label)
@@ -147,21 +147,21 @@ Namespace Controllers
                 ' non-numeric id throws at CInt.
                 For Each id As String In LabelIds.Split(","c)
                     Select Case LabelType
-                        Case Label.LabelTypes.Pharmacy, Label.LabelTypes.RadiopharmacyLabel, Label.LabelTypes.Problem, Label.LabelTypes.RadiopharmacyPrintOnDemand
+                        Case Label.LabelTypes.PrescriptionLabel, Label.LabelTypes.A4Requisition, Label.LabelTypes.StoresLabel, Label.LabelTypes.CDOrder
                             Dim pres As Prescription = ctx.GetPrescriptionDetails(CInt(id), "", False)
-                            If pres.PrescriptionType.LabelStyle = PrescriptionType.LabelStyles.Radiopharmacy Then
+                            If pres.PrescriptionType.LabelStyle = PrescriptionType.LabelStyles.ReqForm Then
                                 ' A "LOCAL" printer gets one radiopharmacy label with
                                 ' AdditionalDataId 2. Any other printer gets two, with
                                 ' AdditionalDataId 0 and 1.
                                 If labelPrinter.Path = "LOCAL" Then
-                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.RadiopharmacyLabel, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = 2, .AdditionalData = pres})
+                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.A4Requisition, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = 2, .AdditionalData = pres})
                                 Else
-                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.RadiopharmacyLabel, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = 0, .AdditionalData = pres})
-                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.RadiopharmacyLabel, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = 1, .AdditionalData = pres})
+                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.A4Requisition, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = 0, .AdditionalData = pres})
+                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.A4Requisition, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = 1, .AdditionalData = pres})
                                 End If
-                            ElseIf pres.PrescriptionType.LabelStyle = PrescriptionType.LabelStyles.PrintOnDemand Then
-                                labels.Add(New Label With {.LabelType = Label.LabelTypes.RadiopharmacyPrintOnDemand, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(id), .AdditionalData = pres})
-                            ElseIf pres.PrescriptionType.LabelStyle = PrescriptionType.LabelStyles.Problem Then
+                            ElseIf pres.PrescriptionType.LabelStyle = PrescriptionType.LabelStyles.CDForm Then
+                                labels.Add(New Label With {.LabelType = Label.LabelTypes.CDOrder, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(id), .AdditionalData = pres})
+                            ElseIf pres.PrescriptionType.LabelStyle = PrescriptionType.LabelStyles.Stores Then
                                 ' A PrintLabels or PrintTickets value of zero or less adds no
                                 ' labels of that kind.
                                 If pres.PrescriptionType.PrintLabels > 0 Then
@@ -172,10 +172,10 @@ Namespace Controllers
                                         ' label per copy, and empty is treated as 1.
                                         If AdditionalDataIds.Contains(",") Then
                                             For Each additionalId As String In AdditionalDataIds.Split(","c)
-                                                labels.Add(New Label With {.LabelType = Label.LabelTypes.Problem, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(additionalId), .AdditionalData = pres})
+                                                labels.Add(New Label With {.LabelType = Label.LabelTypes.StoresLabel, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(additionalId), .AdditionalData = pres})
                                             Next
                                         Else
-                                            labels.Add(New Label With {.LabelType = Label.LabelTypes.Problem, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(If(AdditionalDataIds = "", 1, AdditionalDataIds)), .AdditionalData = pres})
+                                            labels.Add(New Label With {.LabelType = Label.LabelTypes.StoresLabel, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(If(AdditionalDataIds = "", 1, AdditionalDataIds)), .AdditionalData = pres})
                                         End If
                                     Next
                                 End If
@@ -187,43 +187,43 @@ Namespace Controllers
                                         ' comma-separated ids, for example "4,8,9" gives 3.
                                         ' Otherwise it is the number itself, for example "6" gives
                                         ' 6.
-                                        labels.Add(New Label With {.LabelType = Label.LabelTypes.Pharmacy, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(If(AdditionalDataIds = "", 1, If(AdditionalDataIds.Contains(","), AdditionalDataIds.Split(","c).Count(), AdditionalDataIds))), .AdditionalData = pres})
+                                        labels.Add(New Label With {.LabelType = Label.LabelTypes.PrescriptionLabel, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(If(AdditionalDataIds = "", 1, If(AdditionalDataIds.Contains(","), AdditionalDataIds.Split(","c).Count(), AdditionalDataIds))), .AdditionalData = pres})
                                     Next
                                 End If
 
                                 If pres.PrescriptionType.PrintTickets > 0 Then
                                     For i As Integer = 1 To pres.PrescriptionType.PrintTickets
-                                        labels.Add(New Label With {.LabelType = Label.LabelTypes.Nurse, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(id), .AdditionalData = pres})
+                                        labels.Add(New Label With {.LabelType = Label.LabelTypes.PrescriptionTicket, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(id), .AdditionalData = pres})
                                     Next
                                 End If
 
-                                ' A SingleOrderComment label is added when more than one note is
+                                ' A NoteList label is added when more than one note is
                                 ' shown on the label, or when any note text contains "[IDQR]". A
                                 ' single displayed note without that marker adds no extra label.
                                 If pres.PrescriptionNotes.Where(Function(pn) pn.Note.DisplayOnLabel).Count() > 1 OrElse pres.PrescriptionNotes.Where(Function(pn) pn.Note.Text.Contains("[IDQR]")).Count() > 0 Then
-                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.SingleOrderComment, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter,
+                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.NoteList, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter,
                                                .AdditionalDataId = pres.PrescriptionNotes.Where(Function(pn) pn.Note.DisplayOnLabel).Select(Function(pn) pn.PrescriptionNoteID).FirstOrDefault(),
                                                .AdditionalData = pres.PrescriptionNotes.Where(Function(pn) pn.Note.DisplayOnLabel).ToList()})
                                 End If
 
-                                ' A Workload label is only added when the type asks for the
+                                ' An Address label is only added when the type asks for the
                                 ' address and the prescription has at least one patient. Nothing
                                 ' is added if Patients is Nothing.
                                 If pres.PrescriptionType.ShowAddress AndAlso Not IsNothing(pres.Patients) AndAlso pres.Patients.Count > 0 Then
-                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.Workload, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(id), .AdditionalData = pres})
+                                    labels.Add(New Label With {.LabelType = Label.LabelTypes.Address, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(id), .AdditionalData = pres})
                                 End If
                             End If
                         Case Label.LabelTypes.Bag
                             ' AdditionalDataIds must be a single integer here. Empty or
                             ' comma-separated input throws, and this happens outside the Try.
                             labels.Add(New Label With {.LabelType = Label.LabelTypes.Bag, .DataId = id, .AdditionalDataId = CInt(AdditionalDataIds), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
-                        Case Label.LabelTypes.WardPrescription
+                        Case Label.LabelTypes.CreatePrescription
                             For Each additionalId As String In AdditionalDataIds.Split(","c)
                                 Dim wardId As Integer = CInt(additionalId)
-                                labels.Add(New Label With {.LabelType = Label.LabelTypes.WardPrescription, .DataId = id, .AdditionalDataId = wardId, .AdditionalData = ctx.GetWard(wardId, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
+                                labels.Add(New Label With {.LabelType = Label.LabelTypes.CreatePrescription, .DataId = id, .AdditionalDataId = wardId, .AdditionalData = ctx.GetWard(wardId, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
                             Next
-                        Case Label.LabelTypes.NurseTicket
-                            labels.Add(New Label With {.LabelType = Label.LabelTypes.NurseTicket, .DataId = id, .AdditionalDataId = 0, .AdditionalData = ctx.GetUserDetails(id, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
+                        Case Label.LabelTypes.DeliveryUserQR
+                            labels.Add(New Label With {.LabelType = Label.LabelTypes.DeliveryUserQR, .DataId = id, .AdditionalDataId = 0, .AdditionalData = ctx.GetUserDetails(id, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
                         Case Label.LabelTypes.PTSUser
                             labels.Add(New Label With {.LabelType = Label.LabelTypes.PTSUser, .DataId = id, .AdditionalDataId = 0, .AdditionalData = ctx.GetUserDetails(id, False), .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter})
                         Case Else
@@ -237,8 +237,8 @@ Namespace Controllers
                 ' ex.Message is returned.
                 Try
                     For Each cl As Label In labels
-                        If cl.LabelType = Label.LabelTypes.RadiopharmacyPrintOnDemand Then
-                            ' Print-on-demand labels do not go through the HTML view. The PDF
+                        If cl.LabelType = Label.LabelTypes.CDOrder Then
+                            ' CD form labels (printed on demand) do not go through the HTML view. The PDF
                             ' comes from the report server and is sent straight to the printer
                             ' named by the printer path.
                             Dim doc As New Spire.Pdf.PdfDocument(GetLabelBytes(CInt(cl.DataId), cl.LabelType))
@@ -251,13 +251,13 @@ Namespace Controllers
                             Dim pageWidth As Double
                             Dim pageHeight As Double
                             Dim zoom As Double
-                            If cl.LabelType = Label.LabelTypes.RadiopharmacyPrintOnDemand Or cl.LabelType = Label.LabelTypes.RadiopharmacyLabel Then
+                            If cl.LabelType = Label.LabelTypes.CDOrder Or cl.LabelType = Label.LabelTypes.A4Requisition Then
                                 ' 2.114583333333333 is 203 / 96, the printer dpi over the screen
                                 ' dpi used in Label_PrintPage. The page is rendered that much
                                 ' larger, and PrintPage shrinks it by 96 / 203, so the printed
                                 ' size matches the page size.
                                 zoom = 2.114583333333333
-                                ' Radiopharmacy labels keep the renderer's default page size. They
+                                ' Requisition and CD form labels keep the renderer's default page size. They
                                 ' are drawn at 130 dpi instead of 203, so they print larger.
                                 scaleImage = False
                                 labelImage.CustomSwitches = "--load-error-handling ignore"

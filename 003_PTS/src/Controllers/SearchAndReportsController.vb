@@ -87,7 +87,7 @@ Public Class SearchAndReportsController
                                               .TabStyle = TabStyle, _
                                               .DisplayItemStatsOnGroupHeader = True, _
                                               .DisplayPrescriptionStatsOnGroupHeader = True, _
-                                              .ShowProgressBar = HomepageTab.ProgressBarTypes.Items, _
+                                              .ShowProgressBar = HomepageTab.ProgressBarTypes.ActivityProgress, _
                                               .ShowRelatedBatches = False}
                 ' Copy the Filters From UserView.HomepageTab to the newly created HomepageTab
                 For Each f As HomepageTabFilter In UserView.HomepageTab.HomepageTabFilters

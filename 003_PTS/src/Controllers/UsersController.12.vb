@@ -38,7 +38,7 @@ Partial Public Class UsersController
 
         Dim filterList As New List(Of KeyValuePair(Of String, String))
 
-        If whichList = filterListType.ColumnList Then
+        If whichList = filterListType.Sort Then
             ' Only Activity, CDRegister and Prescription produce columns. Any other report type
             ' returns an empty list. The optional parameter defaults to Prescription.
             If reportType = ReportType.Activity Then

@@ -16,7 +16,6 @@ Namespace Controllers
             Filter
             Sort
 
-            ColumnList
         End Enum
 
     End Class

@@ -1205,13 +1205,13 @@ Namespace Controllers.API
         ''' <param name="noteType"></param>
         ''' <param name="userId"></param>
         ''' <returns></returns>
-        Public Function GetNotesByType(ByVal noteType As Note.NoteTypes, Optional ByVal minStatus As Prescription.PrescriptionStatus = Prescription.PrescriptionStatus.Delivered, Optional ByVal userId As String = "", Optional ByVal whichMenu As Note.MenuShown = Note.MenuShown.All) As List(Of Note)
+        Public Function GetNotesByType(ByVal noteType As Note.NoteTypes, Optional ByVal minStatus As Prescription.PrescriptionStatus = Prescription.PrescriptionStatus.Delivered, Optional ByVal userId As String = "", Optional ByVal whichMenu As Note.MenuShown = Note.MenuShown.MobileApp) As List(Of Note)
 
             Using db As New ApplicationDbContext
                 If userId <> "" Then
                     Return db.GetNotesByType(noteType, minStatus, db.Users.Where(Function(u) u.Id = userId).Select(Function(u) u.JobRoleID).FirstOrDefault(), PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, whichMenu)
                 Else
-                    Return db.GetNotesByType(noteType, minStatus, 0, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, Note.MenuShown.All)
+                    Return db.GetNotesByType(noteType, minStatus, 0, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View, Note.MenuShown.MobileApp)
                 End If
             End Using
 

@@ -1285,7 +1285,7 @@ Namespace Controllers.API
                         Next
                     End If
 
-                    Dim catchAllNotes As List(Of PTSModels.Note) = _context.getNotesForPrescriptionTypeSendTrigger(If(existingPrescrs.Count = 0, prescriptionDetails.PrescriptionTypeId, existingPrescrs(0).PrescriptionTypeId), PTSModels.PrescriptionTypeNote.SendTriggers.CatchAll)
+                    Dim catchAllNotes As List(Of PTSModels.Note) = _context.getNotesForPrescriptionTypeSendTrigger(If(existingPrescrs.Count = 0, prescriptionDetails.PrescriptionTypeId, existingPrescrs(0).PrescriptionTypeId), PTSModels.PrescriptionTypeNote.SendTriggers.NothingToDispense)
                     If Not IsNothing(catchAllNotes) AndAlso catchAllNotes.Count > 0 Then
                         Dim catchAllPrescription As PTSModels.Prescription = If(existingPrescrs.Count = 0, prescriptionDetails, existingPrescrs(0))
                         ' Only need to send one catchAllNote if nothing has been dispensed yet (to avoid multiple)

@@ -193,18 +193,18 @@ Namespace Controllers.API
                         }
                     End If
                     Select Case prescription.PrescriptionType.LabelStyle
-                        Case PrescriptionType.LabelStyles.Split
-                            labelCtrl.PrintLabels(Label.LabelTypes.SplitPrescription, CStr(prescriptionId), "2", printerId, prescription.Dispensary.UseQRCodes)
+                        Case PrescriptionType.LabelStyles.ReqForm
+                            labelCtrl.PrintLabels(Label.LabelTypes.A4Requisition, CStr(prescriptionId), "2", printerId, prescription.Dispensary.UseQRCodes)
                         Case PrescriptionType.LabelStyles.Normal
                             labelCtrl.PrintLabels(Label.LabelTypes.PrescriptionLabel, CStr(prescriptionId), "", printerId, prescription.Dispensary.UseQRCodes)
-                        Case PrescriptionType.LabelStyles.Compact
-                            labelCtrl.PrintLabels(Label.LabelTypes.CompactPrescription, CStr(prescriptionId), "", printerId, prescription.Dispensary.UseQRCodes)
-                        Case PrescriptionType.LabelStyles.PerItem
+                        Case PrescriptionType.LabelStyles.CDForm
+                            labelCtrl.PrintLabels(Label.LabelTypes.CDOrder, CStr(prescriptionId), "", printerId, prescription.Dispensary.UseQRCodes)
+                        Case PrescriptionType.LabelStyles.Stores
                             Dim itemNumbers As New List(Of Integer)
                             For i As Integer = 1 To prescription.Patients(0).NoOfItemsDispensed
                                 itemNumbers.Add(i)
                             Next
-                            labelCtrl.PrintLabels(Label.LabelTypes.PrescriptionItems, CStr(prescriptionId), String.Join(",", itemNumbers), printerId, prescription.Dispensary.UseQRCodes)
+                            labelCtrl.PrintLabels(Label.LabelTypes.StoresLabel, CStr(prescriptionId), String.Join(",", itemNumbers), printerId, prescription.Dispensary.UseQRCodes)
                     End Select
                     Return New PTSAPIResponse() With {
                         .Prescription = Nothing,

@@ -3,11 +3,6 @@
     ' The label alone, 287 x 144 px: PrintLabels renders this page to an image for the printer.
     Layout = Nothing
     Dim d As Object = Model.AdditionalData
-    If d Is Nothing AndAlso Integer.TryParse(Model.DataId, Nothing) AndAlso {Label.LabelTypes.PrescriptionLabel, Label.LabelTypes.PrescriptionTicket, Label.LabelTypes.SplitPrescription, Label.LabelTypes.CompactPrescription, Label.LabelTypes.PrescriptionItems}.Contains(Model.LabelType) Then
-        Using ctx As New ApplicationDbContext
-            d = ctx.GetPrescriptionDetails(CInt(Model.DataId))
-        End Using
-    End If
     Dim code As String = Model.DataId
     Dim heading As String = Model.LabelType.ToString()
     Dim lines As New List(Of String)
@@ -15,13 +10,14 @@
         Dim p As Prescription = d
         code = p.PrescriptionID.ToString()
         heading = p.PrescriptionType.Description & " " & p.formattedTicketNumber
+        If Model.LabelType = Label.LabelTypes.PrescriptionTicket Then lines.Add(PTS.My.Resources.DisplayResources.TicketNo & " " & p.formattedTicketNumber)
         For Each pt In If(p.Patients, New List(Of Patient))
             lines.Add(pt.FullName)
             If pt.LocalID <> "" Then lines.Add(ViewBag.LocalId & ": " & pt.LocalID)
             If pt.NationalID <> "" Then lines.Add(ViewBag.NationalId & ": " & pt.NationalID)
         Next
         If p.CurrentWard IsNot Nothing Then lines.Add(p.CurrentWard.Description)
-        If Model.AdditionalDataId > 0 AndAlso Model.LabelType = Label.LabelTypes.PrescriptionItems Then lines.Add("Item " & Model.AdditionalDataId)
+        If Model.AdditionalDataId > 0 AndAlso Model.LabelType = Label.LabelTypes.StoresLabel Then lines.Add("Item " & Model.AdditionalDataId)
     ElseIf TypeOf d Is PTSUser Then
         code = d.UserName
         lines.Add(d.Name)
