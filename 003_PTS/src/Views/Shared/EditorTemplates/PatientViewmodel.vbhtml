@@ -49,9 +49,13 @@ End Code
         End If
         @If Model.ShowMobile Then
             @<div class="col-md-2 form-group"><label>Mobile</label><input name="@(p)Mobile" value="@Model.Mobile" class="form-control" data-field="Mobile" /></div>
+        Else
+            @<input type="hidden" name="@(p)Mobile" value="@Model.Mobile" data-field="Mobile" />
         End If
         @If Model.ShowEMail Then
             @<div class="col-md-3 form-group"><label>E-mail</label><input name="@(p)EMail" value="@Model.EMail" class="form-control" data-field="EMail" /></div>
+        Else
+            @<input type="hidden" name="@(p)EMail" value="@Model.EMail" data-field="EMail" />
         End If
         @If Model.ShowAddress Then
             @<div class="col-md-6 form-group"><label>Address</label><input name="@(p)Address" value="@Model.Address" class="form-control" data-field="Address" /></div>
