@@ -184,7 +184,7 @@ Public Class BookingInTests
     ''' Type 1 printing two labels and a ticket at the given status (Nothing: none, and its address label again), and a new
     ''' patient of its own for each booking.
     ''' </summary>
-    Private Shared Function PrintingAt(status As PrescriptionType.LabelPrintStatus?) As PatientViewModel
+    Friend Shared Function PrintingAt(status As PrescriptionType.LabelPrintStatus?) As PatientViewModel
         Using db As New ApplicationDbContext
             Dim t = db.PrescriptionTypes.Find(1)
             t.PrintLabels = If(status.HasValue, 2, 0)

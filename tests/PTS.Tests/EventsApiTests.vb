@@ -275,19 +275,15 @@ Public Class EventsApiTests
         Assert.Equal(2, Stored(pending).Patients.Single.NoOfItemsDispensed)
     End Sub
 
-    ''' <summary>A to-follow of a type printing when one is created gets its label and address label printed.</summary>
+    ''' <summary>A to-follow of a type printing when one is created gets its labels and ticket printed.</summary>
     <Fact>
     Public Sub AToFollowOfATypePrintingAtItsCreationHasItsLabelsPrinted()
         Dim id = NewId(True)
-        Dim printing = Sub(status As PrescriptionType.LabelPrintStatus?)
-                           Using db As New ApplicationDbContext
-                               db.PatientDrugs.RemoveRange(db.PatientDrugs.Where(Function(d) d.Patient.PrescriptionId = id))
-                               db.PrescriptionTypes.Find(1).PrintLabels = If(status.HasValue, 1, 0)
-                               db.PrescriptionTypes.Find(1).PrintLabelStatus = status
-                               db.SaveChanges()
-                           End Using
-                       End Sub
-        printing(PrescriptionType.LabelPrintStatus.ToFollowCreation)
+        Using db As New ApplicationDbContext
+            db.PatientDrugs.RemoveRange(db.PatientDrugs.Where(Function(d) d.Patient.PrescriptionId = id))
+            db.SaveChanges()
+        End Using
+        BookingInTests.PrintingAt(PrescriptionType.LabelPrintStatus.ToFollowCreation)
         Dim before = LabelTests.Jobs()
         SiteViews.Rendered.Clear()
         Try
@@ -295,10 +291,10 @@ Public Class EventsApiTests
             Dim counts = Function(n As Integer) New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1, .NoOfItems = New List(Of Integer) From {n}}
             events.ChangeNoOfItemsDispensed(counts(2))
             Dim toFollow = Stored(events.CreateToFollow(counts(1)).Prescription.PrescriptionId)
-            Assert.Equal(2, LabelTests.JobsSince(before, 2).Length)
+            Assert.Equal(3, LabelTests.JobsSince(before, 3).Length)
             Assert.All(SiteViews.Rendered, Sub(label) Assert.Contains("Discharge prescription " & toFollow.formattedTicketNumber, label))
         Finally
-            printing(Nothing)
+            BookingInTests.PrintingAt(Nothing)
         End Try
     End Sub
 

@@ -93,10 +93,10 @@ Public Class LabelTests
     <Fact>
     Public Sub CDFormLabelsArePrintedFromTheReportServerToThePrinterQueue()
         Dim pres = NewPrescription(PrescriptionType.LabelStyles.CDForm)
-        Dim since = Jobs()
+        Dim before = Jobs()
         Dim result = Labels().PrintLabels(Label.LabelTypes.PrescriptionLabel, CStr(pres), "", 2, False)
         Assert.True(result.Data.success)
-        Dim job = JobsSince(since, 1)
+        Dim job = JobsSince(before, 1)
         Assert.Single(job)
         Assert.StartsWith("%PDF", File.ReadAllText(job(0)))
     End Sub
@@ -130,10 +130,10 @@ Public Class LabelTests
         Dim err As String = ""
         Assert.False(HTMLPrinter.Print("<html></html>", Nothing, err))
         Assert.Equal("Printer not specified", err)
-        Dim since = Jobs()
+        Dim before = Jobs()
         Dim html = "<html><head><style>.label{width:287px;height:144px}</style></head><body><div class='label'>Ward A</div><div class='label'>Ward B</div>"
         Assert.True(HTMLPrinter.Print(html, New Printer With {.Path = "PTS_LABELS"}, err), err)
-        Assert.Equal(2, JobsSince(since, 2).Length)
+        Assert.Equal(2, JobsSince(before, 2).Length)
     End Sub
 
     Private Class AppContext
