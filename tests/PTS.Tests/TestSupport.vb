@@ -42,6 +42,7 @@ Public Class DatabaseFixture
         Dim builder As New MySqlConnectionStringBuilder(Text.RegularExpressions.Regex.Match(config, "connectionString=""([^""]*)""").Groups(1).Value) With {.Database = ""}
         Data.Entity.Database.SetInitializer(Of ApplicationDbContext)(Nothing)
         ViewEngines.Engines.Insert(0, New SiteViews())
+        RouteConfig.RegisterRoutes(RouteTable.Routes)
         Using c As New MySqlConnection(builder.ConnectionString)
             c.Open()
             Call New MySqlCommand($"DROP DATABASE IF EXISTS `{name}`; CREATE DATABASE `{name}` CHARACTER SET utf8mb4; USE `{name}`;", c).ExecuteNonQuery()
@@ -117,7 +118,7 @@ Public Class SiteViews
     End Sub
 
     Public Function FindPartialView(context As ControllerContext, viewName As String, useCache As Boolean) As ViewEngineResult Implements IViewEngine.FindPartialView
-        Dim f = Path.Combine(DatabaseFixture.Root, "003_PTS", "src", "Views", context.RouteData.Values("controller"), viewName & ".vbhtml")
+        Dim f = If(viewName.StartsWith("~/"), Path.Combine(DatabaseFixture.Root, "003_PTS", "src", viewName.Substring(2)), Path.Combine(DatabaseFixture.Root, "003_PTS", "src", "Views", context.RouteData.Values("controller"), viewName & ".vbhtml"))
         Return If(IO.File.Exists(f), New ViewEngineResult(New SiteViews(f), Me), New ViewEngineResult({f}))
     End Function
 

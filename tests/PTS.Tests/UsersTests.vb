@@ -156,6 +156,16 @@ Public Class UsersTests
     End Sub
 
     <Fact>
+    Public Sub TheTabEditorsSortChooserOffersTheSortFields()
+        Dim tabId As Integer = Assert.IsType(Of JsonResult)(Admin2Tests.Make(New HomepageTabsController).AddHomepageTab("")).Data.homepageTabId
+        Dim c = Users()
+        Dim editor = DatabaseFixture.Render(c, c.ShowHomepageTabEditor(DatabaseFixture.AdminId, tabId))
+        Dim asked = Web.HttpUtility.ParseQueryString(Web.HttpUtility.HtmlDecode(Text.RegularExpressions.Regex.Match(editor, "GetTabFilterChooser\?([^""]*)").Groups(1).Value))
+        Dim chooser = Users().GetTabFilterChooser([Enum].Parse(GetType(UsersController.filterListType), asked("filterType")), [Enum].Parse(GetType(ReportType), If(asked("reportType"), "None")))
+        Assert.NotEmpty(DirectCast(chooser.Model, List(Of KeyValuePair(Of String, String))))
+    End Sub
+
+    <Fact>
     Public Sub TheRegistrationNumberIsCheckedAtTheRightRegister()
         Assert.StartsWith("https://www.pharmacyregulation.org/", Assert.IsType(Of RedirectResult)(Users().CheckProfRegNo(DatabaseFixture.AdminId, "GPhC 2000001")).Url)
         Assert.StartsWith("https://www.nmc.org.uk/", Assert.IsType(Of RedirectResult)(Users().CheckProfRegNo(NewUser(3).Id, "12A3456")).Url)
