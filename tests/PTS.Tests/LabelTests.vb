@@ -125,6 +125,22 @@ Public Class LabelTests
         Assert.Equal("%PDF", System.Text.Encoding.ASCII.GetString(pdf.FileContents, 0, 4))
     End Sub
 
+    ''' <summary>The address label shows the patient's address and the note list the text of each note shown on labels.</summary>
+    <Fact>
+    Public Sub TheAddressAndNoteListLabelsShowTheAddressAndTheNotes()
+        Dim pres = NewPrescription(PrescriptionType.LabelStyles.Normal)
+        Using db As New ApplicationDbContext
+            db.Database.ExecuteSqlCommand("UPDATE Patients SET Address = '12 High Street, Testtown TT1 1AA' WHERE PrescriptionId = @p0", pres)
+            db.Database.ExecuteSqlCommand("INSERT INTO PrescriptionNotes (PrescriptionID, NoteID, DateRecorded, Text, DisplayOnLabel, DisplayOnTicket, FlagPatient, PatientTextMessageStatus, PatientEMailMessageStatus, WardTextMessageStatus, WardEMailMessageStatus, DispensaryTextMessageStatus, DispensaryEMailMessageStatus) SELECT @p0, NoteID, NOW(), Text, 1, 0, 0, 0, 0, 0, 0, 0, 0 FROM Notes WHERE NoteID IN (28, 29)", pres)
+        End Using
+        Dim before = Jobs()
+        SiteViews.Rendered.Clear()
+        Assert.True(Labels().PrintLabels(Label.LabelTypes.PrescriptionLabel, CStr(pres), "", 2, False).Data.success)
+        Assert.Equal(3, JobsSince(before, 3).Length)
+        Assert.Single(SiteViews.Rendered, Function(page) page.Contains("Smith") AndAlso page.Contains("12 High Street, Testtown TT1 1AA"))
+        Assert.Single(SiteViews.Rendered, Function(page) page.Contains("Suspended awaiting information") AndAlso page.Contains("Patient to be contacted"))
+    End Sub
+
     <Fact>
     Public Sub HtmlPrinterPrintsEachLabelAsAJob()
         Dim err As String = ""

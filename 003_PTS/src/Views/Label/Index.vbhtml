@@ -11,11 +11,19 @@
         code = p.PrescriptionID.ToString()
         heading = p.PrescriptionType.Description & " " & p.formattedTicketNumber
         If Model.LabelType = Label.LabelTypes.PrescriptionTicket Then lines.Add(PTS.My.Resources.DisplayResources.TicketNo & " " & p.formattedTicketNumber)
-        For Each pt In If(p.Patients, New List(Of Patient))
-            lines.Add(pt.FullName)
-            If pt.LocalID <> "" Then lines.Add(ViewBag.LocalId & ": " & pt.LocalID)
-            If pt.NationalID <> "" Then lines.Add(ViewBag.NationalId & ": " & pt.NationalID)
-        Next
+        If Model.LabelType = Label.LabelTypes.NoteList Then
+            lines.AddRange(From pn In p.PrescriptionNotes Where pn.Note.DisplayOnLabel Select pn.Text)
+        Else
+            For Each pt In If(p.Patients, New List(Of Patient))
+                lines.Add(pt.FullName)
+                If Model.LabelType = Label.LabelTypes.Address Then
+                    lines.Add(pt.Address)
+                Else
+                    If pt.LocalID <> "" Then lines.Add(ViewBag.LocalId & ": " & pt.LocalID)
+                    If pt.NationalID <> "" Then lines.Add(ViewBag.NationalId & ": " & pt.NationalID)
+                End If
+            Next
+        End If
         If p.CurrentWard IsNot Nothing Then lines.Add(p.CurrentWard.Description)
         If Model.AdditionalDataId > 0 AndAlso Model.LabelType = Label.LabelTypes.StoresLabel Then lines.Add("Item " & Model.AdditionalDataId)
     ElseIf TypeOf d Is PTSUser Then
