@@ -311,6 +311,27 @@ Public Class EventsApiTests
         Assert.Equal({"1002"}, Stored(toFollow).Patients.Single.Drugs.Select(Function(d) d.DrugID))
     End Sub
 
+    ''' <summary>
+    ''' The details page's chooser sends one count for each patient in the prescription's order: a ticked patient's
+    ''' dispensed items, 0 for one who stays.
+    ''' </summary>
+    <Fact>
+    Public Sub ToFollowOfOneTickedPatientMovesThatPatientWithItsDispensedItems()
+        Dim id = NewId()
+        Using db As New ApplicationDbContext
+            db.Database.ExecuteSqlCommand("INSERT INTO Patients (PrescriptionId, Title, Gender, NoOfItems, NoOfItemsDispensed, Forename, FamilyName) VALUES (@p0, 0, 0, 3, 1, 'Bob', 'Jones')", id)
+        End Using
+        Dim home = Admin2Tests.Make(New HomeController)
+        Dim boxes = Text.RegularExpressions.Regex.Matches(DatabaseFixture.Render(home, home.GetMultiToFollowChooser(DatabaseFixture.AdminId, id)), "name=""patientOrDrugIds"" value=""(\d+)"" data-items=""(\d+)""").Cast(Of Text.RegularExpressions.Match).ToList
+        Dim toFollow = Function(ticked As Text.RegularExpressions.Match(), typeId As Integer) New EventsController().CreateToFollow(New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = typeId,
+            .patientOrDrugIds = ticked.Select(Function(m) CInt(m.Groups(1).Value)).ToList, .NoOfItems = boxes.Select(Function(m) If(ticked.Contains(m), CInt(m.Groups(2).Value), 0)).ToList})
+        Assert.Equal(DisplayResources.InvalidPrescription & " " & DisplayResources.Type, toFollow(boxes.ToArray, 1).ResponseText)
+        Dim moved = Stored(toFollow({boxes(1)}, 2).Prescription.PrescriptionId)
+        Assert.Equal("Jones", moved.Patients.Single.FamilyName)
+        Assert.Equal(1, moved.Patients.Single.NoOfItemsDispensed)
+        Assert.Equal("Smith", Stored(id).Patients.Single.FamilyName)
+    End Sub
+
     <Fact>
     Public Sub TabListsAnswerTheirEventsAndPrescriptions()
         NewId(True)

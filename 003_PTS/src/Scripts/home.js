@@ -99,11 +99,12 @@ pts.home = {
                 return $.post('/Home/DeleteFile', { PrescriptionAttachmentID: $(el).data('file') }, function (html) { $('#attachments').html(html); });
             case 'toFollow': return $('#detailsPrompt').load('/Home/GetMultiToFollowChooser?' + $.param({ userId: box.data('user'), prescriptionId: id }));
             case 'toFollowSave':
-                var drugIds = $('#toFollowForm [name=drugIds]:checked'), picked = drugIds.length ? drugIds : $('#toFollowForm [name=patientOrDrugIds]:checked');
+                // a count for each patient, in the prescription's order (0 for one who stays), or one for each chosen drug
+                var drugIds = $('#toFollowForm [name=drugIds]:checked'), counted = drugIds.length ? drugIds : $('#toFollowForm [name=patientOrDrugIds]'), picked = counted.filter(':checked');
                 return $.ajax({
                     url: '/api/events/CreateToFollow', type: 'POST', contentType: 'application/json', data: JSON.stringify({
                         PrescriptionId: id, UserBarcode: box.data('barcode'), PrescriptionTypeId: $('#toFollowTypeId').val(), usingDrugIds: drugIds.length > 0,
-                        patientOrDrugIds: picked.map(function () { return +this.value; }).get(), NoOfItems: picked.map(function () { return +$(this).data('items'); }).get()
+                        patientOrDrugIds: picked.map(function () { return +this.value; }).get(), NoOfItems: counted.map(function () { return this.checked ? +$(this).data('items') : 0; }).get()
                     })
                 }).done(function (r) { pts.home.say(msg, r.WasError ? r.ResponseText : { success: true, message: r.ResponseText }); if (!r.WasError) done(); });
             case 'regimenItem': return $('#detailsPrompt').load('/Home/AddRegimenItemChooser?PrescriptionId=' + id);

@@ -2,7 +2,7 @@
 @* The patients (or their drugs) of a prescription to move onto a new "to follow" prescription. *@
 <form id="toFollowForm" class="well well-sm">
     @For Each p In Model.Patients
-        @<div class="checkbox"><label><input type="checkbox" name="patientOrDrugIds" value="@p.PatientID" data-items="@p.NoOfItems" /> @p.FullNameNoDOB (@p.NoOfItems items)</label></div>
+        @<div class="checkbox"><label><input type="checkbox" name="patientOrDrugIds" value="@p.PatientID" data-items="@p.NoOfItemsDispensed" /> @p.FullNameNoDOB (@p.NoOfItems items)</label></div>
         For Each d In If(p.Drugs, New List(Of PatientDrug))
             @<div class="checkbox" style="margin-left:20px"><label><input type="checkbox" name="drugIds" value="@d.DrugID" data-items="1" /> @(If(d.Drug IsNot Nothing, d.Drug.Description, d.DrugID))</label></div>
         Next
