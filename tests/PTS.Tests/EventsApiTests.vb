@@ -298,17 +298,25 @@ Public Class EventsApiTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The details page's chooser offers a patient with drugs through its drugs, each with its dispensed doses, which a
+    ''' dose-unit type moves.
+    ''' </summary>
     <Fact>
-    Public Sub ToFollowByDrugMovesTheTickedDrugToANewPrescription()
+    Public Sub ToFollowByDrugMovesTheTickedDrugWithItsDispensedDoses()
         Dim id = NewId(True)
         Using db As New ApplicationDbContext
-            db.PatientDrugs.Add(New PatientDrug With {.PatientID = db.Patients.Single(Function(p) p.PrescriptionId = id).PatientID, .DrugID = "1002"})
+            db.PatientDrugs.Add(New PatientDrug With {.PatientID = db.Patients.Single(Function(p) p.PrescriptionId = id).PatientID, .DrugID = "1002", .NoOfDoses = 3, .NoOfDosesDispensed = 3})
             db.SaveChanges()
         End Using
+        Dim home = Admin2Tests.Make(New HomeController)
+        Dim chooser = DatabaseFixture.Render(home, home.GetMultiToFollowChooser(DatabaseFixture.AdminId, id))
+        Assert.Matches("name=""patientOrDrugIds"" value=""\d+"" data-items=""\d+"" disabled=", chooser)
+        Dim doses = Decimal.Parse(Text.RegularExpressions.Regex.Match(chooser, "value=""1002"" data-items=""([\d.]+)""").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
         Dim toFollow = New EventsController().CreateToFollow(New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1,
-            .usingDrugIds = True, .patientOrDrugIds = New List(Of Integer) From {1002}, .NoOfItems = New List(Of Integer) From {1}}).Prescription.PrescriptionId
+            .usingDrugIds = True, .patientOrDrugIds = New List(Of Integer) From {1002}, .NoOfItems = New List(Of Integer) From {CInt(doses)}}).Prescription.PrescriptionId
         Assert.Equal({"1001"}, Stored(id).Patients.Single.Drugs.Select(Function(d) d.DrugID))
-        Assert.Equal({"1002"}, Stored(toFollow).Patients.Single.Drugs.Select(Function(d) d.DrugID))
+        Assert.Equal(3D, Stored(toFollow).Patients.Single.Drugs.Single(Function(d) d.DrugID = "1002").NoOfDosesDispensed)
     End Sub
 
     ''' <summary>

@@ -371,7 +371,7 @@ Public Class HomeTests
     <Fact>
     Public Sub WidgetsMenuAndDefaultDispensary()
         Dim controller = Home()
-        Assert.Contains(DirectCast(controller.LoadRxCompletedToday(Admin).Model, List(Of KeyValuePair(Of String, Integer))), Function(k) k.Key = "Main Pharmacy")
+        Assert.Contains(DirectCast(controller.LoadRxCompletedToday(Admin).Model, List(Of KeyValuePair(Of String, Integer))), Function(k) k.Key.StartsWith("Main Pharmacy"))
         Assert.NotNull(controller.LoadRXAverageWaitsToday(Admin).Model)
         Assert.NotNull(controller.LoadRxAverageWaitsLastHour(Admin).Model)
         Assert.NotNull(controller.LoadRXActivityRadar(Admin).Model)

@@ -99,7 +99,7 @@ pts.home = {
                 return $.post('/Home/DeleteFile', { PrescriptionAttachmentID: $(el).data('file') }, function (html) { $('#attachments').html(html); });
             case 'toFollow': return $('#detailsPrompt').load('/Home/GetMultiToFollowChooser?' + $.param({ userId: box.data('user'), prescriptionId: id }));
             case 'toFollowSave':
-                // a count for each patient, in the prescription's order (0 for one who stays), or one for each chosen drug
+                // a count for each patient, in the prescription's order (0 for one who stays), or the dispensed doses of each chosen drug
                 var drugIds = $('#toFollowForm [name=drugIds]:checked'), counted = drugIds.length ? drugIds : $('#toFollowForm [name=patientOrDrugIds]'), picked = counted.filter(':checked');
                 return $.ajax({
                     url: '/api/events/CreateToFollow', type: 'POST', contentType: 'application/json', data: JSON.stringify({
