@@ -172,9 +172,9 @@ Public Class PatientLookup
 
             Dim PASConnection As New Odbc.OdbcConnection(PASdsns(index))
             Dim PASCommand As New Odbc.OdbcCommand(sqlp, PASConnection)
-            ' The term is wrapped in % for a contains match. Only the column is lower-cased;
-            ' searchstring is passed as given.
-            PASCommand.Parameters.AddWithValue("@search", "%" & searchstring & "%")
+            ' The term is wrapped in % for a contains match. Both the column and searchstring
+            ' are lower-cased.
+            PASCommand.Parameters.AddWithValue("@search", "%" & LCase(searchstring) & "%")
             Dim PASReader As Odbc.OdbcDataReader = Nothing
             Try
                 Do
@@ -470,7 +470,7 @@ DemoSupplierList:
 
                         ' WardID is optional. If the value maps to no known ward, result.WardId
                         ' keeps its default.
-                        If columnNames.Contains("WardID") Then
+                        If columnNames.Contains("WardID") AndAlso Not IsDBNull(reader.Item("WardID")) Then
                             Dim ward As PTSModels.Ward = db.GetWardFromEprescribingId(Trim(reader.Item("WardID")))
                             If Not IsNothing(ward) Then
                                 result.WardId = ward.WardID
@@ -714,6 +714,7 @@ HL7Lookup:
 
                 For Each PDSMLLPserver As String In HL7Models
 
+                    thatpatient = New PTSModels.PatientViewModel
                     Dim HL7Machine As SimpleMLLPClient
 
                     Try
@@ -971,7 +972,7 @@ HL7Lookup:
 
                                         For Each item As NHapi.Base.Model.IType In PIDsegment2.GetPatientAddress()(0).Components
                                             Try
-                                                myaddresslist.Add(DirectCast(item, NHapi.Model.V24.Datatype.ST).Value.ToString)
+                                                myaddresslist.Add(DirectCast(item, NHapi.Model.V25.Datatype.ST).Value.ToString)
                                             Catch ex As Exception
 
                                             End Try
