@@ -33,7 +33,7 @@ Public Class ActivityRadarChart
                 ' Colour is stored without '#'. For example, FF8000 gives the fill rgba(255,128,0,
                 ' 0.2) and the border #FF8000.
                 Dim colour As System.Drawing.Color = System.Drawing.ColorTranslator.FromHtml("#" & pt.Colour)
-                returnVal = returnVal & "{label: '" & pt.Description & "'," &
+                returnVal = returnVal & "{label: '" & Web.HttpUtility.JavaScriptStringEncode(pt.Description) & "'," &
                                            "backgroundColor: '" & String.Format("rgba({0},{1},{2}, 0.2)", colour.R.ToString, colour.G.ToString, colour.B.ToString) & "'," &
                                            "borderColor: '#" & pt.Colour & "'," &
                                            "pointBackgroundColor: '" & String.Format("rgba({0},{1},{2}, 0.2)", colour.R.ToString, colour.G.ToString, colour.B.ToString) & "'," &
