@@ -51,8 +51,8 @@ Partial Public Class ApplicationDbContext
             Return userAllowedTabs
 
         Catch ex As Exception
-            ' Any failure returns Nothing, not an empty list, so callers must check for Nothing.
-            Return Nothing
+            ' Any failure is passed on to the caller with its original cause.
+            Throw
         End Try
 
     End Function
