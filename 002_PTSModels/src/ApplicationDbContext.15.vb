@@ -42,8 +42,8 @@ Partial Public Class ApplicationDbContext
             End If
             Return activityList
         Catch ex As Exception
-            ' Any failure returns Nothing rather than an empty list, so callers must check for it.
-            Return Nothing
+            ' Any failure is passed on to the caller with its original stack trace.
+            Throw
         End Try
     End Function
 
