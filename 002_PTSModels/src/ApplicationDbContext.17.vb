@@ -51,7 +51,7 @@ Partial Public Class ApplicationDbContext
                     ' labels.
                     Dim SortedActivityList = (From a In Dispensaries From b In a.PrescriptionTypes From c In b.PrescriptionTypeScanningSequences
                                               Where a.DispensaryID = disp.DispensaryID
-                                              Select c.Activity).Where(Function(f) f.ChartOrder > 0).Distinct.ToList
+                                              Select c.Activity).Where(Function(f) f.ChartOrder > 0).Distinct.OrderBy(Function(f) f.ChartOrder).ToList
 
                     ' Each activity gives up to two labels: a "waiting for" label when
                     ' ActivityID is above 1, then a plain label unless Instant. For example,
