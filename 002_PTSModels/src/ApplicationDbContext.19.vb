@@ -211,7 +211,7 @@ Partial Public Class ApplicationDbContext
                 ' them.
                 Me.SaveChanges()
             Catch ex As Exception
-
+                Throw
             End Try
         End If
 
