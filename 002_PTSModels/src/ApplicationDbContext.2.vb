@@ -32,8 +32,8 @@ Partial Public Class ApplicationDbContext
                 Return (remainingOptions)
             End If
         Catch ex As Exception
-            'do nothing
-            Return Nothing
+            'pass the error on to the caller
+            Throw
         End Try
 
     End Function
