@@ -66,7 +66,7 @@ Partial Public Class ApplicationDbContext
                 Next
 
                 If IconTitles.Count > 0 Then
-                    IconStrings = IconStrings.Replace("[ICONTITLE]", String.Join(", ", IconTitles))
+                    IconStrings = IconStrings.Replace("[ICONTITLE]", String.Join(", ", IconTitles).Replace("""", "&quot;"))
                 Else
                     'combination of notes means there is no need to display this icon
                     IconStrings = IconStrings.Replace("<i data-toggle='tooltip' data-html='true' Class='fa " & n.Icon & "' style='color:#" & n.IconColour & "' title=""[ICONTITLE]"" ></i>&nbsp;", "")
