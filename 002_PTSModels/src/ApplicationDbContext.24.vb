@@ -109,13 +109,13 @@ Partial Public Class ApplicationDbContext
                     ' The period start is sent as a date only, and the comparison is strictly
                     ' greater than that date. Only prescription types with PrintTickets above zero
                     ' count towards the maximum.
-                    nextTicketNumber = Database.SqlQuery(Of Integer)("SELECT MAX(ticketnumber) 
+                    nextTicketNumber = Database.SqlQuery(Of Integer)("SELECT COALESCE(MAX(ticketnumber), 0) 
                                             FROM Prescriptions 
                                             INNER JOIN PrescriptionTypes ON Prescriptions.PrescriptionTypeID = PrescriptionTypes.PrescriptionTypeID 
                                             WHERE requested > @startDate and DispensaryID = @dispensaryID 
                                             AND PrescriptionTypes.PrintTickets > 0", periodParameter, dispParameter).FirstOrDefault
                 Else
-                    nextTicketNumber = Database.SqlQuery(Of Integer)("SELECT MAX(ticketnumber) 
+                    nextTicketNumber = Database.SqlQuery(Of Integer)("SELECT COALESCE(MAX(ticketnumber), 0) 
                                             FROM Prescriptions 
                                             INNER JOIN PrescriptionTypes ON Prescriptions.PrescriptionTypeID = PrescriptionTypes.PrescriptionTypeID 
                                             WHERE requested > @startDate and DispensaryID = @dispensaryID 
@@ -123,12 +123,12 @@ Partial Public Class ApplicationDbContext
                                             AND PrescriptionTypes.PrintTickets > 0", periodParameter, dispParameter, typeParameter).FirstOrDefault
                 End If
             Catch ex As Exception
-                ' Any exception is treated the same as an empty period.
-                nextTicketNumber = 0
+                ' Any exception is passed on to the caller.
+                Throw
             End Try
 
-            ' A result of 0 means there were no tickets in the period, or the query failed. Either
-            ' way numbering restarts at TicketNumberStart. Otherwise the maximum plus one is
+            ' A result of 0 means there were no tickets in the period, so numbering restarts at
+            ' TicketNumberStart. Otherwise the maximum plus one is
             ' issued, so a maximum of 41 gives 42.
             If nextTicketNumber = 0 Then
                 nextTicketNumber = Dispensary.TicketNumberStart
