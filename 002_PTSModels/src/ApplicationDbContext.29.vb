@@ -332,9 +332,9 @@ Partial Public Class ApplicationDbContext
                             Dim intActivityId As Integer = strActivityArray(0)
                             Try : intEmbargo = strActivityArray(1) : Catch ex As Exception : intEmbargo = 0 : End Try
                             Dim objActivity As Activity = Activities.Where(Function(a) a.ActivityID = intActivityId).FirstOrDefault()
-                            ' IIf evaluates both branches, so every listed ActivityID must exist
-                            ' in Activities, whatever the flag.
-                            strResult += IIf(intEmbargo = 1, My.Resources.DisplayResources.WaitingFor & " " & objActivity.Description, objActivity.Description) & ", "
+                            ' IIf evaluates both branches, so both read the description; an
+                            ' ActivityID missing from Activities shows no name.
+                            strResult += IIf(intEmbargo = 1, My.Resources.DisplayResources.WaitingFor & " " & objActivity?.Description, objActivity?.Description) & ", "
                         Next
                         If strResult.EndsWith(", ") Then
                             strResult = Left(strResult, Len(strResult) - 2)
@@ -397,10 +397,10 @@ Partial Public Class ApplicationDbContext
                                     d1 = Today
                                     ' This moves back to Monday, since DayOfWeek counts Sunday as
                                     ' 0 and Monday as 1. On a Wednesday (3) it adds -2 days.
-                                    dtFrom = d1.AddDays(0 - (Date.Today.DayOfWeek - 1))
-                                    ' Each interval step is 6 days, so an interval of -2 moves the
-                                    ' start 12 days earlier.
-                                    dtFrom = dtFrom.AddDays(6 * intInterval)
+                                    dtFrom = d1.AddDays(0 - ((Date.Today.DayOfWeek + 6) Mod 7))
+                                    ' Each interval step is 7 days, so an interval of -2 moves the
+                                    ' start 14 days earlier.
+                                    dtFrom = dtFrom.AddDays(7 * intInterval)
                                     ' THISWEEK, THISMONTH, THISYEAR and NOW always default the
                                     ' missing end to the same token with no interval, so a lone
                                     ' token always produces a range.
@@ -446,11 +446,11 @@ Partial Public Class ApplicationDbContext
                                         d2 = Today
                                         dtTo = d2.AddDays(intInterval)
                                     Case "THISWEEK"
-                                        ' The week end is counted from dtFrom, not from today,
-                                        ' using the second value's own interval. With {THISWEEK}
-                                        ' alone, dtFrom is this week's Monday and dtTo is six days
-                                        ' later.
-                                        dtTo = dtFrom.AddDays(6 * (intInterval + 1))
+                                        ' The week end is counted from this week's Monday, using
+                                        ' the second value's own interval. With {THISWEEK} alone,
+                                        ' dtTo is six days after this week's Monday.
+                                        dtTo = Today.AddDays(0 - ((Date.Today.DayOfWeek + 6) Mod 7))
+                                        dtTo = dtTo.AddDays(7 * intInterval + 6)
                                     Case "THISMONTH"
                                         d2 = New Date(Today.Year, Today.Month, 1)
                                         ' Adding one more month than the interval and then
