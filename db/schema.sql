@@ -1451,7 +1451,7 @@ CREATE FUNCTION AddMinutes(d DATETIME, n INT) RETURNS DATETIME DETERMINISTIC RET
 DELIMITER $$
 
 -- Whether a date falls in a homepage tab filter's dates: a date, or {TODAY}, {THISWEEK}, {THISMONTH}, {THISYEAR}, {NOW}
--- with an interval (":-30" days, weeks of six days, months, years, minutes), then an optional end; a lone {TODAY} is that
+-- with an interval (":-30" days, weeks from Monday, months, years, minutes), then an optional end; a lone {TODAY} is that
 -- day (a negative interval runs to today), the other tokens run to the end of their own period; all but NOW whole days.
 CREATE FUNCTION HomepageTabFilterDate(d DATETIME, vals TEXT) RETURNS BOOLEAN NOT DETERMINISTIC NO SQL
 BEGIN
@@ -1465,7 +1465,7 @@ BEGIN
   CASE t1
     WHEN '' THEN SET dFrom = CAST(v1 AS DATETIME);
     WHEN 'TODAY' THEN SET dFrom = CURDATE() + INTERVAL n DAY, v2 = IF(v2 IS NULL AND n < 0, '{TODAY}', v2);
-    WHEN 'THISWEEK' THEN SET dFrom = CURDATE() - INTERVAL DAYOFWEEK(CURDATE()) - 2 DAY + INTERVAL 6 * n DAY, v2 = IFNULL(v2, '{THISWEEK}');
+    WHEN 'THISWEEK' THEN SET dFrom = CURDATE() - INTERVAL WEEKDAY(CURDATE()) DAY + INTERVAL 7 * n DAY, v2 = IFNULL(v2, '{THISWEEK}');
     WHEN 'THISMONTH' THEN SET dFrom = month1 + INTERVAL n MONTH, v2 = IFNULL(v2, '{THISMONTH}');
     WHEN 'THISYEAR' THEN SET dFrom = MAKEDATE(YEAR(CURDATE()) + n, 1), v2 = IFNULL(v2, '{THISYEAR}');
     WHEN 'NOW' THEN SET dFrom = NOW() + INTERVAL n MINUTE, v2 = IFNULL(v2, '{NOW}');
@@ -1475,7 +1475,7 @@ BEGIN
   SET n = IF(LOCATE(':', v2) > 0, CAST(REPLACE(SUBSTRING_INDEX(v2, ':', -1), '}', '') AS SIGNED), 0);
   CASE IF(LOCATE('{', v2) > 0, REPLACE(REPLACE(SUBSTRING_INDEX(v2, ':', 1), '{', ''), '}', ''), '')
     WHEN 'TODAY' THEN SET dTo = CURDATE() + INTERVAL n DAY;
-    WHEN 'THISWEEK' THEN SET dTo = dFrom + INTERVAL 6 * (n + 1) DAY;
+    WHEN 'THISWEEK' THEN SET dTo = CURDATE() - INTERVAL WEEKDAY(CURDATE()) DAY + INTERVAL 7 * n + 6 DAY;
     WHEN 'THISMONTH' THEN SET dTo = month1 + INTERVAL n + 1 MONTH - INTERVAL 1 DAY;
     WHEN 'THISYEAR' THEN SET dTo = MAKEDATE(YEAR(CURDATE()) + n + 1, 1) - INTERVAL 1 DAY;
     WHEN 'NOW' THEN SET dTo = NOW() + INTERVAL n MINUTE;

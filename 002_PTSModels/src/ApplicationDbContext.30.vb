@@ -312,7 +312,7 @@ Partial Public Class ApplicationDbContext
 
                             ' IIf evaluates both branches, so Description is read for every
                             ' entry whichever label is used.
-                            returnText += IIf(waitingForThisActivity = 1, My.Resources.DisplayResources.WaitingFor & " " & FormatFilterText(thisActivity.Description, textOnly), FormatFilterText(thisActivity.Description, textOnly)) & ", "
+                            returnText += IIf(waitingForThisActivity = 1, My.Resources.DisplayResources.WaitingFor & " " & FormatFilterText(thisActivity?.Description, textOnly), FormatFilterText(thisActivity?.Description, textOnly)) & ", "
                         Next
                         If returnText.EndsWith(", ") Then returnText = Left(returnText, Len(returnText) - 2)
 
@@ -376,13 +376,13 @@ Partial Public Class ApplicationDbContext
                                     End If
 
                                 Case "THISWEEK"
-                                    ' DayOfWeek counts Sunday as 0, so this steps back to
-                                    ' Monday of the current week; on a Wednesday (3) it
-                                    ' subtracts 2 days. Each week of offset then moves the
-                                    ' start by 6 days, not 7, so {THISWEEK:-1} starts 6 days
-                                    ' before this Monday.
-                                    dtFilterFrom = Today.AddDays(0 - ((Today.DayOfWeek) - 1))
-                                    dtFilterFrom = dtFilterFrom.AddDays(6 * offset)
+                                    ' DayOfWeek counts Sunday as 0, so it is shifted to make
+                                    ' Monday 0 and this steps back to Monday of the current
+                                    ' week; on a Wednesday (3) it subtracts 2 days. Each week
+                                    ' of offset then moves the start by 7 days, so
+                                    ' {THISWEEK:-1} starts on the previous Monday.
+                                    dtFilterFrom = Today.AddDays(0 - ((CInt(Today.DayOfWeek) + 6) Mod 7))
+                                    dtFilterFrom = dtFilterFrom.AddDays(7 * offset)
                                     'backward compatibility
                                     If IsNothing(secondDate) Then
                                         secondDate = "{THISWEEK}"
@@ -445,12 +445,12 @@ Partial Public Class ApplicationDbContext
                                         dtFilterTo = Today.AddDays(offset)
 
                                     Case "THISWEEK"
-                                        ' The end of a THISWEEK range is counted from
-                                        ' dtFilterFrom, not from Today, so the first date must
-                                        ' be worked out before the second. With offset 0 this
-                                        ' is Monday + 6 days, i.e. Sunday, shown with
-                                        ' 23:59:59.
-                                        dtFilterTo = dtFilterFrom.AddDays((offset + 1) * 6)
+                                        ' The end of a THISWEEK range is counted from Monday
+                                        ' of the current week, not from dtFilterFrom. With
+                                        ' offset 0 this is Monday + 6 days, i.e. Sunday, shown
+                                        ' with 23:59:59.
+                                        dtFilterTo = Today.AddDays(0 - ((CInt(Today.DayOfWeek) + 6) Mod 7))
+                                        dtFilterTo = dtFilterTo.AddDays(7 * offset + 6)
 
                                     Case "THISMONTH"
                                         dtFilterTo = New Date(Today.Year, Today.Month, 1)
