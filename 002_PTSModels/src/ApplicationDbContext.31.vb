@@ -19,6 +19,7 @@ Partial Public Class ApplicationDbContext
     ''' </summary>
     Public Overridable Function GetAverageWaitForHomepageTabHeader(userViewId As Integer, groupText As String, lastHourOnly As Boolean) As TimeSpan
         Dim uv = UserViews.FirstOrDefault(Function(u) u.UserViewID = userViewId)
+        If uv Is Nothing Then Return New TimeSpan
         ' The homepage tab and user come from the user view, not from the caller.
         Dim parHomepageTabId = New SqlClient.SqlParameter("@homepagetabid", uv.HomepageTabID)
         Dim parGroupText = New SqlClient.SqlParameter("@grouptext", groupText)
@@ -53,7 +54,7 @@ Partial Public Class ApplicationDbContext
     Public Function GetNote(noteId As Integer) As Note
         ' JobRole is included for each permission so the sort below can read JobRole.Description.
         Dim note = Me.Notes.Include(Function(a) a.ErrorActivity).Include(Function(b) b.ErrorActivity.JobRoles).Include(Function(i) i.NoteRolePermissions).Include(Function(j) j.NoteRolePermissions.Select(Function(k) k.JobRole)).FirstOrDefault(Function(n) n.NoteID = noteId)
-        If Not IsNothing(note.NoteRolePermissions) Then
+        If Not IsNothing(note) AndAlso Not IsNothing(note.NoteRolePermissions) Then
             ' ToList is needed before Clear because OrderBy is deferred and would otherwise read
             ' the emptied collection.
             Dim sorted = note.NoteRolePermissions.OrderBy(Function(a) a.JobRole.Description).ToList
