@@ -33,8 +33,8 @@ Partial Public Class ApplicationDbContext
             End If
 
         Catch ex As Exception
-            ' Any failure returns Nothing rather than an empty list, so callers must check for it.
-            Return Nothing
+            ' Any failure is passed on to the caller with its original stack trace.
+            Throw
         End Try
     End Function
 
@@ -50,7 +50,7 @@ Partial Public Class ApplicationDbContext
                 Return allBagsList
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
     End Function
 
