@@ -31,9 +31,9 @@ Partial Public Class ApplicationDbContext
                 End If
 
                 Me.ResponsiblePharmacists.Add(resPharm)
-                If Not IsNothing(recentResPharm) Then
-                    ' This replaces the previous record's existing end time with the new start, so
-                    ' the two periods meet without a gap.
+                If Not IsNothing(recentResPharm) AndAlso recentResPharm.Ended.Value > resPharm.Started Then
+                    ' This moves the previous record's end time back to the new start only when the
+                    ' two periods would overlap. An earlier end time is kept as it was.
                     recentResPharm.Ended = resPharm.Started
                 End If
             Else 'There is a current RP record
