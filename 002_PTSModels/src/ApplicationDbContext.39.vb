@@ -18,7 +18,7 @@ Partial Public Class ApplicationDbContext
     End Function
 
     Public Function AddWardStockDrugSearch(q As String, WardId As Integer, isDispensary As Boolean) As IEnumerable(Of KeyValuePair(Of String, String))
-        ' Any exception ends in the empty Catch, so callers get Nothing instead of an error.
+        ' Any exception is passed on to the caller.
         AddWardStockDrugSearch = Nothing
         Try
             Dim dwslist As List(Of Drug)
@@ -39,7 +39,7 @@ Partial Public Class ApplicationDbContext
                 Return (From d In dwslist Where Not wslist.Any(Function(w) w.DrugID = d.DrugID) Select New KeyValuePair(Of String, String)(d.DrugID, d.Description)).Distinct.ToList
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
