@@ -99,12 +99,13 @@ Partial Public Class ApplicationDbContext
     Public Function GetWardStockItem(WardStockItemID As Integer) As WardStockItem
         Try
             Dim i As WardStockItem = (From a In WardStockItems Where a.WardStockItemID = WardStockItemID).Include(Function(a) a.Drug).Include(Function(b) b.Ward).FirstOrDefault()
-            ' When no item matches, i is Nothing and this line throws. The catch then returns
-            ' Nothing, as it does for any other failure.
+            ' When no item matches, i is Nothing and Nothing is returned. Any other failure is
+            ' passed on to the caller.
+            If i Is Nothing Then Return Nothing
             i.NoOfTransactions = WardStockTransactions.Count(Function(t) t.WardStockItemID = i.WardStockItemID)
             Return i
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
     End Function
 
