@@ -11,9 +11,9 @@ Partial Public Class ApplicationDbContext
     Public Function GetPTSActiveDirectoryToJobRoleMap(PTSActiveDirectoryToJobRoleMapId As Integer) As PTSActiveDirectoryToJobRoleMap
         Try
             ' AsNoTracking, so the claims, views, dispensaries and wards added below are not
-            ' tracked by the context. A missing map ID makes model Nothing, and model.JobRoleID
-            ' then throws, which returns Nothing.
+            ' tracked by the context. A missing map ID returns Nothing.
             Dim model As PTSActiveDirectoryToJobRoleMap = PTSActiveDirectoryToJobRoleMaps.Where(Function(m) m.PTSActiveDirectoryToJobRoleMapID = PTSActiveDirectoryToJobRoleMapId).Include(Function(a) a.JobRole).AsNoTracking().FirstOrDefault()
+            If IsNothing(model) Then Return Nothing
 
             'get the template for this role
             Dim d As PTSUser = GetUserDetails("TEMPLATE" & model.JobRoleID, False)
@@ -58,8 +58,8 @@ Partial Public Class ApplicationDbContext
             Return Nothing
 
         Catch ex As Exception
-            ' Every failure returns Nothing, the same as when no template user is found.
-            Return Nothing
+            ' Every failure reaches the caller. Nothing means only that no map or template user was found.
+            Throw
         End Try
 
     End Function
