@@ -9,8 +9,8 @@ Partial Public Class ApplicationDbContext
     Inherits IdentityDbContext(Of PTSModels.PTSUser)
 
     ''' <summary>
-    ''' Returns Nothing both when no matching account exists and when any step throws, so callers
-    ''' cannot tell the two apart.
+    ''' Returns Nothing when no matching account exists. Any exception raised while loading is
+    ''' passed on to the caller.
     ''' </summary>
     Public Function GetUserDetails(UserId As String, Optional loadUserAudits As Boolean = False) As PTSModels.PTSUser
         Dim user As PTSModels.PTSUser
@@ -40,7 +40,7 @@ Partial Public Class ApplicationDbContext
 
             Return user
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
     End Function
 
