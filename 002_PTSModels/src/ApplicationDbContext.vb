@@ -87,9 +87,9 @@ Partial Public Class ApplicationDbContext
 #Region "Events"
     Public Function GetPreviousEventWithPrescriptionDetails(ByVal userId As String, ByVal eventid As Integer) As [Event]
         Try
-            ' Started is sorted ascending, so the earliest open, non-waiting event with a
-            ' lower ID is returned, not the one just before eventid.
-            Dim ev As [Event] = Events.Where(Function(e) e.PTSUserID = userId And e.EventID < eventid And e.Ended = Nothing And e.IsWaiting = False).OrderBy(Function(e) e.Started).FirstOrDefault
+            ' Started is sorted descending, so the latest open, non-waiting event with a
+            ' lower ID is returned, the one just before eventid.
+            Dim ev As [Event] = Events.Where(Function(e) e.PTSUserID = userId And e.EventID < eventid And e.Ended = Nothing And e.IsWaiting = False).OrderByDescending(Function(e) e.Started).FirstOrDefault
 
             If Not IsNothing(ev) Then
                 If Not IsNothing(ev.PrescriptionID) Then
