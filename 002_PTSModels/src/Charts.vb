@@ -54,7 +54,7 @@ Public Class AvgWaitTodayChart
                 ' 0.2) for the fills.
                 Dim colour As Color = ColorTranslator.FromHtml("#" & type.Colour)
                 datasetString &= "{" &
-                    "label: '" & type.Description & "', " &
+                    "label: '" & HttpUtility.JavaScriptStringEncode(type.Description) & "', " &
                     "fill: false, " &
                     "lineTension: 0.1, " &
                     "backgroundColor: '" & $"rgba({colour.R.ToString()},{colour.G.ToString()},{colour.B.ToString()}, 0.2)" & "', " &
@@ -97,10 +97,10 @@ Public Class AvgWaitLastHourChart
     Public Property PercentOnTarget As Integer
     Public ReadOnly Property FormattedAvgWait As String
         Get
-            ' Hours excludes whole days, so 75 minutes shows "1h 15m" but 1500 minutes shows "1h
+            ' Hours includes whole days, so 75 minutes shows "1h 15m" and 1500 minutes shows "25h
             ' 0m".
             Dim span As TimeSpan = New TimeSpan(0, AvgWaitMins, 0)
-            Return String.Format("{0}h {1}m", span.Hours, span.Minutes)
+            Return String.Format("{0}h {1}m", Math.Truncate(span.TotalHours), span.Minutes)
         End Get
     End Property
     Public ReadOnly Property AvgWaitClass As String
