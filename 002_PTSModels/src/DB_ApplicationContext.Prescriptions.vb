@@ -38,7 +38,7 @@ Partial Public Class ApplicationDbContext
         If IsNumeric(query) Then
             ' CInt(query) would overflow above Int32's maximum, so larger numbers skip the ticket
             ' match and search only by prescription ID and patient identifiers.
-            If CLng(query) > 2147483647 Then
+            If CDbl(query) > 2147483647 Then
                 FilteredPrescriptions = (From p In Me.Prescriptions From a In p.Patients Where ((p.Requested >= datestart) And
                     ((p.PrescriptionID.ToString.Contains(query) Or
                     a.LocalID.Contains(query)) Or
@@ -57,7 +57,7 @@ Partial Public Class ApplicationDbContext
                 FilteredPrescriptions.AddRange((From p In Me.Prescriptions From a In p.Patients Where ((p.Requested >= datestart) And
                     (a.LocalID.Contains(query) Or
                     a.NationalID.Contains(query)))
-                                                Select p).Distinct.AsNoTracking.OrderBy(Function(o) o.Requested).ToList)
+                                                Select p).Distinct.AsNoTracking.OrderBy(Function(o) o.Requested).ToList.Where(Function(o) Not FilteredPrescriptions.Any(Function(f) f.PrescriptionID = o.PrescriptionID)).ToList)
 
             End If '  end numeric but large number (test for LocalID, and NationalID)
         Else                      '' Not Numeric!
