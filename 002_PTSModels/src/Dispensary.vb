@@ -235,8 +235,8 @@ Public Class Dispensary
 	''' <summary>
 	''' Walks forward one day at a time from curDate until it reaches a day whose closing time is
 	''' not yet past and is not a bank holiday. For example, with 17:30 closings and a Monday 18:00
-	''' start, Monday is past closing, so the walk advances one day. DateAdd keeps the original time
-	''' of day, so each later day is tested with 18:00 as well.
+	''' start, Monday is past closing, so the walk advances one day. Each later day is tested from
+	''' midnight, so Tuesday gives its 17:30 closing.
 	''' </summary>
 	Public Shadows ReadOnly Property NextClosingTime(Optional ByVal curDate As DateTime = Nothing) As DateTime
 		Get
@@ -249,98 +249,98 @@ Public Class Dispensary
 					Case 7, 0
 						If Me.SundayOpeningTime = Me.SundayClosingTime Then
 							DayOfWeek = 1
-							curDate = DateAdd(DateInterval.Day, 1, curDate)
+							curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 							Continue Do
 						Else
 							If curDate.TimeOfDay <= Me.SundayClosingTime Then
 								d = curDate.Date + Me.SundayClosingTime
 							Else
 								DayOfWeek = 1
-								curDate = DateAdd(DateInterval.Day, 1, curDate)
+								curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 								Continue Do
 							End If
 						End If
 					Case 1
 						If Me.MondayOpeningTime = Me.MondayClosingTime Then
 							DayOfWeek = 2
-							curDate = DateAdd(DateInterval.Day, 1, curDate)
+							curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 							Continue Do
 						Else
 							If curDate.TimeOfDay <= Me.MondayClosingTime Then
 								d = curDate.Date + Me.MondayClosingTime
 							Else
-								DayOfWeek = 1
-								curDate = DateAdd(DateInterval.Day, 1, curDate)
+								DayOfWeek = 2
+								curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 								Continue Do
 							End If
 						End If
 					Case 2
 						If Me.TuesdayOpeningTime = Me.TuesdayClosingTime Then
 							DayOfWeek = 3
-							curDate = DateAdd(DateInterval.Day, 1, curDate)
+							curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 							Continue Do
 						Else
 							If curDate.TimeOfDay <= Me.TuesdayClosingTime Then
 								d = curDate.Date + Me.TuesdayClosingTime
 							Else
-								DayOfWeek = 1
-								curDate = DateAdd(DateInterval.Day, 1, curDate)
+								DayOfWeek = 3
+								curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 								Continue Do
 							End If
 						End If
 					Case 3
 						If Me.WednesdayOpeningTime = Me.WednesdayClosingTime Then
 							DayOfWeek = 4
-							curDate = DateAdd(DateInterval.Day, 1, curDate)
+							curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 							Continue Do
 						Else
 							If curDate.TimeOfDay <= Me.WednesdayClosingTime Then
 								d = curDate.Date + Me.WednesdayClosingTime
 							Else
-								DayOfWeek = 1
-								curDate = DateAdd(DateInterval.Day, 1, curDate)
+								DayOfWeek = 4
+								curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 								Continue Do
 							End If
 						End If
 					Case 4
 						If Me.ThursdayOpeningTime = Me.ThursdayClosingTime Then
 							DayOfWeek = 5
-							curDate = DateAdd(DateInterval.Day, 1, curDate)
+							curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 							Continue Do
 						Else
 							If curDate.TimeOfDay <= Me.ThursdayClosingTime Then
 								d = curDate.Date + Me.ThursdayClosingTime
 							Else
-								DayOfWeek = 1
-								curDate = DateAdd(DateInterval.Day, 1, curDate)
+								DayOfWeek = 5
+								curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 								Continue Do
 							End If
 						End If
 					Case 5
 						If Me.FridayOpeningTime = Me.FridayClosingTime Then
 							DayOfWeek = 6
-							curDate = DateAdd(DateInterval.Day, 1, curDate)
+							curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 							Continue Do
 						Else
 							If curDate.TimeOfDay <= Me.FridayClosingTime Then
 								d = curDate.Date + Me.FridayClosingTime
 							Else
-								DayOfWeek = 1
-								curDate = DateAdd(DateInterval.Day, 1, curDate)
+								DayOfWeek = 6
+								curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 								Continue Do
 							End If
 						End If
 					Case 6
 						If Me.SaturdayOpeningTime = Me.SaturdayClosingTime Then
 							DayOfWeek = 7
-							curDate = DateAdd(DateInterval.Day, 1, curDate)
+							curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 							Continue Do
 						Else
 							If curDate.TimeOfDay <= Me.SaturdayClosingTime Then
 								d = curDate.Date + Me.SaturdayClosingTime
 							Else
-								DayOfWeek = 1
-								curDate = DateAdd(DateInterval.Day, 1, curDate)
+								DayOfWeek = 7
+								curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 								Continue Do
 							End If
 						End If
@@ -351,7 +351,7 @@ Public Class Dispensary
 					If Not IsNothing(Me.BankHolidays) AndAlso Me.BankHolidays.Where(Function(b) b.Date = d.Value.Date).Count > 0 Then
 						' Wraps Sunday (7) back round to Monday (1).
 						DayOfWeek = CInt(IIf(DayOfWeek + 1 > 7, 1, DayOfWeek + 1))
-						curDate = DateAdd(DateInterval.Day, 1, curDate)
+						curDate = DateAdd(DateInterval.Day, 1, curDate.Date)
 						Continue Do
 					End If
 				Else
