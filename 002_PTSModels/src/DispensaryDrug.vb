@@ -72,7 +72,7 @@ Public Class DispensaryPrinter
         Get
             ' For "3,1" this gives the descriptions of types 3 and 1, sorted alphabetically
             ' and joined with ", ". Each read opens its own context and queries the database.
-            Dim arr = isAutomatedDefault.Split(",")
+            Dim arr = If(isAutomatedDefault, "").Split(",")
             If arr.Length > 0 Then
                 Dim t As String()
                 Using _db As New ApplicationDbContext
