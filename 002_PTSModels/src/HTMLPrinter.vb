@@ -13,12 +13,14 @@ Public NotInheritable Class HTMLPrinter
     Private Shared WithEvents Label As New PrintDocument
     Private Shared LabelImage As Bitmap
     Private Shared LabelFile As String
+    Private Shared ReadOnly PrintLock As New Object
 
     Public Shared Function Print(ByVal html As String, ByVal myprinter As Printer, ByRef printingerror As String) As Boolean
         If IsNothing(myprinter) Then
             printingerror = "Printer not specified"
             Return False
         Else
+            SyncLock PrintLock
             Label.PrinterSettings.PrinterName = myprinter.Path
             ' The load-error-handling argument lets rendering continue when a linked resource
             ' fails to load. Labels render at zoom 3.25 and A4 pages at 1.75.
@@ -45,6 +47,7 @@ Public NotInheritable Class HTMLPrinter
                                     converter.Zoom = 1.75F
                                     Dim imageBytes As Byte() = converter.GenerateImage(pageHtml, "Bmp")
                                     Dim imageStream As New MemoryStream(imageBytes)
+                                    If LabelImage IsNot Nothing Then LabelImage.Dispose()
                                     LabelImage = DirectCast(Image.FromStream(imageStream, True, True), Bitmap)
                                     ' This declares the bitmap as 300 dpi so DrawImage sizes it
                                     ' physically. A 900-pixel-wide image prints three inches wide.
@@ -60,6 +63,7 @@ Public NotInheritable Class HTMLPrinter
                         pageHtml = header & "<div class='label'>" & labels(i) & "</body></html>"
                         Dim imageBytes As Byte() = converter.GenerateImage(pageHtml, "Bmp")
                         Dim imageStream As New MemoryStream(imageBytes)
+                        If LabelImage IsNot Nothing Then LabelImage.Dispose()
                         LabelImage = DirectCast(Image.FromStream(imageStream, True, True), Bitmap)
                         LabelImage.SetResolution(300, 300)
                         LabelFile = fileName
@@ -72,6 +76,7 @@ Public NotInheritable Class HTMLPrinter
                 printingerror = ex.Message
                 Return False
             End Try
+            End SyncLock
         End If
     End Function
 
@@ -82,6 +87,7 @@ Public NotInheritable Class HTMLPrinter
             e.Graphics.DrawImage(LabelImage, 0, 0)
         Catch ex As Exception
             e.Cancel = True
+            Throw
         End Try
         ' Each Print call sends exactly one image as one page.
         e.HasMorePages = False
