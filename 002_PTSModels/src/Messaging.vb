@@ -109,9 +109,9 @@ Public Class Messaging
                 objWebRequest = WebRequest.Create(strSMSURL)
                 objWebRequest.Method = "POST"
                 objWebRequest.ContentType = "application/x-www-form-urlencoded"
-                ' The body is form-encoded but the text is not URL-encoded, so each "&" becomes
-                ' "and" to keep it from starting a new field.
-                SMSStr = "user=" & strSMSUser & "&password=" & strSMSPass & "&api_id=" & strSMSApiId & "&concat=3" & "&to=" & mobileNumber & "&text=" & message.Replace("&", "and")
+                ' The body is form-encoded, so the text is URL-encoded to keep it from starting
+                ' a new field.
+                SMSStr = "user=" & strSMSUser & "&password=" & strSMSPass & "&api_id=" & strSMSApiId & "&concat=3" & "&to=" & mobileNumber & "&text=" & WebUtility.UrlEncode(message)
             ElseIf strSMSType.ToLower = "txtlocal" Then
                 'set the service point out to the correct url.
                 objWebRequest = WebRequest.Create(strSMSURL)
@@ -163,7 +163,7 @@ Public Class Messaging
                 objWebRequest.Headers.Add("Authorization", "Bearer " & AccessToken)
                 ' The JSON is built by string concatenation, so "&" is replaced as for the
                 ' form-encoded providers.
-                SMSStr = "{" & Chr(34) & "mobile_number" & Chr(34) & ": " & Chr(34) & mobileNumber & Chr(34) & "," & Chr(34) & "category" & Chr(34) & ": " & Chr(34) & "reminder" & Chr(34) & "," & Chr(34) & "message" & Chr(34) & ": " & Chr(34) & message.Replace("&", "and") & Chr(34) & "}"
+                SMSStr = "{" & Chr(34) & "mobile_number" & Chr(34) & ": " & Chr(34) & mobileNumber & Chr(34) & "," & Chr(34) & "category" & Chr(34) & ": " & Chr(34) & "reminder" & Chr(34) & "," & Chr(34) & "message" & Chr(34) & ": " & New JavaScriptSerializer().Serialize(message.Replace("&", "and")) & "}"
             ElseIf strSMSType.ToLower = "envoy" Then
                 'first get a token by posting login data
                 objWebRequest = WebRequest.Create(strSMSURL & "/token")
@@ -202,7 +202,7 @@ Public Class Messaging
                 objWebRequest.PreAuthenticate = True
                 objWebRequest.Headers.Add("Authorization", "Bearer " & AccessToken)
                 ' sendDate is the local server time in "yyyy-MM-dd HH:mm:ss".
-                SMSStr = "content=" & message.Replace("&", "and") & "&destination=" & mobileNumber & "&reference=" & strReference & "&sendDate=" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss")
+                SMSStr = "content=" & WebUtility.UrlEncode(message) & "&destination=" & mobileNumber & "&reference=" & strReference & "&sendDate=" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss")
             ElseIf strSMSType.ToLower = "govuknotify" Then
                 'we are going to build a dict of required data, security token, then call the API.
                 Dim sendMsgClient As New Notify.Client.NotificationClient(strSMSApiId)
@@ -236,16 +236,16 @@ Public Class Messaging
                 reqStream.Close()
 
                 'Execute the reques
-                Dim response As WebResponse = objWebRequest.GetResponse()
-                'Get the responses stream into a string
-                Dim rspStream As Stream = response.GetResponseStream()
-                'Get the return value from string like a query string
-                Dim streamReader As New StreamReader(rspStream)
-                Dim outStr As String
-                outStr = streamReader.ReadToEnd()
-                streamReader.Close()
-                rspStream.Close()
-                response.Close()
+                Dim outStr As String = ""
+                Using response As WebResponse = objWebRequest.GetResponse()
+                    'Get the responses stream into a string
+                    Using rspStream As Stream = response.GetResponseStream()
+                        'Get the return value from string like a query string
+                        Using streamReader As New StreamReader(rspStream)
+                            outStr = streamReader.ReadToEnd()
+                        End Using
+                    End Using
+                End Using
                 '  end of SMS sending
 
                 If strSMSType.ToLower = "clickatell" Then
@@ -272,6 +272,9 @@ Public Class Messaging
 
                             Return PrescriptionNote.NoteMessageStatus.SendFailedProviderError
                         End If
+                    Else
+                        errortext = "txtlocal returned an empty response"
+                        Return PrescriptionNote.NoteMessageStatus.SendFailedProviderError
                     End If
 
                 ElseIf strSMSType.ToLower = "envoy" Then
@@ -281,7 +284,7 @@ Public Class Messaging
                     ' SendFailedOtherError, not as a provider error.
                     Try
 
-                        If Not IsNothing(resp("apiReferenceId")) Then
+                        If resp.ContainsKey("apiReferenceId") AndAlso Not IsNothing(resp("apiReferenceId")) Then
                             Return PrescriptionNote.NoteMessageStatus.Sent
                         Else
                             errortext = "envoy did not return apiReferenceId field in return message"
@@ -335,6 +338,7 @@ Public Class Messaging
         Dim SMTPUser As String
         Dim SMTPPass As String
         Dim SMTPPort As Integer
+        Dim SMTPPortSetting As String
         Dim SMTPSSL As String
         Dim FromEMail As String
 
@@ -342,20 +346,20 @@ Public Class Messaging
             SMTPServ = db.GetAppSetting("EMAILSERV")
             SMTPUser = db.GetAppSetting("EMAILUSER")
             SMTPPass = db.GetAppSetting("EMAILPASS")
-            SMTPPort = CInt(db.GetAppSetting("EMAILPORT"))
+            SMTPPortSetting = db.GetAppSetting("EMAILPORT")
             SMTPSSL = db.GetAppSetting("EMAILSSL")
             FromEMail = db.GetAppSetting("EMAILFROM")
         End Using
         'if any setting is missing then exit immediately
-        If IsNothing(SMTPServ) Or IsNothing(SMTPUser) Or IsNothing(SMTPPass) Or IsNothing(SMTPPort) Or IsNothing(SMTPSSL) Or IsNothing(FromEMail) Then
+        If IsNothing(SMTPServ) Or IsNothing(SMTPUser) Or IsNothing(SMTPPass) Or Not Integer.TryParse(SMTPPortSetting, SMTPPort) Or IsNothing(SMTPSSL) Or IsNothing(FromEMail) Then
             Return PrescriptionNote.NoteMessageStatus.SendFailedAPISettingsError
         End If
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         'see if we are to use gov.uk notify to send it.
         If SMTPServ.ToLower = "gov.uk notify" Then
             'get rid of HTML on any links in the message. Leave the URL on its own.
-            message = Regex.Replace(message, "<a .*href=""([^""]*)"".*?<\/a>", Function(m) m.Groups(1).Value)
-            message = Regex.Replace(message, "<a .*href='([^']*)'.*?<\/a>", Function(m) m.Groups(1).Value)
+            message = Regex.Replace(message, "<a .*?href=""([^""]*)"".*?<\/a>", Function(m) m.Groups(1).Value)
+            message = Regex.Replace(message, "<a .*?href='([^']*)'.*?<\/a>", Function(m) m.Groups(1).Value)
 
             'we are going to build a dict of required data, security token, then call the API.
             Dim sendMsgClient As New Notify.Client.NotificationClient(FromEMail)
@@ -378,8 +382,8 @@ Public Class Messaging
             End Try
         Else
             'ok, not using GOV.UK Notify so we need to use the standard SMTP way.
-            Dim objSMTPMsg As New Net.Mail.MailMessage
-            Dim objSMTP As New System.Net.Mail.SmtpClient(SMTPServ, SMTPPort)
+            Using objSMTPMsg As New Net.Mail.MailMessage
+            Using objSMTP As New System.Net.Mail.SmtpClient(SMTPServ, SMTPPort)
 
             Try
                 ' A bad EMAILFROM is a configuration problem, so it is reported as a settings
@@ -435,6 +439,8 @@ Public Class Messaging
                 End Try
                 Return PrescriptionNote.NoteMessageStatus.SendFailedProviderError
             End Try
+            End Using
+            End Using
         End If
 
         Return PrescriptionNote.NoteMessageStatus.Sent

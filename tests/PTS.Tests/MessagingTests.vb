@@ -161,8 +161,8 @@ Public Class MessagingTests
         Dim gateway = $"http://127.0.0.1:{fx.Ports("SmsGateway")}/"
         Dim errortext = ""
         Try
-            For Each t In {({"clickatell", "clickatell", "Tea and biscuits"}), ({"txtlocal", "txtlocal", "Tea & biscuits"}), ({"soprano", "soprano", "Tea and biscuits"}),
-                           ({"envoy", "envoy", "Tea and biscuits"}), ({"evrirex", "evrirex/token|" & gateway & "evrirex/send", "Tea and biscuits"})}
+            For Each t In {({"clickatell", "clickatell", "Tea & biscuits"}), ({"txtlocal", "txtlocal", "Tea & biscuits"}), ({"soprano", "soprano", "Tea and biscuits"}),
+                           ({"envoy", "envoy", "Tea & biscuits"}), ({"evrirex", "evrirex/token|" & gateway & "evrirex/send", "Tea and biscuits"})}
                 SetSettings("SMSTYPE", t(0), "SMSURL", gateway & t(1))
                 Assert.Equal(PrescriptionNote.NoteMessageStatus.Sent, Messaging.SendText("07700 900123", "Tea & biscuits", errortext))
                 Dim sent = Texts().Last
