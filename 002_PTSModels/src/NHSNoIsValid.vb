@@ -21,7 +21,7 @@ Public Class NHSNoIsValid
             If CInt(Right(Replace(value, " ", ""), 1)) <> CalcCheckDigit(value) Then Return New ValidationResult(member(0) + " has an incorrect check-digit")
             Return ValidationResult.Success
         Catch ex As Exception
-            Return ValidationResult.Success
+            Return New ValidationResult(validationContext.MemberName + " must be a 10 digit number")
         End Try
     End Function
     ''' <summary>
