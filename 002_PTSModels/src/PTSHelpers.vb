@@ -59,11 +59,9 @@ Public Module PTSHelpers
                                 If requestedDate.TimeOfDay >= disp.MondayOpeningTime And requestedDate.TimeOfDay <= disp.MondayClosingTime Then
                                     Return DateAdd(DateInterval.Minute, targetMins, requestedDate)
                                 ElseIf requestedDate.TimeOfDay > disp.MondayClosingTime Then
-                                    ' After closing, the date moves to the next day and the loop
-                                    ' re-checks it against that day's hours. The date is rebuilt
-                                    ' from text, so parsing follows the current culture's short
-                                    ' date format.
-                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.MondayOpeningTime.ToString()
+                                    ' After closing, the date moves to the start of the next day
+                                    ' and the loop re-checks it against that day's hours.
+                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).Date
                                 Else
                                     ' Before opening, the clock starts at that day's opening time
                                     ' rather than at the request time.
@@ -77,7 +75,7 @@ Public Module PTSHelpers
                                 If requestedDate.TimeOfDay >= disp.TuesdayOpeningTime And requestedDate.TimeOfDay <= disp.TuesdayClosingTime Then
                                     Return DateAdd(DateInterval.Minute, targetMins, requestedDate)
                                 ElseIf requestedDate.TimeOfDay > disp.TuesdayClosingTime Then
-                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.TuesdayOpeningTime.ToString()
+                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).Date
                                 Else
                                     Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.TuesdayOpeningTime.ToString()))
                                 End If
@@ -89,7 +87,7 @@ Public Module PTSHelpers
                                 If requestedDate.TimeOfDay >= disp.WednesdayOpeningTime And requestedDate.TimeOfDay <= disp.WednesdayClosingTime Then
                                     Return DateAdd(DateInterval.Minute, targetMins, requestedDate)
                                 ElseIf requestedDate.TimeOfDay > disp.WednesdayClosingTime Then
-                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.WednesdayOpeningTime.ToString()
+                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).Date
                                 Else
                                     Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.WednesdayOpeningTime.ToString()))
                                 End If
@@ -101,7 +99,7 @@ Public Module PTSHelpers
                                 If requestedDate.TimeOfDay >= disp.ThursdayOpeningTime And requestedDate.TimeOfDay <= disp.ThursdayClosingTime Then
                                     Return DateAdd(DateInterval.Minute, targetMins, requestedDate)
                                 ElseIf requestedDate.TimeOfDay > disp.ThursdayClosingTime Then
-                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.ThursdayOpeningTime.ToString()
+                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).Date
                                 Else
                                     Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.ThursdayOpeningTime.ToString()))
                                 End If
@@ -114,7 +112,7 @@ Public Module PTSHelpers
                                 If requestedDate.TimeOfDay >= disp.FridayOpeningTime And requestedDate.TimeOfDay <= disp.FridayClosingTime Then
                                     Return DateAdd(DateInterval.Minute, targetMins, requestedDate)
                                 ElseIf requestedDate.TimeOfDay > disp.FridayClosingTime Then
-                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.FridayOpeningTime.ToString()
+                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).Date
                                 Else
                                     Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.FridayOpeningTime.ToString()))
                                 End If
@@ -127,7 +125,7 @@ Public Module PTSHelpers
                                 If requestedDate.TimeOfDay >= disp.SaturdayOpeningTime And requestedDate.TimeOfDay <= disp.SaturdayClosingTime Then
                                     Return DateAdd(DateInterval.Minute, targetMins, requestedDate)
                                 ElseIf requestedDate.TimeOfDay > disp.SaturdayClosingTime Then
-                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.SaturdayOpeningTime.ToString()
+                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).Date
                                 Else
                                     Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.SaturdayOpeningTime.ToString()))
                                 End If
@@ -139,7 +137,7 @@ Public Module PTSHelpers
                                 If requestedDate.TimeOfDay >= disp.SundayOpeningTime And requestedDate.TimeOfDay <= disp.SundayClosingTime Then
                                     Return DateAdd(DateInterval.Minute, targetMins, requestedDate)
                                 ElseIf requestedDate.TimeOfDay > disp.SundayClosingTime Then
-                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).ToShortDateString & " " & disp.SundayOpeningTime.ToString()
+                                    requestedDate = DateAdd(DateInterval.Day, 1, requestedDate).Date
                                 Else
                                     Return DateAdd(DateInterval.Minute, targetMins, CDate(requestedDate.ToShortDateString & " " & disp.SundayOpeningTime.ToString()))
                                 End If
@@ -308,15 +306,18 @@ Public Module PTSHelpers
                 Else
                     _ADContext = New PrincipalContext(ContextType.Domain)
                 End If
-                Dim _UserPrincipal As UserPrincipal = UserPrincipal.FindByIdentity(_ADContext, username)
+                Using _ADContext
+                Using _UserPrincipal As UserPrincipal = UserPrincipal.FindByIdentity(_ADContext, username)
 
                 'Get all mappings with the username
                 Dim mappedroles As New List(Of PTSActiveDirectoryToJobRoleMap)
 
                 ' Each group costs one database query. Only the first mapping per group name is
                 ' used.
-                For Each g In _UserPrincipal.GetGroups()
+                Using _Groups As PrincipalSearchResult(Of Principal) = _UserPrincipal.GetGroups()
+                For Each g In _Groups
                     Dim groupname = g.Name
+                    g.Dispose()
                     Dim thisMap As PTSActiveDirectoryToJobRoleMap
                     Try
                         If verboseLogging = True Then ErrorSignal.FromCurrentContext.Raise(New HttpException("Looking up security group " + groupname + "..."))
@@ -340,6 +341,7 @@ Public Module PTSHelpers
                         End Try
                     End If
                 Next
+                End Using
                 If mappedroles.Count = 0 Then 'no mappings found..FAIL!
                     Try
                         If verboseLogging = True Then ErrorSignal.FromCurrentContext.Raise(New HttpException("Could not map any of " + username + "'s security groups to PTS Roles"))
@@ -359,6 +361,8 @@ Public Module PTSHelpers
                 Return db.GetPTSActiveDirectoryToJobRoleMap((From m In mappedroles
                                                              Order By m.Priority
                                                              Select m.PTSActiveDirectoryToJobRoleMapID).FirstOrDefault)
+                End Using
+                End Using
             End Using
         Catch ex As Exception
             Try

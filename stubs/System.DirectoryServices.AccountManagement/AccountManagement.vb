@@ -10,15 +10,37 @@ Namespace System.DirectoryServices.AccountManagement
 
     ''' <summary>The directory to search. Both context types read the same AD_DIRECTORY_FILE.</summary>
     Public Class PrincipalContext
+        Implements IDisposable
         Friend ReadOnly ContextType As ContextType
 
         Public Sub New(contextType As ContextType)
             Me.ContextType = contextType
         End Sub
+
+        ''' <summary>The file is read per look-up, so nothing stays open.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public MustInherit Class Principal
+        Implements IDisposable
         Public Property Name As String
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    ''' <summary>The principals a search found.</summary>
+    Public Class PrincipalSearchResult(Of T As Principal)
+        Inherits List(Of T)
+        Implements IDisposable
+
+        Public Sub New(found As IEnumerable(Of T))
+            MyBase.New(found)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class GroupPrincipal
@@ -76,9 +98,9 @@ Namespace System.DirectoryServices.AccountManagement
             Return If(i < _fields.Length AndAlso _fields(i).Trim() <> "", _fields(i).Trim(), Nothing)
         End Function
 
-        Public Function GetGroups() As IEnumerable(Of Principal)
-            Return If(Field(4), "").Split(","c).Select(Function(g) g.Trim()).Where(Function(g) g <> "").
-                Select(Function(g) New GroupPrincipal With {.Name = g}).ToList()
+        Public Function GetGroups() As PrincipalSearchResult(Of Principal)
+            Return New PrincipalSearchResult(Of Principal)(If(Field(4), "").Split(","c).Select(Function(g) g.Trim()).Where(Function(g) g <> "").
+                Select(Function(g) New GroupPrincipal With {.Name = g}))
         End Function
 
         ''' <summary>

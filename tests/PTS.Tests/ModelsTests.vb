@@ -25,4 +25,15 @@ Public Class ModelsTests
         Assert.ThrowsAny(Of Exception)(Function() PTSHelpers.MaxDispensaries())
     End Sub
 
+    ''' <summary>
+    ''' After Saturday's closing, the dispensary's next closing and a target's start are Sunday's own hours.
+    ''' </summary>
+    <Fact>
+    Public Sub AfterClosingTheNextDaysOwnHoursApply()
+        Dim saturdayEvening = New Date(2026, 12, 19, 18, 0, 0), sunday = saturdayEvening.Date.AddDays(1)
+        Dim dispensary As New Dispensary With {.SundayOpeningTime = New TimeSpan(8, 0, 0), .SundayClosingTime = New TimeSpan(16, 0, 0), .MondayClosingTime = New TimeSpan(20, 0, 0)}
+        Assert.Equal(sunday.AddHours(16), dispensary.NextClosingTime(saturdayEvening))
+        Assert.Equal(sunday.AddHours(9), PTSHelpers.CalcTargetDateTime(saturdayEvening, New PrescriptionType With {.TargetCompletionMins = 60}, dispensary))
+    End Sub
+
 End Class
