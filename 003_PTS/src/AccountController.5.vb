@@ -120,6 +120,7 @@ Retry:
                             End Try
 
                             DeleteADUser(user.Id)
+                            AuthenticationManager.SignOut(DefaultAuthenticationTypes.ApplicationCookie)
                             ' In "MAD" mode a failed domain check falls back to the Login
                             ' page, and in "AD" mode it ends at ExternalLoginFailure. Every
                             ' failure branch below keeps the same split.
@@ -156,6 +157,7 @@ Retry:
                                 ' with it.
                                 Return RedirectToAction("WindowsLogin", New With {.returnUrl = returnUrl})
                             Else
+                                AuthenticationManager.SignOut(DefaultAuthenticationTypes.ApplicationCookie)
                                 If secmode = "MAD" Then
                                     UserAudit = New UserAudit
                                     UserAudit.UserName = loginInfo.DefaultUserName
