@@ -116,7 +116,8 @@ Partial Public Class AccountController
 
 
         userName = LoginInfo.ExternalIdentity.GetUserName()
-        Dim context As PrincipalContext
+        Dim context As PrincipalContext = Nothing
+        Dim userPrincipal As UserPrincipal = Nothing
         Dim VERBOSELOG As Boolean
         VERBOSELOG = IIf(db.GetAppSetting("VERBOSELOG") = "True", True, False)
         Try
@@ -134,7 +135,6 @@ Partial Public Class AccountController
                 End If
             Catch ex As Exception
             End Try
-            Dim userPrincipal As UserPrincipal
             Dim newUser As PTSModels.PTSUser
             userPrincipal = UserPrincipal.FindByIdentity(context, userName)
             Dim hasher As New PasswordHasher
@@ -156,7 +156,7 @@ Partial Public Class AccountController
                 End If
                 newUser = New PTSModels.PTSUser With {.AccessFailedCount = 0, .Email = userPrincipal.EmailAddress, .EmailConfirmed = False, .IsTemplate = False,
                     .JobRoleID = map.JobRoleID, .LockoutEnabled = True, .Name = fullname, .PasswordDate = Date.Now,
-                    .PasswordHash = hasher.HashPassword("CHANGE_ME_DEFAULT_PASSWORD"), .PhoneNumber = userPrincipal.VoiceTelephoneNumber, .TemplateUsedOnCreation = map.JobRoleID,
+                    .PasswordHash = hasher.HashPassword(Guid.NewGuid().ToString()), .PhoneNumber = userPrincipal.VoiceTelephoneNumber, .TemplateUsedOnCreation = map.JobRoleID,
                     .UserName = db.GetNextUserId(), .PTSActiveDirectoryToJobRoleMapID = map.PTSActiveDirectoryToJobRoleMapID}
                 'It is the ward to dispensary stuff here...
                 If map.JobRole.Claims.Where(Function(c) c.ClaimType = "DISPENSARYSTAFF").Select(Function(c) c.ClaimValue).FirstOrDefault() = "True" Then
@@ -202,7 +202,7 @@ Partial Public Class AccountController
                 Try
                     ' Create saves the user together with the wards, dispensaries, claims and
                     ' views attached above. If it fails, no login is linked.
-                    Dim result = userManager.Create(newUser, "CHANGE_ME_DEFAULT_PASSWORD")
+                    Dim result = userManager.Create(newUser)
                     If result.Succeeded Then
                         ' The login is keyed on the external provider key, so later Windows
                         ' sign-ins resolve to this user.
@@ -242,6 +242,13 @@ Partial Public Class AccountController
                 Elmah.ErrorSignal.FromCurrentContext().Raise(New Web.HttpException("Error creating PTS account in CreateUserFromADInfo: " + ex.Message))
             Catch ex2 As Exception
             End Try
+        Finally
+            If Not IsNothing(userPrincipal) Then
+                userPrincipal.Dispose()
+            End If
+            If Not IsNothing(context) Then
+                context.Dispose()
+            End If
         End Try
     End Function
 
