@@ -38,7 +38,7 @@ Namespace Controllers.API
                     Dim result = (From p In db.Prescriptions
                         From a In p.Patients
                         Where ((a.NationalID = id) Or (a.LocalID = id)) And (p.Requested >= presDate)
-                        Select p).OrderByDescending(Function(a) a.PrescriptionID).OrderBy(Function(b) b.Status).Select(Function(c) c.PrescriptionID)
+                        Select p).OrderBy(Function(b) b.Status).ThenByDescending(Function(a) a.PrescriptionID).Select(Function(c) c.PrescriptionID)
 
                     PrescriptionIDs = result.ToList
                     'If we have prescriptions for this person
@@ -60,6 +60,10 @@ Namespace Controllers.API
                                 Catch ex As Exception
                                     'if this erroring out, then we'll just drop it off the list,
                                     'but keep going 
+                                    Try
+                                        Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+                                    Catch inner As Exception
+                                    End Try
                                 End Try
                             Next
                         End If
