@@ -137,7 +137,7 @@ Namespace Controllers.API
                     Catch ex As Exception
                         returnValue = ""
                     End Try
-                    If validation = returnValue Then
+                    If returnValue <> "" AndAlso validation = returnValue Then
 
                         Dim returnPrescription = dbContext.GetSimplePrescriptionDetails(dbContext.GetPrescriptionDetails(prescriptionId))
                         If Not IsNothing(returnPrescription) Then
