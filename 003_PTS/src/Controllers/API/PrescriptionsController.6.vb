@@ -50,7 +50,7 @@ Namespace Controllers.API
 
                             Dim openScripts = (From p In db.PrescriptionTypes From n In p.PrescriptionTypeNotes Where
                                                n.SendTrigger = PrescriptionTypeNote.SendTriggers.DispensaryClosing
-                                               Select p.PrescriptionTypeID).ToArray
+                                               Select p.PrescriptionTypeID).Distinct.ToArray
 
                             'look for closing procedures to record
                             Dim open As Date = Now.Date
@@ -62,13 +62,14 @@ Namespace Controllers.API
                             If Not IsNothing(dispensary.DispensaryClosingActivityID) Then
                                 For Each prescription In prescriptions
                                     If DateTime.Now > DateAdd(DateInterval.Minute, prescription.PrescriptionType.dispensaryCloseNotesDelay, dispensary.PreviousClosingTime(Date.MinValue)) Or dispensary.BankHolidays.Where(Function(day) day.Date = open).Count > 0 Then
-                                        If Not prescription.Events.Select(Function(a) a).LastOrDefault.IsWaiting Then
+                                        If prescription.Events.Any() AndAlso Not prescription.Events.Select(Function(a) a).LastOrDefault.IsWaiting Then
                                             Try
                                                 Dim lastEvent = prescription.Events.Select(Function(a) a).LastOrDefault()
                                                 Dim response As PTSAPIResponse = eventsController.RecordEvent(New PTSAPIEvent With {
                                                     .activityId = dispensary.DispensaryClosingActivityID,
                                                     .dateRecorded = Now(),
-                                                    .targetType = TargetTypes.Bag,
+                                                    .targetId = prescription.PrescriptionID,
+                                                    .targetType = TargetTypes.Prescription,
                                                     .userBarcode = lastEvent.PTSUser.UserName
                                                 })
                                                 If response.WasError Then
@@ -134,7 +135,7 @@ Namespace Controllers.API
                                     Try
                                         If Not IsNothing(responsiblePharmacist.PTSUser) Then
                                             eventsController.EndResponsiblePharmacist(New PTSAPIResponsiblePharmacist With {
-                                                .dateRecorded = responsiblePharmacist.Started,
+                                                .dateRecorded = Now(),
                                                 .dispensaryId = responsiblePharmacist.DispensaryID,
                                                 .recordedByBarcode = user.UserName,
                                                 .responsiblePharmacistBarcode = responsiblePharmacist.PTSUser.UserName
@@ -156,6 +157,7 @@ Namespace Controllers.API
                                     response.ResponseScannerText = sSummary & "Failed to|process all|" & errors.Count & " " & My.Resources.DisplayResources.PrescriptionAbbreviation
                                     response.ResponseText = sSummary & "Failed to process all " & errors.Count & " " & My.Resources.DisplayResources.Prescriptions & ": " & String.Join(", ", errors)
                                     ' not closed and errors
+                                    response.WasError = True
                                     Return response
                                 Else
                                     Dim response As New PTSAPIResponse()
