@@ -56,7 +56,7 @@ Namespace Controllers.API
                             Catch ex As Exception
                                 'probably no collect button clicks....
                             End Try
-                        Else
+                        ElseIf Not Result.WasError Then
                             Result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseText = ResultString, .ResponseScannerText = ResultString, .WasError = False}
                         End If
                     End If
