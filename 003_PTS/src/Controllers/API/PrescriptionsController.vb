@@ -37,7 +37,7 @@ Namespace Controllers.API
                                 If prescriptions.Where(Function(p) Not IsNothing(p.ParentPrescriptionID)).Count > 0 Then
                                     Dim batches As New List(Of SimplePrescriptionAPI)
                                     For Each childPres In prescriptions.Where(Function(p) Not IsNothing(p.ParentPrescriptionID)).ToList
-                                        If prescriptions.Where(Function(x) x.ParentPrescriptionID = childPres.PrescriptionID).Count = 0 AndAlso batches.Where(Function(x) x.ParentPrescriptionID = childPres.ParentPrescriptionID).Count = 0 Then
+                                        If prescriptions.Where(Function(x) x.PrescriptionId = childPres.ParentPrescriptionID).Count = 0 AndAlso batches.Where(Function(x) x.PrescriptionId = childPres.ParentPrescriptionID).Count = 0 Then
                                             batches.Add(db.GetSimplePrescriptionDetails(db.GetPrescriptionDetails(childPres.ParentPrescriptionID), childPres.GroupingProperty, dispensaryStaff))
                                         End If
                                     Next
@@ -165,6 +165,7 @@ Namespace Controllers.API
                     End Select
                 Catch ex As Exception
                     Try : ErrorSignal.FromCurrentContext.Raise(ex) : Catch : End Try
+                    Throw
 
                 End Try
 
