@@ -128,6 +128,7 @@ Public Class ActivitiesController
     End Function
 
     <HttpPost>
+    <ValidateAntiForgeryToken>
     <ActionName("Delete")>
     Function DeleteConfirmed(id As Long) As ActionResult
         Using _db = New ApplicationDbContext
