@@ -24,7 +24,7 @@ Public Class ActivityReportsController
             For i As Integer = reports.Count - 1 To 0 Step -1
                 ' The match ignores case and checks both Description and Name; a report is dropped
                 ' only when neither contains q.
-                If Not reports(i).Description.ToUpper().Contains(q.ToUpper()) And Not reports(i).Name.ToUpper().Contains(q.ToUpper()) Then
+                If Not If(reports(i).Description, "").ToUpper().Contains(q.ToUpper()) And Not reports(i).Name.ToUpper().Contains(q.ToUpper()) Then
                     reports.Remove(reports(i))
                 End If
             Next
