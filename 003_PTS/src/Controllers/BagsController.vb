@@ -472,6 +472,10 @@ Public Class BagsController
             Return PartialView("BagFilterList", bagFilterList)
 
         Catch ex As Exception
+            Try
+                Elmah.ErrorSignal.FromCurrentContext().Raise(ex)
+            Catch ignore As Exception
+            End Try
             Return PartialView("BagFilterList")
         End Try
     End Function
