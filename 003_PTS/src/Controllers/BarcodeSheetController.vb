@@ -75,12 +75,12 @@ Public Class BarcodeSheetController
                                 Try
                                     db.Entry(e).State = EntityState.Modified
                                 Catch ex As Exception
-
+                                    Throw
                                 End Try
                             Next
-
-                            db.Entry(p).State = EntityState.Modified
                         End If
+
+                        db.Entry(p).State = EntityState.Modified
                     Next
                 End If
 
