@@ -251,7 +251,9 @@ Partial Public Class BookingInController
 
         'Get Prescription User Options (Requestor, Attacher, Fulfiller.. etc)
         If allowPrescriptionEdit = True Then
-            If isDispensaryStaff = "True" Then
+            If isDispensaryStaff = "True" AndAlso IsNothing(dispensary) Then
+                ViewBag.Users = New SelectList(New List(Of SelectListItem), "value", "text")
+            ElseIf isDispensaryStaff = "True" Then
                 ' Keyed anonymous properties make Distinct compare by value and text, so a user
                 ' reached through more than one claim or link is listed once.
                 ViewBag.Users = New SelectList(dispensary.UserDispensaries.SelectMany(Function(u) u.PTSUser.Claims, Function(u, c) New With {.u = u, .c = c}) _
@@ -345,7 +347,7 @@ Partial Public Class BookingInController
                 ' A PrintLabels value below 1 turns labels off, whatever the dispensary's QR
                 ' setting.
                 BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.None
-            ElseIf dispensary.UseQRCodes = True Then
+            ElseIf Not IsNothing(dispensary) AndAlso dispensary.UseQRCodes = True Then
                 BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.QR
             Else
                 BookingInViewModel.DefaultBarcodeType = BookingInViewModel.BarcodeTypes.Normal
@@ -406,7 +408,9 @@ Partial Public Class BookingInController
         End If
 
         'Populate Wards if Dispensary User
-        If isDispensaryStaff = "True" Then
+        If isDispensaryStaff = "True" AndAlso IsNothing(dispensary) Then
+            ViewBag.Wards = New SelectList(New List(Of SelectListItem), "Value", "Text")
+        ElseIf isDispensaryStaff = "True" Then
             ' Staff see every open ward of the dispensary; other users see only the open wards
             ' they are assigned to. Both lists are sorted by description.
             ViewBag.Wards = New SelectList(dispensary.Wards _
@@ -430,7 +434,7 @@ Partial Public Class BookingInController
         ViewBag.postcodeAPIKey = db.GetAppSetting("GETADDAPI")
 
         'regimin?
-        BookingInViewModel.isRegimin = prescType.isRegimen
+        BookingInViewModel.isRegimin = Not IsNothing(prescType) AndAlso prescType.isRegimen
         ' The regimen choice is reset so that a regimen picked under the previous type is not
         ' carried over.
         BookingInViewModel.selectedRegimenID = 0
