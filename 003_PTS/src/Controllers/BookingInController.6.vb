@@ -100,10 +100,10 @@ Partial Public Class BookingInController
                             nextBatchDate = DateAdd(DateInterval.Day, 7, nextBatchDate)
                     End Select
 
-                    ' Every repeat keeps the first batch's TargetCompletionTime; only Requested
-                    ' moves.
+                    ' Each repeat's TargetCompletionTime moves by the same step as its
+                    ' Requested date.
                     Dim nextBatch As RegimenItemViewModel = New RegimenItemViewModel With {
-                    .Doses = a.Doses, .DrugID = a.DrugID, .PrescriptionTypeID = a.PrescriptionTypeID, .Requested = nextBatchDate, .TargetCompletionTime = DateAdd(DateInterval.Day, a.Schedule, BookingInViewModel.RequiredByDateTime), .ShowDoses = a.PrescriptionType.ShowDoseUnits
+                    .Doses = a.Doses, .DrugID = a.DrugID, .PrescriptionTypeID = a.PrescriptionTypeID, .Requested = nextBatchDate, .TargetCompletionTime = batch.TargetCompletionTime + (nextBatchDate - batch.Requested), .ShowDoses = a.PrescriptionType.ShowDoseUnits
                 }
                     nextBatch.Drug = db.Drugs.FirstOrDefault(Function(d) d.DrugID = batch.DrugID)
 
@@ -164,8 +164,8 @@ Partial Public Class BookingInController
                                             From c In u.PTSUser.Claims Where c.ClaimType = "BOOKIN" And c.ClaimValue = "True" And u.PTSUser.IsTemplate = False AndAlso (Not u.PTSUser.LockoutEnabled OrElse (u.PTSUser.LockoutEnabled AndAlso (IsNothing(u.PTSUser.LockoutEndDateUtc) OrElse u.PTSUser.LockoutEndDateUtc < DateTime.UtcNow)))
                                             Order By u.PTSUser.Name
                                             Select New With {
-                                                .value = u.PTSUser.Id,
-                                                .text = u.PTSUser.Name
+                                                Key .value = u.PTSUser.Id,
+                                                Key .text = u.PTSUser.Name
                                             } Distinct), "value", "text", BookingInViewModel.UserId)
         Else
             ' Users who are not dispensary staff can only book in as themselves.
