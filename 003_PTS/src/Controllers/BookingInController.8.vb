@@ -65,6 +65,9 @@ Partial Public Class BookingInController
 
                 If prescriptiontypeid > 0 Then
                     Dim pt = db.GetPrescriptionType(prescriptiontypeid)
+                    If IsNothing(pt) Then
+                        Return Nothing
+                    End If
                     dList = pt.DrugSourceList
                     cd = pt.ApplicableSchedules
 
