@@ -116,6 +116,7 @@ Public Class CDReasonsController
     ' POST: CDReasons/Delete/5
     <ActionName("Delete")> _
     <HttpPost()> _
+    <ValidateAntiForgeryToken()> _
     Function DeleteConfirmed(id As Integer) As ActionResult
         Using db As New ApplicationDbContext
 
