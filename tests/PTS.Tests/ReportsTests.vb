@@ -105,7 +105,7 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
-    Public Sub TheFilterTextIsCutOnlyForPrescriptionReportsAndItsAmpersandsEscapedForPrescriptionAndActivityReports()
+    Public Sub TheFilterTextIsCutOnlyForPrescriptionReportsAndItsAmpersandsEscaped()
         DatabaseFixture.SignIn(DatabaseFixture.AdminId)
         Dim id = ReportView(DatabaseFixture.AdminId), text As String
         Using db As New ApplicationDbContext
@@ -114,7 +114,7 @@ Public Class ReportsTests
         Assert.True(text.Length > 250 AndAlso text.Contains("&"))
         Assert.Contains("&ReportCriteria=" & (Left(text, 250) & "...").Replace("&", "%26") & "&ShowFooter", DatabaseFixture.Prepare(New SearchAndReportsController()).GetReportSrc(id))
         Assert.Contains("&ReportCriteria=" & text.Replace("&", "%26") & "&rc:Zoom", DatabaseFixture.Prepare(New ActivityReportsController()).GetReportSrc(id))
-        Assert.Contains("&ReportCriteria=" & text & "&rc:Zoom", DatabaseFixture.Prepare(New CDReportsController()).GetReportSrc(id))
+        Assert.Contains("&ReportCriteria=" & text.Replace("&", "%26") & "&rc:Zoom", DatabaseFixture.Prepare(New CDReportsController()).GetReportSrc(id))
     End Sub
 
     <Fact>

@@ -50,7 +50,7 @@ Public Class CDReportsController
             ReportCriteria = db.GetUserViewFilterDescription(userViewId, User.Identity.GetUserId, True)
             ' {REPORT} is left literal in the returned address. The user ID and the view's filter
             ' description are appended as query parameters.
-            ReportSrc = ReportSrc & "{REPORT}&rc:Parameters=False&homepageTabID=" & v.HomepageTabID.ToString & "&userID=" & User.Identity.GetUserId & "&rs:Command=Render&ReportCriteria=" & ReportCriteria & "&rc:Zoom=100&rs:ClearSession=true"
+            ReportSrc = ReportSrc & "{REPORT}&rc:Parameters=False&homepageTabID=" & v.HomepageTabID.ToString & "&userID=" & User.Identity.GetUserId & "&rs:Command=Render&ReportCriteria=" & ReportCriteria.Replace("&", "%26") & "&rc:Zoom=100&rs:ClearSession=true"
             Return ReportSrc
         End Using
     End Function
