@@ -103,6 +103,12 @@ Public Class CostCentresController
                     End If
                     Return Json(New With {.success = True}, JsonRequestBehavior.AllowGet)
                 Catch ex As Exception
+                    Try
+                        ErrorSignal.FromCurrentContext.Raise(ex)
+                    Catch ex1 As Exception
+
+                    End Try
+                    ModelState.AddModelError("", ex.Message)
                 End Try
             End If
             ' This runs when validation fails or the rename is refused. canDelete is worked out
