@@ -95,7 +95,7 @@ Namespace Controllers
                 ViewBag.noOfWards = ctx.Wards.Count
                 ViewBag.noOfUsers = (From u In ctx.Users
                                      From c In u.Claims
-                                     Where (c.ClaimType = "DISPENSARYSTAFF" And c.ClaimValue = "True")).Count
+                                     Where (c.ClaimType = "DISPENSARYSTAFF" And c.ClaimValue = "True" And u.IsTemplate = False)).Count
                 ViewBag.Users = New SelectList((From u In ctx.GetDispensary(dispensary.DispensaryID).UserDispensaries
                                                 From c In u.PTSUser.Claims
                                                 Where c.ClaimType = "DISPENSARYSTAFF" And c.ClaimValue = "True" And u.PTSUser.EPrescribingID <> "" And Not u.PTSUser.IsTemplate
@@ -252,6 +252,7 @@ Namespace Controllers
         ' POST: Admin/Dispensary/Delete/5
         <ActionName("Delete")>
         <HttpPost()>
+        <ValidateAntiForgeryToken()>
         Public Function DeleteConfirmed(id As Long) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
                 ' Return a HttpStatusCode Forbidden if not an admin user
@@ -278,6 +279,7 @@ Namespace Controllers
         End Function
 
         ' POST: Dispensary/AddPrintersToDispensary
+        <HttpPost()>
         Function AddPrintersToDispensary(dispensaryId As Integer, printerId As Integer, prescriptionTypeIds As String) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -287,7 +289,7 @@ Namespace Controllers
                 End If
 
                 Dim dispensary As PTSModels.Dispensary = ctx.GetDispensary(dispensaryId)
-                Dim vbPrescriptionTypeIDs As Integer()
+                Dim vbPrescriptionTypeIDs As Integer() = New Integer() {}
 
                 Try
 
@@ -327,13 +329,14 @@ Namespace Controllers
                     Catch iex As Exception
                         ' do nothing, likely issue with elma/sql
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
 
             End Using
         End Function
 
         ' POST: Dispensary/RemovePrinterFromDispensary
+        <HttpPost()>
         Function RemovePrinterFromDispensary(dispensaryId As Integer, printerId As Integer) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -395,6 +398,7 @@ Namespace Controllers
         End Function
 
         ' POST: Dispensary/AddDrugsToDispensary
+        <HttpPost()>
         Function AddDrugsToDispensary(dispensaryId As Integer, drugIds As String) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -426,13 +430,14 @@ Namespace Controllers
                     Catch iex As Exception
                         ' do nothing, likely issue with elma/sql
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
 
             End Using
         End Function
 
         ' POST: Dispensary/RemoveDrugFromDispensary
+        <HttpPost()>
         Function RemoveDrugFromDispensary(dispensaryDrugId As Integer) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -464,6 +469,7 @@ Namespace Controllers
         End Function
 
         ' POST: Dispensary/AddBankHolidayToDispensary
+        <HttpPost()>
         Function AddBankHolidayToDispensary(dispensaryId As Integer, BankHoliday As Date) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -487,13 +493,14 @@ Namespace Controllers
                     Catch iex As Exception
                         ' do nothing, likely issue with elma/sql
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
 
             End Using
         End Function
 
         ' POST: Dispensary/RemoveBankHolidayFromDispensary
+        <HttpPost()>
         Function RemoveBankHolidayFromDispensary(dispensaryBankHolidayId As Integer) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -525,6 +532,7 @@ Namespace Controllers
         End Function
 
         ' POST: Dispensary/AddPrescriptionTypesToDispensary
+        <HttpPost()>
         Function AddPrescriptionTypesToDispensary(dispensaryId As Integer, prescriptionTypeIds As String) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -556,13 +564,14 @@ Namespace Controllers
                     Catch iex As Exception
                         ' do nothing, likely issue with elma/sql
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
 
             End Using
         End Function
 
         ' POST: Dispensary/RemovePrescriptionTypeFromDispensary
+        <HttpPost()>
         Function RemovePrescriptionTypeFromDispensary(dispensaryId As Integer, prescriptionTypeId As Integer) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -595,6 +604,7 @@ Namespace Controllers
         End Function
 
         ' POST: Dispensary/AddWardsToDispensary
+        <HttpPost()>
         Function AddWardsToDispensary(dispensaryId As Integer, wardIds As String) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -626,13 +636,14 @@ Namespace Controllers
                     Catch iex As Exception
                         ' do nothing, likely issue with elma/sql
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
 
             End Using
         End Function
 
         ' POST: Dispensary/RemoveWardFromDispensary
+        <HttpPost()>
         Function RemoveWardFromDispensary(dispensaryId As Integer, wardId As Integer) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -665,6 +676,7 @@ Namespace Controllers
         End Function
 
         ' POST: Dispensary/AddUsersToDispensary
+        <HttpPost()>
         Function AddUsersToDispensary(dispensaryId As Integer, userIds As String, isDefault As Boolean, displayOnHomepage As Boolean) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
@@ -700,13 +712,14 @@ Namespace Controllers
                     Catch iex As Exception
                         ' do nothing, likely issue with elma/sql
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
 
             End Using
         End Function
 
         ' POST: Dispensary/RemoveUserFromDispensary
+        <HttpPost()>
         Function RemoveUserFromDispensary(dispensaryId As Integer, userDispensaryId As Integer) As ActionResult
             Using ctx As New PTSModels.ApplicationDbContext
 
