@@ -301,6 +301,10 @@ Public Class HomepageTabsController
     Function TabUsersList(tabId As Integer, pickRoles As Boolean) As PartialViewResult
 #Region "Tab Users List Partial"
         Using dbPTS As New ApplicationDbContext
+            Dim authCheck = CType(User.Identity, ClaimsIdentity).Claims.Where(Function(c) c.Type = "USERVIEWS").Select(Function(c) c.Value).FirstOrDefault
+            If authCheck <> "ADMIN" Then
+                Throw New System.Web.HttpException(CInt(HttpStatusCode.Forbidden), "Forbidden")
+            End If
             ' pickRoles selects template users (True) or ordinary users (False). Distinct removes
             ' duplicate rows from the join.
             Dim returnList = (From u In dbPTS.Users From t In u.UserViews Where u.IsTemplate = pickRoles And t.HomepageTabID = tabId Select u.Id, u.Name, t.IsDefault Distinct).ToList
