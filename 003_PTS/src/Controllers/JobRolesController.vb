@@ -155,6 +155,7 @@ Public Class JobRolesController
                 .Description = String.Concat(My.Resources.DisplayResources._New, " ", My.Resources.DisplayResources.JobRole)
             }
 
+            Dim tx = db.Database.BeginTransaction()
             Try
                 'add the job role
                 db.JobRoles.Add(newRole)
@@ -212,6 +213,7 @@ Public Class JobRolesController
                 'add to the database
                 db.Users.Add(templateProfile)
                 db.SaveChanges()
+                tx.Commit()
 
                 newRole = db.GetJobRole(newRole.JobRoleID, True)
             Catch ex As Exception
@@ -221,6 +223,8 @@ Public Class JobRolesController
                     'don't care if this exception is thrown
                 End Try
                 Return New HttpStatusCodeResult(HttpStatusCode.BadRequest)
+            Finally
+                tx.Dispose()
             End Try
 
             ViewBag.canDelete = True
@@ -562,6 +566,9 @@ Public Class JobRolesController
     <HttpPost()>
     Function UpdateAD(ByVal map As PTSActiveDirectoryToJobRoleMap) As ActionResult
         Using db As New ApplicationDbContext()
+            If (TryCast(User.Identity, ClaimsIdentity)).Claims.Where(Function(c) c.Type = "JOBROLES").Select(Function(c) c.Value).FirstOrDefault() <> "ADMIN" Then
+                Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
+            End If
             Dim curMap As PTSActiveDirectoryToJobRoleMap = db.GetPTSActiveDirectoryToJobRoleMap(map.PTSActiveDirectoryToJobRoleMapID)
             Dim previousPriority As Integer = -1
             If Not IsNothing(curMap) Then
@@ -604,6 +611,9 @@ Public Class JobRolesController
     <HttpPost()>
     Function DeleteAD(ByVal mapId As Integer) As ActionResult
         Using db As New ApplicationDbContext()
+            If (TryCast(User.Identity, ClaimsIdentity)).Claims.Where(Function(c) c.Type = "JOBROLES").Select(Function(c) c.Value).FirstOrDefault() <> "ADMIN" Then
+                Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
+            End If
             Dim delMap As PTSActiveDirectoryToJobRoleMap = db.GetPTSActiveDirectoryToJobRoleMap(mapId)
             If Not IsNothing(delMap) Then
                 db.Entry(delMap).State = EntityState.Deleted
@@ -623,6 +633,9 @@ Public Class JobRolesController
     <HttpPost()>
     Function AddAD(ByVal map As PTSActiveDirectoryToJobRoleMap) As ActionResult
         Using db As New ApplicationDbContext
+            If (TryCast(User.Identity, ClaimsIdentity)).Claims.Where(Function(c) c.Type = "JOBROLES").Select(Function(c) c.Value).FirstOrDefault() <> "ADMIN" Then
+                Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
+            End If
             Try
                 If db.PTSActiveDirectoryToJobRoleMaps.Where(Function(m) m.ADPrincipleName = map.ADPrincipleName).Count > 0 Then
                     Return New HttpStatusCodeResult(HttpStatusCode.Conflict)
