@@ -9,6 +9,7 @@ Namespace Spire.Pdf
     End Enum
 
     Public Class PdfDocument
+        Implements IDisposable
         Private ReadOnly _bytes As Byte()
 
         Public Sub New(bytes As Byte())
@@ -41,6 +42,10 @@ Namespace Spire.Pdf
             Finally
                 IO.File.Delete(file)
             End Try
+        End Sub
+
+        ''' <summary>The bytes are managed memory, so nothing is held.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 End Namespace

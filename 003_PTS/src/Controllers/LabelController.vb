@@ -170,7 +170,7 @@ Namespace Controllers
                                         ' comma-separated additional id. For example, PrintLabels
                                         ' = 2 with "5,7" gives 4 labels. A single id gives one
                                         ' label per copy, and empty is treated as 1.
-                                        If AdditionalDataIds.Contains(",") Then
+                                        If AdditionalDataIds IsNot Nothing AndAlso AdditionalDataIds.Contains(",") Then
                                             For Each additionalId As String In AdditionalDataIds.Split(","c)
                                                 labels.Add(New Label With {.LabelType = Label.LabelTypes.StoresLabel, .DataId = id, .UseQRCode = UseQRCode, .PrinterID = PrinterId, .Printer = labelPrinter, .AdditionalDataId = CInt(additionalId), .AdditionalData = pres})
                                             Next
@@ -241,10 +241,11 @@ Namespace Controllers
                             ' CD form labels (printed on demand) do not go through the HTML view. The PDF
                             ' comes from the report server and is sent straight to the printer
                             ' named by the printer path.
-                            Dim doc As New Spire.Pdf.PdfDocument(GetLabelBytes(CInt(cl.DataId), cl.LabelType))
-                            doc.PrintSettings.PrinterName = labelPrinter.Path
-                            doc.PrintSettings.PrintController = New StandardPrintController()
-                            doc.Print()
+                            Using doc As New Spire.Pdf.PdfDocument(GetLabelBytes(CInt(cl.DataId), cl.LabelType))
+                                doc.PrintSettings.PrinterName = labelPrinter.Path
+                                doc.PrintSettings.PrintController = New StandardPrintController()
+                                doc.Print()
+                            End Using
                         Else
                             Dim labelImage As New ActionAsImage("Index", cl)
                             Dim root As String = System.Web.Hosting.HostingEnvironment.MapPath("~/")
@@ -322,6 +323,8 @@ Namespace Controllers
                 Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
                 ' A Nothing result is sent to the browser as an empty response, not an error.
                 Return Nothing
+            Finally
+                If bmpMyBitmap IsNot Nothing Then bmpMyBitmap.Dispose()
             End Try
         End Function
 
@@ -368,6 +371,11 @@ Namespace Controllers
                 Catch
                 End Try
                 Return Nothing
+            Finally
+                gr.Dispose()
+                border_barcode.Dispose()
+                _label.Dispose()
+                If _barcode IsNot Nothing Then _barcode.Dispose()
             End Try
         End Function
 
@@ -381,7 +389,7 @@ Namespace Controllers
                 Return True
             Catch ex As Exception
                 Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
-                Return False
+                Throw
             End Try
         End Function
 
@@ -457,11 +465,10 @@ Namespace Controllers
 
                 ReportViewer1.ServerReport.SetParameters(parameters)
                 Try
-                    ' A rendering failure returns Nothing instead of throwing. Callers receive no
-                    ' bytes and no error detail.
+                    ' A rendering failure is passed on to the caller with its error detail.
                     Return ReportViewer1.ServerReport.Render(reportFormat, deviceInfo, mimeType, reportEncoding, extension, streams, warnings)
                 Catch
-                    Return Nothing
+                    Throw
                 End Try
             End Using
         End Function
@@ -495,26 +502,28 @@ Namespace Controllers
                 Try
                     ' The PDF bytes come from GetLabelBytes. That method builds its own viewer and
                     ' parameters from the same settings.
-                    Dim doc As Spire.Pdf.PdfDocument = New Spire.Pdf.PdfDocument(GetLabelBytes(Id, labelType))
+                    Using doc As Spire.Pdf.PdfDocument = New Spire.Pdf.PdfDocument(GetLabelBytes(Id, labelType))
 
-                    Dim ps0 As Spire.Pdf.Print.PdfPrintSettings = doc.PrintSettings
-                    ps0.PrintController = New StandardPrintController()
-                    ' FitSize scales each page to fit the 3.07 x 1.49 inch label paper.
-                    ps0.SelectSinglePageLayout(Spire.Pdf.Print.PdfSinglePageScalingMode.FitSize, False)
-                    ps0.Landscape = False
-                    ps0.PaperSize = New PaperSize("PTSLabel", 307, 149)
-                    ps0.SetPaperMargins(0, 0, 0, 0)
+                        Dim ps0 As Spire.Pdf.Print.PdfPrintSettings = doc.PrintSettings
+                        ps0.PrintController = New StandardPrintController()
+                        ' FitSize scales each page to fit the 3.07 x 1.49 inch label paper.
+                        ps0.SelectSinglePageLayout(Spire.Pdf.Print.PdfSinglePageScalingMode.FitSize, False)
+                        ps0.Landscape = False
+                        ps0.PaperSize = New PaperSize("PTSLabel", 307, 149)
+                        ps0.SetPaperMargins(0, 0, 0, 0)
 
-                    Dim pdfStream As MemoryStream = New MemoryStream()
+                        Dim pdfStream As MemoryStream = New MemoryStream()
 
-                    doc.SaveToStream(pdfStream, Spire.Pdf.FileFormat.PDF)
+                        doc.SaveToStream(pdfStream, Spire.Pdf.FileFormat.PDF)
 
-                    Dim result = New FileContentResult(pdfStream.ToArray(), "application/pdf")
+                        Dim result = New FileContentResult(pdfStream.ToArray(), "application/pdf")
 
-                    Return result
-                Catch
-                    ' Any failure while loading or saving the PDF returns an empty response.
-                    Return Nothing
+                        Return result
+                    End Using
+                Catch ex As Exception
+                    ' Any failure while loading or saving the PDF is logged and returns a server error.
+                    Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+                    Return New System.Web.Mvc.HttpStatusCodeResult(System.Net.HttpStatusCode.InternalServerError)
                 End Try
             End Using
 
