@@ -87,12 +87,13 @@ Public Class NotesController
                 'Note cannot be cached before the db.SaveChanges() or NoteRolePermission keys will not be set
                 note = db.GetNote(note.NoteID)
             Catch ex As Exception
-                ' Failures are only logged, so the form still opens with the unsaved note. Logging
-                ' errors are swallowed so they cannot replace the original failure.
+                ' Failures are logged and an error status is returned, so the form never opens with
+                ' an unsaved note. Logging errors are swallowed so they cannot replace the original failure.
                 Try
                    ErrorSignal.FromCurrentContext.Raise(ex)
                 Catch exx As Exception
                 End Try
+                Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
             End Try
 
             Dim activities As List(Of Activity) = db.Activities.Where(Function(a) a.PrescriptionRelated = True And a.ShowOnErrorRecordings = True).ToList
@@ -363,8 +364,9 @@ Public Class NotesController
             ViewBag.Icon = note.Icon
 
             Dim txtIcons As String = ""
-            Dim iconsReader As System.IO.StreamReader = System.IO.File.OpenText(HostingEnvironment.MapPath("~/Content/Iconlist.txt"))
-            txtIcons = iconsReader.ReadToEnd.ToString()
+            Using iconsReader As System.IO.StreamReader = System.IO.File.OpenText(HostingEnvironment.MapPath("~/Content/Iconlist.txt"))
+                txtIcons = iconsReader.ReadToEnd.ToString()
+            End Using
 
             ' Lines are split on CRLF only. A file with bare LF line endings would come through as
             ' a single entry.
@@ -376,8 +378,9 @@ Public Class NotesController
 
 
             Dim txtIconColours As String = ""
-            Dim iconColoursReader As System.IO.StreamReader = System.IO.File.OpenText(HostingEnvironment.MapPath("~/Content/IconColours.txt"))
-            txtIconColours = iconColoursReader.ReadToEnd.ToString()
+            Using iconColoursReader As System.IO.StreamReader = System.IO.File.OpenText(HostingEnvironment.MapPath("~/Content/IconColours.txt"))
+                txtIconColours = iconColoursReader.ReadToEnd.ToString()
+            End Using
 
             Dim iconColourArray As String() = txtIconColours.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
 
