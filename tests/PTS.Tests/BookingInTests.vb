@@ -261,10 +261,10 @@ Public Class BookingInTests
         Dim line = Function(fields As String()) String.Join(vbTab, fields)
         Dim file = String.Join(vbCrLf, line({"NationalID", "Forename", "FamilyName", "LocalID"}), line({"943 476 5811", "Gina", "Grey", "h400001"}), line({"", "Harry", "Hill", "H400002"}))
         controller.Index(New Upload(file))
-        Assert.Contains("Successfully imported 0 / 3 records", CStr(controller.ViewBag.Result))
+        Assert.Contains("Successfully imported 0 / 2 records", CStr(controller.ViewBag.Result))
         Using New SettingsScope(StandIns.Odbc)
             controller.Index(New Upload(file))
-            Assert.Contains("Successfully imported 2 / 3 records", CStr(controller.ViewBag.Result))
+            Assert.Contains("Successfully imported 2 / 2 records", CStr(controller.ViewBag.Result))
             ' A line for a known local ID updates that patient; a line without one writes nothing.
             Assert.True(PTSPatientLookup.PatientLookup.ImportOrUpdatePatient(line({"9434765829", "Harriet", "Hill", "H400002"}), vbTab))
             Assert.False(PTSPatientLookup.PatientLookup.ImportOrUpdatePatient(line({"9434765837", "Ida", "Ince"}), vbTab))

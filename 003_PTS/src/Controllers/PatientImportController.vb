@@ -22,13 +22,15 @@ Public Class PatientImportController
                     ' Break into lines 
                     Dim lines() As String = d.Split(vbLf)
                     Dim count As Integer = 0
+                    Dim total As Integer = lines.Length - 1
+                    If total > 0 AndAlso lines(lines.Length - 1).Trim() = "" Then total -= 1
                     ' Starts at 1 to skip the header line; a header-only file imports nothing.
                     For x As Integer = 1 To lines.Length - 1
                         Dim line As String = lines(x)
                         ' Only lines the import reports as successful are counted.
                         If PatientLookup.ImportOrUpdatePatient(line, vbTab) Then count += 1
                     Next
-                    ViewBag.Result = "<div class='alert alert-success' role='alert'>Successfully imported " & count & " / " & lines.Length & " records</div>"
+                    ViewBag.Result = "<div class='alert alert-success' role='alert'>Successfully imported " & count & " / " & total & " records</div>"
                 Catch ex As Exception
                     ' Any failure ends the loop and shows only the error, with no count.
                     ViewBag.Result = "<div class='alert alert-danger' role='alert'>Import Error: " & ex.Message & "</div>"
