@@ -66,7 +66,7 @@ Public Class PrescriptionTypesController
             Dim myDispensary = db.GetDispensaryListForUser(User.Identity.GetUserId()).FirstOrDefault()
 
             Dim myScanSeq As New PrescriptionTypeScanningSequence With {.ActivityId = 1, .IsOptional = False, .Sequence = 1, .ePrescribeCutOff = True}
-            Dim myPrinter = myDispensary.DispensaryPrinters.FirstOrDefault
+            Dim myPrinter = If(IsNothing(myDispensary), Nothing, myDispensary.DispensaryPrinters.FirstOrDefault)
 
             ' Wrap the insert and Renrario users relationship
             '   A: So any errors due to incomplete Renrario settings doesnt affect the entire Save
@@ -242,7 +242,8 @@ Public Class PrescriptionTypesController
                 End If
 
                 '   Check if the Prescribing cut off point exists and if not set to default - 1st 
-                If prescriptionType.PrescriptionTypeScanningSequences.Where(Function(a) a.ePrescribeCutOff).Count = 0 Then prescriptionType.PrescriptionTypeScanningSequences.Where(Function(a) a.Sequence = 1).FirstOrDefault.ePrescribeCutOff = True
+                Dim firstSequence = prescriptionType.PrescriptionTypeScanningSequences.OrderBy(Function(a) a.Sequence).FirstOrDefault
+                If prescriptionType.PrescriptionTypeScanningSequences.Where(Function(a) a.ePrescribeCutOff).Count = 0 AndAlso Not IsNothing(firstSequence) Then firstSequence.ePrescribeCutOff = True
 
                 db.SaveChanges()
 
@@ -611,7 +612,7 @@ Public Class PrescriptionTypesController
 
     Public Function GetDispensaryPrinterList(ByVal prescriptionTypeID As Integer, ByVal dispensaryID As Integer) As PartialViewResult
         Using db As New ApplicationDbContext
-            Dim myList As List(Of SelectListItem) = db.Printers.SelectMany(Function(p) p.DispensaryPrinters, Function(p, d) New With {.p = p, .d = d}).Where(Function(x) x.d.DispensaryID = dispensaryID).Select(Function(x) x.p).Select(Function(x) New SelectListItem With {.Value = x.PrinterID, .Text = x.Description}).ToList
+            Dim myList As List(Of SelectListItem) = db.Printers.SelectMany(Function(p) p.DispensaryPrinters, Function(p, d) New With {.p = p, .d = d}).Where(Function(x) x.d.DispensaryID = dispensaryID).Select(Function(x) x.p).ToList.Select(Function(x) New SelectListItem With {.Value = x.PrinterID.ToString, .Text = x.Description}).ToList
             ViewBag.PrescriptionType = db.GetPrescriptionType(prescriptionTypeID)
             Return PartialView("PrescriptionTypePrintersList", myList)
         End Using
