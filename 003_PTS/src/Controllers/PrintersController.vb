@@ -83,6 +83,8 @@ Public Class PrintersController
         End Using
     End Function
 
+    <HttpPost()>
+    <ValidateAntiForgeryToken()>
     Function Create(DispensaryIds As String, Path As String, prescriptionTypeIds As String, Optional Description As String = "") As ActionResult
         Using db As New ApplicationDbContext
             Dim newPrinter As Printer
@@ -182,6 +184,7 @@ Public Class PrintersController
                  Select c.Value).FirstOrDefault = "ADMIN"
             If Not isAdmin Then Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
             Dim thisPrinter As Printer = db.GetPrinter(printerId)
+            Dim tx As DbContextTransaction = db.Database.BeginTransaction()
             Try
                 For Each intId As Integer In Split(dispensaryIds, ",").Select(Function(b) Integer.Parse(b)).ToArray()
                     Dim nonValidPrescriptionTypes() As Integer
@@ -220,6 +223,7 @@ Public Class PrintersController
                     End If
                     disp = Nothing
                 Next
+                tx.Commit()
                 thisPrinter = db.GetPrinter(printerId)
                 ViewBag.printerId = printerId
                 Return PartialView("DispensariesList", db.DispensaryPrinters.Where(Function(p) p.PrinterID = printerId).Include(Function(a) a.Dispensary).Include(Function(b) b.Printer).ToList)
@@ -231,7 +235,7 @@ Public Class PrintersController
                     '  Do nothing; leave the original exception intact.
                 End Try
 
-                Return Nothing
+                Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
             End Try
         End Using
     End Function
@@ -291,6 +295,11 @@ Public Class PrintersController
     ' GET: ClearPrintQueue
     Function ClearPrintQueue() As ActionResult
         ' --- Clear Print Queue Start Point 
+        Dim isAdmin As Boolean =
+            (From c As Claim In TryCast(User.Identity, ClaimsIdentity).Claims
+             Where c.Type = "PRINTERS"
+             Select c.Value).FirstOrDefault = "ADMIN"
+        If Not isAdmin Then Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
         Dim returnMsg As String = ""
         Try
             Dim clearPrintQueueSuccess As Boolean = ClearPrintQueue(returnMsg)
@@ -309,7 +318,7 @@ Public Class PrintersController
         Try
 
             'Get an Instance of this service
-            Dim printSpool As New System.ServiceProcess.ServiceController("Spooler")
+            Using printSpool As New System.ServiceProcess.ServiceController("Spooler")
             ' Stop the Service so that it deletes all the files.
             printSpool.Stop()
 
@@ -331,6 +340,7 @@ Public Class PrintersController
             End Try
             ' Restart the Spooler Service
             printSpool.Start()
+            End Using
             Return True
         Catch ex As Exception
             Try

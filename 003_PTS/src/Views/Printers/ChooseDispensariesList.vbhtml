@@ -1,6 +1,7 @@
 @ModelType IEnumerable(Of Dispensary)
 <div class="labels-pick panel panel-default">
     <div class="panel-body">
+        @Html.AntiForgeryToken()
         @If ViewBag.ShowPath Then
             @<div class="form-group"><label>Description</label><input name="Description" class="form-control" /></div>
             @<div class="form-group"><label>Path (printer queue name)</label><input name="Path" class="form-control" /></div>
