@@ -127,6 +127,7 @@ Public Class RegimensController
 
             ' Delete all RegimenItems in Regimen from db
             Try
+                Using tx = db.Database.BeginTransaction()
                 Dim regimenItemsToDelete As List(Of RegimenItem) = db.RegimenItems.Where(Function(i) i.RegimenID = id).ToList()
                 ' The items are marked deleted and saved before the regimen is removed, so no
                 ' RegimenItem row still carries this RegimenID when the regimen row goes.
@@ -138,6 +139,8 @@ Public Class RegimensController
                 ' Delete the Regimen from db
                 db.Regimens.Remove(regimen)
                 db.SaveChanges()
+                tx.Commit()
+                End Using
 
                 ' The client reads success from the JSON body; failures below also answer with
                 ' HTTP 200 and put the exception message in error.
