@@ -156,6 +156,7 @@ Partial Public Class UsersController
                     Catch exInner As Exception
 
                     End Try
+                    Return New HttpStatusCodeResult(System.Net.HttpStatusCode.InternalServerError)
                 End Try
 
                 HomepageTabs = (From a In db.HomepageTabs Order By a.HomepageTabID).ToList
