@@ -44,11 +44,12 @@ Public Class UsersTests
     Public Sub EditingAUserBackFillsMissingClaimsAndSavesTheForm()
         Dim user = NewUser(3)
         Using db As New ApplicationDbContext
-            db.Database.ExecuteSqlCommand("DELETE FROM AspNetUserClaims WHERE UserId = @p0 AND ClaimType IN ('BAGS', 'COLLECT')", user.Id)
+            db.Database.ExecuteSqlCommand("DELETE FROM AspNetUserClaims WHERE UserId = @p0 AND ClaimType IN ('BAGS', 'COLLECT', 'CDDESTROYWARDSTOCK')", user.Id)
         End Using
         Assert.IsType(Of PartialViewResult)(Users().Edit(user.Id))
         Assert.Contains("BAGS=NONE", Claims(user.Id))
         Assert.Contains("COLLECT=True", Claims(user.Id))
+        Assert.Contains("CDDESTROYWARDSTOCK=NONE", Claims(user.Id))
         Dim posted = New ApplicationDbContext().Users.AsNoTracking.Include("Claims").Single(Function(u) u.Id = user.Id)
         posted.Name = "Edited user"
         posted.Claims.Single(Function(c) c.ClaimType = "BAGS").ClaimValue = "ADMIN"

@@ -237,7 +237,7 @@ Namespace Controllers
                         user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDADMINISTERPATIENTSTOCK", .ClaimValue = "NONE", .UserId = id})
                     End If
                     If IsNothing((user.Claims.ToList.Find(Function(a) a.ClaimType = "CDDESTROYWARDSTOCK"))) Then
-                        user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDDESTRYWARDSTOCK", .ClaimValue = "NONE", .UserId = id})
+                        user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDDESTROYWARDSTOCK", .ClaimValue = "NONE", .UserId = id})
                     End If
                     If IsNothing((user.Claims.ToList.Find(Function(a) a.ClaimType = "CDDESTROYPATIENTSTOCK"))) Then
                         user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDDESTROYPATIENTSTOCK", .ClaimValue = "NONE", .UserId = id})
@@ -255,7 +255,7 @@ Namespace Controllers
                         user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDRECEIVESUPPLIERSTOCK", .ClaimValue = "NONE", .UserId = id})
                     End If
                     If IsNothing((user.Claims.ToList.Find(Function(a) a.ClaimType = "CDRECEIVEFROMWARD"))) Then
-                        user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDRECEIVEPATIENTSTOCK", .ClaimValue = "NONE", .UserId = id})
+                        user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDRECEIVEFROMWARD", .ClaimValue = "NONE", .UserId = id})
                     End If
                     If IsNothing((user.Claims.ToList.Find(Function(a) a.ClaimType = "CDREASONSFORAMENDMENT"))) Then
                         user.Claims.Add(New IdentityUserClaim With {.ClaimType = "CDREASONSFORAMENDMENT", .ClaimValue = "NONE", .UserId = id})
@@ -272,7 +272,7 @@ Namespace Controllers
                         user.Claims.Add(New IdentityUserClaim With {.ClaimType = "COSTCENTRES", .ClaimValue = "NONE", .UserId = id})
                     End If
                     If IsNothing((user.Claims.ToList.Find(Function(a) a.ClaimType = "USERVIEWS"))) Then
-                        user.Claims.Add(New IdentityUserClaim With {.ClaimType = "USERVIWS", .ClaimValue = "NONE", .UserId = id})
+                        user.Claims.Add(New IdentityUserClaim With {.ClaimType = "USERVIEWS", .ClaimValue = "NONE", .UserId = id})
                     End If
                     If IsNothing((user.Claims.ToList.Find(Function(a) a.ClaimType = "ATTACHMENTS"))) Then
                         ' ATTACHMENTS is the only type here that defaults to "VIEW" rather than
