@@ -58,7 +58,7 @@ Partial Public Class UsersController
                         NewUser.UserName = context.GetNextUserId()
                         NewUser.IsTemplate = False
                         NewUser.TemplateUsedOnCreation = OriginalUser.TemplateUsedOnCreation
-                        NewUser.PTSActiveDirectoryToJobRoleMapID = OriginalUser.TemplateUsedOnCreation
+                        NewUser.PTSActiveDirectoryToJobRoleMapID = OriginalUser.PTSActiveDirectoryToJobRoleMapID
 
                         NewUser.UserViews = New List(Of PTSModels.UserView)
                         If Not IsNothing(OriginalUser.UserViews) Then
