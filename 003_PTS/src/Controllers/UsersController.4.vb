@@ -80,10 +80,10 @@ Partial Public Class UsersController
                             For Each claim In ptsUser.Claims
 
                                 Try
-                                    ' A claim is marked Added only when marking it Modified throws
-                                    ' and its Id is 0. If it throws with any other Id, the claim
-                                    ' is left as it was.
-                                    db.Entry(claim).State = EntityState.Modified
+                                    ' A claim whose Id is 0 is marked Added and any other claim
+                                    ' Modified. If that throws, a claim with Id 0 is marked Added;
+                                    ' otherwise the claim is left as it was.
+                                    db.Entry(claim).State = If(claim.Id = 0, EntityState.Added, EntityState.Modified)
                                 Catch ex As Exception
                                     If claim.Id = 0 Then
                                         db.Entry(claim).State = EntityState.Added
@@ -99,9 +99,9 @@ Partial Public Class UsersController
 
                             Return Json(New With {.success = True}, JsonRequestBehavior.AllowGet)
 
-                        Catch sEx As System.Data.SqlClient.SqlException
+                        Catch sEx As System.Data.Entity.Infrastructure.DbUpdateException When TypeOf sEx.GetBaseException() Is System.Data.Common.DbException
 
-                            ' Any SqlException from the save is shown to the user as a duplicate
+                            ' Any database error from the save is shown to the user as a duplicate
                             ' username.
                             ModelState.AddModelError("Name", "Duplicate username")
 
@@ -116,6 +116,7 @@ Partial Public Class UsersController
                             Catch ex2 As Exception
 
                             End Try
+                            ModelState.AddModelError("", "Unable to save changes")
 
                         End Try
 
@@ -179,6 +180,11 @@ Partial Public Class UsersController
                     Return PartialView(ptsUser)
                 Catch ex As Exception
                     'return error to user
+                    Try
+                        Elmah.ErrorSignal.FromCurrentContext().Raise(ex)
+                    Catch ex2 As Exception
+                    End Try
+                    ModelState.AddModelError("", "Unable to save changes")
                     Return PartialView(ptsUser)
 
                 End Try
@@ -196,7 +202,10 @@ Partial Public Class UsersController
     Public Function DeleteConfirm(ByVal id As String) As ActionResult
 
         Try
-            Using db As New ApplicationDbContext
+            ' The rows are removed on the user manager's own context, so one transaction holds
+            ' them and the account.
+            Dim db = HttpContext.GetOwinContext().Get(Of ApplicationDbContext)()
+            Using scope = db.Database.BeginTransaction()
                 Dim currentIdentity = TryCast(User.Identity, ClaimsIdentity)
                 If currentIdentity.Claims.Where(Function(c) c.Type = "USERS").Select(Function(c) c.Value).FirstOrDefault() <> "ADMIN" Then
                     Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
@@ -237,11 +246,9 @@ Partial Public Class UsersController
 
                 Next
 
-                ' Dependent rows are committed before the login account is deleted. If deleting
-                ' the account then fails, these rows are already gone.
+                ' Dependent rows are saved before the login account is deleted. The transaction
+                ' commits them only when deleting the account succeeds.
                 db.SaveChanges()
-
-            End Using
 
             Dim manager = HttpContext.GetOwinContext().GetUserManager(Of ApplicationUserManager)
             Dim aspuser = manager.FindById(id)
@@ -251,6 +258,7 @@ Partial Public Class UsersController
                 Dim aspuserResult = manager.Delete(aspuser)
 
                 If aspuserResult.Succeeded Then
+                    scope.Commit()
                     Return Json(New With {.success = True, .[error] = ""}, JsonRequestBehavior.AllowGet)
                 Else
                     ' Only the first identity error is returned.
@@ -260,6 +268,7 @@ Partial Public Class UsersController
             Else
                 Return Json(New With {.success = False, .[error] = My.Resources.DisplayResources.InvalidUser}, JsonRequestBehavior.AllowGet)
             End If
+            End Using
 
         Catch ex As Exception
 
