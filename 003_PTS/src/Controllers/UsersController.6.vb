@@ -116,6 +116,7 @@ Partial Public Class UsersController
                     'If Elmah throws an error (Database logging failure, for example) we don't want to
                     'Stop processing what we were doing, so eat the error
                 End Try
+                Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
             End Try
             'Refresh dispensaries list
             targetUser = _dbTran.GetUserDetails(userId, False)
@@ -134,7 +135,11 @@ Partial Public Class UsersController
                 Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
             End If
             Dim targetUser = _dbTran.GetUserDetails(userId, False)
-            _dbTran.Entry(targetUser.UserDispensaries.Find(Function(d) d.DispensaryID = dispensaryId)).State = EntityState.Deleted
+            Dim removedDispensary = targetUser.UserDispensaries.Find(Function(d) d.DispensaryID = dispensaryId)
+            If IsNothing(removedDispensary) Then
+                Return New HttpStatusCodeResult(HttpStatusCode.NotFound)
+            End If
+            _dbTran.Entry(removedDispensary).State = EntityState.Deleted
             _dbTran.SaveChanges()
             'Refresh dispensaries list
             ViewBag.noOfDispensaries = _dbTran.Dispensaries.Count
@@ -221,7 +226,11 @@ Partial Public Class UsersController
                 Return New HttpStatusCodeResult(HttpStatusCode.Forbidden)
             End If
             Dim targetUser = _dbTran.GetUserDetails(userId, False)
-            _dbTran.Entry(targetUser.UserWards.Find(Function(d) d.WardID = wardId)).State = EntityState.Deleted
+            Dim removedWard = If(IsNothing(targetUser.UserWards), Nothing, targetUser.UserWards.Find(Function(d) d.WardID = wardId))
+            If IsNothing(removedWard) Then
+                Return New HttpStatusCodeResult(HttpStatusCode.NotFound)
+            End If
+            _dbTran.Entry(removedWard).State = EntityState.Deleted
             _dbTran.SaveChanges()
             'Refresh wards list
             ViewBag.noOfWards = _dbTran.Wards.Count
