@@ -32,6 +32,8 @@ Partial Public Class UsersController
         End Try
     End Function
 
+    <HttpPost>
+    <ValidateAntiForgeryToken>
     Function AddLoginToUser(sid As String, userId As String) As ActionResult
         Using ctx As New ApplicationDbContext
             ' ADMIN only func
