@@ -173,7 +173,7 @@ Partial Public Class UsersController
             ViewBag.Filters = New SelectList(GetFilterList(filterListType.Filter, ReportType), "key", "value")
 
             ' report sort
-            ViewBag.Sorts = New SelectList(GetFilterList(filterListType.Sort, ReportType.Prescription), "key", "value")
+            ViewBag.Sorts = New SelectList(GetFilterList(filterListType.Sort, reportType), "key", "value")
 
             ViewBag.HomepageTabID = tabId
 

@@ -30,7 +30,7 @@ End Code
                 @Html.Partial(templates & "HomepageTabFilterGroup.vbhtml", Nothing, New ViewDataDictionary(ViewData) From {{"FilterGroupId", g}, {"GroupFilters", filters.Where(Function(f) f.FilterGroup = group).ToList}})
             Next
         </div>
-        @<h4>Sorts <button class="btn btn-link" data-get="@Url.Action("GetTabFilterChooser", New With {.filterType = "Sort", .reportType = "Prescription"})" data-target="#sortChooser">add a sort</button></h4>
+        @<h4>Sorts <button class="btn btn-link" data-get="@Url.Action("GetTabFilterChooser", New With {.filterType = "Sort", .reportType = ViewBag.reportType})" data-target="#sortChooser">add a sort</button></h4>
         @<div id="sortChooser"></div>
         @<div id="tabSorts">
             @For Each s In If(Model.HomepageTabSorts, New List(Of HomepageTabSort)).OrderBy(Function(x) x.SortIndex)
