@@ -16,6 +16,7 @@ Partial Public Class UsersController
         Return View()
     End Function
 
+    <HttpPost>
     Function Create(ByVal UserTemplate As Integer, ByVal defaultdispensary As String, ByVal defaultward As String, ByVal password As String) As ActionResult
         Using db As New ApplicationDbContext
             'check user has permissions to access the page (only admins can access this page)
