@@ -60,7 +60,7 @@ Public Class WardGroupsController
             End If
             'model state wasn't valid, see if they're trying to delete a ward group that has a ward that's used in a collection
             Dim canDelete = db.Wards.SelectMany(Function(w) w.WardGroups,
-                           Function(w, g) New With {w, g}).Where(Function(g) g.g.WardGroupID = wardgroup.WardGroupID).Select(Function(g) g.w).Count
+                           Function(w, g) New With {w, g}).Where(Function(g) g.g.WardGroupID = wardgroup.WardGroupID And g.g.CollectionTimes.Count > 0).Select(Function(g) g.w).Count
             'if not then show the delete button option
             If canDelete > 0 Then
                 ViewBag.canDelete = False
@@ -89,7 +89,7 @@ Public Class WardGroupsController
                 db.WardGroups.Add(newwardgroup)
                 db.SaveChanges()
                 newwardgroup.Wards = New List(Of Ward)
-                For Each wardId As Integer In Split(WardIds, ",")
+                For Each wardId As Integer In Split(WardIds, ",").Where(Function(s) s <> "")
                     Dim ward = db.GetWard(wardId, False)
                     If Not IsNothing(ward) Then
                         newwardgroup.Wards.Add(ward)
@@ -163,7 +163,7 @@ Public Class WardGroupsController
                 Catch exx As Exception
 
                 End Try
-                Return Nothing
+                Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
             End Try
         End Using
     End Function
