@@ -81,7 +81,7 @@ Namespace Controllers
                     If tzn.ReasonNotes <> "" Then tzn.ReasonNotes &= "<br/>"
                     ' The note is HTML-encoded before its line breaks become <br/>, so only the
                     ' added tags render as markup when the notes are shown as HTML.
-                    tzn.ReasonNotes &= Server.HtmlEncode(CollectionNote).Replace(vbLf, "<br/>").Replace(vbCr, "<br/>")
+                    tzn.ReasonNotes &= Server.HtmlEncode(CollectionNote).Replace(vbCrLf, "<br/>").Replace(vbLf, "<br/>").Replace(vbCr, "<br/>")
                     Try
                         _db.SaveChanges()
                         Return Json(New With {.success = True, .message = ""}, JsonRequestBehavior.AllowGet)
