@@ -39,8 +39,9 @@ Partial Public Class WardStockController
                 ' block the save.
                 Try
                     If Not IsNothing(WardStockTransaction.ReasonNotes) Then
-                        ' Line feeds are replaced before carriage returns, so a CRLF pair becomes
-                        ' two breaks. For example, "a" CR LF "b" becomes "a<br/><br/>b".
+                        ' CRLF pairs are replaced first, so each pair becomes one break. For
+                        ' example, "a" CR LF "b" becomes "a<br/>b".
+                        WardStockTransaction.ReasonNotes = WardStockTransaction.ReasonNotes.Replace(vbCrLf, "<br/>")
                         WardStockTransaction.ReasonNotes = WardStockTransaction.ReasonNotes.Replace(vbLf, "<br/>")
                         WardStockTransaction.ReasonNotes = WardStockTransaction.ReasonNotes.Replace(vbCr, "<br/>")
                     End If
