@@ -69,7 +69,7 @@ Namespace Controllers
                         Return (Json(New With {.success = False, .message = "User does not have permission To perform the requested action."}, JsonRequestBehavior.AllowGet))
                     End If
                     If IsNothing(witness) Then
-                        If IsNothing(Drug) OrElse Drug.RequiresWitness = False Then
+                        If Not IsNothing(Drug) AndAlso Drug.RequiresWitness = False Then
                         ElseIf db.GetUserClaimValue(userDetails, Permission) = "SELF" Then
                             'ok to self witness
                             Return (Json(New With {.success = True, .message = "User can self witness!"}, JsonRequestBehavior.AllowGet))
