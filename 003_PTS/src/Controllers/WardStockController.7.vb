@@ -52,6 +52,7 @@ Namespace Controllers
                     'User has dispensary access.
 
                     Dim DispensaryID = (From w In db.GetWards
+                                       Where w.WardID = CDUser.WardID
                                        From d In w.Dispensaries
                                        Select dispId = d.DispensaryID).FirstOrDefault
                     newuser.UserDispensaries = New List(Of UserDispensary)
@@ -126,7 +127,7 @@ Namespace Controllers
                 If Not q = "" Then
                     Dim combinedResults As List(Of KeyValuePair(Of String, String)) = New List(Of KeyValuePair(Of String, String))
 
-                    For Each wardid In wardIDs
+                    For Each wardid In If(wardIDs, New List(Of Integer))
                         If isDispensary Then
                             combinedResults.AddRange(db.SearchDrugsForUser(User.Identity.GetUserId, q, 1, True, wardid, 0, PTSModels.Drug.ControlledDrugCategory.All, 2).ToList())
                         Else
