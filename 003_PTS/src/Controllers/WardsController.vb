@@ -191,6 +191,8 @@ Namespace Controllers
                                         })
                                     db.SaveChanges()
                                 End If
+                            Else
+                                Return New HttpStatusCodeResult(HttpStatusCode.BadRequest, String.Join("; ", U2.Errors))
                             End If
                         End With
                     End If
@@ -269,7 +271,7 @@ Namespace Controllers
                     Catch ex2 As Exception
 
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
 
             End Using
@@ -471,7 +473,7 @@ Namespace Controllers
                     Catch ex2 As Exception
 
                     End Try
-                    Return Nothing
+                    Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
                 End Try
             End Using
         End Function
