@@ -112,6 +112,13 @@ Partial Public Class EventsController
                     ' NoOfItems runs in step with patientOrDrugIds by index. The split below reads
                     ' NoOfItems(i) for patientOrDrugIds(i).
                     Dim totalItemsSelected = prescription.NoOfItems.Select(Function(d As Integer) d).Sum()
+                    For i As Integer = 0 To prescription.patientOrDrugIds.Count - 1
+                        Dim chosenDrugId = prescription.patientOrDrugIds(i)
+                        Dim requestedDoses = prescription.NoOfItems(i)
+                        If oldPrescription.Patients.SelectMany(Function(x) x.Drugs).Any(Function(d) d.DrugID = chosenDrugId AndAlso d.NoOfDosesDispensed < requestedDoses) Then
+                            Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.TooManyItemsScanner, .ResponseText = DisplayResources.TooManyItems, .WasError = True}
+                        End If
+                    Next
                     If totalItemsSelected > totalNoOfDoses Then
                         Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.TooManyItemsScanner, .ResponseText = DisplayResources.TooManyItems, .WasError = True}
                     ElseIf totalItemsSelected = totalNoOfDoses Then

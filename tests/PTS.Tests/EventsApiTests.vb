@@ -313,8 +313,11 @@ Public Class EventsApiTests
         Dim chooser = DatabaseFixture.Render(home, home.GetMultiToFollowChooser(DatabaseFixture.AdminId, id))
         Assert.Matches("name=""patientOrDrugIds"" value=""\d+"" data-items=""\d+"" disabled=", chooser)
         Dim doses = Decimal.Parse(Text.RegularExpressions.Regex.Match(chooser, "value=""1002"" data-items=""([\d.]+)""").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
-        Dim toFollow = New EventsController().CreateToFollow(New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1,
-            .usingDrugIds = True, .patientOrDrugIds = New List(Of Integer) From {1002}, .NoOfItems = New List(Of Integer) From {CInt(doses)}}).Prescription.PrescriptionId
+        Dim ask = Function(n As Integer) New EventsController().CreateToFollow(New PrescriptionWithToFollowInfo With {.PrescriptionId = id, .UserBarcode = "admin", .PrescriptionTypeId = 1,
+            .usingDrugIds = True, .patientOrDrugIds = New List(Of Integer) From {1002}, .NoOfItems = New List(Of Integer) From {n}})
+        ' More doses than the drug has are refused, though the prescription holds that many.
+        Assert.Equal(DisplayResources.TooManyItems, ask(CInt(doses) + 1).ResponseText)
+        Dim toFollow = ask(CInt(doses)).Prescription.PrescriptionId
         Assert.Equal({"1001"}, Stored(id).Patients.Single.Drugs.Select(Function(d) d.DrugID))
         Assert.Equal(3D, Stored(toFollow).Patients.Single.Drugs.Single(Function(d) d.DrugID = "1002").NoOfDosesDispensed)
     End Sub
