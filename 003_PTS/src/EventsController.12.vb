@@ -85,6 +85,7 @@ Partial Public Class EventsController
                                 db.SaveChanges()
                             End If
                         Catch ex As Exception
+                            Throw
                         End Try
                         responseText = My.Resources.DisplayResources.Cancelled
                     Case Prescription.PrescriptionStatus.WaitingForCollection
