@@ -247,7 +247,7 @@ Optional ByVal routeData As System.Web.Routing.RouteData = Nothing) As T
                     If newPatient.name <> P.Patients.Item(0).FullNameNoDOB Then
                         mpMatch = False
                     End If
-                    If newPatient.dateOfBirth <> P.Patients.Item(0).DOB Then
+                    If P.PrescriptionType.ShowDOB AndAlso newPatient.dateOfBirth <> P.Patients.Item(0).DOB Then
                         mpMatch = False
                     End If
                     If newPatient.mobileNumber <> P.Patients.Item(0).Mobile Then
@@ -293,7 +293,10 @@ Optional ByVal routeData As System.Web.Routing.RouteData = Nothing) As T
                 End Using
             End If
         Catch ex As Exception
-
+            Try
+                Elmah.ErrorSignal.FromCurrentContext().Raise(ex)
+            Catch ex2 As Exception
+            End Try
         End Try
     End Sub
 
@@ -324,11 +327,14 @@ Optional ByVal routeData As System.Web.Routing.RouteData = Nothing) As T
                                 ' reply.
                                 connection = New SimpleMLLPClient(endPoint.Split(";")(0), CInt(endPoint.Split(";")(1)), System.Text.Encoding.ASCII)
 
-                                Dim outMessage As IMessage = HL7Models.CreateMessage("O19", P, endPoint.Split(";")(2), i, e)
-                                If verboseMessages Then Dim error1 As New Elmah.Error(New Web.HttpException("sending: " & parser.Encode(outMessage))) : Elmah.ErrorLog.GetDefault(Nothing).Log(error1)
-                                Dim inMessage As IMessage = connection.SendHL7Message(outMessage)
-                                If verboseMessages Then Dim error1 As New Elmah.Error(New Web.HttpException("received: " & parser.Encode(inMessage))) : Elmah.ErrorLog.GetDefault(Nothing).Log(error1)
-                                connection.Disconnect()
+                                Try
+                                    Dim outMessage As IMessage = HL7Models.CreateMessage("O19", P, endPoint.Split(";")(2), i, e)
+                                    If verboseMessages Then Dim error1 As New Elmah.Error(New Web.HttpException("sending: " & parser.Encode(outMessage))) : Elmah.ErrorLog.GetDefault(Nothing).Log(error1)
+                                    Dim inMessage As IMessage = connection.SendHL7Message(outMessage)
+                                    If verboseMessages Then Dim error1 As New Elmah.Error(New Web.HttpException("received: " & parser.Encode(inMessage))) : Elmah.ErrorLog.GetDefault(Nothing).Log(error1)
+                                Finally
+                                    connection.Disconnect()
+                                End Try
 
                             Next
                         End If
