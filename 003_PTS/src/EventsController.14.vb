@@ -30,7 +30,9 @@ Partial Public Class EventsController
         End If
 
         Using db As New ApplicationDbContext
-            makeWebRequest("/auth/token", "POST", statusCode, responseString, New JavaScriptSerializer().Serialize(New With {.grant_type = "client_credentials", .client_id = "{MEDID}", .client_secret = "{MEDSEC}"}))
+            If Not makeWebRequest("/auth/token", "POST", statusCode, responseString, New JavaScriptSerializer().Serialize(New With {.grant_type = "client_credentials", .client_id = "{MEDID}", .client_secret = "{MEDSEC}"})) Then
+                Return BadRequest()
+            End If
 
             Dim renraRioToken As Object = CType(New JavaScriptSerializer().DeserializeObject(responseString), Dictionary(Of String, Object))("access_token")
 
@@ -159,17 +161,22 @@ Partial Public Class EventsController
                 stm.Close()
             End If
 
-            Dim resp As WebResponse = req.GetResponse()
-            Dim respStream As Stream = resp.GetResponseStream()
-            Dim reader As New StreamReader(respStream)
-            responseString = reader.ReadToEnd()
-            reader.Close()
-            respStream.Close()
-            resp.Close()
+            Using resp As WebResponse = req.GetResponse()
+                Using respStream As Stream = resp.GetResponseStream()
+                    Using reader As New StreamReader(respStream)
+                        responseString = reader.ReadToEnd()
+                    End Using
+                End Using
 
-            statusCodeResult = New Mvc.HttpStatusCodeResult(CType(resp, System.Net.HttpWebResponse).StatusCode)
+                statusCodeResult = New Mvc.HttpStatusCodeResult(CType(resp, System.Net.HttpWebResponse).StatusCode)
+            End Using
             Return True
         Catch ex As Exception
+            Try
+                Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+            Catch
+
+            End Try
             statusCodeResult = New Mvc.HttpStatusCodeResult(HttpStatusCode.NotFound)
             Return False
         End Try
