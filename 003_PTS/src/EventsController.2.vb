@@ -17,7 +17,7 @@ Partial Public Class EventsController
         Dim prescriptions As New List(Of Prescription)
 
         If recordedEvent.targetType <> TargetTypes.Prescription And recordedEvent.targetType <> TargetTypes.Bag Then
-            Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner, .ResponseText = My.Resources.DisplayResources.InvalidTargetType}
+            Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner, .ResponseText = My.Resources.DisplayResources.InvalidTargetType, .WasError = True}
         End If
         If IsNothing(recordedEvent.dateRecorded) Then
             recordedEvent.dateRecorded = DateTime.Now
@@ -43,7 +43,11 @@ Partial Public Class EventsController
                         prescription = db.GetPrescriptionDetails(prescriptions(0).PrescriptionID, "", False)
                     End If
                 Catch ex As Exception
+                    Try
+                        Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+                    Catch inner As Exception
 
+                    End Try
                 End Try
 
                 'lets run some checks. 
@@ -92,7 +96,10 @@ Partial Public Class EventsController
                                 .targetType = TargetTypes.Prescription,
                                 .targetId = presc.PrescriptionID,
                                 .userBarcode = recordedEvent.userBarcode}
-                            apiResponse = RecordDispensaryChange(apiEvent)
+                            Dim itemResponse As PTSAPIResponse = RecordDispensaryChange(apiEvent)
+                            If IsNothing(apiResponse) OrElse Not apiResponse.WasError Then
+                                apiResponse = itemResponse
+                            End If
 
                         Next
                         Return apiResponse
@@ -111,7 +118,7 @@ Partial Public Class EventsController
                 Catch inner As Exception
 
                 End Try
-                Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.SystemErrorScanner, .ResponseText = My.Resources.DisplayResources.SystemError}
+                Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.SystemErrorScanner, .ResponseText = My.Resources.DisplayResources.SystemError, .WasError = True}
             End Try
         End Using
 
@@ -123,7 +130,7 @@ Partial Public Class EventsController
         'lookup the prescription to determine whether it can be changed.
 
         If recordedEvent.targetType <> TargetTypes.Prescription And recordedEvent.targetType <> TargetTypes.Bag Then
-            Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner, .ResponseText = My.Resources.DisplayResources.InvalidTargetType}
+            Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner, .ResponseText = My.Resources.DisplayResources.InvalidTargetType, .WasError = True}
         End If
         If IsNothing(recordedEvent.dateRecorded) Then
             recordedEvent.dateRecorded = DateTime.Now
@@ -133,7 +140,15 @@ Partial Public Class EventsController
                 Dim user As PTSUser = db.GetUserDetailsFromBarcode(recordedEvent.userBarcode, False)
                 'get the ward.
                 Dim ward = db.GetWard(recordedEvent.activityId, False)
-                Dim presc As Prescription = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
+                Dim presc As Prescription = Nothing
+                If recordedEvent.targetType = TargetTypes.Prescription Then
+                    presc = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
+                Else
+                    Dim bagPrescriptions = db.GetPrescriptionsInBag(recordedEvent.targetId, True)
+                    If Not IsNothing(bagPrescriptions) AndAlso bagPrescriptions.Count > 0 Then
+                        presc = db.GetPrescriptionDetails(bagPrescriptions(0).PrescriptionID, "", False)
+                    End If
+                End If
 
                 Dim response = CanUserChangeWard(user, ward, presc)
                 If response.WasError Then
@@ -173,9 +188,15 @@ Partial Public Class EventsController
                             .targetType = TargetTypes.Prescription,
                             .targetId = presc1.PrescriptionID,
                             .userBarcode = recordedEvent.userBarcode}
-                        apiResponse = RecordWardChange(apiEvent)
+                        Dim itemResponse As PTSAPIResponse = RecordWardChange(apiEvent)
+                        If IsNothing(apiResponse) OrElse Not apiResponse.WasError Then
+                            apiResponse = itemResponse
+                        End If
 
                     Next
+                    If IsNothing(apiResponse) Then
+                        apiResponse = New PTSAPIResponse With {.Prescription = Nothing, .ResponseText = My.Resources.DisplayResources.NoMatchingPrescriptions, .WasError = True}
+                    End If
                     Return apiResponse
                 Else
                     Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner, .ResponseText = My.Resources.DisplayResources.InvalidTargetType, .WasError = True}
@@ -186,7 +207,7 @@ Partial Public Class EventsController
                 Catch inner As Exception
 
                 End Try
-                Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.SystemErrorScanner, .ResponseText = My.Resources.DisplayResources.SystemError}
+                Return New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.SystemErrorScanner, .ResponseText = My.Resources.DisplayResources.SystemError, .WasError = True}
             End Try
         End Using
     End Function
@@ -206,6 +227,13 @@ Partial Public Class EventsController
             Using db As New ApplicationDbContext
                 Dim bag As Bag = db.GetBag(recordedEvent.activityId)
                 Dim prescription As Prescription = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
+                user = db.GetUserDetailsFromBarcode(recordedEvent.userBarcode, False)
+                Dim response = CanUserBag(user)
+                If response.WasError Then
+                    'return the error
+                    RecordBaggingMessage(response, recordedEvent)
+                    Return response
+                End If
 
                 If IsNothing(bag) Then
                     'create a bag
@@ -217,13 +245,6 @@ Partial Public Class EventsController
                         transaction.Commit()
                     End Using
                     bag = db.GetBag(recordedEvent.activityId)
-                End If
-                user = db.GetUserDetailsFromBarcode(recordedEvent.userBarcode, False)
-                Dim response = CanUserBag(user)
-                If response.WasError Then
-                    'return the error
-                    RecordBaggingMessage(response, recordedEvent)
-                    Return response
                 End If
                 Dim bagResponse = CanBagReceivePrescription(prescription, bag)
                 If bagResponse.WasError Then
