@@ -86,7 +86,7 @@ Partial Public Class EventsController
             End If
         Else
             If usr.UserWards.Where(Function(u) u.WardId = prescription.CurrentWardId).Select(Function(w) w.Ward).Count() = 0 Then
-                result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.InvalidUser, .ResponseText = DisplayResources.UserNotAllocatedToWard, .WasError = True}
+                result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = DisplayResources.InvalidUserScanner, .ResponseText = DisplayResources.UserNotAllocatedToWard, .WasError = True}
             Else
                 result = New PTSAPIResponse With {.Prescription = Nothing, .ResponseScannerText = "", .ResponseText = "User can Deliver", .WasError = False}
             End If
