@@ -74,7 +74,7 @@ Partial Public Class EventsController
             ret = New PTSAPIResponse() With {.Prescription = Nothing, .ResponseScannerText = My.Resources.DisplayResources.InvalidUserScanner, .ResponseText = My.Resources.DisplayResources.InvalidUser, .WasError = True}
         Else
             'Check if they have the override activity to be able to see all options
-            If usr.Claims.Where(Function(c) c.ClaimType = "RECORDACTIVITY").Select(Function(c) c.ClaimValue).FirstOrDefault <> "True" Then
+            If Not IsNothing(activity) AndAlso usr.Claims.Where(Function(c) c.ClaimType = "RECORDACTIVITY").Select(Function(c) c.ClaimValue).FirstOrDefault <> "True" Then
                 ' Without the RECORDACTIVITY override, only activity 1 can be recorded, and
                 ' only by a user whose BOOKIN claim is "True".
                 If activity.ActivityID = 1 Then
