@@ -64,7 +64,7 @@ Partial Public Class EventsController
                         For Each Dispensary In prevEvent.PTSUser.UserDispensaries
                             _context.EndResponsiblePharmacistForDispensary(Dispensary.DispensaryID, userId)
                         Next
-                        HomepageHub.ResponsiblePharmacistChanged(New PTSAPIResponse With {.ResponseScannerText = My.Resources.DisplayResources.ResponsiblePharmacistChangedScanner, .ResponseText = My.Resources.DisplayResources.ResponsiblePharmacistChanged, .WasError = True})
+                        HomepageHub.ResponsiblePharmacistChanged(New PTSAPIResponse With {.ResponseScannerText = My.Resources.DisplayResources.ResponsiblePharmacistChangedScanner, .ResponseText = My.Resources.DisplayResources.ResponsiblePharmacistChanged, .WasError = False})
                     End If
                 End If
 
@@ -152,13 +152,18 @@ Partial Public Class EventsController
                 End If
                 Try
                     ' Changes are saved before archiving, and archiving runs only when a
-                    ' prescription was completed in this call. Failures here are discarded.
+                    ' prescription was completed in this call. Failures here go to ELMAH.
                     _context.SaveChanges()
                     If endPreviousPrescription Then
                         _context.ArchiveEvents()
                     End If
                 Catch ex As Exception
-                    'do nothing
+                    ' global error logging
+                    Try
+                        Elmah.ErrorSignal.FromCurrentContext().Raise(ex)
+                    Catch ex2 As Exception
+
+                    End Try
                 End Try
             Catch ex As Exception
                 Try
