@@ -124,7 +124,16 @@ Partial Public Class EventsController
 
 
                         If userIdIsBarcode = True Then
-                            userId = _context.GetUserDetailsFromBarcode(userId, False).Id
+                            Dim barcodeUser As PTSUser = _context.GetUserDetailsFromBarcode(userId, False)
+                            If IsNothing(barcodeUser) Then
+                                Return New PTSAPIResponse With {
+                                    .Prescription = Nothing,
+                                    .ResponseScannerText = DisplayResources.InvalidUserScanner,
+                                    .ResponseText = DisplayResources.InvalidUser,
+                                    .WasError = True
+                                }
+                            End If
+                            userId = barcodeUser.Id
                             'convert signed by barcodes ti puids
                             If Not IsNothing(sendTriggerNotes) Then
                                 For Each n In sendTriggerNotes
@@ -142,12 +151,16 @@ Partial Public Class EventsController
 
                             If thePrescription.PrescriptionType.ExcludeFromGroupCollection = False Then
 
-                                theResponse = ChangePrescriptionStatus(thePrescription, status, statusDate, userId, 0, sendTriggerNotes, False, False, False)
+                                Dim pResponse As PTSAPIResponse = ChangePrescriptionStatus(thePrescription, status, statusDate, userId, 0, sendTriggerNotes, False, False, False)
+                                If IsNothing(theResponse) OrElse Not theResponse.WasError Then
+                                    theResponse = pResponse
+                                End If
                                 _context.SaveChanges()
                             End If
                         Next
                     End If
-                Else
+                End If
+                If IsNothing(theResponse) Then
                     theResponse = New PTSAPIResponse With {
                         .Prescription = Nothing,
                         .ResponseScannerText = DisplayResources.NoSearchResults,
@@ -298,7 +311,12 @@ Partial Public Class EventsController
 
                 'if not then carry on as normal.
                 If userIdIsBarcode = True Then
-                    userId = _context.GetUserDetailsFromBarcode(userId, False).Id
+                    Dim barcodeUser As PTSUser = _context.GetUserDetailsFromBarcode(userId, False)
+                    If IsNothing(barcodeUser) Then
+                        theResponse = New PTSAPIResponse() With {.Prescription = _context.GetSimplePrescriptionDetails(thePrescription, "", True, "", False, False), .ResponseScannerText = DisplayResources.InvalidUserScanner, .ResponseText = DisplayResources.InvalidUser, .WasError = True}
+                        Return theResponse
+                    End If
+                    userId = barcodeUser.Id
                     'convert signed by barcodes ti puids
                     If Not IsNothing(sendTriggerNotes) Then
                         For Each n In sendTriggerNotes
@@ -350,7 +368,7 @@ Partial Public Class EventsController
                         .dateRecorded = New Date?(statusDate),
                         .targetId = New Integer?(prescriptionId),
                         .targetType = PTSModels.TargetTypes.Prescription,
-                        .userBarcode = _context.GetUserDetails(userId, False).UserName
+                        .userBarcode = _context.GetUserDetails(userId, False)?.UserName
                         }
 
                     Select Case status
@@ -372,6 +390,10 @@ Partial Public Class EventsController
                             Dim notesControler As New Controllers.API.NotesController
                             notesControler.PostNote(faker)
                         Catch ex As Exception
+                            Try
+                                Elmah.ErrorSignal.FromCurrentContext().Raise(ex)
+                            Catch
+                            End Try
 
                         End Try
                     End If
