@@ -114,11 +114,11 @@ Partial Public Class EventsController
                 End Try
                 ptsResponse.ResponseText = ex.Message
                 ptsResponse.ResponseScannerText = ex.Message
-                ptsResponse.WasError = False
+                ptsResponse.WasError = True
 
             End Try
             'call SignalR to broadcast the change of Responsible Pharmacist
-            HomepageHub.ResponsiblePharmacistChanged(ptsResponse)
+            If Not ptsResponse.WasError Then HomepageHub.ResponsiblePharmacistChanged(ptsResponse)
 
 
         End Using
@@ -139,7 +139,8 @@ Partial Public Class EventsController
             Return New PTSAPIResponse() With
                 {.Prescription = Nothing,
                 .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner,
-                .ResponseText = My.Resources.DisplayResources.InvalidTargetType}
+                .ResponseText = My.Resources.DisplayResources.InvalidTargetType,
+                .WasError = True}
         Else
             'otherwise, perform the recording 
             'the target type, if invalid, will be picked up in the processing function
@@ -154,6 +155,14 @@ Partial Public Class EventsController
                     .Where(Function(a) a.ActivityID = recordedEvent.activityId) _
                     .Include(Function(j) j.JobRoles) _
                     .FirstOrDefault
+
+                If IsNothing(activity) Then
+                    Return New PTSAPIResponse() With
+                        {.Prescription = Nothing,
+                        .ResponseScannerText = My.Resources.DisplayResources.SystemErrorScanner,
+                        .ResponseText = My.Resources.DisplayResources.SystemError,
+                        .WasError = True}
+                End If
 
                 'getting the details of the target is of higher cost, so only do this if the event isn't a cancellation or suspension
                 If activity.PrescriptionRelated Then
@@ -196,7 +205,8 @@ Partial Public Class EventsController
                         Return New PTSAPIResponse() With
                                 {.Prescription = Nothing,
                                 .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner,
-                                .ResponseText = My.Resources.DisplayResources.InvalidTargetType}
+                                .ResponseText = My.Resources.DisplayResources.InvalidTargetType,
+                                .WasError = True}
                     End Try
                     Dim result = ProcessEvent(dbPrescription, activity, user.Id, recordedEvent.dateRecorded)
 
@@ -249,7 +259,8 @@ Partial Public Class EventsController
             Return New PTSAPIResponse() With
                 {.Prescription = Nothing,
                 .ResponseScannerText = My.Resources.DisplayResources.InvalidTargetTypeScanner,
-                .ResponseText = My.Resources.DisplayResources.InvalidTargetType}
+                .ResponseText = My.Resources.DisplayResources.InvalidTargetType,
+                .WasError = True}
         Else
             'otherwise, perform the recording 
             'the target type, if invalid, will be picked up in the processing function
@@ -272,7 +283,7 @@ Partial Public Class EventsController
                         ChangePrescriptionStatus(prescription, PrescriptionStatus.Cancelled, recordedEvent.dateRecorded, user.Id, 0, Nothing, False, False, False)
                         db.SaveChanges()
 
-                        Dim response = New PTSAPIResponse With {.Prescription = New SimplePrescriptionAPI With {.DispensaryId = prescription.DispensaryId, .DispensaryDescription = prescription.Dispensary.Description, .PrescriptionId = prescription.PrescriptionID, .TypeId = prescription.PrescriptionTypeId, .TypeDescription = prescription.PrescriptionType.Description, .WardId = prescription.CurrentWardId, .WardDescription = prescription.CurrentWard.Description}, .ResponseScannerText = My.Resources.DisplayResources.Cancelled, .ResponseText = My.Resources.DisplayResources.Cancelled, .WasError = False}
+                        Dim response = New PTSAPIResponse With {.Prescription = New SimplePrescriptionAPI With {.DispensaryId = prescription.DispensaryId, .DispensaryDescription = prescription.Dispensary.Description, .PrescriptionId = prescription.PrescriptionID, .TypeId = prescription.PrescriptionTypeId, .TypeDescription = prescription.PrescriptionType.Description, .WardId = prescription.CurrentWardId, .WardDescription = If(IsNothing(prescription.CurrentWard), Nothing, prescription.CurrentWard.Description)}, .ResponseScannerText = My.Resources.DisplayResources.Cancelled, .ResponseText = My.Resources.DisplayResources.Cancelled, .WasError = False}
                         Return response
                     ElseIf recordedEvent.targetType = 2 Then
                         'if target type is BagID, cancel all prescriptions in the bag
@@ -315,7 +326,8 @@ Partial Public Class EventsController
                     Return New PTSAPIResponse() With
                             {.Prescription = Nothing,
                             .ResponseScannerText = My.Resources.DisplayResources.SystemErrorScanner,
-                            .ResponseText = My.Resources.DisplayResources.SystemError}
+                            .ResponseText = My.Resources.DisplayResources.SystemError,
+                            .WasError = True}
                 End Try
             End Using
         End If
@@ -420,7 +432,8 @@ Partial Public Class EventsController
                     Return New PTSAPIResponse() With
                                 {.Prescription = Nothing,
                                 .ResponseScannerText = My.Resources.DisplayResources.SystemErrorScanner,
-                                .ResponseText = My.Resources.DisplayResources.SystemError}
+                                .ResponseText = My.Resources.DisplayResources.SystemError,
+                                .WasError = True}
                 End Try
             End Using
         End If
