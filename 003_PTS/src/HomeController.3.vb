@@ -72,6 +72,7 @@ Partial Public Class HomeController
                                         Next
                                     End If
                                 Catch ex As Exception
+                                    If Not IsNothing(pat) Then Throw
                                     db.Patients.Add(p)
                                 End Try
                             Next
