@@ -20,6 +20,7 @@ Partial Public Class HomeController
         Using db As New ApplicationDbContext
 
             Dim PrescriptionBeingEdited As Prescription = db.GetPrescriptionDetails(PrescriptionId)
+            If IsNothing(PrescriptionBeingEdited) Then Return Nothing
 
             Dim psTypes As List(Of PrescriptionType) = db.getPrescriptionTypeListForUser(User.Identity.GetUserId, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, False, PrescriptionBeingEdited.DispensaryId).ToList
             'remove any regimens as these already have regimen items
@@ -57,6 +58,7 @@ Partial Public Class HomeController
                         .PrescriptionTypeId = RegimenItemViewModel.PrescriptionTypeID,
                         .PrinterId = CurrentScriptDetails.PrinterId,
                         .Requested = RegimenItemViewModel.Requested,
+                        .TargetCompletionTime = RegimenItemViewModel.TargetCompletionTime,
                         .RequestedBy = User.Identity.GetUserId}
 
                     newpresc.Patients = New List(Of PTSModels.Patient)
@@ -104,6 +106,7 @@ Partial Public Class HomeController
             Dim myUserViews = db.GetUserDetails(User.Identity.GetUserId).UserViews
 
             Dim prescriptionInfo As Prescription = db.GetPrescriptionDetails(PrescriptionId)
+            If IsNothing(prescriptionInfo) Then Return Json(New With {.isonhomepagetab = False}, JsonRequestBehavior.AllowGet)
 
             For Each uv In myUserViews
                 Dim IDsInTabs = db.GetPrescriptionsForHomepageTab(uv.HomepageTabID, User.Identity.GetUserId, uv.HomepageTab.TabStyle, IIf(prescriptionInfo.Status = Prescription.PrescriptionStatus.Incomplete, True, False), 1, 50)
