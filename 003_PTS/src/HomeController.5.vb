@@ -25,7 +25,7 @@ Partial Public Class HomeController
     Function GetNoteHTML(NoteId As Integer, Optional PrescriptionID As Integer = 0) As PartialViewResult
         Using Db As New ApplicationDbContext
             Dim Note As Note = Db.GetNote(NoteId)
-            If PrescriptionID > 0 Then
+            If PrescriptionID > 0 AndAlso Not IsNothing(Note) Then
                 Dim Prescription As Prescription = Db.GetPrescriptionDetails(PrescriptionID, "", False)
                 If Not IsNothing(Prescription) Then
                     Dim Val As String = ""
@@ -142,6 +142,7 @@ Partial Public Class HomeController
 
 
 
+    <Authorize()>
     Public Function GenerateTestData(noOfPrescriptions As Integer) As PTSAPIResponse
         Dim rec As Integer = noOfPrescriptions
         Dim pc As New PrescriptionsController
