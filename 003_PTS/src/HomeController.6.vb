@@ -213,6 +213,12 @@ Partial Public Class HomeController
                     Catch Exs As Exception
 
                     End Try
+                    PTS.HomepageHub.BulkUpdateCompleted(New PTSAPIResponse With
+                                                    {
+                                                        .Prescription = simplePrescription,
+                                                        .ResponseScannerText = "",
+                                                        .ResponseText = "Bulk Update Completed"
+                                                    })
                     Return Json(New AM(Of Boolean, String)(False, ex.Message), JsonRequestBehavior.AllowGet)
                 End Try
             Next
@@ -240,10 +246,12 @@ Partial Public Class HomeController
     End Function
 
     <AuthorizeAttribute>
+    <HttpPost>
     Public Function ChangeWardForMultiplePrescriptions(prescriptionIds As Integer(), wardId As Integer) As JsonResult
         Try
             For Each prescriptionId In prescriptionIds
-                ChangeWard(prescriptionId, wardId)
+                Dim result = ChangeWard(prescriptionId, wardId)
+                If Not DirectCast(result.Data, AM(Of Boolean, String)).success Then Return result
             Next
             Return Json(New AM(Of Boolean, String)(True, ""), JsonRequestBehavior.AllowGet)
         Catch ex As Exception
