@@ -138,7 +138,7 @@ Partial Public Class HomeController
 
     Public Function GetSSRSPNG(homepagetabid As String, reportname As String, userid As String) As ActionResult
         Dim imgPNG As Bitmap = Nothing
-        Dim finalBitmap As Bitmap
+        Dim finalBitmap As Bitmap = Nothing
         Try
             Dim RSDir As String
             Dim RSSSRS As String
@@ -183,7 +183,7 @@ Partial Public Class HomeController
                 For i As Integer = 0 To pageCount - 1
                     imgPNG.SelectActiveFrame(Drawing.Imaging.FrameDimension.Page, i)
                     EmbedBitmap(imgPNG, finalBitmap, verticalPosition)
-                    verticalPosition += (imgPNG.Height + 1)
+                    verticalPosition += imgPNG.Height
                 Next
             End Using
 
@@ -195,6 +195,9 @@ Partial Public Class HomeController
         Catch ex As Exception
             ErrorSignal.FromCurrentContext.Raise(ex)
             Return Nothing
+        Finally
+            If imgPNG IsNot Nothing Then imgPNG.Dispose()
+            If finalBitmap IsNot Nothing Then finalBitmap.Dispose()
         End Try
     End Function
 
