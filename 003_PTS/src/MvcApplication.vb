@@ -75,7 +75,7 @@ Public Class MvcApplication
             Dim signal As Elmah.ErrorSignal = Elmah.ErrorSignal.FromCurrentContext()
             signal.Raise(myError)
 
-            Web.HttpContext.Current.Response.Redirect("~/GenericError.html?Error=" + myError.Message + "&ErrorTitle=" + My.Resources.DisplayResources.SystemError)
+            Web.HttpContext.Current.Response.Redirect("~/GenericError.html?Error=" + Web.HttpUtility.UrlEncode(myError.Message) + "&ErrorTitle=" + Web.HttpUtility.UrlEncode(My.Resources.DisplayResources.SystemError))
 
         Catch ex As Exception
 
