@@ -12,4 +12,4 @@ if ! command -v mono >/dev/null || ! command -v fastcgi-mono-server4 >/dev/null 
   apt-get install -y -qq mono-complete mono-fastcgi-server4 libmono-microsoft-web-infrastructure1.0-cil \
     mariadb-server nginx-light wkhtmltopdf unixodbc odbc-mariadb cups cups-client printer-driver-cups-pdf >/dev/null
 fi
-(cd 003_PTS/src && npm install --no-audit --no-fund --loglevel=error)
+(cd PTS/src && npm install --no-audit --no-fund --loglevel=error)

@@ -14,10 +14,10 @@ dotnet build PTS.slnx -v q -nologo >"$RUN/build.log" || { cat "$RUN/build.log"; 
 scripts/db.sh
 scripts/stubs.sh
 export PATH="$ROOT/stubs/vbnc:$PATH" MONO_IOMAP=all ELMAH_LOG_DIR="$RUN" AD_DIRECTORY_FILE="${AD_DIRECTORY_FILE:-$ROOT/stubs/System.DirectoryServices.AccountManagement/directory.tsv}"
-pkill -f "fastcgi-mono-server4.*$ROOT/003_PTS" && while pgrep -f "fastcgi-mono-server4.*$ROOT/003_PTS" >/dev/null; do sleep 0.5; done || true
+pkill -f "fastcgi-mono-server4.*$ROOT/PTS" && while pgrep -f "fastcgi-mono-server4.*$ROOT/PTS" >/dev/null; do sleep 0.5; done || true
 # The old host's closed connections hold the port for a while after it stops: try again until it binds.
 for i in $(seq 1 90); do
-  nohup fastcgi-mono-server4 /applications=/:"$ROOT/003_PTS/src" /socket=tcp:127.0.0.1:$FCGI_PORT >"$RUN/fastcgi.log" 2>&1 &
+  nohup fastcgi-mono-server4 /applications=/:"$ROOT/PTS/src" /socket=tcp:127.0.0.1:$FCGI_PORT >"$RUN/fastcgi.log" 2>&1 &
   sleep 1; kill -0 $! 2>/dev/null && break
 done
 cat >"$RUN/nginx/nginx.conf" <<CONF
@@ -31,7 +31,7 @@ http {
   client_max_body_size 20m;
   server {
     listen 127.0.0.1:$PORT;
-    root $ROOT/003_PTS/src;
+    root $ROOT/PTS/src;
     location / {
       fastcgi_pass 127.0.0.1:$FCGI_PORT;
       include /etc/nginx/fastcgi_params;

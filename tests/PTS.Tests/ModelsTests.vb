@@ -1,5 +1,5 @@
 ''' <summary>
-''' The settings and rules of 002_PTSModels as the program reads them from the database.
+''' The settings and rules of PTSModels as the program reads them from the database.
 ''' </summary>
 <Collection("Database")>
 Public Class ModelsTests

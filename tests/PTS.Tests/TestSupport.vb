@@ -118,7 +118,7 @@ Public Class SiteViews
     End Sub
 
     Public Function FindPartialView(context As ControllerContext, viewName As String, useCache As Boolean) As ViewEngineResult Implements IViewEngine.FindPartialView
-        Dim f = If(viewName.StartsWith("~/"), Path.Combine(DatabaseFixture.Root, "003_PTS", "src", viewName.Substring(2)), Path.Combine(DatabaseFixture.Root, "003_PTS", "src", "Views", context.RouteData.Values("controller"), viewName & ".vbhtml"))
+        Dim f = If(viewName.StartsWith("~/"), Path.Combine(DatabaseFixture.Root, "PTS", "src", viewName.Substring(2)), Path.Combine(DatabaseFixture.Root, "PTS", "src", "Views", context.RouteData.Values("controller"), viewName & ".vbhtml"))
         Return If(IO.File.Exists(f), New ViewEngineResult(New SiteViews(f), Me), New ViewEngineResult({f}))
     End Function
 
