@@ -134,7 +134,7 @@ Partial Public Class EventsController
 
         Dim user As New PTSUser
 
-        If recordedEvent.targetType <> 1 And recordedEvent.targetType <> 2 And recordedEvent.targetType <> 0 Then
+        If recordedEvent.targetType <> TargetTypes.Prescription And recordedEvent.targetType <> TargetTypes.Bag And recordedEvent.targetType <> TargetTypes.None Then
             'then an error has occured
             Return New PTSAPIResponse() With
                 {.Prescription = Nothing,
@@ -186,7 +186,7 @@ Partial Public Class EventsController
             If userCanRecordActivity.WasError Then Return userCanRecordActivity
 
             Select Case recordedEvent.targetType
-                Case 0, TargetTypes.Prescription
+                Case TargetTypes.None, TargetTypes.Prescription
                     'first, check if the prescription can be scanned
                     Try
                         If activity.PrescriptionRelated Then
@@ -254,7 +254,7 @@ Partial Public Class EventsController
         '   5.4 if previous event was user bagged and the activity is set to change state, then reset the statuses
         '           if activity previously set to change state     
         Dim user As New PTSUser
-        If recordedEvent.targetType <> 1 And recordedEvent.targetType <> 2 Then
+        If recordedEvent.targetType <> TargetTypes.Prescription And recordedEvent.targetType <> TargetTypes.Bag Then
             'then an error has occured
             Return New PTSAPIResponse() With
                 {.Prescription = Nothing,
@@ -275,7 +275,7 @@ Partial Public Class EventsController
                     Dim userCanCancel = CanUserCancel(user)
                     If userCanCancel.WasError Then Return userCanCancel
 
-                    If recordedEvent.targetType = 1 Then
+                    If recordedEvent.targetType = TargetTypes.Prescription Then
                         'if target type is prescription, cancel just that prescription
                         prescription = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
 
@@ -285,7 +285,7 @@ Partial Public Class EventsController
 
                         Dim response = New PTSAPIResponse With {.Prescription = New SimplePrescriptionAPI With {.DispensaryId = prescription.DispensaryId, .DispensaryDescription = prescription.Dispensary.Description, .PrescriptionId = prescription.PrescriptionID, .TypeId = prescription.PrescriptionTypeId, .TypeDescription = prescription.PrescriptionType.Description, .WardId = prescription.CurrentWardId, .WardDescription = If(IsNothing(prescription.CurrentWard), Nothing, prescription.CurrentWard.Description)}, .ResponseScannerText = My.Resources.DisplayResources.Cancelled, .ResponseText = My.Resources.DisplayResources.Cancelled, .WasError = False}
                         Return response
-                    ElseIf recordedEvent.targetType = 2 Then
+                    ElseIf recordedEvent.targetType = TargetTypes.Bag Then
                         'if target type is BagID, cancel all prescriptions in the bag
 
                         'This is recursive (i.e. it calls itself)
@@ -301,7 +301,7 @@ Partial Public Class EventsController
                             With request
                                 .activityId = 0
                                 .dateRecorded = recordedEvent.dateRecorded
-                                .targetType = 1
+                                .targetType = TargetTypes.Prescription
                                 .targetId = p.PrescriptionID
                                 .userBarcode = recordedEvent.userBarcode
                             End With
@@ -352,7 +352,7 @@ Partial Public Class EventsController
         '   - if previous event was user bagged and the activity is set to change state, then reset the statuses
         '           if activity previously set to change state
         Dim user As New PTSUser
-        If recordedEvent.targetType <> 1 And recordedEvent.targetType <> 2 Then
+        If recordedEvent.targetType <> TargetTypes.Prescription And recordedEvent.targetType <> TargetTypes.Bag Then
             'then an error has occured
             Return New PTSAPIResponse() With
                 {.Prescription = Nothing,
@@ -372,7 +372,7 @@ Partial Public Class EventsController
                     Dim userCanSuspend = CanUserSuspend(user)
                     If userCanSuspend.WasError Then Return userCanSuspend
 
-                    If recordedEvent.targetType = 1 Then
+                    If recordedEvent.targetType = TargetTypes.Prescription Then
                         'if target type is prescription, suspend just that prescription
                         'get the details of the prescription
                         prescription = db.GetPrescriptionDetails(recordedEvent.targetId, "", False)
@@ -393,7 +393,7 @@ Partial Public Class EventsController
 
                         'return the result
                         Return response
-                    ElseIf recordedEvent.targetType = 2 Then
+                    ElseIf recordedEvent.targetType = TargetTypes.Bag Then
                         'if target type is BagID, suspend all prescriptions in the bag
 
                         'This is recursive (i.e. it calls itself)
@@ -409,7 +409,7 @@ Partial Public Class EventsController
                             With request
                                 .activityId = 0
                                 .dateRecorded = recordedEvent.dateRecorded
-                                .targetType = 1
+                                .targetType = TargetTypes.Prescription
                                 .targetId = p.PrescriptionID
                                 .userBarcode = recordedEvent.userBarcode
                             End With

@@ -47,7 +47,7 @@ Partial Public Class UsersController
 
             Dim CurrentTabStyle As HomepageTab.TabStyles = db.HomepageTabs.Where(Function(f) f.HomepageTabID = tabId).Select(Function(f) f.TabStyle).FirstOrDefault
 
-            If CurrentTabStyle = 7 Or CurrentTabStyle = 9 Then
+            If CurrentTabStyle = HomepageTab.TabStyles.TempReport Or CurrentTabStyle = HomepageTab.TabStyles.TempActivityReport Then
                 ViewBag.isSearchAndReports = True
             Else
                 ViewBag.isSearchAndReports = False
