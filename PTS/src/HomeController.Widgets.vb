@@ -33,7 +33,8 @@ Partial Public Class HomeController
     Function ChangeUsersDefaultDispensary(ByVal userId As String, dispensaryId As Integer) As JsonResult
         Using db As New ApplicationDbContext
             Try
-                Dim User As PTSUser = db.GetUserDetails(userId, False)
+                ' The signed-in user's defaults are changed, whatever id the request names.
+                Dim User As PTSUser = db.GetUserDetails(Me.User.Identity.GetUserId, False)
                 Dim foundDispensary As Boolean = False
                 Dim NewDefaultDispensaryName As String = ""
                 If Not IsNothing(User) Then

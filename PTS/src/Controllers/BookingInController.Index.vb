@@ -19,7 +19,8 @@ Partial Public Class BookingInController
         Dim attachmentAdmin As Boolean
         Dim repeatPrescription As Prescription = Nothing
 
-        If selectedUserId <> "" Then
+        ' Only a user who may book in for others (BOOKINUSER) works as the selected user.
+        If selectedUserId <> "" AndAlso db.GetUserClaimValue(db.GetUserDetails(User.Identity.GetUserId), "BOOKINUSER") = "True" Then
             currentUser = db.GetUserDetails(selectedUserId)
             If IsNothing(currentUser) Then
                 currentUser = db.GetUserDetailsFromBarcode(selectedUserId)

@@ -86,7 +86,7 @@ Namespace Controllers.API
         <ApiExplorerSettings(IgnoreApi:=True)>
         <System.Web.Http.NonAction()>
         Public Function GetPrescription(ByVal id As Integer) As PTSAPIResponse
-            Return GetPrescription(id, "ADMIN", "STAFF_API_PASSWORD_PLACEHOLDER")
+            Return GetPrescription(id, "ADMIN", ConfigurationManager.AppSettings("StaffApiPassword"))
         End Function
 
         <System.Web.Http.Route("api/prescriptions/GetPrescription")>
@@ -110,7 +110,7 @@ Namespace Controllers.API
                     'If the password here matches the super secret password,
                     'then they are a staff member so we can show them all the nasty details
                     'that the usual 3rd party app is not supposed to see
-                    If password = "STAFF_API_PASSWORD_PLACEHOLDER" Then
+                    If password = ConfigurationManager.AppSettings("StaffApiPassword") Then
 
                         aPTS = db.GetSimplePrescriptionDetails(db.GetMinimalPrescriptionDetails(id), "", True, "", True, False)
                     Else

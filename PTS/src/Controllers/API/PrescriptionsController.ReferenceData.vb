@@ -135,8 +135,9 @@ Namespace Controllers.API
         ''' <param name="bagId">The bag number for which to retrieve prescriptions</param>
         ''' <returns>Collection of prescriptions</returns>
         <ApiExplorerSettings(IgnoreApi:=True)>
+        <System.Web.Http.NonAction()>
         Public Function GetPrescriptionsInBag(ByVal bagId As Integer) As IHttpActionResult
-            Return GetPrescriptionsInBag(bagId, "ADMIN", "YOUR_ADMIN_PASSWORD")
+            Return GetPrescriptionsInBag(bagId, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"))
         End Function
 
         ''' <summary>
@@ -183,8 +184,9 @@ Namespace Controllers.API
         ''' <param name="admissionDate">The inpatient episode (containing the location when inpatient prescriptions are required</param>
         ''' <returns>Collection of associated prescriptions</returns>
         <ApiExplorerSettings(IgnoreApi:=True), EnableCors("*", "*", "*")>
+        <System.Web.Http.NonAction()>
         Public Function GetPrecriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
-            Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", "YOUR_ADMIN_PASSWORD", admissionDate)
+            Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"), admissionDate)
         End Function
 
         ''' <summary>
@@ -194,8 +196,9 @@ Namespace Controllers.API
         ''' <param name="admissionDate">The inpatient episode (containing the location when inpatient prescriptions are required</param>
         ''' <returns>Collection of associated prescriptions</returns>
         <ApiExplorerSettings(IgnoreApi:=True), EnableCors("*", "*", "*")>
+        <System.Web.Http.NonAction()>
         Public Function GetPrescriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
-            Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", "YOUR_ADMIN_PASSWORD", admissionDate)
+            Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"), admissionDate)
         End Function
     End Class
 End Namespace

@@ -19,7 +19,10 @@ Namespace Controllers.API
 
 
         <Route("api/prescriptions/GetPrescriptions")>
+        <System.Web.Http.Authorize>
         Function GetPrescriptions(ByVal userViewID As Integer, ByVal userId As String, Optional page As Integer = 1, Optional forceUpdate As Boolean = False, <FromUri> Optional prescriptionIds As List(Of Integer) = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
+            ' The views and claims are the signed-in user's, whatever id the request names.
+            userId = Microsoft.AspNet.Identity.IdentityExtensions.GetUserId(HttpContext.Current.User.Identity)
 
             Using db As New ApplicationDbContext
 
