@@ -29,7 +29,9 @@ Public Class BagsController
     End Function
 
     '
-    ' /Bags/Create
+    ' POST: /Bags/Create
+    <HttpPostAttribute()>
+    <ValidateAntiForgeryTokenAttribute()>
     Function Create(wardlist As String, noOfBags As Int32, multiWardBags As Boolean, typelist As String, Optional typedescription As String = "") As JsonResult
         Using db As New ApplicationDbContext
 
@@ -316,7 +318,9 @@ Public Class BagsController
     End Function
 
     '
-    ' GET: /Bags/RemoveWardFromBag
+    ' POST: /Bags/RemoveWardFromBag
+    <HttpPostAttribute()>
+    <ValidateAntiForgeryTokenAttribute()>
     Function RemoveWardFromBag(bagId As Integer, wardId As Integer) As ActionResult
         Using db As New ApplicationDbContext
 
@@ -336,7 +340,9 @@ Public Class BagsController
     End Function
 
     '
-    ' GET: /Bags/AddWardsToBag
+    ' POST: /Bags/AddWardsToBag
+    <HttpPostAttribute()>
+    <ValidateAntiForgeryTokenAttribute()>
     Function AddWardsToBag(bagId As Integer, wardIds As String) As ActionResult
         Using db As New ApplicationDbContext
 
@@ -364,7 +370,9 @@ Public Class BagsController
     End Function
 
     '
-    ' GET: /Bags/AddTypesToBag
+    ' POST: /Bags/AddTypesToBag
+    <HttpPostAttribute()>
+    <ValidateAntiForgeryTokenAttribute()>
     Function AddTypesToBag(bagId As Integer, typeIds As String) As ActionResult
         Using db As New ApplicationDbContext
 
@@ -391,7 +399,9 @@ Public Class BagsController
         End Using
     End Function
 
-    ' GET: /Bags/AddTypesToBags
+    ' POST: /Bags/AddTypesToBags
+    <HttpPostAttribute()>
+    <ValidateAntiForgeryTokenAttribute()>
     Function AddTypesToBags(bagIds As Integer(), typeDescription As String) As ActionResult
         Try
             Using db As New ApplicationDbContext
@@ -426,7 +436,9 @@ Public Class BagsController
     End Function
 
     '
-    ' GET: /Bags/RemoveTypeFromBag
+    ' POST: /Bags/RemoveTypeFromBag
+    <HttpPostAttribute()>
+    <ValidateAntiForgeryTokenAttribute()>
     Function RemoveTypeFromBag(bagId As Integer, typeId As Integer) As ActionResult
         Using db As New ApplicationDbContext
 

@@ -15,6 +15,7 @@ Public Class BarcodeSheetController
         Return View()
     End Function
 
+    <HttpPost> <ValidateAntiForgeryToken>
     Function Create() As ActionResult
 
         Using db = New ApplicationDbContext()
@@ -132,6 +133,7 @@ Public Class BarcodeSheetController
         Return Nothing
     End Function
 
+    <HttpPost> <ValidateAntiForgeryToken>
     Function DeleteBarcode(ByVal barcodeId As Integer) As ActionResult
         Try
             Using db = New ApplicationDbContext()
@@ -179,6 +181,7 @@ Public Class BarcodeSheetController
         Return PartialView("ChooseTitle", s)
     End Function
 
+    <HttpPost> <ValidateAntiForgeryToken>
     Function AddTitle(barcodeSheetId As Integer, pageId As Integer, text As String, typeOfTitle As BarcodePageElementTypes) As ActionResult
         Try
             Using db = New ApplicationDbContext()
@@ -213,6 +216,7 @@ Public Class BarcodeSheetController
     End Function
 
 
+    <HttpPost> <ValidateAntiForgeryToken>
     Function AddPageToSheet(barcodeSheetId As Integer) As ActionResult
         Using db = New ApplicationDbContext()
             Try
@@ -244,6 +248,7 @@ Public Class BarcodeSheetController
         End Using
     End Function
 
+    <HttpPost> <ValidateAntiForgeryToken>
     Function DeletePage(ByVal barcodePageId As Integer) As ActionResult
 
         Try
@@ -270,7 +275,7 @@ Public Class BarcodeSheetController
         End Try
     End Function
 
-    <ValidateInput(False)>
+    <HttpPost> <ValidateAntiForgeryToken> <ValidateInput(False)>
     Function AddBarcodesToPage(barcodeSheetId As Integer, pageId As Integer, barcodeIds As String, barcodeLabels As String, typeOfBarcode As BarcodePageElementTypes) As ActionResult
         Try
             Using db = New ApplicationDbContext()

@@ -82,6 +82,7 @@ Public Class DrugsController
     ''' Create a new drug. 
     ''' </summary>
     <HttpPost()>
+    <ValidateAntiForgeryToken()>
     Function Create(drugID As String, description As String) As ActionResult
         Using db = New PTSModels.ApplicationDbContext
             'Only admin users are allowed to create/edit drugs
@@ -122,6 +123,7 @@ Public Class DrugsController
     ''' Delete a drug if nothing uses it 
     ''' </summary>
     <HttpPost()>
+    <ValidateAntiForgeryToken()>
     <ActionName("Delete")>
     Function DeleteConfirmed(id As String) As ActionResult
         'Only admin users are allowed to create/edit drugs
@@ -148,6 +150,8 @@ Public Class DrugsController
     ''' <summary>
     ''' Adds a GTIN to a drug and displays the drug's GTINs.
     ''' </summary>
+    <HttpPost()>
+    <ValidateAntiForgeryToken()>
     Function AddGTINToDrug(drugID As String, GTIN As String) As ActionResult
         Using db = New ApplicationDbContext()
             'Only admin users are allowed to create/edit drugs
@@ -180,6 +184,8 @@ Public Class DrugsController
     ''' <summary>
     ''' Removes a GTIN from a drug and displays the drug's remaining GTINs.
     ''' </summary>
+    <HttpPost()>
+    <ValidateAntiForgeryToken()>
     Function RemoveGTINFromDrug(drugID As String, GTIN As String) As ActionResult
         Using db = New ApplicationDbContext()
             'Only admin users are allowed to create/edit drugs

@@ -240,6 +240,8 @@ Public Class JobRolesController
     ''' <param name="updateViews">A flag indicating whether views should be updated</param>
     ''' <param name="updatePermissions">A flag indicating whether permissions should be updated</param>
     ''' <returns>A 403 Forbidden if not an administrator, or a json object indicating success/error</returns>
+    <HttpPost()> _
+    <ValidateAntiForgeryToken()> _
     Function ReapplyRoles(ByVal userIds() As String, ByVal updateViews As Boolean, ByVal updatePermissions As Boolean) As ActionResult
         Dim uc As New UsersController
 
@@ -270,6 +272,8 @@ Public Class JobRolesController
     ''' <param name="roleTemplateIdsToUpdate">An array containing jobrole ids whose views/permissions will be reset to
     ''' match the views/permissions of the jobrole id passed as roleTemplateId</param>
     ''' <returns>A 403 Forbidden if not an administrator, or a json object indicating success/error</returns>
+    <HttpPost()> _
+    <ValidateAntiForgeryToken()> _
     Function ResetRoles(ByVal roleTemplateId As Integer, ByVal updateViews As Boolean, ByVal updatePermissions As Boolean, ByVal roleTemplateIdsToUpdate() As Integer) As ActionResult
         Using db As New ApplicationDbContext()
 

@@ -17,6 +17,8 @@ Partial Public Class UsersController
     Inherits System.Web.Mvc.Controller
 
 
+    <HttpPost()>
+    <ValidateAntiForgeryToken()>
     Public Function DuplicateUser(userId As String) As ActionResult
 
         '''''''''''''''''''''''''''''''''''''''''''''''''

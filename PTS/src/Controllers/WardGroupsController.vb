@@ -73,7 +73,9 @@ Public Class WardGroupsController
         End Using
     End Function
 
-    'get: WardGroups/Create
+    'POST: WardGroups/Create
+    <HttpPost>
+    <ValidateAntiForgeryToken>
     Function Create(ByVal WardIds As String, ByVal UsedForCollection As Boolean) As ActionResult
         Using db As New ApplicationDbContext()
             Dim claims = TryCast(User.Identity, System.Security.Claims.ClaimsIdentity).Claims
@@ -114,6 +116,7 @@ Public Class WardGroupsController
     'don't allow to be deleted if certain circumstances occur, i.e. a ward gets moved to a collection time
     'POST: WardGroups/Delete/5
     <HttpPost>
+    <ValidateAntiForgeryToken>
     <ActionName("Delete")>
     Function DeleteConfirmed(ByVal id As Long) As ActionResult
         Using db As New ApplicationDbContext
@@ -138,6 +141,8 @@ Public Class WardGroupsController
         End Using
     End Function
 
+    <HttpPost>
+    <ValidateAntiForgeryToken>
     Function AddWardsToWardGroup(ByVal wardGroupId As Integer, ByVal wardIds As String)
         Using db As New ApplicationDbContext
             Dim claims = TryCast(User.Identity, System.Security.Claims.ClaimsIdentity).Claims
@@ -168,6 +173,8 @@ Public Class WardGroupsController
         End Using
     End Function
 
+    <HttpPost>
+    <ValidateAntiForgeryToken>
     Function RemoveWardFromWardGroup(ByVal wardGroupId As Integer, ByVal wardId As Integer)
         Using db As New ApplicationDbContext
             Dim claims = TryCast(User.Identity, System.Security.Claims.ClaimsIdentity).Claims
@@ -213,6 +220,8 @@ Public Class WardGroupsController
         End Using
     End Function
 
+    <HttpPost>
+    <ValidateAntiForgeryToken>
     Function AddWardGroupTimeToWardGroup(ByVal wardGroupId As Integer, ByVal wardGroupTime As String) As ActionResult
         Using db As New ApplicationDbContext
             Dim claims = TryCast(User.Identity, System.Security.Claims.ClaimsIdentity).Claims
@@ -239,6 +248,8 @@ Public Class WardGroupsController
         End Using
     End Function
 
+    <HttpPost>
+    <ValidateAntiForgeryToken>
     Function RemoveWardGroupTimeFromWardGroup(ByVal wardGroupId As Integer, ByVal wardGroupTimeId As Integer) As ActionResult
         Using db As New ApplicationDbContext
             Dim claims = TryCast(User.Identity, System.Security.Claims.ClaimsIdentity).Claims

@@ -93,6 +93,8 @@ Namespace Controllers
         End Function
 
 
+        <HttpPost()>
+        <ValidateAntiForgeryToken()>
         Function Create(ByVal DispensaryIds As String, Optional WardName As String = "", Optional CreateUser As Boolean = False, Optional UsersPassword As String = "", Optional UsersTemplate As String = "", Optional DefaultDispensaryID As Integer = -1) As ActionResult
             Using db As New ApplicationDbContext
                 Dim claims = TryCast(User.Identity, ClaimsIdentity).Claims

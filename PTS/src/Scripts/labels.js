@@ -1,7 +1,7 @@
 // Page script of the barcode sheet and printer pages. Elements say what they do with data attributes:
 //   #labelsSearch data-url data-edit  lists the search action's results; a result opens its Edit in #labelsPanel
 //   data-get="url" [data-target]      loads the url into the target (default: #labelsPanel)
-//   data-post="url" [data-args='{}']  posts the arguments (its own and its parents') and the named inputs of the enclosing .labels-pick:
+//   data-post="url" [data-args='{}']  posts the page's anti-forgery token, the arguments (its own and its parents') and the named inputs of the enclosing .labels-pick:
 //                                     ticked checkboxes of one name as a CSV (data-split="name" sends it as an
 //                                     array), their data-label as a CSV named by data-label-for. An HTML answer replaces
 //                                     data-target; a JSON answer reports its error or opens data-then (+ its id;
@@ -28,7 +28,7 @@ var labels = {
         else if (labels.last) labels.open(labels.last);
     },
     args: function (el) {
-        var a = {};
+        var a = { __RequestVerificationToken: $('input[name=__RequestVerificationToken]').first().val() };
         $(el.parents('[data-args]').get().reverse()).each(function () { $.extend(a, $(this).data('args')); });
         $.extend(a, el.data('args'));
         el.closest('.labels-pick').find(':input[name]').each(function () {

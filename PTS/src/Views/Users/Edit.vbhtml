@@ -33,7 +33,7 @@ End Code
             Next
         </table>
         @<button type="submit" class="btn btn-primary">Save</button>
-        @<button class="btn btn-default" data-get="@Url.Action("DuplicateUser", New With {.userId = Model.Id})">Duplicate</button>
+        @<button class="btn btn-default" data-post="@Url.Action("DuplicateUser", New With {.userId = Model.Id})">Duplicate</button>
         @<button class="btn btn-default" data-get="@Url.Action("GetPasswordReset", New With {.confirmCurrent = own})" data-target="#userChooser">Password</button>
         @<button class="btn btn-default" data-get="@Url.Action("GetUserTemplateChooser", New With {.isReset = True})" data-target="#userChooser">Reset to a role</button>
         @<button class="btn btn-default" data-get="@Url.Action("GetUserRegistration", New With {.userIDs = Model.Id})">Registration</button>
