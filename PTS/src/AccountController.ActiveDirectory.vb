@@ -60,7 +60,7 @@ Partial Public Class AccountController
             ' Saved first so the user row has no dependent rows left when UserManager deletes it.
             db.SaveChanges()
             user = Nothing
-            ' An exception from Delete repeats the lookup and delete. A user who can no longer be
+            ' An exception from Delete is logged and gives False. A user who can no longer be
             ' found ends the loop with False.
             Do
                 Dim u As PTSUser = UserManager.FindById(id)
@@ -69,7 +69,7 @@ Partial Public Class AccountController
                     If UserManager.Delete(u).Succeeded Then Return True
                     Return False
                 Catch ex As Exception
-                    Continue Do
+                    Throw
                 End Try
             Loop
             Return False

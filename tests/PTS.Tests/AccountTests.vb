@@ -210,6 +210,17 @@ Public Class AccountTests
             Assert.False(db.UserWards.Any(Function(u) u.PTSUserId = user.Id))
             Assert.False(db.UserAudits.Any(Function(a) a.PTSUserID = user.Id))
         End Using
+        ' A user who completed a prescription stays: the delete answers False instead of retrying for ever.
+        Dim keeper = NewUser("keeper")
+        Dim id = PrescriptionsApiTests.NewPrescription().Prescription.PrescriptionId
+        Using db As New ApplicationDbContext
+            db.Prescriptions.Find(id).CompletedBy = keeper.Id
+            db.SaveChanges()
+        End Using
+        Dim controller = Account()
+        Dim deleting = Task.Run(Function() controller.DeleteADUser(keeper.Id))
+        Assert.True(deleting.Wait(60000))
+        Assert.False(deleting.Result)
     End Sub
 
 End Class

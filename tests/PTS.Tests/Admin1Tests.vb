@@ -41,6 +41,21 @@ Public Class Admin1Tests
         Assert.Contains(1, remaining)
         Assert.DoesNotContain(2, remaining)
         Assert.Equal({2}, Model(Of List(Of JobRole))(c.RemoveJobRolesFromActivity(id, 3)).Select(Function(r) r.JobRoleID))
+        ' Only a tab filter that lists this activity itself, not one whose id merely contains it, keeps it.
+        Dim canDelete = Function(values As String)
+                            Using db As New ApplicationDbContext
+                                db.HomepageTabFilters.RemoveRange(db.HomepageTabFilters.Where(Function(x) x.FieldToFilter = "ActivityId"))
+                                db.HomepageTabFilters.Add(New HomepageTabFilter With {.HomepageTabID = 1, .TableToFilter = "Events", .FieldToFilter = "ActivityId", .Values = values, .FilterGroup = 1})
+                                db.SaveChanges()
+                            End Using
+                            Return CBool(DirectCast(c.Edit(id), PartialViewResult).ViewBag.CanDelete)
+                        End Function
+        Assert.True(canDelete(id & "2"))
+        Assert.False(canDelete("1," & id))
+        Using db As New ApplicationDbContext
+            db.HomepageTabFilters.RemoveRange(db.HomepageTabFilters.Where(Function(x) x.FieldToFilter = "ActivityId"))
+            db.SaveChanges()
+        End Using
         Assert.True(Succeeded(c.DeleteConfirmed(id)))
         Using db As New ApplicationDbContext
             Assert.Null(db.GetActivity(id))

@@ -60,6 +60,7 @@ Public Class BookingInTests
     <Fact>
     Public Sub BookingInRefusesAMissingPatientOrDrugAndAWrongPassword()
         Assert.Contains("Must provide details of at least one patient", Notification(BookingIn().Index(Form(1, New PatientViewModel))))
+        Assert.Contains("Must provide details of at least one patient", Notification(BookingIn().Index(Form(1))))
         Assert.Contains("Must provide details of at least one drug", Notification(BookingIn().Index(Form(1, Looked("H100001", Nothing)))))
         Using db As New ApplicationDbContext
             db.PrescriptionTypes.Find(1).requiresPassword = True
@@ -94,6 +95,26 @@ Public Class BookingInTests
             Dim parent = db.Prescriptions.Single(Function(x) x.PrescriptionTypeId = 2 AndAlso x.Patients.Any(Function(a) a.LocalID = "H100003"))
             Assert.Equal(4, db.Prescriptions.Count(Function(x) x.ParentPrescriptionID = parent.PrescriptionID))
         End Using
+        ' A batch that is refused (its drug discontinued meanwhile) is reported, not passed over.
+        f = Form(2, Looked("H100002", Nothing))
+        f.RequestedDateTime = New Date(2026, 12, 13, 12, 0, 0)
+        f.RequiredByDateTime = f.RequestedDateTime.AddHours(2)
+        f.selectedRegimenID = 1
+        m = Assert.IsType(Of BookingInViewModel)(Assert.IsType(Of PartialViewResult)(BookingIn().RegimenChanged(f)).Model)
+        m.isRegimin = True
+        Using db As New ApplicationDbContext
+            db.Drugs.Find("1002").Discontinued = True
+            db.SaveChanges()
+        End Using
+        Try
+            Dim result = Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(m))
+            Assert.Contains("all drugs being added are discontinued", CStr(result.RouteValues("notification")))
+        Finally
+            Using db As New ApplicationDbContext
+                db.Drugs.Find("1002").Discontinued = False
+                db.SaveChanges()
+            End Using
+        End Try
     End Sub
 
     <Fact>

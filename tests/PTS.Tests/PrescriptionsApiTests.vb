@@ -68,6 +68,27 @@ Public Class PrescriptionsApiTests
         Assert.Equal(1, started.Events.Single(Function(e) Not e.IsWaiting).ActivityID)
         Dim unknown = Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = New Prescription With {.OriginatingWardId = 999}})
         Assert.Equal("Unknown Ward", unknown.ResponseText)
+        ' With no dispensary given, a ward served by two goes to the one offering the type.
+        Dim otherId As Integer
+        Using db As New ApplicationDbContext
+            Dim main = db.Dispensaries.Find(1)
+            Dim other = db.Dispensaries.Add(New Dispensary With {.Description = "Second pharmacy", .TicketNumberFormat = main.TicketNumberFormat, .DefaultEPrescribingUserID = main.DefaultEPrescribingUserID, .PrescriptionTypes = New List(Of PrescriptionType) From {db.PrescriptionTypes.Find(1)}})
+            main.PrescriptionTypes.Remove(db.PrescriptionTypes.Find(1))
+            db.WardDispensaries.Add(New WardDispensary With {.WardID = 1, .Dispensary = other})
+            db.SaveChanges()
+            otherId = other.DispensaryID
+        End Using
+        Try
+            Assert.Equal(otherId, NewPrescription().Prescription.DispensaryId)
+        Finally
+            Using db As New ApplicationDbContext
+                db.Dispensaries.Find(1).PrescriptionTypes.Add(db.PrescriptionTypes.Find(1))
+                db.Prescriptions.RemoveRange(db.Prescriptions.Where(Function(p) p.DispensaryId = otherId))
+                db.WardDispensaries.RemoveRange(db.WardDispensaries.Where(Function(w) w.DispensaryID = otherId))
+                db.Dispensaries.Remove(db.Dispensaries.Find(otherId))
+                db.SaveChanges()
+            End Using
+        End Try
     End Sub
 
     <Fact>

@@ -230,7 +230,7 @@ Public Class ActivitiesController
             If IsNothing(countSequences) Then
                 countSequences = 0
             End If
-            Dim countHomePageTabCriteria As Integer = (From f As HomepageTabFilter In _db.HomepageTabFilters Where f.FieldToFilter = "ActivityId" And f.Values.Contains(Id.ToString)).Count
+            Dim countHomePageTabCriteria As Integer = (From f As HomepageTabFilter In _db.HomepageTabFilters Where f.FieldToFilter = "ActivityId" And ("," & f.Values & ",").Contains("," & Id.ToString & ",")).Count
             If IsNothing(countHomePageTabCriteria) Then
                 countHomePageTabCriteria = 0
             End If

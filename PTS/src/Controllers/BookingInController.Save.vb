@@ -78,7 +78,7 @@ Namespace Controllers
                          type: 'error',
                          buttons: {sticker: false}
                          });"
-                        BookingInViewModel.Patients.Add(tmpPatient)
+                        If Not IsNothing(tmpPatient) Then BookingInViewModel.Patients.Add(tmpPatient)
 
                         GoTo StupidModelStateErrorDance
                     End If
@@ -514,7 +514,9 @@ Namespace Controllers
 
                                     Try
                                         Dim result1 As PTSAPIResponse = prescriptionApi.PostPrescription(temppres, allnew, BookingInViewModel.Notes, True)
+                                        If result1.WasError Then Notification &= Server.HtmlEncode(result1.ResponseText) & "<br/>"
                                     Catch ex As Exception
+                                        Notification &= Server.HtmlEncode(ex.Message) & "<br/>"
                                         Try
                                             ErrorSignal.FromCurrentContext().Raise(ex)
                                         Catch ex2 As Exception

@@ -136,7 +136,7 @@ Namespace Controllers.API
                                 'and also which of the dispensaries support the Drug.
                                 Dim serveCount As Integer = (From d In .CurrentWard.Dispensaries
                                                              From p In d.Dispensary.PrescriptionTypes
-                                                             Where p.PrescriptionTypeID = .PrescriptionTypeId
+                                                             Where p.PrescriptionTypeID = prescription.PrescriptionTypeId
                                                              Select d
                                                              ).Count
                                 Try
@@ -157,12 +157,12 @@ Namespace Controllers.API
                                 If serveCount = 1 Then
                                     .Dispensary = (From d In .CurrentWard.Dispensaries
                                                    From p In d.Dispensary.PrescriptionTypes
-                                                   Where p.PrescriptionTypeID = .PrescriptionTypeId
+                                                   Where p.PrescriptionTypeID = prescription.PrescriptionTypeId
                                                    Select d
                                                    ).FirstOrDefault.Dispensary
                                     .DispensaryId = (From d In .CurrentWard.Dispensaries
                                                      From p In d.Dispensary.PrescriptionTypes
-                                                     Where p.PrescriptionTypeID = .PrescriptionTypeId
+                                                     Where p.PrescriptionTypeID = prescription.PrescriptionTypeId
                                                      Select d.DispensaryID
                                                      ).FirstOrDefault
                                     .OriginalDispensaryId = .DispensaryId
