@@ -82,26 +82,26 @@ Public Class BookingInTests
 
     <Fact>
     Public Sub ARegimenBooksInAsItsBatchesDatedFromTheOpeningTimes()
-        Dim f = Form(2, Looked("H100003", Nothing))
-        f.RequestedDateTime = New Date(2026, 12, 13, 12, 0, 0)
-        f.RequiredByDateTime = f.RequestedDateTime.AddHours(2)
-        f.selectedRegimenID = 1
-        Dim m = Assert.IsType(Of BookingInViewModel)(Assert.IsType(Of PartialViewResult)(BookingIn().RegimenChanged(f)).Model)
+        ' The form the page posts for regimen 1 on Sunday 12:00, with the batches RegimenChanged adds.
+        Dim regimen = Function(localId As String)
+                          Dim f = Form(2, Looked(localId, Nothing))
+                          f.RequestedDateTime = New Date(2026, 12, 13, 12, 0, 0)
+                          f.RequiredByDateTime = f.RequestedDateTime.AddHours(2)
+                          f.selectedRegimenID = 1
+                          Dim r = Assert.IsType(Of BookingInViewModel)(Assert.IsType(Of PartialViewResult)(BookingIn().RegimenChanged(f)).Model)
+                          r.isRegimin = True
+                          Return r
+                      End Function
+        Dim m = regimen("H100003")
         ' Sunday 12:00 is open, so the first batch keeps its time; the others take their weekday's opening time.
         Assert.Equal({"13 12:00 1001", "14 08:00 1002", "20 09:00 1001", "27 09:00 1001"}, m.Batches.Select(Function(b) b.Requested.ToString("dd HH:mm ") & b.DrugID))
-        m.isRegimin = True
         Assert.IsType(Of RedirectToRouteResult)(BookingIn().Index(m))
         Using db As New ApplicationDbContext
             Dim parent = db.Prescriptions.Single(Function(x) x.PrescriptionTypeId = 2 AndAlso x.Patients.Any(Function(a) a.LocalID = "H100003"))
             Assert.Equal(4, db.Prescriptions.Count(Function(x) x.ParentPrescriptionID = parent.PrescriptionID))
         End Using
         ' A batch that is refused (its drug discontinued meanwhile) is reported, not passed over.
-        f = Form(2, Looked("H100002", Nothing))
-        f.RequestedDateTime = New Date(2026, 12, 13, 12, 0, 0)
-        f.RequiredByDateTime = f.RequestedDateTime.AddHours(2)
-        f.selectedRegimenID = 1
-        m = Assert.IsType(Of BookingInViewModel)(Assert.IsType(Of PartialViewResult)(BookingIn().RegimenChanged(f)).Model)
-        m.isRegimin = True
+        m = regimen("H100002")
         Using db As New ApplicationDbContext
             db.Drugs.Find("1002").Discontinued = True
             db.SaveChanges()
