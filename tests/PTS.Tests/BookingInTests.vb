@@ -42,6 +42,58 @@ Public Class BookingInTests
     End Sub
 
     <Fact>
+    Public Sub BookingInOpensOnADispensaryAndTypeTheUserMayUseOrSaysThereIsNone()
+        Dim opened = Function(userId As String, typeId As Integer) Admin2Tests.Make(New BookingInController, userId).Index(defaultprescriptiontypeId:=typeId)
+        ' A ward user none of whose wards is the default has no dispensary.
+        Dim wardUser As PTSUser = Assert.IsType(Of PartialViewResult)(Admin2Tests.Make(New UsersController).Create(3, "1", "1", "Ward#2026b")).Model
+        Using db As New ApplicationDbContext
+            db.UserWards.Single(Function(w) w.PTSUserId = wardUser.Id).IsDefault = False
+            db.SaveChanges()
+        End Using
+        Assert.Equal("<html>" & PTS.My.Resources.DisplayResources.CannotDetermineDispensary & "</html>", Assert.IsType(Of ContentResult)(opened(wardUser.Id, 0)).Content)
+        ' Pharmacy staff who may create only type 2, which only a second pharmacy offers.
+        Dim otherId = PrescriptionsApiTests.SecondPharmacyOffering(2)
+        Dim permission = Sub(p As PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions)
+                             Using db As New ApplicationDbContext
+                                 db.PrescriptionTypeRolePermissions.Find(2).Permission = p
+                                 db.SaveChanges()
+                             End Using
+                         End Sub
+        permission(PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.View)
+        Try
+            Dim m = CType(Assert.IsType(Of PartialViewResult)(opened("TEMPLATE2", 0)).Model, BookingInViewModel)
+            Assert.Equal({otherId, 2}, {m.DispensaryId, m.PrescriptionTypeId})
+            ' Asked for type 1, which they may not create at their own dispensary, the form opens without a type.
+            m = CType(Assert.IsType(Of PartialViewResult)(opened("TEMPLATE2", 1)).Model, BookingInViewModel)
+            Assert.Equal({1, 0}, {m.DispensaryId, m.PrescriptionTypeId})
+        Finally
+            permission(PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create)
+            PrescriptionsApiTests.RemoveSecondPharmacy(otherId, 2)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RepeatingAPrescriptionFillsTheFormsPatientsFromItsOwn()
+        Dim id = PrescriptionsApiTests.NewPrescription().Prescription.PrescriptionId
+        Using db As New ApplicationDbContext
+            db.Configuration.ValidateOnSaveEnabled = False
+            db.Patients.Add(New Patient With {.PrescriptionId = id, .Forename = "Bob", .FamilyName = "Smith", .NoOfItems = 1})
+            db.PrescriptionTypes.Find(1).ShowCostCentres = True
+            db.SaveChanges()
+        End Using
+        Try
+            ' Type 1 books in one patient, so the first fills the form; it has no cost centre.
+            Dim p = CType(Assert.IsType(Of PartialViewResult)(BookingIn().Index(repeatPrescriptionId:=id)).Model, BookingInViewModel).Patients.Single
+            Assert.Equal({"Ann", "Smith", Nothing, "1001"}, {p.Forename, p.FamilyName, p.CostCentre, p.Drugs.Single.DrugID})
+        Finally
+            Using db As New ApplicationDbContext
+                db.PrescriptionTypes.Find(1).ShowCostCentres = False
+                db.SaveChanges()
+            End Using
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BookingInAPatientFromThePasCreatesThePrescriptionWithItsTicketAndStartEvent()
         Assert.Equal(PatientViewModel.Duplicates.NotADuplicate, Looked("H100004", Nothing).Duplicate)
         Dim p = Looked("H100004")

@@ -66,29 +66,51 @@ Public Class PrescriptionsApiTests
         Dim started = EventsApiTests.Stored(NewPrescription(True).Prescription.PrescriptionId)
         Assert.Equal(Status.Incomplete, started.Status)
         Assert.Equal(1, started.Events.Single(Function(e) Not e.IsWaiting).ActivityID)
+        ' A drug-less request for a patient whose earlier one has changed type is a new prescription: the earlier items come off, and none is dispensed.
+        Dim noDrug = Function(items As Integer) Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = New Prescription With {.OriginatingWardId = 1, .PrescriptionTypeId = 2,
+            .RequestedBy = DatabaseFixture.AdminId, .Patients = New List(Of Patient) From {New Patient With {.Forename = "Ann", .FamilyName = "Smith", .NationalID = "4010232137", .NoOfItems = items, .NoOfItemsDispensed = 0}}}}).Prescription.PrescriptionId
+        Dim earlier = noDrug(1)
+        Using db As New ApplicationDbContext
+            db.Prescriptions.Find(earlier).PrescriptionTypeId = 1
+            db.SaveChanges()
+        End Using
+        Dim later = EventsApiTests.Stored(noDrug(3)).Patients.Single
+        Assert.Equal({2, 0}, {later.NoOfItems, later.NoOfItemsDispensed})
         Dim unknown = Api().PostPrescriptionWithCreationOptions(New PrescriptionWithCreationOptions With {.prescription = New Prescription With {.OriginatingWardId = 999}})
         Assert.Equal("Unknown Ward", unknown.ResponseText)
         ' With no dispensary given, a ward served by two goes to the one offering the type.
-        Dim otherId As Integer
+        Dim otherId = SecondPharmacyOffering(1)
         Using db As New ApplicationDbContext
-            Dim main = db.Dispensaries.Find(1)
-            Dim other = db.Dispensaries.Add(New Dispensary With {.Description = "Second pharmacy", .TicketNumberFormat = main.TicketNumberFormat, .DefaultEPrescribingUserID = main.DefaultEPrescribingUserID, .PrescriptionTypes = New List(Of PrescriptionType) From {db.PrescriptionTypes.Find(1)}})
-            main.PrescriptionTypes.Remove(db.PrescriptionTypes.Find(1))
-            db.WardDispensaries.Add(New WardDispensary With {.WardID = 1, .Dispensary = other})
+            db.WardDispensaries.Add(New WardDispensary With {.WardID = 1, .DispensaryID = otherId})
             db.SaveChanges()
-            otherId = other.DispensaryID
         End Using
         Try
             Assert.Equal(otherId, NewPrescription().Prescription.DispensaryId)
         Finally
-            Using db As New ApplicationDbContext
-                db.Dispensaries.Find(1).PrescriptionTypes.Add(db.PrescriptionTypes.Find(1))
-                db.Prescriptions.RemoveRange(db.Prescriptions.Where(Function(p) p.DispensaryId = otherId))
-                db.WardDispensaries.RemoveRange(db.WardDispensaries.Where(Function(w) w.DispensaryID = otherId))
-                db.Dispensaries.Remove(db.Dispensaries.Find(otherId))
-                db.SaveChanges()
-            End Using
+            RemoveSecondPharmacy(otherId, 1)
         End Try
+    End Sub
+
+    ''' <summary>A second pharmacy that alone offers the type, which the main one (1) no longer does.</summary>
+    Friend Shared Function SecondPharmacyOffering(typeId As Integer) As Integer
+        Using db As New ApplicationDbContext
+            Dim main = db.Dispensaries.Find(1)
+            Dim other = db.Dispensaries.Add(New Dispensary With {.Description = "Second pharmacy", .TicketNumberFormat = main.TicketNumberFormat, .DefaultEPrescribingUserID = main.DefaultEPrescribingUserID, .PrescriptionTypes = New List(Of PrescriptionType) From {db.PrescriptionTypes.Find(typeId)}})
+            main.PrescriptionTypes.Remove(db.PrescriptionTypes.Find(typeId))
+            db.SaveChanges()
+            Return other.DispensaryID
+        End Using
+    End Function
+
+    ''' <summary>Gives the type back to the main pharmacy and removes the second, with its prescriptions and wards.</summary>
+    Friend Shared Sub RemoveSecondPharmacy(otherId As Integer, typeId As Integer)
+        Using db As New ApplicationDbContext
+            db.Dispensaries.Find(1).PrescriptionTypes.Add(db.PrescriptionTypes.Find(typeId))
+            db.Prescriptions.RemoveRange(db.Prescriptions.Where(Function(p) p.DispensaryId = otherId))
+            db.WardDispensaries.RemoveRange(db.WardDispensaries.Where(Function(w) w.DispensaryID = otherId))
+            db.Dispensaries.Remove(db.Dispensaries.Find(otherId))
+            db.SaveChanges()
+        End Using
     End Sub
 
     <Fact>

@@ -146,6 +146,7 @@ Public Class UsersTests
         Users().AddUserViewToUser(user.Id, tabId)
         Dim added = New ApplicationDbContext().UserViews.Single(Function(v) v.PTSUserID = user.Id And v.HomepageTabID = tabId)
         Users().MakeUserViewDefault(user.Id, added.UserViewID)
+        Users().MakeUserViewDefault(user.Id, added.UserViewID) ' the default made the default again stays so
         Users().ReOrderUserViews(New List(Of UserView) From {New UserView With {.UserViewID = added.UserViewID, .TabIndex = 7}}, user.Id)
         Dim home As List(Of UserView) = Assert.IsType(Of ViewResult)(Admin2Tests.Make(New HomeController, user.Id).Index()).Model
         Assert.True(home.Single(Function(v) v.HomepageTabID = tabId).IsDefault)

@@ -146,8 +146,8 @@ Partial Public Class BookingInController
                     If currentUser.UserWards.Count > 0 Then
                         defaultdispensaryId = (From w In currentUser.UserWards
                                                 Where w.IsDefault = True
-                                                Select (From dd In w.Ward.Dispensaries
-                                                  Select dd.DispensaryID)).FirstOrDefault.FirstOrDefault
+                                                From dd In w.Ward.Dispensaries
+                                                Select dd.DispensaryID).FirstOrDefault
                         If defaultdispensaryId = 0 Then
                             Return Content("<html>" & My.Resources.DisplayResources.CannotDetermineDispensary & "</html>")
                         End If
@@ -210,7 +210,7 @@ Partial Public Class BookingInController
             If CType(ViewBag.PrescriptionTypes, SelectList).Count = 0 OrElse IsNothing(CType(ViewBag.PrescriptionTypes, SelectList)) Then
                 ViewBag.PrescriptionTypes = New SelectList(db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, 0), "PrescriptionTypeID", "Description")
                 If CType(ViewBag.PrescriptionTypes, SelectList).Count > 0 Then
-                    defaultdispensaryId = (From t In db.PrescriptionTypes
+                    defaultdispensaryId = (From t In db.getPrescriptionTypeListForUser(currentUser.Id, PrescriptionTypeRolePermission.PrescriptionTypeRolePermissions.Create, True, 0)
                                From d In t.Dispensaries
                                Select d).FirstOrDefault.DispensaryID
                     viewModel.DispensaryId = defaultdispensaryId
@@ -273,7 +273,7 @@ Partial Public Class BookingInController
         If pid <> 0 Then
             If (From w In CType(ViewBag.PrescriptionTypes, SelectList)
                        Where CInt(w.Value) = pid).Count = 0 Then
-                pid = CInt(CType(ViewBag.PrescriptionTypes, SelectList)(0).Value)
+                pid = CInt(CType(ViewBag.PrescriptionTypes, SelectList)(0)?.Value)
             End If
         End If
 
@@ -355,7 +355,7 @@ Partial Public Class BookingInController
             Next
 
             If Not IsNothing(repeatPrescription) Then
-                For patientIdx As Integer = 0 To repeatPrescription.Patients.Count - 1
+                For patientIdx As Integer = 0 To Math.Min(repeatPrescription.Patients.Count, viewModel.Patients.Count) - 1
                     Dim viewPatient As PatientViewModel = viewModel.Patients(patientIdx)
                     If Not IsNothing(viewPatient) Then
                         Dim origPatient As Patient = repeatPrescription.Patients(patientIdx)
@@ -395,7 +395,7 @@ Partial Public Class BookingInController
                                 viewPatient.LocalID = origPatient.LocalID
                             End If
                             If pt.ShowCostCentres Then
-                                viewPatient.CostCentre = origPatient.CostCentre.CostCentreID
+                                viewPatient.CostCentre = origPatient.CostCentre?.CostCentreID
                             End If
 
                             If pt.ShowDrugs > 0 Then

@@ -48,7 +48,7 @@ Partial Public Class UsersController
                 newDefault.IsDefault = True
                 db.Entry(newDefault).State = EntityState.Modified
             End If
-            If Not IsNothing(existingDefault) Then
+            If Not IsNothing(existingDefault) AndAlso existingDefault IsNot newDefault Then
                 existingDefault.IsDefault = False
                 db.Entry(existingDefault).State = EntityState.Modified
             End If

@@ -747,7 +747,7 @@ Namespace Controllers.API
                                         prescriptionDetails.Patients(0).NoOfItems = If(prescriptionDetails.Patients(0).NoOfItems - existingNoOfItems < 1, 1, prescriptionDetails.Patients(0).NoOfItems - existingNoOfItems)
                                     End If
                                     If existingNoOfItemsDispensed > -1 Then
-                                        prescriptionDetails.Patients(0).NoOfItemsDispensed = If(prescriptionDetails.Patients(0).NoOfItemsDispensed - existingNoOfItemsDispensed < 1, 1, prescriptionDetails.Patients(0).NoOfItemsDispensed - existingNoOfItemsDispensed)
+                                        prescriptionDetails.Patients(0).NoOfItemsDispensed = If(prescriptionDetails.Patients(0).NoOfItemsDispensed - existingNoOfItemsDispensed < 0, 0, prescriptionDetails.Patients(0).NoOfItemsDispensed - existingNoOfItemsDispensed)
                                     End If
                                     existingPrescrs.Clear()
                                     If prescriptionDetails.PrescriptionType.EPrescribeStartType = PTSModels.PrescriptionType.EPrescribeStartTypes.Never Then

@@ -185,8 +185,8 @@ Namespace Controllers.API
         ''' <returns>Collection of associated prescriptions</returns>
         <ApiExplorerSettings(IgnoreApi:=True), EnableCors("*", "*", "*")>
         <System.Web.Http.NonAction()>
-        Public Function GetPrecriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
-            Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"), admissionDate)
+        Public Function GetPrecriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date? = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
+            Return TryCast(GetPrescriptionsForNationalOrLocalId(id, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"), admissionDate), Results.OkNegotiatedContentResult(Of List(Of SimplePrescriptionAPI)))?.Content
         End Function
 
         ''' <summary>
@@ -197,8 +197,8 @@ Namespace Controllers.API
         ''' <returns>Collection of associated prescriptions</returns>
         <ApiExplorerSettings(IgnoreApi:=True), EnableCors("*", "*", "*")>
         <System.Web.Http.NonAction()>
-        Public Function GetPrescriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
-            Return GetPrescriptionsForNationalOrLocalId(id, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"), admissionDate)
+        Public Function GetPrescriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date? = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
+            Return TryCast(GetPrescriptionsForNationalOrLocalId(id, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"), admissionDate), Results.OkNegotiatedContentResult(Of List(Of SimplePrescriptionAPI)))?.Content
         End Function
     End Class
 End Namespace
