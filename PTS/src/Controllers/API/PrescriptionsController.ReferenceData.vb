@@ -186,7 +186,7 @@ Namespace Controllers.API
         <ApiExplorerSettings(IgnoreApi:=True), EnableCors("*", "*", "*")>
         <System.Web.Http.NonAction()>
         Public Function GetPrecriptionsForNationalOrLocalId(ByVal id As String, Optional ByVal admissionDate As Date? = Nothing) As IEnumerable(Of SimplePrescriptionAPI)
-            Return TryCast(GetPrescriptionsForNationalOrLocalId(id, "ADMIN", ConfigurationManager.AppSettings("ApiAdminPassword"), admissionDate), Results.OkNegotiatedContentResult(Of List(Of SimplePrescriptionAPI)))?.Content
+            Return GetPrescriptionsForNationalOrLocalId(id, admissionDate)
         End Function
 
         ''' <summary>
